@@ -1,0 +1,9 @@
+Imports IDTechSDK
+
+Namespace PaymentEngine.IDTech
+    ''' <inheritdoc />
+    Friend Class VP3350
+        Inherits Core
+        Implements IDeviceEmvQuickChip
+    End Class
+End Namespace

@@ -1,0 +1,109 @@
+Imports ralroRex
+
+Namespace PaymentEngine
+    Module OOS10
+
+        ''' <summary>
+        ''' A response has a 5-character length prefix, then key^value pairs, each followed by "^".
+        ''' For example, "00021transactiontype^ping^" gives transactiontype=ping. An odd number of
+        ''' items throws on the missing value.
+        ''' </summary>
+        Private Function ResponseToDictionary(Response As String) As ralroRex.solvodexDictionary
+            Try
+                Logger.Log("Enter",)
+                Logger.Log("Response:" & Response,)
+                Dim xList = Response.Remove(0, 5).Trim().Split("^"c).ToList
+                ' Drops the empty item that Split leaves after the trailing delimiter.
+                xList.RemoveAt(xList.Count - 1)
+                Dim xDictionary As New ralroRex.solvodexDictionary
+                ' Even indexes are keys and odd indexes are the values that follow them.
+                For i = 0 To xList.Count - 1 Step 2
+                    xDictionary.Add(xList(i), xList(i + 1))
+                Next
+                Return xDictionary
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex)
+            Finally
+                Logger.Log("Exit",)
+            End Try
+        End Function
+
+        Partial Friend Class Device_OOS10
+            Implements IDevice, IDevice_IP, IDevice_OOS, IDevice_OOS_Refnum, IDevice_InternalReceiptHandling, IDevice_Description, IDevice_Validate
+
+            Private _MySettings As PaymentEngineSettings
+
+            Private MyTimeoutPath As String
+            Const Delimiter As String = "^"
+
+            Private Property Settings As PaymentEngineSettings Implements IDevice.Settings
+                Get
+                    Return _MySettings
+                End Get
+                Set(value As PaymentEngineSettings)
+                    _MySettings = value
+                End Set
+            End Property
+
+            Private Function GetSerialNumber() As String
+                Try
+                    Logger.Log("Enter",)
+                    Dim mdic As ralroRex.solvodexDictionary = ResponseToDictionary(GetData(BuildRequest("transactiontype" & Delimiter & "ping" & Delimiter)))
+                    ' The result is "serial:merchantid". A missing key leaves its side empty.
+                    Return $"{mdic.TryGetValue("terminalserialnumber")}:{mdic.TryGetValue("merchantid")}"
+                Catch ex As Exception
+                    Throw Logger.LogException_LogOnly(ex)
+                Finally
+                    Logger.Log("Exit",)
+                End Try
+            End Function
+
+            Public Function BuildRequest(ByVal Request As ralroRex.solvodexList) As String
+                ' Each item, including the last, is followed by the delimiter, matching what
+                ' ResponseToDictionary strips.
+                Return BuildRequest(Request.ToJoin(Delimiter) & Delimiter)
+            End Function
+
+            Public Function BuildRequest(ByVal Request As String) As String
+                ' Prefixes the character count as five digits. For example,
+                ' "transactiontype^ping^" (21 characters) becomes "00021transactiontype^ping^".
+                Dim ret = Request.Count.PadWithZeroesToLength(5) & Request
+                Logger.Log("Request: " & ret,)
+                Return ret
+            End Function
+
+            Private Function GetCommand(commandType As ralroRex.xGateway.EnumCommandType) As String
+                Select Case commandType
+                    Case ralroRex.xGateway.EnumCommandType.Sale
+                        Return "sale"
+                    Case ralroRex.xGateway.EnumCommandType.Refund
+                        Return "refund"
+                    ' VoidRefund is sent to the terminal as a plain void.
+                    Case ralroRex.xGateway.EnumCommandType.Void, ralroRex.xGateway.EnumCommandType.VoidRefund
+                        Return "void"
+                    Case ralroRex.xGateway.EnumCommandType.SettlementReport
+                        Return "settlementreport"
+                    Case Else
+                        Throw New NotSupportedException("Unsupported Command: " & commandType.ToString())
+                End Select
+            End Function
+
+            Public Sub Send(Data As String)
+                Send(Data.ToBytes_UTF8)
+            End Sub
+
+            Public Function GetData(ByVal Data As String) As String
+                Return GetData(Data.ToBytes_UTF8).ToChrW
+            End Function
+
+            Public Function ConfigurationShortDescription() As String Implements IDevice_Description.ConfigurationShortDescription
+                Return "FD-Canada"
+            End Function
+
+            Public Function DefaultPort() As String Implements IDevice_IP.DefaultPort
+                Return "9999"
+            End Function
+
+        End Class
+    End Module
+End Namespace

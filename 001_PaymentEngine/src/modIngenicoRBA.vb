@@ -1,0 +1,159 @@
+Option Compare Text
+
+Imports ralroRex
+
+Namespace PaymentEngine
+    Friend Module modIngenicoRBA
+
+        Friend Function aTag(T As String, V As String) As String
+            Return "T{0}:{1}:a{2}".F(T.PadLeftHex, V.Length16, V)
+        End Function
+
+        Friend Function hTag(T As String, V As String) As String
+            Return "T{0}:{1}:h{2}".F(T.PadLeftHex, V.HexLength16, V)
+        End Function
+
+        Friend Function dTag(T As String, V As String) As String
+            Return "D{0}:{1}:h{2}".F(T.PadLeftHex, V.HexLength16, V)
+        End Function
+
+        Public Sub SetSerialNum(Settings As PaymentEngineSettings, xTag9F1E As String)
+            Try
+                Logger.Log("Enter", "SetSerialNum")
+
+                Logger.Log("SerialNum: '{0}'".F(xTag9F1E), "SetSerialNum")
+                If xTag9F1E = "" Then
+                    xTag9F1E = Settings.Internal.xTag9F1E
+                ElseIf xTag9F1E <> Settings.Internal.xTag9F1E Then
+                    Logger.Log("Internal SN: " & Settings.Internal.xTag9F1E, "SetSerialNum")
+                    If xTag9F1E.xRight(8) = Settings.Internal.xTag9F1E.xRight(8) Then
+                        Throw New Exception("Please Retry (SN: Partial Mismatch)")
+                    Else
+                        Settings.SetDevice_Initialization_Required("SN: Mismatch")
+                        Settings.Internal.Save()
+
+                        Throw New Exception("Device Serial Number Mismatch. Initialization Required")
+                    End If
+                End If
+
+            Catch ex As Exception
+                Throw Logger.LogException(ex, "SetSerialNum")
+            Finally
+                Logger.Log("Exit", "SetSerialNum")
+            End Try
+        End Sub
+
+#Region "Transaction/Pin/EMV/Send"
+
+        'REFERENCE FILE: Hostlink_User_Manual_Ingenico_ClientSoft_6.2_NA.pdf
+
+        Friend Function Online_01() As String
+            Return "01.00000000"
+        End Function
+
+        Friend Function Offline_00() As String
+            Return "00.0000"
+        End Function
+
+        Friend Function Reset_10() As String
+            Return "10.1"
+        End Function
+
+        Friend Function PaymentType_04(PaymentType As String, Amount As Decimal) As String
+            Return ("04.0" & PaymentType & (Amount * 100).ToString("0")).F()
+        End Function
+
+        Friend Function Amount_13(Amount As Decimal, Optional Cashback As Decimal = 0) As String
+            If Cashback <> 0 Then
+                Return "13." & (Amount * 100).ToString("0") & ChrW(&H1D) & (Cashback * 100).ToString("0")
+            Else
+                Return "13." & (Amount * 100).ToString("0")
+            End If
+        End Function
+
+        Friend Function CommandType_14(Command As String) As String
+            Return "14" & Command
+        End Function
+
+        Friend Function CardRead_23_87(IsEncrypted As Boolean, Message As String, Readers As String) As String
+            Return (If(IsEncrypted, "87.", "23.") & Message & "" & Readers).F()
+        End Function
+
+        Friend Function EMV_33_00(SuspendSteps As String) As String
+            Return "33.00.0000{0}{0}{1}{0}{0}{0}".F(FS, SuspendSteps)
+        End Function
+
+        Friend Function EMVStatus_33_01() As String
+            '1.2.16	EMV STATUS 
+            'This flow remains NOT USED
+            Return ""
+        End Function
+
+        Friend Function TermCap_33_07(Tag84 As String, Tag9F33 As String) As String
+            Return _
+                {"33.07.0000", Tag84, Tag9F33}.ToJoin(FS) & FS  'FS Terminating
+        End Function
+
+        Friend Function Authorization_33_04(Tag8A As String, Tag91 As String, HostDecision As xEMV.EnumHostDecision) As String
+            Dim xList As New solvodexList
+
+            '33.04.0000<fs>8A<apprvddecline><fs>91or8E<fs>
+
+            xList.Add("33.04.0000")
+
+            xList.Add(hTag("8A", Tag8A))
+
+            If Tag91 = "" = False Then
+                xList.Add(hTag("91", Tag91))
+            End If
+
+            If Tag8A = "3130" Then
+                xList.Add(dTag("1011", Tag8A))
+            End If
+
+            Return _
+                xList.ToJoin(FS) & FS       'FS Terminating
+        End Function
+
+        ''' <summary>
+        ''' Sends custom tag data down to device
+        ''' </summary>
+        ''' <param name="CommandType">
+        '''                - Must be less than 128 bytes.
+        '''                - Example: CO.01
+        '''                </param>
+        Friend Function TagData_33_09(CommandType As String, Optional Tag As String = "") As String
+            Return _
+"33.09.0000" & FS &
+CommandType & FS &    'Command Type
+Tag & FS              'FS Terminating
+        End Function
+
+        Friend Function Save_Restore_34(State As String) As String
+            Return "34." & State
+        End Function
+
+        Friend Function ReadSettings_61(Group As String, Index As String) As String
+            Return "61." & {Group, Index}.ToJoin(ChrW(&H1D))
+        End Function
+
+        Friend Function ReadSettings_61(Data As solvodexList) As String
+            Return "61." & Data.ToJoin(FS)
+        End Function
+
+        Friend Function WriteSettings_60(Group As String, Index As String, Data As String) As String
+            Return "60." & {Group, Index, Data}.ToJoin(ChrW(&H1D))
+        End Function
+
+        Friend Function WriteSettings_60(Data As solvodexList) As String
+            Return "60." & Data.ToJoin(FS)
+        End Function
+
+#End Region
+
+        Friend Function Reboot_97() As String
+            Return "97."
+        End Function
+
+    End Module
+End Namespace
