@@ -27,7 +27,7 @@ Public Module CreditCards
 
             ' An empty result from the EBT number check is taken as EBT. It must stay ahead of the
             ' switch so that EBT numbers don't fall into a network brand.
-            If solvodexValidate.CreditCard.CreditCardNumber(cardNumber, "ebt") = "" Then
+            If solvodexValidate.CreditCard.Card(cardNumber, "ebt") = "" Then
                 Return EnumCardTypes.EBT
             End If
 

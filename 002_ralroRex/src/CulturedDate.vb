@@ -1,11 +1,12 @@
 Imports System.Globalization
 
 
-Public Enum CalendarType
-    Gregorian
-    Hebrew
-
-End Enum
+' CalendarType is declared in CalendarType.vb.
+'Public Enum CalendarType
+'    Gregorian
+'    Hebrew
+'
+'End Enum
 
 ''' <summary>
 ''' A DateTime read and shifted in the chosen calendar. A default-initialized value has no Calendar,

@@ -33,11 +33,11 @@ Public Module modBlockingCollection
                 Dim ThreadCount = threads.Count
                 StartTask(method, threads)
                 If Slack.BCHook IsNot Nothing Then
-                    TrySendMessage(Slack.BCHook, $"{bcIdentifier} Blocking Collection Alert", $"Items: {Count}  Threads: {ThreadCount}  Starting new thread... ({ComputerName()})", Nothing)
+                    TrySendMessage(Slack.BCHook, $"{bcIdentifier} Blocking Collection Alert", $"Items: {Count}  Threads: {ThreadCount}  Starting new thread... ({ComputerName()})", alertUsers:=Nothing)
                 End If
             Else
                 If Slack.BCHook IsNot Nothing Then
-                    TrySendMessage(Slack.BCHook, $"{bcIdentifier} Blocking Collection Alert", $"Items: {Count}  Threads: {threads.Count} ({ComputerName()})", Nothing)
+                    TrySendMessage(Slack.BCHook, $"{bcIdentifier} Blocking Collection Alert", $"Items: {Count}  Threads: {threads.Count} ({ComputerName()})", alertUsers:=Nothing)
                 End If
             End If
         End If
@@ -124,7 +124,7 @@ Public Class xBlockingCollection
                     TrySendMessage(Slack.BCHook,
                                    $"{BCIdentifier} Blocking Collection Error",
                                    $"Exiting (ThreadAbortException): {threadabortEx.Message} ({ComputerName()})",
-                                   Nothing)
+                                   alertUsers:=Nothing)
                     Exit While
                 Catch
 
@@ -138,7 +138,7 @@ Public Class xBlockingCollection
                     TrySendMessage(Slack.BCHook,
                                    $"{BCIdentifier} Blocking Collection Error",
                                    $"{ex.Message} ({ComputerName()})",
-                                   Nothing)
+                                   alertUsers:=Nothing)
 
                 Catch ex1 As Exception
 

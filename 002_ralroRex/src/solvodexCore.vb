@@ -198,6 +198,7 @@ Public Module solvodexCore
         Return result
     End Function
 
+    <Runtime.CompilerServices.Extension()>
     Public Function ContainsStrings(text As String, ParamArray strings As String()) As Boolean
         For Each s As String In strings
             ' String.Contains is ordinal and case-sensitive, unlike InStrCount. An empty list
@@ -1154,7 +1155,7 @@ Public Module solvodexCore
         End Get
     End Property
 
-    Private Function CryptoRandomNext(rng As Security.Cryptography.RandomNumberGenerator, maxValue As Integer) As Integer
+    Private Function CryptoRandomNext(rng As System.Security.Cryptography.RandomNumberGenerator, maxValue As Integer) As Integer
         Dim buffer(3) As Byte
         ' Rejection sampling keeps every result equally likely: values at or above the largest
         ' multiple of maxValue are drawn again. For maxValue 10 the limit is 4294967290, so 0
@@ -1174,7 +1175,7 @@ Public Module solvodexCore
         Threading.Thread.Sleep(20)
 
         Dim builder As New Text.StringBuilder
-        Using rng As Security.Cryptography.RandomNumberGenerator = Security.Cryptography.RandomNumberGenerator.Create()
+        Using rng As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
             For i As Integer = 1 To length
                 Dim idx As Integer = CryptoRandomNext(rng, Chars.Length)
                 builder.Append(Chars.Substring(idx, 1))
@@ -1193,7 +1194,7 @@ Public Module solvodexCore
         Threading.Thread.Sleep(20)
 
         Dim builder As New Text.StringBuilder
-        Using rng As Security.Cryptography.RandomNumberGenerator = Security.Cryptography.RandomNumberGenerator.Create()
+        Using rng As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
             For i As Integer = 1 To length
                 Dim idx As Integer = CryptoRandomNext(rng, Chars.Length)
                 builder.Append(Chars.Substring(idx, 1))

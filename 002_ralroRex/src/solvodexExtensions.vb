@@ -326,6 +326,7 @@ Public Module solvodexExtensions
         Return result
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToChrW_HexBlend(value As Byte(), Optional nullValue As String = ".", Optional matchHexFormat As Boolean = False) As String
         Dim oList As New solvodexList
 
@@ -519,7 +520,7 @@ Public Module solvodexExtensions
 
         For i As Integer = 0 To arraySize - 1
             ' On a non-hex pair, False is returned with result partly filled.
-            If Byte.TryParse(value.Substring(i * 2, 2), Globalization.NumberStyles.HexNumber, Nothing, result(i)) = False Then Return False
+            If Byte.TryParse(value.Substring(i * 2, 2), System.Globalization.NumberStyles.HexNumber, Nothing, result(i)) = False Then Return False
         Next
 
         Return True
@@ -1137,7 +1138,7 @@ Public Module solvodexExtensions
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToHash_SHA256(text As String) As String
         ' The output is 64 lowercase hex digits with no dashes.
-        Return SHA256.Create.ComputeHash(Encoding.UTF8.GetBytes(text)).ToHex.Replace("-", "").ToLower
+        Return System.Security.Cryptography.SHA256.Create.ComputeHash(Encoding.UTF8.GetBytes(text)).ToHex.Replace("-", "").ToLower
     End Function
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToHash_SHA256(text As String, password As Byte()) As String
@@ -1806,10 +1807,12 @@ Public Module solvodexExtensions
         End If
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function IsEnumAsStringDefined(memberInfo As MemberInfo) As Boolean
         Return CachedIsDefined(memberInfo, ralroRex.xEnumAsString.CachedType)
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function IsEnumAsIntDefined(memberInfo As MemberInfo) As Boolean
         Return CachedIsDefined(memberInfo, ralroRex.xEnumAsInt.CachedType)
     End Function
@@ -2639,7 +2642,7 @@ Public Module solvodexExtensions
     ''' Must be Disposed When Done. Use: Using oSS As New System.Security.SecureString, ...
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()>
-    Public Function ToSecureString(ByRef value As String) As Security.SecureString
+    Public Function ToSecureString(ByRef value As String) As System.Security.SecureString
         Dim result As New System.Security.SecureString
         ' The text is trimmed first, so leading and trailing whitespace is not kept. The result is
         ' made read-only.

@@ -98,6 +98,14 @@ Public Class solvodexLogger
   Public Sub LogBatchUpload(message As String)
     LogToFile(Me, message, LogLevel.Info, GetKnownMethodName(1))
   End Sub
+  ''' <summary>
+  ''' Marks the caller's entry: the same line as Log("Enter").
+  ''' </summary>
+  <DebuggerStepThrough()>
+  Public Sub Log()
+    If ComputerName.Contains("-BTCH-", StringComparison.OrdinalIgnoreCase) Then Exit Sub
+    LogToFile(Me, "Enter", LogLevel.Info, GetKnownMethodName(1))
+  End Sub
   <DebuggerStepThrough()>
   Public Sub Log(message As String)
     ' On computers whose name contains "-BTCH-", these two overloads log nothing. The overloads

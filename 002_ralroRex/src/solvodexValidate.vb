@@ -53,7 +53,7 @@ Public Class solvodexValidate
 
             ' A Luhn-valid 15-19 digit value with a known card type is refused here, before the
             ' length test, even at the allowed lengths 15-17.
-            If data.Length >= 15 AndAlso data.Length <= 19 AndAlso (CreditCard.LuhnCheck(data) AndAlso CreditCardType(data) <> EnumCardTypes.None) Then
+            If data.Length >= 15 AndAlso data.Length <= 19 AndAlso (CreditCard.LuhnCheck(data) AndAlso CreditCardType(data) <> EnumCardTypes.Unknown) Then
                 Return "Invalid Account Number (CC)"
             End If
 

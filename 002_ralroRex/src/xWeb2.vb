@@ -212,6 +212,7 @@ Public Module xWeb2
         Return Await HttpClient().SendAsync(request).ConfigureAwait(False)
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Async Function HandleResponseAsync(response As HttpResponseMessage) As Task(Of String)
         ' If reading the body fails, the reason phrase stays as the result. It is returned on
         ' success and used as the error message otherwise.

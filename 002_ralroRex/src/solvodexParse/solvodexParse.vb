@@ -1,6 +1,6 @@
 Option Compare Text
 
-Imports CreditCards
+Imports ralroRex.CreditCards
 Imports ralroRex.solvodexCore
 Imports ralroRex.solvodexExtensions
 Imports ralroRex.solvodexValidate
@@ -518,16 +518,16 @@ DidSomething:
 
     Public Function Pin(rawDukpt As String) As DUKPT
         Dim ret As New DUKPT
-        ' Input of 32 or 36 characters is used whole as the KSN. Longer input yields 32 characters
-        ' starting at position 10 after "%02", or position 9 otherwise. Shorter input gives an
-        ' empty DUKPT.
+        ' Input of 32 or 36 characters is used whole as the DUKPT data (PIN block, then KSN).
+        ' Longer input yields 32 characters starting at position 10 after "%02", or position 9
+        ' otherwise. Shorter input gives an empty DUKPT.
         If rawDukpt.Length = 32 Or rawDukpt.Length = 36 Then
-            ret.KSN = rawDukpt
+            ret.DUKPT = rawDukpt
         ElseIf rawDukpt.Length > 36 Then
             If rawDukpt.StartsWith("%02") Then
-                ret.KSN = Mid(rawDukpt, 10, 32)
+                ret.DUKPT = Mid(rawDukpt, 10, 32)
             Else
-                ret.KSN = Mid(rawDukpt, 9, 32)
+                ret.DUKPT = Mid(rawDukpt, 9, 32)
             End If
         Else
             Return ret

@@ -1,0 +1,25 @@
+''' <summary>
+''' The process-wide logger. It writes to Logs\{date}.log beside the program until a program sets
+''' Logger to a solvodexLogger of its own.
+''' </summary>
+Public Module modLogger
+
+    Public Logger As solvodexLogger = New solvodexLogger(IO.Path.Combine(ApplicationDirectoryPath(), "Logs", "${shortdate}.log"))
+
+    ''' <summary>
+    ''' The process-wide queue for background work; Nothing until a program creates one.
+    ''' </summary>
+    Public GlobalBC As xBlockingCollection
+
+    Public Function GlobalBC_Count() As Integer
+        Return If(GlobalBC Is Nothing, 0, GlobalBC.Count)
+    End Function
+
+    ''' <summary>
+    ''' Both enums count from Trace 0 to Off 6, so the ordinal carries over.
+    ''' </summary>
+    Public Function ToNLogLevel(level As LogLevel) As NLog.LogLevel
+        Return NLog.LogLevel.FromOrdinal(CInt(level))
+    End Function
+
+End Module

@@ -1,0 +1,190 @@
+Imports ralroRex.xGateway
+Imports ralroRex.Ifields.SingleUseToken
+Imports Parse = ralroRex.solvodexParse.solvodexParse
+
+Public Class CardParsingTests
+    Private Const Track1 As String = "%B4111111111111111^SMITH/JOHN^2512101000000000?"
+    Private Const Track2 As String = ";4111111111111111=2512101000000000?"
+
+    <Fact>
+    Public Sub SwipeGivesCardNumberExpiryNameAndBrand()
+        Dim card = Parse.CreditCard(Track1 & Track2, True)
+        Assert.Equal("4111111111111111", card.CardNumber)
+        Assert.Equal("1225", card.Exp)
+        Assert.Equal("JOHN SMITH", card.Name)
+        Assert.Equal(CreditCards.EnumCardTypes.Visa, CreditCards.CreditCardType(card.CardNumber))
+    End Sub
+
+    <Fact>
+    Public Sub ChipServiceCodeAndShortNumbersAreRecognised()
+        Assert.True(Parse.IsEMVServiceCode(";4111111111111111=2512201000000000?"))
+        Assert.False(Parse.IsEMVServiceCode(Track2))
+        Dim ex = Assert.Throws(Of Exception)(Sub() Parse.CreditCard("411111111111", False))
+        Assert.Equal("Invalid Card Length (12)", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub BrandsFollowTheBinRules()
+        Assert.Equal(CreditCards.EnumCardTypes.Amex, CreditCards.CreditCardType("378282246310005"))
+        Assert.Equal(CreditCards.EnumCardTypes.Diners, CreditCards.CreditCardType("30569309025904"))
+        Assert.Equal(CreditCards.EnumCardTypes.MasterCard, CreditCards.CreditCardType("6799990000000000"))
+        Assert.Equal(CreditCards.EnumCardTypes.EBT, CreditCards.CreditCardType("5076800000000000"))
+    End Sub
+
+    <Fact>
+    Public Sub PinBlockAndKsnAreSplitFromDukptData()
+        Dim dukpt = Parse.Pin("0123456789ABCDEF" & "FFFF" & "9876543210E00001")
+        Assert.Equal("0123456789ABCDEF", dukpt.Pin())
+        Assert.Equal("9876543210E00001", dukpt.KSN())
+    End Sub
+End Class
+
+Public Class MaskingTests
+    <Fact>
+    Public Sub CardNumberKeepsFirstSixAndLastFour()
+        Assert.Equal("424242xxxxxx4242", xMask.MaskCreditCard("4242424242424242"))
+        Assert.Equal("xxxxxxxxxxxx4242", xMask.MaskNumeric("4242424242424242", True))
+    End Sub
+
+    <Fact>
+    Public Sub TrackDataHidesTheCardNumberButNotTheExpiry()
+        Dim masked = xMask.MaskTrackData(";4111111111111111=2512101000000000?", True)
+        Assert.DoesNotContain("4111111111111111", masked)
+        Assert.Contains("2512", masked)
+    End Sub
+End Class
+
+Public Class ValidationTests
+    <Fact>
+    Public Sub LuhnAndLengthDecideACard()
+        Assert.Equal("", solvodexValidate.CreditCard.Card("4111111111111111", "cc:sale"))
+        Assert.Equal("Invalid Card", solvodexValidate.CreditCard.Card("4111111111111112", "cc:sale"))
+        Assert.Equal("Invalid Card Length (10)", solvodexValidate.CreditCard.Card("0000000000", "cc:sale"))
+    End Sub
+
+    <Fact>
+    Public Sub EbtCardsAreCheckedByBinAndLength()
+        Assert.Equal("", solvodexValidate.CreditCard.Card("5076800000000000", "ebtfs:sale"))
+        Assert.Equal("Invalid EBT Card Length (15)", solvodexValidate.CreditCard.Card("507680000000000", "ebtfs:sale"))
+        Assert.Equal("Invalid eWIC Card (411111)", solvodexValidate.CreditCard.Card("4111111111111111", "ebtw:sale"))
+    End Sub
+
+    <Fact>
+    Public Sub ExpiryInThePastIsExpired()
+        Assert.True(solvodexValidate.CreditCard.Exp_Expired("0120"))
+        Assert.False(solvodexValidate.CreditCard.Exp_Expired("1299"))
+        Assert.Equal("1299", solvodexValidate.CreditCard.Exp("12/99"))
+    End Sub
+End Class
+
+Public Class SingleUseTokenTests
+    Private Const Guid As String = "0123456789abcdef0123456789abcdef"
+    Private Shared ReadOnly Signature As String = New String("a"c, 64)
+
+    <Fact>
+    Public Sub Version1CardTokenIsReadFromItsMetadata()
+        Dim token = "4111xxxxxxxx1111;sut_01_cc_visa_mc_01_20261214T101010Z_0900_hf-rnfg-1_" & Guid & "_" & Signature
+        Dim sut = SingleUseTokenParser.Create(token).Parse()
+        Assert.Equal("4111xxxxxxxx1111", sut.MaskedData)
+        Assert.Equal(TokenDataType.CreditCard, sut.TokenDataType)
+        Assert.Equal({"visa", "mc"}, sut.TokenDataTypeSpecificData.ToArray)
+        Assert.Equal(EnumDataEnvironment.PRD, sut.DataEnvironment)
+        Assert.Equal(New DateTime(2026, 12, 14, 10, 10, 10), sut.CreatedDate)
+        Assert.Equal(900, sut.TimeToLive)
+        Assert.Equal("us-east-1", sut.AwsRegion)
+        Assert.Equal(Guid, sut.Guid)
+    End Sub
+
+    <Fact>
+    Public Sub Version2CarriesTheKeyIndexAndShiftsTheRest()
+        Dim token = "xxx;sut_02_7_cvv_03_20261214T101010Z_0060_hf-jrfg-2_" & Guid & "_" & Signature
+        Dim sut = SingleUseTokenParser.Create(token).Parse()
+        Assert.Equal(7, sut.ClientSideEncryptionKeyIndex)
+        Assert.Equal(TokenDataType.Cvv, sut.TokenDataType)
+        Assert.Equal(EnumDataEnvironment.TST, sut.DataEnvironment)
+        Assert.Equal("us-west-2", sut.AwsRegion)
+    End Sub
+
+    <Fact>
+    Public Sub MalformedTokensAreRefused()
+        Assert.Throws(Of FormatException)(Sub() SingleUseTokenParser.Create("4111;tok_01"))
+        Assert.Throws(Of FormatException)(Sub() SingleUseTokenParser.Create("x;sut_09_cc"))
+        Assert.Throws(Of FormatException)(Sub() SingleUseTokenParser.Create("x;sut_01_cc_visa_mc_04_20261214T101010Z_0900_r_" & Guid & "_" & Signature))
+    End Sub
+End Class
+
+Public Class GatewayRequestTests
+    Private Shared Function NewRequest() As Transaction.Request
+        Return New Transaction.Request(New RequestSettings("key", "5.0.0", "Tests", "1.0"))
+    End Function
+
+    <Fact>
+    Public Sub CommandTextAndCommandTypeAreOneField()
+        Dim request = NewRequest()
+        request.xCommand = "cc:sale"
+        Assert.Equal(EnumCommandType.CC_Sale, request.xCommandType)
+        request.xCommandType = EnumCommandType.Report_EBTWApl
+        Assert.Equal("report:ebtwapl", request.xCommand)
+        request.xCommand = "no:such"
+        Assert.Equal(EnumCommandType.None, request.xCommandType)
+    End Sub
+
+    <Fact>
+    Public Sub InvalidRequestIsAnsweredWithoutPosting()
+        Dim request = NewRequest()
+        request.xCommand = "cc:sale"
+        request.xCardNum = "4111111111111111"
+        request.xExp = "1230"
+        Dim completed As Transaction.Response = Nothing
+        request.OnTransactionComplete = Sub(req, resp) completed = resp
+
+        Dim response = request.Process()
+
+        Assert.Equal("E", response.xResult)
+        Assert.Equal("Error", response.xStatus)
+        Assert.Equal("Amount must be greater than 0", response.xError)
+        Assert.False(response.Approved)
+        Assert.Same(response, completed)
+    End Sub
+
+    <Fact>
+    Public Sub CredentialsAreCheckedBeforeTheCommand()
+        Dim request = New Transaction.Request()
+        Assert.Equal("Required: xKey", request.Process().xError)
+        request.xKey = "key" : request.xVersion = "5.0.0" : request.xSoftwareName = "Tests" : request.xSoftwareVersion = "1"
+        Assert.Equal("xCommand required", request.Process().xError)
+    End Sub
+
+    <Fact>
+    Public Sub QuickCallsRefuseAPreparedRequest()
+        Dim request = NewRequest()
+        request.xCommand = "cc:sale"
+        Assert.Equal("Property Already Set: Command", Assert.Throws(Of Exception)(Sub() request.QuickSale(1D, "tok")).Message)
+        request = NewRequest()
+        request.xRefNum = 5
+        Assert.Equal("Property Already Set: Refnum", Assert.Throws(Of Exception)(Sub() request.QuickVoid(6)).Message)
+    End Sub
+
+    <Fact>
+    Public Sub RequestFieldsArePostedWithTheAdditionalParameters()
+        Dim request = NewRequest()
+        request.xCommandType = EnumCommandType.CC_Sale
+        request.xAmount = 1.5D
+        request.AdditionalParameters.Add("xCustom", "yes")
+        Dim post = New solvodexDictionary(request, solvodexDictionary.EnumListTypes.Properties)
+        Assert.Equal("cc:sale", post("xCommand"))
+        Assert.Equal("key", post("xKey"))
+        Assert.Equal("1.5", post("xAmount"))
+        Assert.Equal("yes", post("xCustom"))
+        Assert.False(post.ContainsKey("xCommandType"))
+    End Sub
+
+    <Fact>
+    Public Sub ReplyFieldsAreReadOntoTheResponse()
+        Dim response = New Transaction.Response(New solvodexDictionary("xResult=A&xStatus=Approved&xRefNum=123&xAuthCode=OK1&xOther=z"))
+        Assert.True(response.Approved)
+        Assert.Equal("Approved (123)", response.FormattedResponse)
+        Assert.Equal("OK1", response.xAuthCode)
+        Assert.Equal("z", response.TryGetValue("xOther"))
+    End Sub
+End Class
