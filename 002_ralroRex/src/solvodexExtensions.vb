@@ -1311,6 +1311,7 @@ Public Module solvodexExtensions
     End Function
 
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function xEnumParse(type As Type, name As String) As Object
         ' GetMethod looks for an xEnumParse taking a single String, which matches only the generic
         ' overload below. Adding another one-String overload with that name would make the lookup

@@ -2,22 +2,6 @@ Imports System.ComponentModel
 Imports System.Reflection
 
 Public Module xEnum
-    ''' <summary>
-    ''' Parses a member name (case ignored) or number of enumType. Text that names no member
-    ''' gives the xEnumValueIfNotFound value when the enum declares one, and throws otherwise.
-    ''' </summary>
-    <System.Runtime.CompilerServices.Extension()>
-    Public Function xEnumParse(enumType As Type, value As String) As Object
-        Dim result As Object = Nothing
-        Try
-            result = [Enum].Parse(enumType, Nz(value, "").Trim, True)
-        Catch ex As ArgumentException
-            Dim ifNotFound = DirectCast(Attribute.GetCustomAttribute(enumType, xEnumValueIfNotFound.CachedType), xEnumValueIfNotFound)
-            If ifNotFound Is Nothing Then Throw
-            result = [Enum].ToObject(enumType, ifNotFound.Value)
-        End Try
-        Return result
-    End Function
     Public Function ConvertToString(Of T As Structure)(ByVal _Enum As T) As String
         ' The converter comes from the TypeConverterAttribute on the enum type.
         ' EnumStringTypeConverter is used only when the enum declares it.

@@ -162,7 +162,7 @@ Public Module solvodexCoreF
         Try
             Logger.Log("Enter")
 
-            Dim DownloadPath As String = xGateway.Url(xGateway.eHost.xBeta, "dl/")
+            Dim DownloadPath As String = ralroRex.xGateway.Url(ralroRex.xGateway.eHost.xBeta, "dl/")
             Dim FileName As String = "updater.exe"
 
             Dim Name As String = ApplicationProductName().Replace(" ", "").ToLower.Replace("_test", "")
@@ -179,7 +179,7 @@ Public Module solvodexCoreF
         End Try
 
     End Sub
-    Private MyHost As xGateway.eHost = xGateway.eHost.solvodexHost
+    Private MyHost As ralroRex.xGateway.eHost = ralroRex.xGateway.eHost.solvodexHost
     Private MyLatestStableVersion As String = ""
     Private MyLatestDotNetVersion As String = ""
     Public Function UpdateAvailable(ProgramName As String) As Boolean
@@ -226,7 +226,7 @@ Public Module solvodexCoreF
             Dim args As New Specialized.NameValueCollection
             Dim client = New xWeb.xWebClient(12000)
 
-            Dim result As String = client.UploadString(New Uri(xGateway.Url(MyHost, $"versions/{ProgramName}")), "POST", "")
+            Dim result As String = client.UploadString(New Uri(ralroRex.xGateway.Url(MyHost, $"versions/{ProgramName}")), "POST", "")
             For Each Entry In result.Split(",")
                 Dim PV As New ProgramVersion(Entry)
                 If PV.FriendlyReleaseType = "Stable" Then
@@ -247,7 +247,7 @@ Public Module solvodexCoreF
         End Try
 
     End Function
-    Public Sub SaveSignature(Response As xGateway.Transaction.Response, DestinationFolder As String)
+    Public Sub SaveSignature(Response As ralroRex.xGateway.Transaction.Response, DestinationFolder As String)
 
         Try
             Logger.Log("Enter")
@@ -386,8 +386,8 @@ Public Module solvodexCoreF
             Return Destination
         End Function
 
-        Public Property AdditionalParameters As New solvodexDictionary
-        Public Property ListType As solvodexDictionary.EnumListTypes = 0
+        Public Property AdditionalParameters As New solvodexDictionary Implements IymwDictionary_Core.AdditionalParameters
+        Public Property ListType As solvodexDictionary.EnumListTypes = 0 Implements IymwDictionary.ListType
         Public Property AvailableSettings As New HashSet(Of String)
 
         Public xKey As String = ""

@@ -29,6 +29,8 @@ Public Enum eHost
     X1_L
     X1_L_STANDBY
     STG1_L
+    xBeta
+    solvodexHost
 End Enum
 Namespace Transaction
     Public Delegate Sub OnTransactionComplete(ByVal request As Request, ByVal response As Response)

@@ -1,6 +1,6 @@
 Option Compare Text
 Imports ralroRex.Forms.xGateway
-Imports xDictionaryPrint = ralroRex.Forms.xGateway.DictionaryPrint
+Imports xDictionaryPrint = ralroRex.Forms.DictionaryPrint
 Imports Printer = ralroRex.Forms.xGateway.xGatewayReceipt
 Imports ralroRex.xGateway
 Imports Receipt = ralroRex.xGateway.Receipt
