@@ -530,7 +530,7 @@ Public Module solvodexCoreF
     Public Function solvodexDropDownBoxEx(Prompt As String, ComboBoxKeyValuePairs As solvodexDictionary, ShowCheckBox As Boolean, Optional SelectText As String = "Select", Optional CheckBoxText As String = "", Optional Title As String = "", Optional DefaultSelectedValue As String = "", Optional FormHeight As Integer = 150, Optional LabelHeight As Integer = 15, Optional TopMost As Boolean = False, Optional FormWidth As Integer = 310) As String
 
         Dim Value As String = ""
-        ComboBoxKeyValuePairs.TryGetValue(solvodexDropDownBoxEx(Prompt, ComboBoxKeyValuePairs.Keys.ToArray, ShowCheckBox, SelectText, CheckBoxText, Title, DefaultSelectedValue, FormHeight, LabelHeight, TopMost, True, False, FormWidth), Value)
+        Value = ComboBoxKeyValuePairs.TryGetValue(solvodexDropDownBoxEx(Prompt, ComboBoxKeyValuePairs.Keys.ToArray, ShowCheckBox, SelectText, CheckBoxText, Title, DefaultSelectedValue, FormHeight, LabelHeight, TopMost, True, False, FormWidth))
         Return Nz(Value, "")
 
     End Function

@@ -52,6 +52,17 @@ Public MustInherit Class xGatewayBase
     Public Property xInvoice As String = ""
     Public Property xIncremental As Boolean
     Public Property xSignature As String = ""
+    Public Property xName As String = ""
+    Public Property xCardType As String = ""
+    Public Property xAccountType As String = ""
+    Public Property xPONum As String = ""
+#End Region
+
+#Region "Amounts"
+    Public Property xCurrency As String = ""
+    Public Property xCashbackAmount As Decimal
+    Public Property xServiceFee As Decimal
+    Public Property xConvenienceFee As Decimal
 #End Region
 
 #Region "Check"
@@ -73,9 +84,36 @@ Public MustInherit Class xGatewayBase
 #Region "EMV and entry mode"
     Public Property xPOSEntryMode As String = ""
     Public Property xTerminalEntryCapability As String = ""
-    Public Property xTag8A As String = ""
-    Public Property xTag9F39 As String = ""
     Public Property xCVMResult As String = ""
+    Public Property xUnattended As Boolean
+    Public Property xTag4F As String = ""
+    Public Property xTag50 As String = ""
+    Public Property xTag5F2A As String = ""
+    Public Property xTag5F34 As String = ""
+    Public Property xTag82 As String = ""
+    Public Property xTag84 As String = ""
+    Public Property xTag8A As String = ""
+    Public Property xTag95 As String = ""
+    Public Property xTag9A As String = ""
+    Public Property xTag9B As String = ""
+    Public Property xTag9C As String = ""
+    Public Property xTag9F02 As String = ""
+    Public Property xTag9F03 As String = ""
+    Public Property xTag9F06 As String = ""
+    Public Property xTag9F07 As String = ""
+    Public Property xTag9F0D As String = ""
+    Public Property xTag9F0E As String = ""
+    Public Property xTag9F0F As String = ""
+    Public Property xTag9F10 As String = ""
+    Public Property xTag9F12 As String = ""
+    Public Property xTag9F1A As String = ""
+    Public Property xTag9F21 As String = ""
+    Public Property xTag9F26 As String = ""
+    Public Property xTag9F27 As String = ""
+    Public Property xTag9F34 As String = ""
+    Public Property xTag9F36 As String = ""
+    Public Property xTag9F37 As String = ""
+    Public Property xTag9F39 As String = ""
 #End Region
 
 End Class

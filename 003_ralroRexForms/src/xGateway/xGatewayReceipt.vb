@@ -107,15 +107,15 @@ Partial Public Module xGatewayReceipt
     End Function
 
     ''' <summary>
-    ''' Under Option Compare Text these matches ignore case. Only Canadian translates. Any unknown
+    ''' Under Option Compare Text these matches ignore case. Only fr_CA translates. Any unknown
     ''' text or language is returned unchanged, so a new label needs its own Case here.
     ''' </summary>
     Public Function Localize(Text As String, Language As Receipt.EnumLanguage) As String
         Select Case Language
-            Case Receipt.EnumLanguage.NONE
+            Case Receipt.EnumLanguage.en_US
                 Return Text
 
-            Case Receipt.EnumLanguage.Canadian
+            Case Receipt.EnumLanguage.fr_CA
                 Select Case Text
                     Case MSG_Amount
                         Return "Montant"
@@ -227,9 +227,9 @@ Partial Public Module xGatewayReceipt
             response._ReceiptHeader.AddLine(" ", "", False)
 
 
-            ' Body1 is only given a translator when a language is set. With NONE, labels print in
-            ' English.
-            If Not r.xLanguage = Receipt.EnumLanguage.NONE Then
+            ' Body1 is only given a translator when a language other than en_US is set. With en_US,
+            ' labels print in English.
+            If Not r.xLanguage = Receipt.EnumLanguage.en_US Then
                 response._ReceiptBody1.Localization(r.xLanguage, AddressOf Localize)
             End If
 
@@ -346,29 +346,29 @@ Partial Public Module xGatewayReceipt
             response._ReceiptBody1.AddLine(r.xError)
             response._ReceiptBody1.AddLine(" ", "", False)
 
-            If Not r.xLanguage = Receipt.EnumLanguage.NONE Then
+            If Not r.xLanguage = Receipt.EnumLanguage.en_US Then
                 response._ReceiptBody2_CVM.Localization(r.xLanguage, AddressOf Localize)
             End If
 
-            ' For unattended transactions, ONLINE_PIN, SIG and NO_PIN print nothing. BOTH still
-            ' adds the signature block.
+            ' For unattended transactions, NoSignatureRequired, Signature and NotPerformed print
+            ' nothing. VerifiedByPinAndSignature still adds the signature block.
             Select Case r.cvm
-                Case xEMV.EnumCVM.ONLINE_PIN
+                Case xEMV.EnumCVM.NoSignatureRequired
                     If Not r.xUnattended Then response._ReceiptBody2_CVM.AddLine("No Signature Required")
-                Case xEMV.EnumCVM.STAR
+                Case xEMV.EnumCVM.VerifiedByPin
                     response._ReceiptBody2_CVM.AddLine("Verified by PIN")
-                Case xEMV.EnumCVM.SIG
+                Case xEMV.EnumCVM.Signature
                     If Not r.xUnattended Then AddSignature(r, response._ReceiptBody2_CVM)
-                Case xEMV.EnumCVM.BOTH
+                Case xEMV.EnumCVM.VerifiedByPinAndSignature
                     response._ReceiptBody2_CVM.AddLine("Verified by PIN")
                     response._ReceiptBody2_CVM.AddLine(" ", "", False)
                     AddSignature(r, response._ReceiptBody2_CVM)
-                Case xEMV.EnumCVM.FAIL
+                Case xEMV.EnumCVM.PinVerificationFailed
                     response._ReceiptBody2_CVM.AddLine("Verified by PIN (F)")
-                Case xEMV.EnumCVM.NO_PIN
+                Case xEMV.EnumCVM.NotPerformed
                     If Not r.xUnattended Then response._ReceiptBody2_CVM.AddLine("Verified by PIN (NP)")
-                Case xEMV.EnumCVM.UNDEFINED
-                    ' An undefined CVM is shown with the raw 9F34 value, and only on approved
+                Case xEMV.EnumCVM.Unknown
+                    ' An unknown CVM is shown with the raw 9F34 value, and only on approved
                     ' transactions.
                     If r.xStatus = "Approved" Then
                         response._ReceiptBody2_CVM.AddLine(r.xTag9F34, MSG_Unknown_CVM)

@@ -13,6 +13,20 @@ Public Class Response
     ''' </summary>
     Public Property xFailedToConnect As Boolean
 
+    ''' <summary>
+    ''' Set once a receipt for this reply has gone to a printer.
+    ''' </summary>
+    Public Property xReceiptPrinted As Boolean
+
+    ''' <summary>
+    ''' The receipt's sections as the receipt printer fills them; not part of the reply.
+    ''' </summary>
+    <xNonSerialized()> Public Property _ReceiptHeader As New solvodexDictionaryLines
+    <xNonSerialized()> Public Property _ReceiptBody1 As New solvodexDictionaryLines
+    <xNonSerialized()> Public Property _ReceiptBody2_CVM As New solvodexDictionaryLines
+    <xNonSerialized()> Public Property _ReceiptBody3 As New solvodexDictionaryLines
+    <xNonSerialized()> Public Property _ReceiptFooter As New solvodexDictionaryLines
+
     Public Sub New()
     End Sub
 
@@ -34,6 +48,17 @@ Public Class Response
     Public Function Approved() As Boolean
         Return xStatus = xStatus_Approved Or xStatus = xStatus_Success
     End Function
+
+    ''' <summary>
+    ''' Writes the signature image (xSignature, base64) to fileName as a JPEG.
+    ''' </summary>
+    Public Sub xSignature_Save(fileName As String)
+        Using stream As New IO.MemoryStream(xSignature.Base64ToBytes)
+            Using image As Image = Image.FromStream(stream)
+                image.Save(fileName, Imaging.ImageFormat.Jpeg)
+            End Using
+        End Using
+    End Sub
 
 End Class
 End Namespace
