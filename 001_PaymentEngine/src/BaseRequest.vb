@@ -163,48 +163,48 @@ Friend Class BaseRequest : Implements IDisposable
     Friend Shared Function TryGetDeviceFromName(ByVal deviceName As String) As IDevice
         Select Case deviceName
             Case "Verifone_1000" : Return New Verifone1000.Device_Verifone1000
-            Case "Verifone_Vx805" : Return New Xgen.IDevices.Device_XPI_Vx805_NonEMV
-            Case "Verifone_Mx850.4" : Return New Xgen.IDevices.Device_XPI_Mx8xx
-            Case "Verifone_Mx860.4" : Return New Xgen.IDevices.Device_XPI_Mx8xx
-            Case "Verifone_Mx870.4" : Return New Xgen.IDevices.Device_XPI_Mx8xx
-            Case "Verifone_Mx880.4" : Return New Xgen.IDevices.Device_XPI_Mx8xx
-            Case "Verifone_Mx915.4" : Return New Xgen.IDevices.Device_XPI_Mx
-            Case "Verifone_Mx925.4" : Return New Xgen.IDevices.Device_XPI_Mx
-            Case "Verifone_P200.4" : Return New Xgen.IDevices.Device_XPI_Engage
-            Case "Verifone_P400.4" : Return New Xgen.IDevices.Device_XPI_Engage_TouchScreen
-            Case "Verifone_M400.4" : Return New Xgen.IDevices.Device_XPI_Engage_TouchScreen
-            Case "Verifone_E285.4" : Return New Xgen.IDevices.Device_XPI_Engage_TouchScreen
+            Case "Verifone_Vx805" : Return New Device_XPI_Vx805_NonEMV
+            Case "Verifone_Mx850.4" : Return New Device_XPI_Mx8xx
+            Case "Verifone_Mx860.4" : Return New Device_XPI_Mx8xx
+            Case "Verifone_Mx870.4" : Return New Device_XPI_Mx8xx
+            Case "Verifone_Mx880.4" : Return New Device_XPI_Mx8xx
+            Case "Verifone_Mx915.4" : Return New Device_XPI_Mx
+            Case "Verifone_Mx925.4" : Return New Device_XPI_Mx
+            Case "Verifone_P200.4" : Return New Device_XPI_Engage
+            Case "Verifone_P400.4" : Return New Device_XPI_Engage_TouchScreen
+            Case "Verifone_M400.4" : Return New Device_XPI_Engage_TouchScreen
+            Case "Verifone_E285.4" : Return New Device_XPI_Engage_TouchScreen
 
-            Case "Verifone_Mx830.7" : Return New Xgen.IDevices.Device_XPI_Mx8xx_NonEMV
-            Case "Verifone_Mx850.7" : Return New Xgen.IDevices.Device_XPI_Mx8xx_NonEMV
-            Case "Verifone_Mx860.7" : Return New Xgen.IDevices.Device_XPI_Mx8xx_NonEMV
-            Case "Verifone_Mx870.7" : Return New Xgen.IDevices.Device_XPI_Mx8xx_NonEMV
-            Case "Verifone_Mx880.7" : Return New Xgen.IDevices.Device_XPI_Mx8xx_NonEMV
-            Case "Verifone_Mx915.7" : Return New Xgen.IDevices.Device_XPI_Mx_NonEMV
-            Case "Verifone_Mx925.7" : Return New Xgen.IDevices.Device_XPI_Mx_NonEMV
+            Case "Verifone_Mx830.7" : Return New Device_XPI_Mx8xx_NonEMV
+            Case "Verifone_Mx850.7" : Return New Device_XPI_Mx8xx_NonEMV
+            Case "Verifone_Mx860.7" : Return New Device_XPI_Mx8xx_NonEMV
+            Case "Verifone_Mx870.7" : Return New Device_XPI_Mx8xx_NonEMV
+            Case "Verifone_Mx880.7" : Return New Device_XPI_Mx8xx_NonEMV
+            Case "Verifone_Mx915.7" : Return New Device_XPI_Mx_NonEMV
+            Case "Verifone_Mx925.7" : Return New Device_XPI_Mx_NonEMV
 
-            Case "Verifone_Vx805.4" : Return New Xgen.IDevices.Device_XPI_Vx805
-            Case "Verifone_Vx805.5" : Return New Xgen.IDevices.OOS5.Device_OOS5
-            Case "Verifone_Vx820.1" : Return New Xgen.IDevices.PVM.Device_PVM
+            Case "Verifone_Vx805.4" : Return New Device_XPI_Vx805
+            Case "Verifone_Vx805.5" : Return New OOS5.Device_OOS5
+            Case "Verifone_Vx820.1" : Return New PVM.Device_PVM
             Case "PAX_SP30" : Return New DeviceOOS3Legacy
-            Case "Pax_SP30.3" : Return New Xgen.IDevices.Device_OOS3_NoSignature
+            Case "Pax_SP30.3" : Return New Device_OOS3_NoSignature
             Case "PAX_S300" : Return New DeviceOOS3Legacy
-            Case "Pax_S300.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_S920.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_PX7.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_A35.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_A3700.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_A60.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_A77.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_A80.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_A920.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_A920Max.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_A920Pro.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_Aries6.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_Aries8.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_PX5.3" : Return New Xgen.IDevices.Device_OOS3_Signature
-            Case "Pax_D210.3" : Return New Xgen.IDevices.Device_OOS3_NoSignature
-            Case "Pax_D220.3" : Return New Xgen.IDevices.Device_OOS3_Signature
+            Case "Pax_S300.3" : Return New Device_OOS3_Signature
+            Case "Pax_S920.3" : Return New Device_OOS3_Signature
+            Case "Pax_PX7.3" : Return New Device_OOS3_Signature
+            Case "Pax_A35.3" : Return New Device_OOS3_Signature
+            Case "Pax_A3700.3" : Return New Device_OOS3_Signature
+            Case "Pax_A60.3" : Return New Device_OOS3_Signature
+            Case "Pax_A77.3" : Return New Device_OOS3_Signature
+            Case "Pax_A80.3" : Return New Device_OOS3_Signature
+            Case "Pax_A920.3" : Return New Device_OOS3_Signature
+            Case "Pax_A920Max.3" : Return New Device_OOS3_Signature
+            Case "Pax_A920Pro.3" : Return New Device_OOS3_Signature
+            Case "Pax_Aries6.3" : Return New Device_OOS3_Signature
+            Case "Pax_Aries8.3" : Return New Device_OOS3_Signature
+            Case "Pax_PX5.3" : Return New Device_OOS3_Signature
+            Case "Pax_D210.3" : Return New Device_OOS3_NoSignature
+            Case "Pax_D220.3" : Return New Device_OOS3_Signature
 
             Case "Pax_A35.13"
                 Return New DevicePaxV13
@@ -229,7 +229,7 @@ Friend Class BaseRequest : Implements IDisposable
             Case "Ingenico_Desk5000.2" : Return New OOS2.Device_OOS2
             Case "Ingenico_Move5000.2" : Return New OOS2.Device_OOS2
 
-            Case "Ingenico_iCT250.10" : Return New Xgen.IDevices.Ingenico.OOS10.Device_OOS10
+            Case "Ingenico_iCT250.10" : Return New OOS10.Device_OOS10
 
             Case "Ingenico_iPP320.6" : Return New Device_IngenicoRBA_iPP
             Case "Ingenico_iPP350.6" : Return New Device_IngenicoRBA_iPP

@@ -50,31 +50,31 @@ Module PVM
         ''' </summary>
         Private Function GetCommand(CommandType As xGateway.EnumCommandType) As String
             Select Case CommandType
-                Case xGateway.EnumCommandType.Sale
+                Case xGateway.EnumCommandType.CC_Sale
                     Return "CCSALE"
-                Case xGateway.EnumCommandType.Void
+                Case xGateway.EnumCommandType.CC_Void
                     Return "CCVOID"
-                Case xGateway.EnumCommandType.Refund
+                Case xGateway.EnumCommandType.CC_Credit
                     Return "CCREFUND"
-                Case xGateway.EnumCommandType.EBTFoodSale
+                Case xGateway.EnumCommandType.Ebtfs_Sale
                     Return "EBTFOODSALE"
-                Case xGateway.EnumCommandType.EBTFoodRefund
+                Case xGateway.EnumCommandType.Ebtfs_Return
                     Return "EBTFOODREFUND"
-                Case xGateway.EnumCommandType.EBTFoodBalance
+                Case xGateway.EnumCommandType.Ebtfs_Balance
                     Return "EBTFOODBALANCE"
-                Case xGateway.EnumCommandType.EBTVoucherSale
+                Case xGateway.EnumCommandType.Ebtfs_Voucher
                     Return "EBTFOODVOUCHERSALE"
-                Case xGateway.EnumCommandType.EBTFoodVoid
+                Case xGateway.EnumCommandType.Ebtfs_Void
                     Return "EBTVOID"
-                Case xGateway.EnumCommandType.EBTWithdrawal
+                Case xGateway.EnumCommandType.Ebtcb_Cash
                     Return "EBTWITHDRAWAL"
-                Case xGateway.EnumCommandType.EBTCashSale
+                Case xGateway.EnumCommandType.Ebtcb_Sale
                     Return "EBTCASHSALE"
-                Case xGateway.EnumCommandType.EBTCashBalance
+                Case xGateway.EnumCommandType.Ebtcb_Balance
                     Return "EBTCASHBALANCE"
-                Case xGateway.EnumCommandType.EBTCashVoid
+                Case xGateway.EnumCommandType.Ebtcb_Void
                     Return "EBTVOID"
-                Case xGateway.EnumCommandType.CloseBatch
+                Case xGateway.EnumCommandType.CC_Settle
                     Return "BATCHCLOSE"
                 Case Else
                     Throw (New Exception("Unsupported Type: " & CommandType.ToString))

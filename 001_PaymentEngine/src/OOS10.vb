@@ -74,14 +74,14 @@ Namespace PaymentEngine
 
             Private Function GetCommand(commandType As ralroRex.xGateway.EnumCommandType) As String
                 Select Case commandType
-                    Case ralroRex.xGateway.EnumCommandType.Sale
+                    Case ralroRex.xGateway.EnumCommandType.CC_Sale
                         Return "sale"
-                    Case ralroRex.xGateway.EnumCommandType.Refund
+                    Case ralroRex.xGateway.EnumCommandType.CC_Credit
                         Return "refund"
                     ' VoidRefund is sent to the terminal as a plain void.
-                    Case ralroRex.xGateway.EnumCommandType.Void, ralroRex.xGateway.EnumCommandType.VoidRefund
+                    Case ralroRex.xGateway.EnumCommandType.CC_Void, ralroRex.xGateway.EnumCommandType.CC_VoidRefund
                         Return "void"
-                    Case ralroRex.xGateway.EnumCommandType.SettlementReport
+                    Case ralroRex.xGateway.EnumCommandType.Report_Batch
                         Return "settlementreport"
                     Case Else
                         Throw New NotSupportedException("Unsupported Command: " & commandType.ToString())

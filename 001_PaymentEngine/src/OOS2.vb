@@ -25,14 +25,14 @@ Partial Friend Module OOS2
 
         Private Function GetCommand(commandType As xGateway.EnumCommandType) As String
             Select Case commandType
-                Case xGateway.EnumCommandType.Sale : Return "00"
-                Case xGateway.EnumCommandType.Void : Return "03"
-                Case xGateway.EnumCommandType.Refund : Return "04"
+                Case xGateway.EnumCommandType.CC_Sale : Return "00"
+                Case xGateway.EnumCommandType.CC_Void : Return "03"
+                Case xGateway.EnumCommandType.CC_Credit : Return "04"
                 ' PostAuth and Force share code "05", so GetCommandType turns "05" back into
                 ' PostAuth and a Force cannot be told apart once it has been sent.
-                Case xGateway.EnumCommandType.PostAuth, xGateway.EnumCommandType.Force : Return "05"
-                Case xGateway.EnumCommandType.PreAuth : Return "07"
-                Case xGateway.EnumCommandType.BatchClose : Return "20"
+                Case xGateway.EnumCommandType.CC_PostAuth : Return "05"
+                Case xGateway.EnumCommandType.CC_AuthOnly : Return "07"
+                Case xGateway.EnumCommandType.CC_Settle : Return "20"
                 Case Else : Throw New NotSupportedException($"Unsupported Command: {commandType}")
             End Select
         End Function
@@ -43,12 +43,12 @@ Partial Friend Module OOS2
         ''' </summary>
         Private Function GetCommandType(command As String) As xGateway.EnumCommandType
             Select Case command
-                Case "00" : Return xGateway.EnumCommandType.Sale
-                Case "03" : Return xGateway.EnumCommandType.Void
-                Case "04" : Return xGateway.EnumCommandType.Refund
-                Case "05" : Return xGateway.EnumCommandType.PostAuth
-                Case "07" : Return xGateway.EnumCommandType.PreAuth
-                Case "20" : Return xGateway.EnumCommandType.BatchClose
+                Case "00" : Return xGateway.EnumCommandType.CC_Sale
+                Case "03" : Return xGateway.EnumCommandType.CC_Void
+                Case "04" : Return xGateway.EnumCommandType.CC_Credit
+                Case "05" : Return xGateway.EnumCommandType.CC_PostAuth
+                Case "07" : Return xGateway.EnumCommandType.CC_AuthOnly
+                Case "20" : Return xGateway.EnumCommandType.CC_Settle
                 Case Else : Throw New NotSupportedException($"Unsupported Command: {command}")
             End Select
         End Function
@@ -139,7 +139,7 @@ Partial Friend Module OOS2
 
                 GetOriginalRefNum = If(Request.xRefNum <> 0, Request.xRefNum, 0)
 
-                If Request.xCommandType.In(xGateway.EnumCommandType.PostAuth, xGateway.EnumCommandType.Force) Then
+                If Request.xCommandType.In(xGateway.EnumCommandType.CC_PostAuth) Then
                     Dim v As DataView = GetOriginalTransaction(Request.xRefNum)
                     If v.Count = 0 Then Throw New Exception("No records returned")
                     Dim OriginalRecord As DataRowView = v(0)
@@ -282,7 +282,7 @@ Partial Friend Module OOS2
 
                     xDictionary.TryGetValue("601", r.xTID)
 
-                    Return New solvodexDictionary(r, solvodexDictionary.EnumListTypes.xGetPreviousTransaction).ToCopy(True)
+                    Return New solvodexDictionary(r, solvodexDictionary.EnumListTypes.Properties).ToCopy(True)
                 Else
                     Logger.Log("Previous transaction response could not be retrieved", "TryGetPreviousStoredTransaction")
 

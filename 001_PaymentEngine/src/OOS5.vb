@@ -85,19 +85,19 @@ Module OOS5
         ''' </summary>
         Private Function GetCommand(ByVal CommandType As ralroRex.xGateway.EnumCommandType) As String
             Select Case CommandType
-                Case ralroRex.xGateway.EnumCommandType.Sale
+                Case ralroRex.xGateway.EnumCommandType.CC_Sale
                     Return "sale"
-                Case ralroRex.xGateway.EnumCommandType.Refund
+                Case ralroRex.xGateway.EnumCommandType.CC_Credit
                     Return "return"
-                Case ralroRex.xGateway.EnumCommandType.SaleEBTFoodstamp
+                Case ralroRex.xGateway.EnumCommandType.Ebtfs_Sale
                     Return "ebtfssale"
-                Case ralroRex.xGateway.EnumCommandType.RefundEBTFoodstamp
+                Case ralroRex.xGateway.EnumCommandType.Ebtfs_Return
                     Return "ebtfsreturn"
-                Case ralroRex.xGateway.EnumCommandType.SaleEBTCash
+                Case ralroRex.xGateway.EnumCommandType.Ebtcb_Sale
                     Return "ebtcbsale"
                 Case ralroRex.xGateway.EnumCommandType.RefundEBTCash
                     Return "ebtcbcash"
-                Case ralroRex.xGateway.EnumCommandType.Authorization
+                Case ralroRex.xGateway.EnumCommandType.CC_AuthOnly
                     Return "preauth"
                 Case Else
                     Throw New Exception("Unsupported Type: " & CommandType.ToString)
@@ -110,12 +110,12 @@ Module OOS5
         ''' </summary>
         Private Function GetUCommand(ByVal CommandType As ralroRex.xGateway.EnumCommandType) As String
             Select Case CommandType
-                Case ralroRex.xGateway.EnumCommandType.Sale,
-                    ralroRex.xGateway.EnumCommandType.Authorization,
-                    ralroRex.xGateway.EnumCommandType.Refund,
-                     ralroRex.xGateway.EnumCommandType.SaleEBTFoodstamp,
-                     ralroRex.xGateway.EnumCommandType.RefundEBTFoodstamp,
-                     ralroRex.xGateway.EnumCommandType.SaleEBTCash,
+                Case ralroRex.xGateway.EnumCommandType.CC_Sale,
+                    ralroRex.xGateway.EnumCommandType.CC_AuthOnly,
+                    ralroRex.xGateway.EnumCommandType.CC_Credit,
+                     ralroRex.xGateway.EnumCommandType.Ebtfs_Sale,
+                     ralroRex.xGateway.EnumCommandType.Ebtfs_Return,
+                     ralroRex.xGateway.EnumCommandType.Ebtcb_Sale,
                      ralroRex.xGateway.EnumCommandType.RefundEBTCash
                     Return "txnrequest"
                 Case Else
@@ -137,23 +137,23 @@ Module OOS5
 
         ''' <summary>
         ''' This never throws. "unknown", an empty code and any unlisted code all fall through to
-        ''' EnumCVM.Unknonwn.
+        ''' EnumCVM.Unknown.
         ''' </summary>
         Function GetCVM(ByVal CVMCode As String) As ralroRex.xEMV.EnumCVM
             Select Case CVMCode
                 Case "None"
-                    Return ralroRex.xEMV.EnumCVM.None
+                    Return ralroRex.xEMV.EnumCVM.Unknown
                 Case "sig"
                     Return ralroRex.xEMV.EnumCVM.Signature
                 Case "pin"
-                    Return ralroRex.xEMV.EnumCVM.PIN
+                    Return ralroRex.xEMV.EnumCVM.VerifiedByPin
                 Case "pinsig"
-                    Return ralroRex.xEMV.EnumCVM.PINandSignature
+                    Return ralroRex.xEMV.EnumCVM.VerifiedByPinAndSignature
                 Case "unknown"
                 Case Else
             End Select
 
-            Return ralroRex.xEMV.EnumCVM.Unknonwn
+            Return ralroRex.xEMV.EnumCVM.Unknown
         End Function
 
         ''' <summary>

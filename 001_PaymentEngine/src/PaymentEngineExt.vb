@@ -51,7 +51,7 @@ Public Module PaymentEngineExt
         End Try
     End Function
 
-    Public Function ProcessRequest(request As Request, defaultSettings As Request) As Response
+    Public Function ProcessRequest(request As Request, defaultSettings As Request) As xTransaction.Response
         Try
             Logger.Log("Enter", "ProcessRequest")
 
@@ -216,15 +216,15 @@ Public Module PaymentEngineExt
         Dim xFormPath As String = Nz(request.TryGetValue("xFormPath"), "")
 
         Select Case request.xCommandType
-            Case EnumCommandType.CustomMessage
+            Case EnumCommandType.Device_ShowWelcomeScreen
                 request.Device_ShowWelcomeScreen()
                 result.xStatus_Set("Success")
 
-            Case EnumCommandType.DeviceSend
+            Case EnumCommandType.Device_SendData
                 request.Device_Send(DeviceDataToBytes(request))
                 result.xStatus_Set("Success")
 
-            Case EnumCommandType.DeviceGet
+            Case EnumCommandType.Device_GetData
                 Dim bytes = request.Device_GetData(DeviceDataToBytes(request))
                 result.xDeviceData = DeviceBytesToDataType(bytes, request.xDeviceDataType)
                 result.xStatus_Set("Success")
@@ -234,7 +234,7 @@ Public Module PaymentEngineExt
                 result.xDeviceData = DeviceBytesToDataType(bytes, request.xDeviceDataType)
                 result.xStatus_Set("Success")
 
-            Case EnumCommandType.DeviceGetSignature
+            Case EnumCommandType.Device_GetSignature
                 Dim signature As String
 
                 If request.xDeviceData <> "" OrElse xSignaturePath <> "" Then
@@ -251,26 +251,26 @@ Public Module PaymentEngineExt
                     result.xStatus_Set("Success")
                 End If
 
-            Case EnumCommandType.DeviceGetSignatureData
+            Case EnumCommandType.Device_GetSignatureData
                 Dim bytes = HexToBytes(request.Device_GetSignatureData)
                 result.xDeviceData = DeviceBytesToDataType(bytes, request.xDeviceDataType)
                 result.xStatus_Set("Success")
 
-            Case EnumCommandType.DeviceUpdateItems
+            Case EnumCommandType.Device_ShowItems
                 request.UpdateItems(request.xSerializationType, request.xData)
                 request.Device_ShowItems()
                 result.xStatus_Set("Success")
 
-            Case EnumCommandType.DeviceScreenShot
+            Case EnumCommandType.Device_GetScreenshot
                 Dim bytes = HexToBytes(request.Device_GetScreenShot)
                 result.xDeviceData = DeviceBytesToDataType(bytes, request.xDeviceDataType)
                 result.xStatus_Set("Success")
 
-            Case EnumCommandType.Download
+            Case EnumCommandType.Device_Download
                 request.Device_Download(xFormPath, xFormName)
                 result.xStatus_Set("Success")
 
-            Case EnumCommandType.PromptConfirmation
+            Case EnumCommandType.Device_PromptForConfirmation
                 Dim xStatus = request.Device_PromptForConfirmation(xConfirmationMessage1, xConfirmationMessage2)
                 result.xDeviceData = xStatus
                 result.xStatus_Set("Success")
@@ -319,7 +319,7 @@ Public Module PaymentEngineExt
             Logger.Log("Enter", "UseProcessFunction")
 
             Select Case request.xCommandType
-                Case EnumCommandType.PaySimpleSale, EnumCommandType.Auth, EnumCommandType.PaySimpleAuth, EnumCommandType.PaySimpleBalanceInquiry, EnumCommandType.PaySimpleCredit, EnumCommandType.Sale, EnumCommandType.Return_, EnumCommandType.Credit
+                Case EnumCommandType.PaySimpleSale, EnumCommandType.CC_AuthOnly, EnumCommandType.PaySimpleAuth, EnumCommandType.PaySimpleBalanceInquiry, EnumCommandType.PaySimpleCredit, EnumCommandType.CC_Sale, EnumCommandType.CC_Refund, EnumCommandType.CC_Credit
                     If Not request.xToken = "" Then Return True
                     If Not request.xMagstripe = "" Then Return True
                     If Not request.xCardNum = "" AndAlso request.EnableStoredAccount = False Then Return True

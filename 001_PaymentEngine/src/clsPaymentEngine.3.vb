@@ -260,7 +260,7 @@ Partial Class clsPaymentEngine
                 'Clear the card data now for all EMV transactions
                 CardData = ""
 
-                If MyRequest.xCommandType.In(EnumCommandType.eWic_AuthorizationSale) AndAlso IsOfflineEwic() Then
+                If MyRequest.xCommandType.In(EnumCommandType.Ebtw_Sale) AndAlso IsOfflineEwic() Then
                     ' The card data string is parsed again into a fresh request because Data may
                     ' not carry the offline eWIC fields.
                     SaveOfflineEwicData(SecureCardData.ToUnsecureString.ToDictionary().ToClass(Of xTransaction.Request)())
@@ -282,7 +282,7 @@ Partial Class clsPaymentEngine
 
                     If Not CardIsEmv Then
                         'Set CVM = Offline Pin for Debit .12 
-                        If IsDebitTrans = True Then MyEngine.Response.CVM = EnumCVM.Offline_Pin
+                        If IsDebitTrans = True Then MyEngine.Response.CVM = EnumCVM.VerifiedByPin
                     End If
                 End If
 
@@ -397,14 +397,14 @@ Partial Class clsPaymentEngine
 
             ' The Select below sends this decision to the card. A gateway reply that was not
             ' approved is forced to Declined so the card is never told the host approved it.
-            If HostDecision = EnumHostDecision.ApprovedAndCapturedOrNoDecision And Not MyEngine.Response.Approved Then
-                HostDecision = EnumHostDecision.Declined
+            If HostDecision = EnumHostDecision.HostAuthorized And Not MyEngine.Response.Approved Then
+                HostDecision = EnumHostDecision.HostDeclined
             End If
 
 
             'Send response if EMV
             Select Case MyDevice.HostResponse(SecureRequest, MyEngine.Response, HostDecision)
-                Case EnumCryptogram.Decline
+                Case EnumCryptogram.AAC
                     If MyEngine.Response.Approved() Then
 
                         SetStatus_InProgress("Reversing due to Card Decline" & vbCrLf & vbCrLf & vbCrLf & vbCrLf, Nothing)
@@ -488,7 +488,7 @@ Partial Class clsPaymentEngine
             Else
                 'Post the CardData and the other parameters
                 Dim PostData As New solvodexDictionary
-                PostData = solvodexExtensions.ToDictionary(SecureRequest, solvodexDictionary.EnumListTypes.NameValueList)
+                PostData = solvodexExtensions.ToDictionary(SecureRequest, solvodexDictionary.EnumListTypes.Properties)
 
                 'Send the Transaction.  This uses the new XWeb.Post function that consolidates all http web posts.  
                 '  This was needed to make sure we could increase security in a central location. Now we did that in one location.
@@ -505,19 +505,19 @@ Partial Class clsPaymentEngine
                 'An error indicating a connection could not be established
 
                 MyEngine.Response = New ralroRex.xGateway.Transaction.Response(New Exception("Use Secondary Connection" & " (" & ex.Message & ")", ex))
-                HostDecision = EnumHostDecision.CouldNotConnectPleaseTryAgainLater
+                HostDecision = EnumHostDecision.FailedToConnect
             ElseIf ex.Status = Net.WebExceptionStatus.NameResolutionFailure Then
                 MyEngine.Response = New ralroRex.xGateway.Transaction.Response(ex)
-                HostDecision = EnumHostDecision.Declined
+                HostDecision = EnumHostDecision.HostDeclined
             Else
                 MyEngine.Response = New ralroRex.xGateway.Transaction.Response(ex)
-                HostDecision = EnumHostDecision.CouldNotConnectPleaseTryAgainLater
+                HostDecision = EnumHostDecision.FailedToConnect
             End If
 
         Catch ex As Exception
             Logger.LogException_LogOnly(ex, NameOf(SendTransactionToGateway))
             MyEngine.Response = New ralroRex.xGateway.Transaction.Response(ex)
-            HostDecision = EnumHostDecision.CouldNotConnectPleaseTryAgainLater
+            HostDecision = EnumHostDecision.FailedToConnect
         End Try
         Logger.Log($"Transaction End", NameOf(SendTransactionToGateway))
 
@@ -526,18 +526,18 @@ Partial Class clsPaymentEngine
         ' was thrown, so it also enters recovery.
         If MyEngine.Response.xRefNum = "" AndAlso MyEngine.Response.xResult = "" AndAlso MyEngine.Response.xStatus = "" Then
             Logger.Log($"Empty Response: {MyEngine.Response.ToUrlEncoded}", NameOf(SendTransactionToGateway))
-            HostDecision = EnumHostDecision.CouldNotConnectPleaseTryAgainLater
+            HostDecision = EnumHostDecision.FailedToConnect
         End If
 
 
         'DEBUG ONLY: Test to Recovery
         If SecureRequest.xAmount = 51.5D AndAlso SecureRequest.xCardNum = "374245002741006" AndAlso SecureRequest.xName = "AXP QC 022" Then
-            HostDecision = EnumHostDecision.CouldNotConnectPleaseTryAgainLater
+            HostDecision = EnumHostDecision.FailedToConnect
         End If
 
         '----- NEW Recovery Procedure - Used for Recovery period of PE without DLL
 
-        If HostDecision = EnumHostDecision.CouldNotConnectPleaseTryAgainLater Then
+        If HostDecision = EnumHostDecision.FailedToConnect Then
             Try
 
                 'Try SAF Flow
@@ -553,9 +553,9 @@ Partial Class clsPaymentEngine
                     Sub(a0) SetStatus_InProgress(a0, Nothing))
 
                 If MyEngine.Response.Approved Then
-                    HostDecision = EnumHostDecision.ApprovedAndCapturedOrNoDecision
+                    HostDecision = EnumHostDecision.HostAuthorized
                 Else
-                    HostDecision = EnumHostDecision.Declined
+                    HostDecision = EnumHostDecision.HostDeclined
                 End If
             Catch ex As Exception
                 ' If recovery throws, HostDecision stays CouldNotConnectPleaseTryAgainLater and

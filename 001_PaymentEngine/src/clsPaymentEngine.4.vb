@@ -55,9 +55,9 @@ Partial Friend Class clsPaymentEngine
                         ' Only the copy is converted to PNG; the engine response keeps the
                         ' original format.
                         Dim threeBArray = MyEngine.Response.xSignature.Base64ToBytes()
-                        ThreeByteAscii.Load(threeBArray, threeBArray.Length)
-                        ThreeByteAscii.Resize(140, 210)
-                        SignatureResp.xSignature = ThreeByteAscii.Draw.ToBase64(Imaging.ImageFormat.Png)
+                        xThreeByteAscii.Load(threeBArray, threeBArray.Length)
+                        xThreeByteAscii.Resize(140, 210)
+                        SignatureResp.xSignature = xThreeByteAscii.Draw.ToBase64(Imaging.ImageFormat.Png)
                 End Select
                 If MyEngine.EnableStoreSignature = True Then
                     SetStatus_InProgress("Saving Signature..." & vbCrLf & vbCrLf & ApprovedMessage)
@@ -82,8 +82,8 @@ Partial Friend Class clsPaymentEngine
             Logger.LogException_LogOnly(ex)
         End Try
     End Sub
-    Private Function GenerateRequestForIDTechKB(ByVal DataFromDevice As String) As Request
-        GenerateRequestForIDTechKB = New Request
+    Private Function GenerateRequestForIDTechKB(ByVal DataFromDevice As String) As xTransaction.Request
+        GenerateRequestForIDTechKB = New xTransaction.Request
         Dim StrPOSEntryMode As String = ""
         GenerateRequestForIDTechKB.xTerminalEntryCapability = "12"
         'The payment engine does not support entering the data in key entry mode using this technique

@@ -92,7 +92,7 @@ Partial Class clsPaymentEngine
 					If Not MyEngine.DisableExpAndCvv Then
 						' When EBT detection is on, EBT and eWIC BINs (first six digits) skip the
 						' expiry and CVV checks.
-						If Not MyEngine.ShouldDetectEBT(False) OrElse Not IsEbtOrEwicBin(xMid(data.xCardNum, 1, 6)) Then
+						If Not MyEngine.ShouldDetectEBT(False) OrElse Not IsEbtBin(xMid(data.xCardNum, 1, 6)) Then
 							' validate exp and cvv for non-ebt transactions
 							If data.xExp.In({"", "0000"}) Then
 								SetStatus_Error($"Enter Expiration Date", True, True, Form_txtExpiration)
@@ -163,7 +163,7 @@ Partial Class clsPaymentEngine
 					If Not isEMV Then
 						If ShouldDetectEBT(ccInfo) Then
 							' check if EBT commodity required card mask
-							Dim mask As String = solvodexValidate.CreditCard.CreditCard(ccInfo.CardNumber, "ebt")
+							Dim mask As String = solvodexValidate.CreditCard.Card(ccInfo.CardNumber, "ebt")
 							If mask <> "" Then
 								SetStatus_Error(mask, True, True, Form_txtCardNumber)
 								Return False

@@ -13,7 +13,7 @@ Partial Friend Class clsPaymentEngine
         If MyEngine.Settings.Internal.ForceDebitOnBinType = False Then Return False
         If ccInfo.ValidMagstripe = False Then Return False
         Dim xGatewayRequest = New Transaction.Request(New RequestSettings(MyEngine.Request("xKey"), "5.0.0")) With {
-            .xCommandType = EnumCommandType.xBinLookup,
+            .xCommandType = EnumCommandType.CC_Lookup,
             .xMagstripe = ccInfo.MagStripe
         }
         Dim xGatewayResponse = xGatewayRequest.Process("", 45000)
@@ -30,7 +30,7 @@ Partial Friend Class clsPaymentEngine
     End Function
 
     Private Function ShouldDetectEBT(CC As CreditCardInfo) As Boolean
-        If ralroRex.IsEbtOrEwicBin(CC.Bin(6)) = False Then Return False
+        If ralroRex.IsEbtBin(CC.Bin(6)) = False Then Return False
         If MyDevice Is Nothing Then Return False
         ' Once a PIN has been captured, EBT detection is skipped.
         If MyPin <> "" Then Return False
@@ -76,10 +76,10 @@ Partial Friend Class clsPaymentEngine
         ' MyRequest is copied first and MyData second, so on any overlapping field the value from
         ' MyData wins.
         MyRequest _
-            .ToDictionary().ToCopy(True).ToClass(Of xTransaction.Request)(MySecureRequest, MySecureRequest.AdditionalParameters, solvodexDictionary.EnumListTypes.Copy)
+            .ToDictionary().ToCopy(True).ToClass(Of xTransaction.Request)(MySecureRequest, MySecureRequest.AdditionalParameters, solvodexDictionary.EnumListTypes.Properties)
 
         MyData _
-            .ToDictionary().ToCopy(True).ToClass(Of xTransaction.Request)(MySecureRequest, MySecureRequest.AdditionalParameters, solvodexDictionary.EnumListTypes.Copy)
+            .ToDictionary().ToCopy(True).ToClass(Of xTransaction.Request)(MySecureRequest, MySecureRequest.AdditionalParameters, solvodexDictionary.EnumListTypes.Properties)
 
         ' xUserName from MyRequest is reapplied here so a blank or different value copied from
         ' MyData cannot replace it; a blank one here leaves whatever the copies produced.
@@ -111,7 +111,7 @@ Partial Friend Class clsPaymentEngine
             Dim MyTag9F33 = New clsPaymentEngine.xTag9F33(Nz(MyData.xTag9F33, "000000"))
             ' ID TECH keyboard devices and EncryptedNEO2 magstripe data are exempt from this CVM
             ' check.
-            If IsIDTechKB = False AndAlso xEMV.xTag9F34ToCVM(MyData.xTag9F34) = xEMV.EnumCVM.NoCvmRequired AndAlso
+            If IsIDTechKB = False AndAlso xEMV.xTag9F34ToCVM(MyData.xTag9F34) = xEMV.EnumCVM.NoSignatureRequired AndAlso
                     MyTag9F33.CvmCap.AllowsNoCvm() = False AndAlso MyTag9F33.CvmCap.AllowsSignature() = False AndAlso
                     MyData.xMagstripe.Contains("|EncryptedNEO2") = False Then
                 '2021-03-19: When the chip gives a TC with CVM code 0 and doesn't support
@@ -179,7 +179,7 @@ Partial Friend Class clsPaymentEngine
     Private Function CvmFailed(xTag9F33 As String, xTag9F34 As String) As Boolean
         ' An empty, zero or false 9F33 is parsed as "000000".
         Dim MyTag9F33 = New clsPaymentEngine.xTag9F33(If(xTag9F33.IsEmptyZeroFalse, "000000", xTag9F33))
-        Return xEMV.xTag9F34ToCVM(xTag9F34) = xEMV.EnumCVM.CvmFailed AndAlso
+        Return xEMV.xTag9F34ToCVM(xTag9F34) = xEMV.EnumCVM.PinVerificationFailed AndAlso
             MyTag9F33.CvmCap.AllowsNoCvm = False AndAlso MyTag9F33.CvmCap.AllowsSignature = False
     End Function
     Private Sub RecordExpectedResult()
@@ -246,7 +246,7 @@ Partial Friend Class clsPaymentEngine
                     Case IsIDevice_EMV(MyDevice)
                         If Data IsNot Nothing Then
                             GenerateReceiptData_EMV(Data, IsEMV)
-                            If IsOfflineEwic() = False OrElse MyRequest.xCommandType.NotIn(EnumCommandType.xEwicBalance) Then 'offlineewicbalance command does remove the card mid transaction
+                            If IsOfflineEwic() = False OrElse MyRequest.xCommandType.NotIn(EnumCommandType.Ebtw_Balance) Then 'offlineewicbalance command does remove the card mid transaction
                                 ' An Amex PIN-try-limit response replaces the gateway status and
                                 ' error on the device with a fixed decline message.
                                 If IsAmexPinTryLimitExceededResponse() Then
@@ -361,12 +361,12 @@ Partial Friend Class clsPaymentEngine
                             Logger.Log("Initiating Transaction Tip Prompt(Engine :" & MyEngine.Settings.EnableTipPrompt & " Request:" & MyRequest.EnableTipPrompt & ")", "PEInitializeEntry")
                             MyDevice = New TransactionRequest(MyEngine.Settings, MyRequest, IsDebit())
                             MyDevice.Request(AddressOf TransactionCompleted, False, "", True)
-                        ElseIf (IsIDevice_SupportsOfflineEwic(MyDevice) AndAlso IsOfflineEwic()) And MyRequest.xCommandType.In(EnumCommandType.xEwicSale) Then
+                        ElseIf (IsIDevice_SupportsOfflineEwic(MyDevice) AndAlso IsOfflineEwic()) And MyRequest.xCommandType.In(EnumCommandType.Ebtw_Sale) Then
                             SetDeviceStatus("Connecting...", PeMainStatus.InProgress, PeSubStatus.Processing)
                             Logger.Log("New EwicSaleRequest", "PEInitializeEntry")
                             MyDevice = New OfflineEwicSaleRequest(MyEngine.Settings, MyRequest, MyEngine.BalanceStore)
                             MyDevice.Request(AddressOf TransactionCompleted, False, "", True)
-                        ElseIf (IsIDevice_SupportsOfflineEwic(MyDevice) AndAlso IsOfflineEwic()) And MyRequest.xCommandType.In(EnumCommandType.xEwicBalance) Then
+                        ElseIf (IsIDevice_SupportsOfflineEwic(MyDevice) AndAlso IsOfflineEwic()) And MyRequest.xCommandType.In(EnumCommandType.Ebtw_Balance) Then
                             SetDeviceStatus("Connecting...", PeMainStatus.InProgress, PeSubStatus.Processing)
                             Logger.Log("New EwicBalanceRequest", "PEInitializeEntry")
                             MyDevice = New OfflineEwicBalanceRequest(MyEngine.Settings, MyRequest)

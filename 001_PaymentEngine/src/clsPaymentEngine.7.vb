@@ -65,7 +65,7 @@ Namespace PaymentEngine
                 MyRequest.ToClass(CType(r, IymwDictionary), True)
                 Data.ToDictionary.ToCopy(True).ToClass(r)
                 MyEngine.Response.ToDictionary.ToCopy(True).ToClass(r)
-                solvodexParse.EMV.ParseTags(MyEngine.Response.xEMVResponseData.HexToBytes).ToClass(r)
+                ralroRex.solvodexParse.EMV.ParseTags(MyEngine.Response.xEMVResponseData.HexToBytes).ToClass(r)
 
                 ' A nonzero authorised amount replaces xAmount. For example, a 50.00 request with
                 ' xAuthAmount 30.00 prints 30.00. A zero auth amount keeps xAmount.
@@ -150,9 +150,9 @@ Namespace PaymentEngine
 
                 ' Batch commands keep the gateway's reference number as the request's own. Other
                 ' commands send it as xResponseRefnum with xRefNum set to 0.
-                If ts.xCommandType = ralroRex.xGateway.EnumCommandType.CloseBatch _
-                        Or ts.xCommandType = ralroRex.xGateway.EnumCommandType.BatchSettlement _
-                    Or ts.xCommandType = ralroRex.xGateway.EnumCommandType.MonetraSettlement Then
+                If ts.xCommandType = ralroRex.xGateway.EnumCommandType.CC_Settle _
+                        Or ts.xCommandType = ralroRex.xGateway.EnumCommandType.CC_Settle _
+                    Or ts.xCommandType = ralroRex.xGateway.EnumCommandType.CC_Settle Then
                     ts.xRefNum = MyEngine.Response.xRefNum.NzLng(0)
                 Else
                     ts.AdditionalParameters.Add("xResponseRefnum", MyEngine.Response.xRefNum)
@@ -457,7 +457,7 @@ Namespace PaymentEngine
         ''' compare-exchange in CustomClose relies on.
         ''' </summary>
         Private Function IsTransactionInProgress() As Boolean
-            Return PeStatus.Status = EnumPeStatus.InProgress AndAlso PeStatus.SubStatus = PeSubStatus.Processing
+            Return PeStatus.Status = PeMainStatus.InProgress AndAlso PeStatus.SubStatus = PeSubStatus.Processing
         End Function
 
         Private Function IsOfflineEwic() As Boolean
@@ -468,7 +468,7 @@ Namespace PaymentEngine
         End Function
 
         Private Function IsAmexPinTryLimitExceededResponse() As Boolean
-            Return TryParse(MyEngine.Response.xCardType, EnumCardTypes.Unknown) = EnumCardTypes.AmericanExpress _
+            Return TryParse(MyEngine.Response.xCardType, EnumCardTypes.Unknown) = EnumCardTypes.Amex _
             AndAlso MyEngine.Response.xIssuerResponseCode = "106"
         End Function
 

@@ -90,7 +90,7 @@ Partial Friend Class clsPaymentEngine
                 Throw New Exception("Required Variable: xAmount")
             End If
 
-            If MyRequest.xCommandType.In(xGateway.EnumCommandType.EWICBalance) Then
+            If MyRequest.xCommandType.In(xGateway.EnumCommandType.Ebtw_Balance) Then
                 If IsOfflineEwic() Then
                     ValidateEwicRequest(MyRequest, MyEngine.Settings)
                 End If
@@ -112,7 +112,7 @@ Partial Friend Class clsPaymentEngine
 
 
             'Tip Prompt
-            If MyEngine.Settings.EnableTipPrompt AndAlso MyRequest.xCommandType.In(xGateway.EnumCommandType.SaleCC, xGateway.EnumCommandType.EBTFSsale) Then
+            If MyEngine.Settings.EnableTipPrompt AndAlso MyRequest.xCommandType.In(xGateway.EnumCommandType.CC_Sale, xGateway.EnumCommandType.Ebtfs_Sale) Then
                 ' ConfigureAwait(False) means the rest of this method may continue off the UI
                 ' thread after the tip prompt.
                 Dim x = New Task(AddressOf PerformTip)

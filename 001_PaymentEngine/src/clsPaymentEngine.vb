@@ -141,7 +141,7 @@ Partial Friend Class clsPaymentEngine
     Friend MyRequest As xTransaction.Request
     Friend MyEngine As _Engine
 
-    Friend MyDevice As IDT_Device.BaseRequest
+    Friend MyDevice As BaseRequest
 
     ''' <summary>
     ''' Starts empty rather than Nothing, so string checks need no null test.

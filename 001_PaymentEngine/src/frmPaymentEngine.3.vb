@@ -31,9 +31,9 @@ Partial Friend Class frmPaymentEngine
                     ' scaled to 140 by 210 and drawn into the status label. Any other format is
                     ' decoded straight to an image.
                     Dim tempBuff = e.SignatureResponse.Base64ToBytes()
-                    ThreeByteAscii.Load(tempBuff, tempBuff.Length, True)
-                    ThreeByteAscii.Resize(140, 210)
-                    lblStatus.Image = ThreeByteAscii.Draw()
+                    xThreeByteAscii.Load(tempBuff, tempBuff.Length, True)
+                    xThreeByteAscii.Resize(140, 210)
+                    lblStatus.Image = xThreeByteAscii.Draw()
                 Case Else
                     lblStatus.Image = e.SignatureResponse.Base64ToImage
             End Select
@@ -299,10 +299,8 @@ Partial Friend Class frmPaymentEngine
             Logger.Log("Exit", NameOf(cmdSubmit_Click))
         End Try
     End Sub
-    ''' <summary>
-    ''' Raw text of the card number box. It is cleared after approval and on retry.
-    ''' </summary>
-    Private Property FormCardData As String
+    ' FormCardData, the raw text of the card number box (cleared after approval and on retry),
+    ' is declared in frmPaymentEngine.2.vb, where it is kept in protected form.
 
     Private Sub txtCardNumber_TextChanged(sender As Object, e As EventArgs) Handles txtCardNumber.TextChanged
         Try

@@ -129,6 +129,8 @@ Public Module CreditCards
         OJC
         DonorsFund
         Pledger
+        DebitCard
+        DebitCardNotPIN
     End Enum
 
     Public Enum EnumEncodingScheme

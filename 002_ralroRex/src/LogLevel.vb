@@ -10,3 +10,11 @@ Public Enum LogLevel
     Fatal
     Off
 End Enum
+
+''' <summary>
+''' The two steps a method logs around its work: Logger.Log(LoggingLevel.Enter).
+''' </summary>
+Public Enum LoggingLevel
+    Enter
+    [Exit]
+End Enum

@@ -22,4 +22,24 @@ Public Module modLogger
         Return NLog.LogLevel.FromOrdinal(CInt(level))
     End Function
 
+    ''' <summary>
+    ''' Logger's calls, for callers that go through the module (modLogger.Log("Enter")). An empty
+    ''' caller is the calling method.
+    ''' </summary>
+    Public Sub Log(message As String, Optional caller As String = "")
+        Logger.Log(message, LogLevel.Info, If(caller = "", Logger.GetKnownMethodName(1), caller))
+    End Sub
+
+    Public Function LogException(ex As Exception, Optional caller As String = "") As Exception
+        Return Logger.LogException("", ex, If(caller = "", Logger.GetKnownMethodName(1), caller))
+    End Function
+
+    Public Function LogException_LogOnly(ex As Exception, Optional caller As String = "") As Exception
+        Return Logger.LogException_LogOnly(ex, If(caller = "", Logger.GetKnownMethodName(1), caller))
+    End Function
+
+    Public Sub LogException_MsgBox(ex As Exception, Optional caller As String = "")
+        Logger.LogException_MsgBox(ex, If(caller = "", Logger.GetKnownMethodName(1), caller))
+    End Sub
+
 End Module

@@ -194,5 +194,39 @@ Public Enum EnumCommandType
     ''' Crypto_Sale is last, so new members placed after it leave existing numbers unchanged.
     ''' </summary>
     Crypto_Sale
+
+    ''' <summary>
+    ''' Commands of the payment engine and of the programs and devices it works with.
+    ''' </summary>
+    DeviceGetNoWait
+    UpdateItems
+    getEBTWbalance
+    setEBTWbalance
+    AVS_ONLY
+    eWic_OfflineSale
+    xGetAplUrls
+    eplclient
+    RefundEBTCash
+    GiftIssueReturn
+    GiftIssueVoidReturn
+    IssueReversal
+    IssueVoidPostAuth
+    IssueVoidTipAdj
+    LeadAuth
+    GetManagementData
+    PaySimpleSale
+    PaySimpleAuth
+    PaySimpleBalanceInquiry
+    PaySimpleCredit
+    PontoOptimumCalculatePoints
+    PontoOptimumRedeemPoints
+    PontoVasPatientLoyaltyIssuance
+    PontoVasPoints
+    PontoVasRedeemerIssuance
+    PontoVasRefund
+    PontoVasRevoke
+    PontoVasVoucherRedemption
+    PontoVasVoucherRefund
+    PontoVasVoucherRevoke
 End Enum
 End Namespace

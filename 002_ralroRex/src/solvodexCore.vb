@@ -154,6 +154,7 @@ Public Module solvodexCore
 #Region "String"
 
     <DebuggerStepThrough>
+    <Runtime.CompilerServices.Extension()>
     Public Function F(format As String, ParamArray args() As Object) As String
         Dim result As String = format
         ' Tokens are replaced ignoring case before formatting, so {cr} works too. With no args,
@@ -246,6 +247,20 @@ Public Module solvodexCore
 
     Public ReadOnly Property StringType As Type = GetType(String)
     Public ReadOnly Property DbNullType As Type = GetType(System.DBNull)
+
+    ''' <summary>
+    ''' value, or nullValue when value is Nothing or empty text.
+    ''' </summary>
+    <DebuggerStepThrough>
+    Public Function Nz(Of T As Class)(ByVal value As T, ByVal nullValue As T) As T
+        If value Is Nothing OrElse (TypeOf value Is String AndAlso Len(CObj(value).ToString) = 0) Then Return nullValue
+        Return value
+    End Function
+
+    ''' <summary>
+    ''' The match timeout for regular expressions that read outside input.
+    ''' </summary>
+    Public ReadOnly Property DefaultRegexMatchTimeoutTimeSpan As TimeSpan = TimeSpan.FromSeconds(2)
 
     ''' <summary>
     ''' Safely Extracts Value from Object
@@ -357,14 +372,35 @@ Public Module solvodexCore
         Return CShort(NzValidateNumber(value, nullValue.ToString))
     End Function
 
+    ''' <summary>
+    ''' The text overloads of NzLng, NzDec and NzBool can also be called on the text: "12.5".NzDec.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function NzLng(value As String, Optional nullValue As Long = 0) As Long
+        Return NzLng(CObj(value), nullValue)
+    End Function
+
     <DebuggerStepThrough>
     Public Function NzLng(value As Object, Optional nullValue As Long = 0) As Long
         Return CLng(NzValidateNumber(value, nullValue.ToString))
     End Function
 
+    <Runtime.CompilerServices.Extension()>
+    Public Function NzDec(value As String, Optional nullValue As Decimal = 0) As Decimal
+        Return NzDec(CObj(value), nullValue)
+    End Function
+
     <DebuggerStepThrough>
     Public Function NzDec(value As Object, Optional nullValue As Decimal = 0) As Decimal
         Return CDec(NzValidateNumber(value, nullValue.ToString))
+    End Function
+
+    ''' <summary>
+    ''' amount.NzDec_Round(2): the amount rounded half to even.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function NzDec_Round(value As Decimal, decimals As Integer) As Decimal
+        Return NzDec_Round(CObj(value), decimals)
     End Function
 
     <DebuggerStepThrough>
@@ -381,6 +417,14 @@ Public Module solvodexCore
         iValue *= CInt("1" & New String("0"c, decimals))
         iValue = Math.Ceiling(iValue) / CInt("1" & New String("0"c, decimals))
         Return iValue
+    End Function
+
+    ''' <summary>
+    ''' amount.NzDec_RoundDown: rounded down to a whole number, so 2.5 gives 2.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function NzDec_RoundDown(value As Decimal) As Decimal
+        Return NzDec_RoundDown(CObj(value), 0)
     End Function
 
     <DebuggerStepThrough>
@@ -424,6 +468,11 @@ Public Module solvodexCore
     <DebuggerStepThrough>
     Public Function NzBool(ByVal value As DataRowView, ByVal field As String, Optional ByVal yesTrue As Boolean = False) As Boolean
         Return NzBool(value.Item(field), yesTrue)
+    End Function
+
+    <Runtime.CompilerServices.Extension()>
+    Public Function NzBool(value As String, Optional convertYesToTrue As Boolean = False) As Boolean
+        Return NzBool(CObj(value), convertYesToTrue)
     End Function
 
     <DebuggerStepThrough>

@@ -658,6 +658,14 @@ Public Module solvodexExtensions
         Return Encoding.UTF8.GetBytes(Nz(text, ""))
     End Function
 
+    ''' <summary>
+    ''' Each character's low byte, the reverse of ToChrW: device messages are single-byte text.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function ToBytes(text As String) As Byte()
+        Return Nz(text, "").Select(Function(c) CByte(AscW(c) And &HFF)).ToArray
+    End Function
+
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToBase64String(text As String) As String
         Return Convert.ToBase64String(ToBytes_UTF8(text))
@@ -2064,6 +2072,32 @@ Public Module solvodexExtensions
 
 #End Region
 
+
+#Region " Tasks "
+
+    ''' <summary>
+    ''' Throws OperationCanceledException once the token has been cancelled.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Sub xThrowIfCancellationRequested(token As Threading.CancellationToken)
+        If token.IsCancellationRequested Then Throw New OperationCanceledException("Operation Cancelled", token)
+    End Sub
+
+    ''' <summary>
+    ''' The result of the first task to finish without fault or cancel, or Nothing when none does.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Async Function WhenAnySuccessfulAsync(Of T)(tasks As List(Of Task(Of T))) As Task(Of T)
+        Dim pending As New List(Of Task(Of T))(tasks)
+        While pending.Count > 0
+            Dim finished = Await Task.WhenAny(pending).ConfigureAwait(False)
+            If finished.Status = TaskStatus.RanToCompletion Then Return finished.Result
+            pending.Remove(finished)
+        End While
+        Return Nothing
+    End Function
+
+#End Region
 
 #Region " ListExtensions "
 

@@ -122,6 +122,22 @@ Public Class solvodexLogger
   Public Sub Log(message As String, logLevel As LogLevel, caller As String)
     LogToFile(Me, message, logLevel, caller)
   End Sub
+  ''' <summary>
+  ''' Logs for the named caller; an empty caller is the calling method.
+  ''' </summary>
+  <DebuggerStepThrough()>
+  Public Sub Log(message As String, Optional caller As String = "")
+    If ComputerName.Contains("-BTCH-", StringComparison.OrdinalIgnoreCase) Then Exit Sub
+    LogToFile(Me, message, LogLevel.Info, If(caller = "", GetKnownMethodName(1), caller))
+  End Sub
+  ''' <summary>
+  ''' Logs the caller's Enter or Exit.
+  ''' </summary>
+  <DebuggerStepThrough()>
+  Public Sub Log(logStep As LoggingLevel)
+    If ComputerName.Contains("-BTCH-", StringComparison.OrdinalIgnoreCase) Then Exit Sub
+    LogToFile(Me, logStep.ToString, LogLevel.Info, GetKnownMethodName(1))
+  End Sub
   <DebuggerStepThrough()>
   Public Sub LogCaller(message As String)
     ' Index 2 names the caller of the method that called LogCaller.
@@ -173,6 +189,9 @@ Public Class solvodexLogger
   End Sub
   Public Sub LogIgnoredException(ex As Exception)
     Log($"{ex.Message} [Ignored]", LogLevel.Error, GetKnownMethodName(1))
+  End Sub
+  Public Sub LogIgnoredException(ex As Exception, message As String, Optional caller As String = "")
+    Log($"{IIfNotNull("", message, ": ")}{ex.Message} [Ignored]", LogLevel.Error, If(caller = "", GetKnownMethodName(1), caller))
   End Sub
   Public Function LogException_LogOnly(ex As Exception, Optional caller As String = "") As Exception
     ' The "LogOnly" Source is visible only while the exception is logged and passed to

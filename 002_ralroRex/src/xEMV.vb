@@ -25,6 +25,8 @@ Public Module xEMV
         HostDeclined
         FailedToConnect
         StandinProcessing
+        ''' <summary>Nothing for the card to decide: there is no EMV transaction pending.</summary>
+        NoEmvPending
     End Enum
     ''' <summary>
     ''' AAC is 0, so it is the value of any EnumCryptogram that was never assigned.
@@ -600,6 +602,7 @@ Public Module xEMV
     ''' </summary>
     ''' <param name="tags">TLV objects dictionary. The key contains the tag name and the value the tag value.</param>
     ''' <returns>BER-TLV formatted string.</returns>
+    <Runtime.CompilerServices.Extension()>
     Public Function ToTlv(tags As solvodexDictionary) As String
         ' Elements are written in the dictionary's enumeration order with no sorting or
         ' nesting. The value of a constructed tag must already hold its encoded children.

@@ -38,7 +38,7 @@ Namespace PaymentEngine.IDTech
         Friend Function HostResponse_2GAC(Tag8A As String, Tag91 As String, HostDecision As xEMV.EnumHostDecision) As modPaymentEngine.HostResponse_2GAC Implements IDevice_EMV.HostResponse_2GAC
             Try
                 Logger.Log("Enter", "HostResponse_2GAC")
-                Dim isApproved As Boolean = (HostDecision = EnumHostDecision.Approved)
+                Dim isApproved As Boolean = (HostDecision = EnumHostDecision.HostAuthorized)
 
                 Dim request = GetRequest(
                     Sub()

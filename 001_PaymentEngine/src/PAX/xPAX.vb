@@ -204,26 +204,26 @@ Public Module xPAX
     Public Function GetCommand(ByVal Command As ralroRex.xGateway.EnumCommandType) As String
 
         Select Case Command
-            Case ralroRex.xGateway.EnumCommandType.IssueSale,
-                 ralroRex.xGateway.EnumCommandType.IssueSaleCash,
-                 ralroRex.xGateway.EnumCommandType.IssueSaleGift,
-                 ralroRex.xGateway.EnumCommandType.GiftIssueSale
+            Case ralroRex.xGateway.EnumCommandType.CC_Sale,
+                 ralroRex.xGateway.EnumCommandType.Ebtcb_Sale,
+                 ralroRex.xGateway.EnumCommandType.Gift_Redeem,
+                 ralroRex.xGateway.EnumCommandType.Gift_Redeem
                 Return "01"
 
-            Case ralroRex.xGateway.EnumCommandType.IssueReturn,
+            Case ralroRex.xGateway.EnumCommandType.CC_Credit,
                  ralroRex.xGateway.EnumCommandType.GiftIssueReturn
                 Return "02"
 
-            Case ralroRex.xGateway.EnumCommandType.IssueVoid
+            Case ralroRex.xGateway.EnumCommandType.CC_Void
                 Return "03"
 
-            Case ralroRex.xGateway.EnumCommandType.IssueAuth
+            Case ralroRex.xGateway.EnumCommandType.CC_AuthOnly
                 Return "04"
 
-            Case ralroRex.xGateway.EnumCommandType.IssuePostAuth
+            Case ralroRex.xGateway.EnumCommandType.CC_PostAuth
                 Return "05"
 
-            Case ralroRex.xGateway.EnumCommandType.GiftIssueAddValue
+            Case ralroRex.xGateway.EnumCommandType.Gift_Issue
                 Return "08"
 
             Case ralroRex.xGateway.EnumCommandType.IssueReversal
@@ -232,13 +232,13 @@ Public Module xPAX
             Case ralroRex.xGateway.EnumCommandType.GiftIssueVoidReturn
                 Return "12"
 
-            Case ralroRex.xGateway.EnumCommandType.IssueBalInq,
-                 ralroRex.xGateway.EnumCommandType.IssueBalInqCash,
-                 ralroRex.xGateway.EnumCommandType.GiftIssueBalInq
+            Case ralroRex.xGateway.EnumCommandType.CC_Balance,
+                 ralroRex.xGateway.EnumCommandType.Ebtcb_Balance,
+                 ralroRex.xGateway.EnumCommandType.Gift_Balance
                 Return "16"
 
-            Case ralroRex.xGateway.EnumCommandType.IssueTipAdjust,
-                 ralroRex.xGateway.EnumCommandType.IssueVoidSale,
+            Case ralroRex.xGateway.EnumCommandType.CC_Adjust,
+                 ralroRex.xGateway.EnumCommandType.CC_Void,
                  ralroRex.xGateway.EnumCommandType.IssueVoidPostAuth,
                  ralroRex.xGateway.EnumCommandType.IssueVoidTipAdj
                 Return "23"
@@ -296,16 +296,16 @@ Public Module xPAX
     Public Function GetCVM(ByVal CVMCode As String) As ralroRex.xEMV.EnumCVM
 
         Select Case CVMCode
-            Case "0" : Return ralroRex.xEMV.EnumCVM.Failed
-            Case "1" : Return ralroRex.xEMV.EnumCVM.Pin
-            Case "2" : Return ralroRex.xEMV.EnumCVM.Pin
-            Case "3" : Return ralroRex.xEMV.EnumCVM.PinAndSignature
-            Case "4" : Return ralroRex.xEMV.EnumCVM.Pin
-            Case "5" : Return ralroRex.xEMV.EnumCVM.PinAndSignature
+            Case "0" : Return ralroRex.xEMV.EnumCVM.PinVerificationFailed
+            Case "1" : Return ralroRex.xEMV.EnumCVM.VerifiedByPin
+            Case "2" : Return ralroRex.xEMV.EnumCVM.VerifiedByPin
+            Case "3" : Return ralroRex.xEMV.EnumCVM.VerifiedByPinAndSignature
+            Case "4" : Return ralroRex.xEMV.EnumCVM.VerifiedByPin
+            Case "5" : Return ralroRex.xEMV.EnumCVM.VerifiedByPinAndSignature
             Case "6" : Return ralroRex.xEMV.EnumCVM.Signature
-            Case "7" : Return ralroRex.xEMV.EnumCVM.NoCvm
-            Case "8" : Return ralroRex.xEMV.EnumCVM.Other
-            Case Else : Return ralroRex.xEMV.EnumCVM.None
+            Case "7" : Return ralroRex.xEMV.EnumCVM.NoSignatureRequired
+            Case "8" : Return ralroRex.xEMV.EnumCVM.Unknown
+            Case Else : Return ralroRex.xEMV.EnumCVM.Unknown
         End Select
 
     End Function

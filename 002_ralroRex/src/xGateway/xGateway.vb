@@ -31,6 +31,7 @@ Public Enum eHost
     STG1_L
     xBeta
     solvodexHost
+    PaymentEngineFirmware_Verifone
 End Enum
 Namespace Transaction
     Public Delegate Sub OnTransactionComplete(ByVal request As Request, ByVal response As Response)

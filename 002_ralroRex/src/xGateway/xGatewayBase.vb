@@ -56,6 +56,37 @@ Public MustInherit Class xGatewayBase
     Public Property xCardType As String = ""
     Public Property xAccountType As String = ""
     Public Property xPONum As String = ""
+    Public Property xCVV As String = ""
+    Public Property xStreet As String = ""
+    Public Property xZip As String = ""
+    Public Property xBillStreet As String = ""
+    Public Property xBillZip As String = ""
+    Public Property xCustomerID As String = ""
+    Public Property xDescription As String = ""
+    Public Property xDUKPT As String = ""
+    Public Property xEncryptedSwipe As String = ""
+    Public Property xAllowDuplicate As Boolean
+    Public Property xAllowPartialAuth As String = ""
+    Public Property xInstallments As Integer
+#End Region
+
+#Region "Reply status"
+    Public Property xStatus As String = ""
+    Public Property xAuthCode As String = ""
+    Public Property xBatch As String = ""
+#End Region
+
+#Region "Terminal and software"
+    Public Property xPE As String = ""
+    Public Property xOOSIdentifier As String = ""
+    Public Property xDeviceName As String = ""
+    Public Property xSerialNumber As String = ""
+    Public Property xOsVersion As String = ""
+    Public Property xSDKName As String = ""
+    Public Property xSDKVersion As String = ""
+    Public Property xSdkArchitecture As String = ""
+    Public Property xEMVCapable As String = ""
+    Public Property xContactlessCapable As String = ""
 #End Region
 
 #Region "Amounts"
@@ -63,6 +94,7 @@ Public MustInherit Class xGatewayBase
     Public Property xCashbackAmount As Decimal
     Public Property xServiceFee As Decimal
     Public Property xConvenienceFee As Decimal
+    Public Property xTip As Decimal
 #End Region
 
 #Region "Check"
@@ -88,6 +120,8 @@ Public MustInherit Class xGatewayBase
     Public Property xUnattended As Boolean
     Public Property xTag4F As String = ""
     Public Property xTag50 As String = ""
+    Public Property xTag57 As String = ""
+    Public Property xTag5A As String = ""
     Public Property xTag5F2A As String = ""
     Public Property xTag5F34 As String = ""
     Public Property xTag82 As String = ""
@@ -114,6 +148,11 @@ Public MustInherit Class xGatewayBase
     Public Property xTag9F36 As String = ""
     Public Property xTag9F37 As String = ""
     Public Property xTag9F39 As String = ""
+    Public Property xTag9F33 As String = ""
+    Public Property xTag9F6E As String = ""
+    Public Property xTag9F71 As String = ""
+    Public Property xTag9FA005 As String = ""
+    Public Property xTagDFEE52 As String = ""
 #End Region
 
 End Class

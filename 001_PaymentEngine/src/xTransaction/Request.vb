@@ -1,0 +1,312 @@
+Option Compare Text
+
+Imports System.IO
+Imports System.Threading
+Imports ralroRex.xAPI.xPECloudSettings
+
+Namespace PaymentEngine.xTransaction
+''' <summary>
+''' A payment request to the engine: the gateway fields it inherits, the engine's settings, and how
+''' the engine should behave. ProcessOutOfScope runs it through the payment window (or silently);
+''' Process, inherited, sends it straight to the gateway. The Device_* calls talk to the device
+''' named in Settings.
+''' </summary>
+Public Class Request
+    Inherits ralroRex.xGateway.Transaction.Request
+
+    Public Sub New()
+        Me.New(CType(Nothing, ISettingsXml.Factory))
+    End Sub
+
+    ''' <summary>
+    ''' The settings are read through the factory's files (SettingsXml.Factory when none is given).
+    ''' </summary>
+    Public Sub New(settingsXmlFactory As ISettingsXml.Factory)
+        MyBase.New()
+        Settings = New PaymentEngineSettings(settingsXmlFactory)
+    End Sub
+
+#Region "Settings"
+    <xNonSerialized()> Public Property Settings As PaymentEngineSettings
+    ''' <summary>The local service's own settings, when the request came through it.</summary>
+    <xNonSerialized()> Public Property CustomSettings As PaymentEngineExtSettingsBase
+
+    <xNonSerialized()> Public Property EnableSilentMode As Boolean
+        Get
+            Return Settings.EnableSilentMode
+        End Get
+        Set(value As Boolean)
+            Settings.EnableSilentMode = value
+        End Set
+    End Property
+
+    <xNonSerialized()> Public Property EnableTipPrompt As Boolean
+        Get
+            Return Settings.EnableTipPrompt
+        End Get
+        Set(value As Boolean)
+            Settings.EnableTipPrompt = value
+        End Set
+    End Property
+
+    <xNonSerialized()> Public Property TipPromptOption As String
+        Get
+            Return Settings.TipPromptOption
+        End Get
+        Set(value As String)
+            Settings.TipPromptOption = value
+        End Set
+    End Property
+
+    <xNonSerialized()> Public Property HideAdditionalInfo As Boolean
+        Get
+            Return Settings.HideAdditionalInfo
+        End Get
+        Set(value As Boolean)
+            Settings.HideAdditionalInfo = value
+        End Set
+    End Property
+#End Region
+
+#Region "How the engine behaves"
+    <xNonSerialized()> Public Property EnableDeviceInsertSwipeTap As Boolean
+    <xNonSerialized()> Public Property EnableDevicePin As Boolean
+    <xNonSerialized()> Public Property EnableDeviceSignature As Boolean
+    <xNonSerialized()> Public Property EnableKeyedEntry As Boolean = True
+    <xNonSerialized()> Public Property EnableWelcomeScreen As Boolean
+    <xNonSerialized()> Public Property EnableStoredAccount As Boolean
+    ''' <summary>The warning shown with a stored card: {0} masked number, {1} last four, {2} card type.</summary>
+    <xNonSerialized()> Public Property StoredAccount_Message As String = ""
+    <xNonSerialized()> Public Property EnableAmountConfirmationPrompt As Boolean
+    <xNonSerialized()> Public Property EnableServiceFee As Boolean
+    <xNonSerialized()> Public Property EnableConvenienceFee As Boolean
+    <xNonSerialized()> Public Property ExitFormIfApproved As Boolean
+    <xNonSerialized()> Public Property ExitFormIfNotApproved As Boolean
+    <xNonSerialized()> Public Property ExitFormOnDeviceError As Boolean
+    <xNonSerialized()> Public Property KeepTopMost As Boolean
+    <xNonSerialized()> Public Property RequireAVS As Boolean
+    <xNonSerialized()> Public Property RequireAVS_Zip As Boolean
+    <xNonSerialized()> Public Property RequireCVV As Boolean
+    <xNonSerialized()> Public Property ShowMenu_Debit As Boolean
+    ''' <summary>The payment window's size in pixels; 0 keeps the designed size.</summary>
+    <xNonSerialized()> Public Property Form_Width As Integer
+    <xNonSerialized()> Public Property Form_Height As Integer
+    ''' <summary>Seconds the payment window waits for input before it closes; 0 never.</summary>
+    <xNonSerialized()> Public Property Form_Timeout As Integer
+    ''' <summary>The local service answers at once and sends the result over its status socket.</summary>
+    <xNonSerialized()> Public Property ResponseViaSocket As Boolean
+    ''' <summary>The signature image format (SignatureRequest.SignatureFormat name); empty is PNG.</summary>
+    <xNonSerialized()> Public Property SignatureFormat As String = ""
+    ''' <summary>The card number the device shows in place of an encrypted one.</summary>
+    <xNonSerialized()> Public Property FakeCardNumber As String = ""
+
+    ''' <summary>The device connection that shows this request's items.</summary>
+    Friend Property MyDeviceRequest As BaseRequest
+#End Region
+
+#Region "Process"
+    ''' <summary>
+    ''' Runs the request through the engine: the payment window (on a thread of its own when the
+    ''' caller's thread cannot show one), or the silent loop when Settings.EnableSilentMode is set.
+    ''' </summary>
+    Public Function ProcessOutOfScope() As Response
+        Dim engine As New _Engine With {
+            .Settings = Settings,
+            .EnableDeviceInsertTapSwipe = EnableDeviceInsertSwipeTap,
+            .EnableDevicePin = EnableDevicePin,
+            .EnableDeviceSignature = EnableDeviceSignature,
+            .EnableKeyedEntry = EnableKeyedEntry,
+            .EnableWelcomeScreen = EnableWelcomeScreen,
+            .EnableStoredAccount = EnableStoredAccount,
+            .StoredAccount_Message = StoredAccount_Message,
+            .EnableAmountConfirmationPrompt = EnableAmountConfirmationPrompt,
+            .EnableServiceFee = EnableServiceFee,
+            .EnableConvenienceFee = EnableConvenienceFee,
+            .ExitFormIfApproved = ExitFormIfApproved,
+            .ExitFormIfNotApproved = ExitFormIfNotApproved,
+            .ExitFormOnDeviceError = ExitFormOnDeviceError,
+            .KeepTopMost = KeepTopMost,
+            .Require_AVS = RequireAVS,
+            .Require_AVS_Zip = RequireAVS_Zip,
+            .Require_CVV = RequireCVV,
+            .ShowMenu_Debit = ShowMenu_Debit,
+            .TipPromptOption = TipPromptOption,
+            .TransactionCompleteHandler = OnTransactionComplete
+        }
+        If Not SignatureFormat.IsNullOrWhiteSpace Then engine.SignatureFormat = xEnum.ConvertFrom(Of SignatureRequest.SignatureFormat)(SignatureFormat)
+
+        Dim request = Me.ToDictionary
+        Dim result As ralroRex.xGateway.Transaction.Response = Nothing
+        If Settings.EnableSilentMode OrElse Thread.CurrentThread.GetApartmentState = ApartmentState.STA Then
+            result = engine.EngineProcessOutOfScopeAsync(request).GetAwaiter.GetResult
+        Else
+            Dim window As New Thread(Sub() result = engine.EngineProcessOutOfScopeAsync(request).GetAwaiter.GetResult)
+            window.SetApartmentState(ApartmentState.STA)
+            window.Start()
+            window.Join()
+        End If
+        Return New Response(result)
+    End Function
+#End Region
+
+#Region "Device"
+    Private Function NewDevice() As BaseRequest
+        Return New BaseRequest(Settings, True)
+    End Function
+
+    Public Sub Device_Send(data As Byte())
+        Using device = NewDevice()
+            device.Send(data)
+        End Using
+    End Sub
+
+    Public Sub Device_Send(data As String)
+        Device_Send(data.ToBytes_UTF8)
+    End Sub
+
+    Public Function Device_GetData(data As Byte()) As Byte()
+        Using device = NewDevice()
+            Return device.GetData(data)
+        End Using
+    End Function
+
+    ''' <summary>The signature data the device holds, as hex.</summary>
+    Public Function Device_GetSignatureData() As String
+        Using device = NewDevice()
+            Return device.GetSignatureData
+        End Using
+    End Function
+
+    ''' <summary>The device's screen, as hex.</summary>
+    Public Function Device_GetScreenShot() As String
+        Using device = NewDevice()
+            Return device.GetScreenShot
+        End Using
+    End Function
+
+    ''' <summary>Sends the file to the device under the given (case-sensitive) name.</summary>
+    Public Sub Device_Download(sourcePath As String, name_CaseSensitive As String)
+        If Not File.Exists(sourcePath) Then Throw New FileNotFoundException($"File not found: {sourcePath}", sourcePath)
+        Using device = NewDevice()
+            device.Download(File.ReadAllBytes(sourcePath), name_CaseSensitive, Settings.Device_Timeout)
+        End Using
+    End Sub
+
+    Public Sub Device_ShowWelcomeScreen()
+        Using device = NewDevice()
+            device.ShowWelcomeScreen(True)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Shows the request's line items on the device; the work is queued and done in the background.
+    ''' </summary>
+    Public Sub Device_ShowItems()
+        ShowItems_Request("request") = Me
+        ShowItems_BC.Add(xInvoice)
+    End Sub
+
+    ''' <summary>
+    ''' Asks the cardholder to confirm on the device; returns the answer ("Yes", "No"), or "" when
+    ''' there is none.
+    ''' </summary>
+    Public Function Device_PromptForConfirmation(messageLine1 As String, Optional messageLine2 As String = "") As String
+        Return GetDeviceData(EnumRequestTypes.Confirmation, xKey, Settings, False, 0D, Nothing, messageLine1, Me, messageLine2)
+    End Function
+
+    ''' <summary>Asks the cardholder for an entry (such as a PIN) on the device.</summary>
+    Public Function Device_PromptEntry() As String
+        Return GetDeviceData(EnumRequestTypes.PromptEntry, xKey, Settings, False, xAmount, Nothing, "", Me)
+    End Function
+
+    ''' <summary>Asks the cardholder for a tip on the amount; returns the tip.</summary>
+    Public Function DevicePromptForTip() As String
+        Return GetDeviceData(EnumRequestTypes.PromptTip, xKey, Settings, False, xAmount, Nothing, "", Me)
+    End Function
+
+    ''' <summary>
+    ''' Marks the device as needing initialization and connects to it, which initializes it with
+    ''' these settings.
+    ''' </summary>
+    Public Sub Device_ForceInitialize()
+        Settings.SetDevice_Initialization_Required("Requested")
+        Settings.Internal.Save()
+        Using device = NewDevice()
+            device.InstantiatePinpad()
+        End Using
+    End Sub
+
+    ''' <summary>Captures the cardholder's signature on the device, in base64.</summary>
+    Public Function GetSignature(Optional message As String = "") As String
+        Return GetDeviceData(EnumRequestTypes.Signature, xKey, Settings, False, 0D, Nothing, message, Me)
+    End Function
+
+    ''' <summary>
+    ''' Captures the signature and writes its image to fileName; an existing file is kept when
+    ''' overwrite is False. Returns the signature, in base64.
+    ''' </summary>
+    Public Function GetSignatureAndSaveToFile(fileName As String, Optional overwrite As Boolean = True, Optional message As String = "") As String
+        If File.Exists(fileName) AndAlso Not overwrite Then Throw New IOException($"File exists: {fileName}")
+        Dim signature = GetSignature(message)
+        If signature.Length > 3 Then File.WriteAllBytes(fileName, signature.Base64ToBytes)
+        Return signature
+    End Function
+#End Region
+
+#Region "eWIC"
+    ''' <summary>
+    ''' The reply's eWIC balance (xRemainingBalanceEBTW) with the description and unit of each
+    ''' category filled from the state's approved product list where the reply left them out.
+    ''' </summary>
+    Public Function UpdateEbtwFieldsFromApl(response As ralroRex.xGateway.Transaction.Response) As List(Of EwicBalance)
+        If response.xRemainingBalanceEBTW.IsNullOrWhiteSpace Then Return New List(Of EwicBalance)
+        Dim balances = response.xRemainingBalanceEBTW.DeserializeJSON(Of List(Of EwicBalance))()
+        Dim categories = Ewic.Apl.GetApl(Me).Categories
+        For Each balance In balances
+            Dim category = categories.FirstOrDefault(Function(c) c.CategoryCode = balance.CategoryCode AndAlso c.SubCategoryCode = balance.SubCategoryCode)
+            If category Is Nothing Then Continue For
+            If balance.Description.IsNullOrWhiteSpace Then balance.Description = category.SubCategoryDescription
+            If balance.UnitOfMeasure.IsNullOrWhiteSpace Then balance.UnitOfMeasure = category.BenefitUnitDescription
+        Next
+        Return balances
+    End Function
+#End Region
+
+#Region "Cloud settings"
+    ''' <summary>
+    ''' Loads the settings kept for this merchant key and program on the settings service onto
+    ''' Settings. The answer is cached in options.CacheDirectory and the cache is used when the
+    ''' service cannot be reached (or, unless options.ReloadCache, before asking it).
+    ''' </summary>
+    Public Sub Settings_Load(Optional options As LoadSettingsOptions = Nothing)
+        options = If(options, New LoadSettingsOptions)
+        Dim cacheFile = Path.Combine(Nz(options.CacheDirectory, PaymentEnginePath("Settings")), $"{MD5($"{xKey}|{xSoftwareName}|{CustomSettings?.Type}")}.json")
+        Dim loaded As solvodexDictionary = Nothing
+
+        If Not options.ReloadCache AndAlso File.Exists(cacheFile) Then loaded = File.ReadAllText(cacheFile).DeserializeJSON(Of solvodexDictionary)()
+        If loaded Is Nothing Then
+            Dim response = New PaymentEngineCloudSettingClient().LoadSettings(New LoadSettingsRequest With {
+                .xKey = xKey,
+                .xSoftwareName = xSoftwareName,
+                .xSoftwareVersion = xSoftwareVersion,
+                .xUserName = xUserName,
+                .xClientName = Nz(CustomSettings?.Type, "")
+            })
+            If response.xResult = "S" AndAlso response.xResultData IsNot Nothing Then
+                loaded = response.xResultData
+                Directory.CreateDirectory(Path.GetDirectoryName(cacheFile))
+                File.WriteAllText(cacheFile, loaded.ToJSON)
+            ElseIf File.Exists(cacheFile) Then
+                Logger.Log($"Settings service: {response.xFormattedResponse}; using the cached settings", NameOf(Settings_Load))
+                loaded = File.ReadAllText(cacheFile).DeserializeJSON(Of solvodexDictionary)()
+            Else
+                Throw New Exception_Info($"Settings not loaded: {response.xFormattedResponse}")
+            End If
+        End If
+
+        loaded.ToClass(Settings, Nothing, solvodexDictionary.EnumListTypes.Properties)
+    End Sub
+#End Region
+
+End Class
+End Namespace

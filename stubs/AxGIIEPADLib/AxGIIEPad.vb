@@ -1,0 +1,35 @@
+' Stand-in for the ePad signature pad's ActiveX wrapper (AxGIIEPADLib.dll), which can't be had
+' here: a plain Windows Forms control with the members this project uses. No pad is attached, so
+' it shows nothing and captures nothing.
+
+Namespace AxGIIEPADLib
+
+    Public Class AxGIIEPad
+        Inherits Control
+        Implements ISupportInitialize
+
+        Private _ocxState As AxHost.State
+
+        ''' <summary>
+        ''' The saved state of the ActiveX control, as the designer sets it from the form's
+        ''' resources. It is kept as given and read by nothing, as there is no control to restore.
+        ''' </summary>
+        <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
+        Public Property OcxState As AxHost.State
+            Get
+                Return _ocxState
+            End Get
+            Set(value As AxHost.State)
+                _ocxState = value
+            End Set
+        End Property
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
+
+    End Class
+
+End Namespace
