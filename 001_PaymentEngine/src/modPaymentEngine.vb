@@ -1,13 +1,12 @@
 Option Compare Text
 
 Imports System.IO
-Imports System.Reflection
 
 Namespace PaymentEngine
 ''' <summary>
 ''' The engine's settings, its statuses and the files it keeps them in.
 ''' </summary>
-Public Module modPaymentEngine
+Partial Public Module modPaymentEngine
 
 #Region "Statuses"
     Public Enum PeMainStatus
@@ -57,8 +56,7 @@ Public Module modPaymentEngine
     End Interface
 
     ''' <summary>
-    ''' An XML file with one element per public field and property (those marked xNonSerialized
-    ''' aside). Text, numbers, booleans, dates and enums are written as text, anything else as JSON.
+    ''' The settings file kept by modXMLStorable: one XML element per public field and property.
     ''' </summary>
     Public Class SettingsXml
         Implements ISettingsXml
@@ -76,70 +74,12 @@ Public Module modPaymentEngine
         End Sub
 
         Public Sub Load(settings As Object) Implements ISettingsXml.Load
-            If Not File.Exists(FileName) Then Exit Sub
-            Dim members = SettingsMembers(settings.GetType).ToDictionary(Function(m) m.Name, StringComparer.OrdinalIgnoreCase)
-            For Each element In XDocument.Load(FileName).Root.Elements
-                Dim member As MemberInfo = Nothing
-                If Not members.TryGetValue(element.Name.LocalName, member) Then Continue For
-                Try
-                    SetValue(settings, member, FromText(element.Value, MemberType(member)))
-                Catch ex As Exception
-                    Logger.LogIgnoredException(ex, $"Setting {member.Name}", NameOf(Load))
-                End Try
-            Next
+            LoadXml(settings, FileName)
         End Sub
 
         Public Sub Save(settings As Object) Implements ISettingsXml.Save
-            Dim root As New XElement(settings.GetType.Name)
-            For Each member In SettingsMembers(settings.GetType)
-                root.Add(New XElement(member.Name, ToText(GetValue(settings, member))))
-            Next
-            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(FileName)))
-            Dim document As New XDocument(root)
-            document.Save(FileName)
+            SaveXml(settings, FileName)
         End Sub
-
-        Private Shared Function SettingsMembers(settingsType As Type) As IEnumerable(Of MemberInfo)
-            Dim fields = settingsType.GetFields(BindingFlags.Public Or BindingFlags.Instance).Where(Function(f) Not f.IsInitOnly).Cast(Of MemberInfo)
-            Dim properties = settingsType.GetProperties(BindingFlags.Public Or BindingFlags.Instance).Where(Function(p) p.CanRead AndAlso p.CanWrite AndAlso p.GetIndexParameters.Length = 0).Cast(Of MemberInfo)
-            Return fields.Concat(properties).Where(Function(m) Not Attribute.IsDefined(m, GetType(xNonSerialized)) AndAlso Not GetType([Delegate]).IsAssignableFrom(MemberType(m)))
-        End Function
-
-        Private Shared Function MemberType(member As MemberInfo) As Type
-            Return If(TypeOf member Is FieldInfo, DirectCast(member, FieldInfo).FieldType, DirectCast(member, PropertyInfo).PropertyType)
-        End Function
-
-        Private Shared Function GetValue(settings As Object, member As MemberInfo) As Object
-            Return If(TypeOf member Is FieldInfo, DirectCast(member, FieldInfo).GetValue(settings), DirectCast(member, PropertyInfo).GetValue(settings, Nothing))
-        End Function
-
-        Private Shared Sub SetValue(settings As Object, member As MemberInfo, value As Object)
-            If TypeOf member Is FieldInfo Then
-                DirectCast(member, FieldInfo).SetValue(settings, value)
-            Else
-                DirectCast(member, PropertyInfo).SetValue(settings, value, Nothing)
-            End If
-        End Sub
-
-        Private Shared Function IsText(valueType As Type) As Boolean
-            Return valueType.IsPrimitive OrElse valueType.IsEnum OrElse valueType.In(GetType(String), GetType(Decimal), GetType(Date))
-        End Function
-
-        Private Shared Function ToText(value As Object) As String
-            If value Is Nothing Then Return ""
-            If TypeOf value Is Date Then Return DirectCast(value, Date).ToString("o", Globalization.CultureInfo.InvariantCulture)
-            If IsText(value.GetType) Then Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
-            Return Newtonsoft.Json.JsonConvert.SerializeObject(value)
-        End Function
-
-        Private Shared Function FromText(text As String, valueType As Type) As Object
-            If valueType Is GetType(String) Then Return text
-            If valueType.IsEnum Then Return [Enum].Parse(valueType, text, True)
-            If valueType Is GetType(Date) Then Return Date.Parse(text, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind)
-            If IsText(valueType) Then Return Convert.ChangeType(text, valueType, Globalization.CultureInfo.InvariantCulture)
-            If text = "" Then Return Nothing
-            Return Newtonsoft.Json.JsonConvert.DeserializeObject(text, valueType)
-        End Function
     End Class
 #End Region
 
@@ -148,7 +88,7 @@ Public Module modPaymentEngine
     ''' What the engine needs to know about the device, the gateway and the merchant for one run.
     ''' Internal holds what the engine learns and keeps between runs.
     ''' </summary>
-    Public Class PaymentEngineSettings
+    Partial Public Class PaymentEngineSettings
 
         Public Sub New()
             Me.New(SettingsXml.Factory)
@@ -311,7 +251,7 @@ Public Module modPaymentEngine
     ''' What the engine keeps between runs: the device it last initialized, the merchant's settings
     ''' from the gateway, the EMV tables and debugging switches. Kept in Internal.xml.
     ''' </summary>
-    Public Class InternalSettings
+    Partial Public Class InternalSettings
 
         Private ReadOnly MySettings As PaymentEngineSettings
         Private ReadOnly MySettingsXml As ISettingsXml
