@@ -22,7 +22,7 @@ Namespace PaymentEngine
         Private Sub WorkerBee_DoWork(sender As System.Object, e As System.ComponentModel.DoWorkEventArgs) Handles WorkerBee.DoWork
             Try
                 ralroRex.Logger.Log("Enter")
-                e.Result = ralroRex.Nz(DirectCast(MyDevice, IDevice_EMV).CVM(DirectCast(sender, System.ComponentModel.BackgroundWorker), MyAmount, MyIsNegativeAmount, MyData, MyCommand), "")
+                e.Result = ralroRex.Nz(DirectCast(MyDevice, IDeviceEmvPinCvm).PinCvm(DirectCast(sender, System.ComponentModel.BackgroundWorker), MyAmount, MyIsNegativeAmount, MyData, MyCommand), "")
             Catch ex As Exception
                 ralroRex.Logger.LogException_LogOnly(ex)
                 e.Result = "-1"
