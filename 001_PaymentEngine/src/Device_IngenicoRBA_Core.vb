@@ -24,6 +24,352 @@ Namespace PaymentEngine
 
         Private Property MySettings As PaymentEngineSettings Implements IDevice.Settings
 
+#Region "Connection"
+
+        ''' <summary>
+        ''' Registers the serial link for the terminal: messages framed with STX, ETX and LRC.
+        ''' </summary>
+        Public Sub InstantiateSerial() Implements IDevice_Serial.InstantiateSerial
+            If MySettings.Internal.Debug_Comm_V2 Then
+                TryAddOrUpdatePinPad(MySettings, New xSerial.xSerialPort_v2(MySettings, True, False, False, Nothing))
+            Else
+                TryAddOrUpdatePinPad(MySettings, New xSerial.xSerialPort(MySettings, True, False, False, Nothing))
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Registers the network link for the terminal, framed as on the serial link.
+        ''' </summary>
+        Public Sub InstantiateIP() Implements IDevice_IP.InstantiateIP
+            If MySettings.Internal.Debug_Comm_V2 Then
+                TryAddOrUpdatePinPad(MySettings, New xIP.IP_v2(MySettings, True, False, False, Nothing))
+            Else
+                TryAddOrUpdatePinPad(MySettings, New xIP.IP(MySettings, True, False, False, Nothing))
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Closes the link; the next message opens it again.
+        ''' </summary>
+        Public Sub CloseConnection() Implements IDevice_CloseConnection.CloseConnection
+            Try
+                Logger.Log("Enter", "CloseConnection")
+
+                TryCast(PinPad(MySettings), xComm_Core)?.Close()
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, "CloseConnection")
+            Finally
+                Logger.Log("Exit", "CloseConnection")
+            End Try
+        End Sub
+
+        Public Sub Send(Data() As Byte) Implements IDevice_Passthrough.Send
+            PinPad(MySettings).Send(Data)
+        End Sub
+
+        Public Function GetData(Data() As Byte) As Byte() Implements IDevice_Passthrough.GetData
+            Return PinPad(MySettings).GetData(Data)
+        End Function
+
+        ''' <summary>
+        ''' Sends a message that the terminal only acknowledges.
+        ''' </summary>
+        Private Sub Send(Message As String)
+            PinPad(MySettings).Send(Message)
+        End Sub
+
+        ''' <summary>
+        ''' Waits, up to the device timeout, for the terminal's next message.
+        ''' </summary>
+        Private Function ReadReply() As String
+            Return PinPad(MySettings).GetData("", MySettings.Device_Timeout)
+        End Function
+
+        ''' <summary>
+        ''' Sends a request and returns the terminal's reply; a reply whose status is not "0"
+        ''' throws.
+        ''' </summary>
+        Private Function Run(Message As String) As String
+            Dim Reply As String = PinPad(MySettings).GetData(Message, MySettings.Device_Timeout)
+            If ReplyStatus(Reply) <> "0" Then Throw New DeviceException($"Request {Message.xLeft(3)} Failed ({Reply.xLeft(5)})")
+            Return Reply
+        End Function
+
+#End Region
+
+#Region "Identifier"
+
+        ''' <summary>
+        ''' The terminal's serial number: the last field of its unit data.
+        ''' </summary>
+        Public Function Identifier() As String Implements IDevice_Validate.Identifier
+            Try
+                Logger.Log("Enter", "Identifier")
+
+                Return PinPad(MySettings).GetData(UnitData_07(), MySettings.Device_Timeout).xMid(4).Split(CharFS).Last
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Identifier")
+            Finally
+                Logger.Log("Exit", "Identifier")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Checks the terminal's serial number (as hex, like tag 9F1E) against the one kept for it.
+        ''' </summary>
+        Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
+            SetSerialNum(MySettings, Identifier().ToHex.RemoveHexWhitespace)
+        End Sub
+
+#End Region
+
+#Region "Screens"
+
+        ''' <summary>
+        ''' Puts the terminal online, on its welcome screen.
+        ''' </summary>
+        Public Sub ShowWelcomeScreen() Implements IDevice_Welcome.ShowWelcomeScreen
+            Send(Online_01())
+        End Sub
+
+        Public Sub ShowMessage(Line1 As String, Optional Line2 As String = "", Optional Line3 As String = "", Optional Line4 As String = "") Implements IDevice_ShowMessage.ShowMessage
+            Send(Message_24({Line1, Line2, Line3, Line4}))
+        End Sub
+
+        ''' <summary>
+        ''' Resets the terminal, which ends what it is doing. A failure returns False.
+        ''' </summary>
+        Public Function TryCancelRequest() As Boolean Implements IDevice_Cancel.TryCancelRequest
+            Try
+                Logger.Log("Enter", "TryCancelRequest")
+
+                Send(Reset_10())
+                Return True
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, "TryCancelRequest")
+                Return False
+            Finally
+                Logger.Log("Exit", "TryCancelRequest")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Asks for the cashback amount in cents and returns it in dollars.
+        ''' </summary>
+        Public Function PromptForCashback(Amount As Decimal, CardNumber As String) As Decimal Implements IDevice_Cashback.PromptForCashback
+            Try
+                Logger.Log("Enter", "PromptForCashback")
+
+                Return NzDec(Run(NumericInput_21("Cashback Amount")).xMid(5), 0D) / 100
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "PromptForCashback")
+            Finally
+                Logger.Log("Exit", "PromptForCashback")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Captures the signature (three-byte ASCII points after the status) and returns it as a
+        ''' Base64 PNG.
+        ''' </summary>
+        Protected Friend Function Signature_Core(WorkerBee As System.ComponentModel.BackgroundWorker, Message As String) As String
+            Try
+                Logger.Log("Enter", "Signature_Core")
+
+                Dim Points As Byte() = Run(Signature_20(Message)).xMid(5).ToBytes_UTF8
+                xThreeByteAscii.Load(Points, Points.Length, True)
+                xThreeByteAscii.Resize(140, 210)
+                Return ralroRex.Forms.solvodexCoreF.ImageToBase64(xThreeByteAscii.Draw, System.Drawing.Imaging.ImageFormat.Png)
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Signature_Core")
+            Finally
+                Logger.Log("Exit", "Signature_Core")
+            End Try
+        End Function
+
+#End Region
+
+#Region "Swipe/Pin"
+
+        ''' <summary>
+        ''' Asks for a swipe and returns the tracks read as a dictionary string (xMagstripe).
+        ''' </summary>
+        Public Function Swipe(WorkerBee As System.ComponentModel.BackgroundWorker, Amount As Decimal) As String Implements IDevice_Swipe.Swipe
+            Try
+                Logger.Log("Enter", "Swipe")
+
+                Send(Reset_10())
+                Return ParseCardRead(PinPad(MySettings).GetData(CardRead_23_87(False, "Please Swipe Card", ""), MySettings.Device_Timeout)).ToString
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Swipe")
+            Finally
+                Logger.Log("Exit", "Swipe")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Shows the amount, asks for the PIN of cardNumber and returns the PIN block and KSN.
+        ''' </summary>
+        Public Function Pin(WorkerBee As System.ComponentModel.BackgroundWorker, Amount As Decimal, CardNumber As String, isCardNumberEncrypted As Boolean, Command As String) As String Implements IDevice_Pin.Pin
+            Try
+                Logger.Log("Enter", "Pin")
+
+                Send(Amount_13(Amount))
+                Return xSerial.ParsePin(Run(PinEntry_31(CardNumber)).xMid(5))
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Pin")
+            Finally
+                Logger.Log("Exit", "Pin")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' When the card asked for an online PIN (9F34, first byte, low six bits 2) and none was
+        ''' taken yet, asks for it and adds it as xDUKPT.
+        ''' </summary>
+        Public Function PinCvm(WorkerBee As System.ComponentModel.BackgroundWorker, Amount As Decimal, IsNegativeAmount As Boolean, Data As solvodexDictionary, Command As String) As solvodexDictionary Implements IDeviceEmvPinCvm.PinCvm
+            Dim Tag9F34 As String = Data.TryGetValue("xTag9F34")
+            If Data.TryGetValue("xDUKPT") = "" AndAlso Tag9F34 <> "" AndAlso (Tag9F34.HexToBytes()(0) And &H3F) = 2 Then
+                Data("xDUKPT") = Pin(WorkerBee, Amount, Data.TryGetValue("xTag5A"), False, Command)
+            End If
+            Return Data
+        End Function
+
+#End Region
+
+#Region "EMV"
+
+        ''' <summary>
+        ''' Starts a sale (a return for a negative amount) for Amount and waits for the card. A
+        ''' chip card's tags (33.02, then 33.03, the authorization request) come back with its
+        ''' serial number checked; a swipe comes back as xMagstripe.
+        ''' </summary>
+        Public Function Insert(WorkerBee As System.ComponentModel.BackgroundWorker, Request As xTransaction.Request, Amount As Decimal, IsNegativeAmount As Boolean, IsDebit As Boolean) As solvodexDictionary Implements IDevice_EMV.Insert
+            Try
+                Logger.Log("Enter", "Insert")
+
+                Send(Reset_10())
+                Send(CommandType_14(If(IsNegativeAmount, ".03", ".01")))
+                Send(PaymentType_04(If(IsDebit, "A", "B"), Amount))
+                Send(Amount_13(Amount))
+                Send(CardRead_23_87(False, "Insert, Swipe or Tap Card", ""))
+
+                Dim Data As New solvodexDictionary
+                Do
+                    If WorkerBee IsNot Nothing AndAlso WorkerBee.CancellationPending Then Throw New Exception_Info("Aborting")
+
+                    Dim Reply As String = ReadReply()
+                    Select Case Reply.xLeft(5)
+                        Case "33.02"
+                            Data.AddOrUpdateRange(ParseTags(Reply))
+                        Case "33.03"
+                            Data.AddOrUpdateRange(ParseTags(Reply))
+                            SetSerialNum(MySettings, Data.TryGetValue("xTag9F1E"))
+                            Return Data
+                        Case Else
+                            If Reply.StartsWith("23.") OrElse Reply.StartsWith("87.") Then Return ParseCardRead(Reply)
+                    End Select
+                Loop
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Insert")
+            Finally
+                Logger.Log("Exit", "Insert")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Gives the card the host's answer: the reply's issuer scripts (71, 72), then its 8A and
+        ''' 91 ("Z3", unable to go online, when the host gave no decision). The card's second
+        ''' cryptogram tags go onto Response and its 9F27 gives the result.
+        ''' </summary>
+        Public Function HostResponse(Request As xTransaction.Request, ByRef Response As xGateway.Transaction.Response, HostDecision As EnumHostDecision) As EnumCryptogram Implements IDevice_EMV.HostResponse
+            Try
+                Logger.Log("Enter", "HostResponse")
+
+                For Each ScriptTagName In {"71", "72"}
+                    If Response.TryGetValue("xTag" & ScriptTagName) <> "" Then HostResponse_IssuerScript(ScriptTagName, Response.TryGetValue("xTag" & ScriptTagName))
+                Next
+
+                Dim Tag8A As String = If(HostDecision.In(EnumHostDecision.HostAuthorized, EnumHostDecision.HostDeclined), Response.xTag8A, "5A33")
+                Dim Result = HostResponse_2GAC(Tag8A, Response.TryGetValue("xTag91"), HostDecision)
+                Call New solvodexDictionary(Result, solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToClass(Response)
+                Return GetCryptogram(Result.xTag9F27)
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "HostResponse")
+            Finally
+                Logger.Log("Exit", "HostResponse")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Sends the issuer script to the terminal as tag data for the authorization response.
+        ''' </summary>
+        Public Sub HostResponse_IssuerScript(ScriptTagName As String, ScriptTagData As String) Implements IDevice_EMV.HostResponse_IssuerScript
+            Send(TagData_33_09("33.04", hTag(ScriptTagName, ScriptTagData)))
+        End Sub
+
+        Public Sub HostResponse_ChangeAuthAmount(AuthAmount As Decimal) Implements IDevice_EMV.HostResponse_ChangeAuthAmount
+            Send(Amount_13(AuthAmount))
+        End Sub
+
+        ''' <summary>
+        ''' Sends the authorization response (33.04) and returns the tags of the terminal's
+        ''' confirmation (33.05).
+        ''' </summary>
+        Public Function HostResponse_2GAC(Tag8A As String, Tag91 As String, HostDecision As EnumHostDecision) As modPaymentEngine.HostResponse_2GAC Implements IDevice_EMV.HostResponse_2GAC
+            Try
+                Logger.Log("Enter", "HostResponse_2GAC")
+
+                Send(Authorization_33_04(Tag8A, Tag91, HostDecision))
+                Dim Reply As String
+                Do
+                    Reply = ReadReply()
+                Loop Until Reply.StartsWith("33.05")
+                Return ParseTags(Reply).ToClass(New modPaymentEngine.HostResponse_2GAC, Nothing, solvodexDictionary.EnumListTypes.Fields)
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "HostResponse_2GAC")
+            Finally
+                Logger.Log("Exit", "HostResponse_2GAC")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Asks for the card to be removed (Line1 and Line2, or "Please Remove Card").
+        ''' </summary>
+        Public Sub RemoveCard(Optional Line1 As String = "", Optional Line2 As String = "", Optional ShowMessageIfCardRemoved As Boolean = False) Implements IDevice_EMV.RemoveCard
+            ShowMessage(If(Line1 = "", "Please Remove Card", Line1), Line2)
+        End Sub
+
+#End Region
+
+#Region "Download"
+
+        Private Const DownloadBlockSize As Integer = 4000
+
+        ''' <summary>
+        ''' Writes the file to the terminal in blocks of DownloadBlockSize bytes, each 8-bit encoded
+        ''' after its head (FileWrite_62); every block must be accepted.
+        ''' </summary>
+        Public Sub Download(SourceData() As Byte, Name_CaseSensitive As String, Timeout As Integer) Implements IDevice_Download.Download
+            Try
+                Logger.Log("Enter", "Download")
+
+                Dim TotalNumberOfBlocks As Integer = Math.Max(1, CInt(Math.Ceiling(SourceData.Length / DownloadBlockSize)))
+                For BlockNumber = 1 To TotalNumberOfBlocks
+                    Dim BlockType As String = If(IsOnlyBlock(TotalNumberOfBlocks), "O", If(IsFirstBlock(BlockNumber), "F", If(IsLastBlock(BlockNumber, TotalNumberOfBlocks), "L", "N")))
+                    Dim Block As Byte() = SourceData.Skip((BlockNumber - 1) * DownloadBlockSize).Take(DownloadBlockSize).ToArray
+                    Dim Reply As String = PinPad(MySettings).GetData(FileWrite_62(BlockType, Name_CaseSensitive).ToBytes_UTF8.Concat(IngenicoEncode_8Bit(Block)).ToArray, Timeout).ToChrW
+                    If ReplyStatus(Reply) <> "0" Then Throw New DeviceException($"File Write Failed (Block {BlockNumber} of {TotalNumberOfBlocks}: {Reply.xLeft(5)})")
+                Next
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Download")
+            Finally
+                Logger.Log("Exit", "Download")
+            End Try
+        End Sub
+
+#End Region
+
 #Region "Utility"
 
         ''' <summary>

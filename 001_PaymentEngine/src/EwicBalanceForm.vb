@@ -141,7 +141,7 @@ Public Class EwicBalanceForm
     ''' KeyPreview is on, so Escape reaches the form even while the grid has focus.
     ''' </summary>
     Private Sub EwicBalanceForm_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
-        If e.KeyCode = Keys.Escape Then
+        If e.KeyCode = System.Windows.Forms.Keys.Escape Then
             Me.Close()
         End If
     End Sub

@@ -24,6 +24,14 @@ Module FD40
         Private Property MySettings As PaymentEngineSettings Implements IDevice.Settings
 
         ''' <summary>
+        ''' Sets up the shared USB link that Run uses (it opens on first send), with the device
+        ''' timeout for replies.
+        ''' </summary>
+        Friend Sub InstantiateOtherComm() Implements IDevice_OtherComm.InstantiateOtherComm
+            PinPad = New xUSB.modUSB.xUSBPort(MySettings, MySettings.Device_Timeout)
+        End Sub
+
+        ''' <summary>
         ''' The frame is the hex of the name, a 1E separator, the tag block's length from
         ''' HexLength16, and then the tags. Any change to a tag must keep that length consistent.
         ''' </summary>
@@ -110,7 +118,7 @@ Module FD40
         '*************************************
         '* Pin usage
         '*************************************
-        Public Function Pin(ByVal WorkerBee As BackgroundWorker, ByVal Amount As Decimal, ByVal CardNumber As String, ByVal Command As String) As String Implements IDevice_Pin.Pin
+        Public Function Pin(ByVal WorkerBee As BackgroundWorker, ByVal Amount As Decimal, ByVal CardNumber As String, ByVal isCardNumberEncrypted As Boolean, ByVal Command As String) As String Implements IDevice_Pin.Pin
             ' This returns "-1" normally but "" after an exception, so callers can tell the two
             ' apart. Swipe returns "-1" on both paths.
             Try

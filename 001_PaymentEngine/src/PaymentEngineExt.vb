@@ -22,7 +22,7 @@ Public Module PaymentEngineExt
         End Select
     End Function
 
-    Friend Function FormattedResponse(response As Response, responseFormat As EnumResponseFormats) As String
+    Friend Function FormattedResponse(response As xTransaction.Response, responseFormat As EnumResponseFormats) As String
         Dim xResponse = response.ToDictionary.ToCopy(True)
 
         Select Case responseFormat
@@ -59,7 +59,7 @@ Public Module PaymentEngineExt
             Return ExecuteRequest(request)
         Catch ex As Exception
             Logger.LogException_LogOnly(ex, "ProcessRequest")
-            Return New Response(ex)
+            Return New xTransaction.Response(ex)
         Finally
             Logger.Log("Exit", "ProcessRequest")
         End Try
@@ -88,7 +88,7 @@ Public Module PaymentEngineExt
                     Dim deviceIPPort As String = request.TryGetValue("xDeviceIPPort")
                     deviceIPPort = Nz(deviceIPPort, request.Settings.Device_IP_Port)
 
-                    Dim dApp As New Bbpos.DeviceFunctions
+                    Dim dApp As New DeviceFunctions
                     dApp.DeviceSetSerialNumber(deviceName, deviceSerialNumber, deviceIPPort)
                     deviceIPAddress = dApp.ResolveSerialNumberToIp
                     request.AdditionalParameters.Add("xDeviceIPAddress", deviceIPAddress)
@@ -178,12 +178,12 @@ Public Module PaymentEngineExt
         End Try
     End Sub
 
-    Private Function ExecuteRequest(request As Request) As Response
+    Private Function ExecuteRequest(request As Request) As xTransaction.Response
         Try
             Logger.Log("Enter", "ExecuteRequest")
 
             Dim tempStore = NzBool(request.AdditionalParameters.TryGetValue("UsingEbtwBalance"), False)
-            Dim result As New Response
+            Dim result As New xTransaction.Response
 
             If UseProcessFunction(request, tempStore) = True Then
                 result = HandleRequestExecution(request)
@@ -201,13 +201,13 @@ Public Module PaymentEngineExt
             Return result
         Catch ex As Exception
             Logger.LogException_LogOnly(ex, "ExecuteRequest")
-            Return New Response(ex)
+            Return New xTransaction.Response(ex)
         Finally
             Logger.Log("Exit", "ExecuteRequest")
         End Try
     End Function
-    Private Function HandleRequestExecution(request As Request) As Response
-        Dim result As New Response
+    Private Function HandleRequestExecution(request As Request) As xTransaction.Response
+        Dim result As New xTransaction.Response
         Dim xSignaturePath As String = Nz(request.TryGetValue("xSignaturePath"), "")
         Dim xSignatureMessage As String = Nz(request.TryGetValue("xSignatureMessage"), "")
         Dim xConfirmationMessage1 As String = Nz(request.TryGetValue("xConfirmationMessage1"), "")
@@ -276,7 +276,7 @@ Public Module PaymentEngineExt
                 result.xStatus_Set("Success")
 
             Case Else
-                result = request.Process("", 45000)
+                result = New xTransaction.Response(request.Process("", 45000))
         End Select
         Return result
     End Function

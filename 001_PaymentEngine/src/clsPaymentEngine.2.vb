@@ -261,7 +261,7 @@ Partial Friend Class clsPaymentEngine
         ' must run first.
         MyStoredAccount = MyReceipt.ToURLEncoded
 
-        StoredAccountWarning = solvodexCore.F(MyEngine.StoredAccount_Message + ExpirationWarning, solvodexCore.MaskedCCorAccountNumber(MyReceipt.xCardNum), MyReceipt.xCardNum.xRight(4), ralroRex.CreditCards.CreditCardType(MyReceipt.xCardNum))
+        StoredAccountWarning = solvodexCore.F(MyEngine.StoredAccount_Message + ExpirationWarning, solvodexCore.MaskedCCorAccountNumber(MyReceipt.xCardNum, True), MyReceipt.xCardNum.xRight(4), ralroRex.CreditCards.CreditCardType(MyReceipt.xCardNum))
 
         Return StoredAccountWarning
 

@@ -231,7 +231,7 @@ Partial Class clsPaymentEngine
                 xGatewayReceipt.GenerateReceiptData(MyEngine.Response, FakeReceipt, False)
 
                 'Populate it with Remaining Balance Info
-                xGatewayReceipt.AddRemainingBalanceEbtw(MyEngine.Response, MyRequest.UpdateEbtwFieldsFromApl(MyEngine.Response), False)
+                xGatewayReceipt.AddRemainingBalanceEbtw(MyEngine.Response, MyRequest.UpdateEbtwFieldsFromApl(MyEngine.Response))
 
                 ' IsDebit can set the debit flag here but never clears it.
                 If IsDebit() Then

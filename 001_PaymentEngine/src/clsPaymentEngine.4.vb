@@ -47,7 +47,7 @@ Partial Friend Class clsPaymentEngine
             MyEngine.Response.xSignature = GetSignature(ApprovedMessage)
             ' Under 3 characters counts as no signature, so nothing is saved or uploaded.
             If MyEngine.Response.xSignature.Length >= 3 Then
-                Dim SignatureResp = New Response()
+                Dim SignatureResp = New Transaction.Response()
                 SignatureResp.xSignature = MyEngine.Response.xSignature
                 SignatureResp.xRefNum = MyEngine.Response.xRefNum
                 Select Case MyEngine.SignatureFormat
@@ -57,7 +57,7 @@ Partial Friend Class clsPaymentEngine
                         Dim threeBArray = MyEngine.Response.xSignature.Base64ToBytes()
                         xThreeByteAscii.Load(threeBArray, threeBArray.Length)
                         xThreeByteAscii.Resize(140, 210)
-                        SignatureResp.xSignature = xThreeByteAscii.Draw.ToBase64(Imaging.ImageFormat.Png)
+                        SignatureResp.xSignature = ralroRex.Forms.solvodexCoreF.ImageToBase64(xThreeByteAscii.Draw, Imaging.ImageFormat.Png)
                 End Select
                 If MyEngine.EnableStoreSignature = True Then
                     SetStatus_InProgress("Saving Signature..." & vbCrLf & vbCrLf & ApprovedMessage)

@@ -12,7 +12,7 @@ Partial Class clsPaymentEngine
 			If lblDeviceStatus_ForeColor = Color.Black Then
 				SetStatus_Error("Card # Required", True, True, Form_txtCardNumber)
 			Else
-				SetStatus(If(MyEngine.Settings.Internal.Debug_EnableCancelButton, "&Cancel", ""), PeMainStatus.InProgress, PeSubStatus.Idle)
+				SetStatus(If(MyEngine.Settings.Internal.Debug_EnableCancelButton, "&Cancel", ""), PeMainStatus.InProgress, PeSubStatus.Idle, False, Nothing, False)
 			End If
 			Return False
 		Else
@@ -177,7 +177,7 @@ Partial Class clsPaymentEngine
 
 								' SNAP switches the charged amount to the food-stamp amount.
 								If ebtType = EnumPromptForEbtTypes.Snap Then
-									SetAmount(Nz(MyEngine.xEBTFSAmount, ""))
+									SetAmount(Nz(MyEngine.xEBTFSAmount, ""), Nz(MyRequest.xServiceFee, ""))
 								End If
 								MyRequest.xCommand = MyEngine.GetConvertedEBTCommand(ebtType = EnumPromptForEbtTypes.Cash)
 							End If

@@ -233,7 +233,7 @@ Partial Friend Class clsPaymentEngine
 
             OnStatusChanged(e)
             If MyEngine.Settings.Listener_TransactionStatus IsNot Nothing Then
-                MyEngine.Settings.Listener_TransactionStatus(e.Message, e.Color)
+                MyEngine.Settings.Listener_TransactionStatus.Invoke(e.Message, e.Color)
             End If
 
             ' Receipts and card removal happen only on a final status, never while a transaction
@@ -450,7 +450,7 @@ Partial Friend Class clsPaymentEngine
             Dim e As New DeviceStatusChangedEventArgs(Message, Status, SubStatus)
             OnDeviceStatusChanged(e)
             If MyEngine.Settings.Listener_DeviceStatus IsNot Nothing Then
-                MyEngine.Settings.Listener_DeviceStatus(Message, e.Color)
+                MyEngine.Settings.Listener_DeviceStatus.Invoke(Message, e.Color)
             End If
             If Status = PeMainStatus.Failed Then
                 ' A device failure clears the pending cancel flag.

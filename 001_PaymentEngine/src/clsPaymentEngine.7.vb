@@ -65,7 +65,7 @@ Namespace PaymentEngine
                 MyRequest.ToClass(CType(r, IymwDictionary), True)
                 Data.ToDictionary.ToCopy(True).ToClass(r)
                 MyEngine.Response.ToDictionary.ToCopy(True).ToClass(r)
-                ralroRex.solvodexParse.EMV.ParseTags(MyEngine.Response.xEMVResponseData.HexToBytes).ToClass(r)
+                ralroRex.solvodexParse.EMV.ParseTags(MyEngine.Response.xEMVResponseData.HexToBytes, 0).ToClass(r)
 
                 ' A nonzero authorised amount replaces xAmount. For example, a 50.00 request with
                 ' xAuthAmount 30.00 prints 30.00. A zero auth amount keeps xAmount.
@@ -89,7 +89,7 @@ Namespace PaymentEngine
                 ' The language is always taken from settings, unlike the fields above.
                 r.xLanguage = MyEngine.Settings.Internal.Merchant_Language_Culture
 
-                xGatewayReceipt.GenerateReceiptData(MyEngine.Response, r)
+                xGatewayReceipt.GenerateReceiptData(MyEngine.Response, r, False)
                 ' get ebtw remaining and additional amount from Apl
                 ' when using ES
                 Dim ebtwFields = MyRequest.UpdateEbtwFieldsFromApl(MyEngine.Response)

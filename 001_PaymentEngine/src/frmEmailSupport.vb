@@ -30,9 +30,9 @@ Public Class frmEmailSupport
             'PAYENG-402
             lblStatus.Hide()
 
-            Dim DBA = (New xTransaction.Request().Settings.Internal.Merchant_DBA())
+            Dim DBA = (New xTransaction.Request().Settings.Internal.Merchant_DBA)
 
-            solvodexEmail.solvodexEmailSettings("smtp.sendgrid.net", "587", "apikey", "YOUR_SENDGRID_API_KEY", "ticket@support.example", "", "noreply@mailer.example", "noreply@mailer.example", "noreply@mailer.example", Nothing, False)
+            solvodexEmail.solvodexEmailSettings("smtp.sendgrid.net", "587", "apikey", "YOUR_SENDGRID_API_KEY", "ticket@support.example", "", "noreply@mailer.example", "noreply@mailer.example", "noreply@mailer.example", Nothing)
 
             Dim di = New DirectoryInfo(IO.Path.Combine(Path.GetTempPath(), "xLog"))
             Dim fis As List(Of String) = New List(Of String)

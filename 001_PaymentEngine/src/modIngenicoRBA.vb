@@ -76,7 +76,7 @@ Namespace PaymentEngine
         End Function
 
         Friend Function CardRead_23_87(IsEncrypted As Boolean, Message As String, Readers As String) As String
-            Return (If(IsEncrypted, "87.", "23.") & Message & "" & Readers).F()
+            Return (If(IsEncrypted, "87.", "23.") & Message & FS & Readers).F()
         End Function
 
         Friend Function EMV_33_00(SuspendSteps As String) As String
@@ -154,6 +154,85 @@ Tag & FS              'FS Terminating
         Friend Function Reboot_97() As String
             Return "97."
         End Function
+
+#Region "Unit data/Signature/Input/Display/Pin/File"
+
+        Friend Function UnitData_07() As String
+            Return "07."
+        End Function
+
+        Friend Function Signature_20(Prompt As String) As String
+            Return "20." & Prompt
+        End Function
+
+        Friend Function NumericInput_21(Prompt As String) As String
+            Return "21." & Prompt
+        End Function
+
+        ''' <summary>
+        ''' The non-empty lines, each after an FS.
+        ''' </summary>
+        Friend Function Message_24(Lines As IEnumerable(Of String)) As String
+            Return "24." & Lines.Where(Function(Line) Line <> "").Select(Function(Line) FS & Line).ToJoin("")
+        End Function
+
+        Friend Function PinEntry_31(CardNumber As String) As String
+            Return "31." & CardNumber
+        End Function
+
+        ''' <summary>
+        ''' The head of one block of a file write. BlockType is "O" (only block), "F" (first), "N"
+        ''' (next) or "L" (last); the block's data follows the FS, 8-bit encoded.
+        ''' </summary>
+        Friend Function FileWrite_62(BlockType As String, Name As String) As String
+            Return "62." & BlockType & Name & FS
+        End Function
+
+#End Region
+
+#Region "Replies"
+
+        ''' <summary>
+        ''' A reply's status: the character after "NN.", "0" when the request succeeded.
+        ''' </summary>
+        Friend Function ReplyStatus(Reply As String) As String
+            Return Reply.xMid(4, 1)
+        End Function
+
+        ''' <summary>
+        ''' Reads the tags of an EMV reply (33.02, 33.03, 33.05), written field by field as aTag,
+        ''' hTag and dTag write them, e.g. "T9F02:0006:h000000001000". Each tag comes back as
+        ''' "xTag" + name ("xTagD" + name for the proprietary D tags) with its value as upper-case
+        ''' hex; an ASCII value ("a") is turned into hex.
+        ''' </summary>
+        Friend Function ParseTags(Reply As String) As solvodexDictionary
+            Dim Tags As New solvodexDictionary
+            For Each Field In Reply.Split(CharFS)
+                Dim Parts = Field.Split({":"c}, 3)
+                If Parts.Length < 3 OrElse Parts(2) = "" OrElse Not (Field.StartsWith("T") OrElse Field.StartsWith("D")) Then Continue For
+                Dim Value As String = Parts(2).Substring(1)
+                If Parts(2).StartsWith("a") Then Value = Value.ToHex.RemoveHexWhitespace
+                Tags(If(Field.StartsWith("D"), "xTagD", "xTag") & Parts(0).Substring(1)) = Value.ToUpper
+            Next
+            Return Tags
+        End Function
+
+        ''' <summary>
+        ''' Reads a card read reply: "23." ("87." when encrypted), the status, then tracks 1, 2 and
+        ''' 3 separated by FS. Tracks 1 and 2 come back as xMagstripe, each with its sentinels.
+        ''' </summary>
+        Friend Function ParseCardRead(Reply As String) As solvodexDictionary
+            If ReplyStatus(Reply) <> "0" Then Throw New DeviceException($"Card Read Failed ({ReplyStatus(Reply)})")
+            Dim Tracks = Reply.xMid(5).Split(CharFS)
+            Return New solvodexDictionary("xMagstripe", Track("%", Tracks.ElementAtOrDefault(0)) & Track(";", Tracks.ElementAtOrDefault(1)))
+        End Function
+
+        Private Function Track(Sentinel As String, Data As String) As String
+            If Data = "" OrElse Data.StartsWith(Sentinel) Then Return Nz(Data, "")
+            Return Sentinel & Data & "?"
+        End Function
+
+#End Region
 
     End Module
 End Namespace

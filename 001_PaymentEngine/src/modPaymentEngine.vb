@@ -99,6 +99,7 @@ Partial Public Module modPaymentEngine
         End Sub
 
         <xNonSerialized()> Public Property Internal As InternalSettings
+        Public Property EwicAplEnvironment As String = ""
 
 #Region "Device"
         Public Property Device_Name As String = ""

@@ -35,3 +35,14 @@ Public Class CancelationException
         MyBase.New(message)
     End Sub
 End Class
+
+''' <summary>
+''' A condition that is written to the log and never shown to the user.
+''' </summary>
+Public Class Exception_LogOnly
+    Inherits Exception
+
+    Public Sub New(message As String)
+        MyBase.New(message)
+    End Sub
+End Class

@@ -13,6 +13,20 @@ Public Module solvodexConstants
 End Module
 
 ''' <summary>
+''' The bits of a byte, from the high bit (_10000000) down: value.ContainsBits(Bits._00100000).
+''' </summary>
+Public Enum Bits As Byte
+    _10000000 = &H80
+    _01000000 = &H40
+    _00100000 = &H20
+    _00010000 = &H10
+    _00001000 = &H8
+    _00000100 = &H4
+    _00000010 = &H2
+    _00000001 = &H1
+End Enum
+
+''' <summary>
 ''' Control characters, qualified (xControlCodes.FS).
 ''' </summary>
 Public NotInheritable Class xControlCodes

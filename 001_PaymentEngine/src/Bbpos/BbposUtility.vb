@@ -71,11 +71,11 @@ Module BbposUtility
             ' Successful. Any other xStatus, including an empty one, maps to Unknown.
             Select Case response.xStatus
                 Case "Approved"
-                    .Status = PaymentEngine.Status.Successful.ToString()
+                    .Status = Bbpos.Status.Successful.ToString()
                 Case "Declined", "Error"
-                    .Status = PaymentEngine.Status.Failure.ToString()
+                    .Status = Bbpos.Status.Failure.ToString()
                 Case Else
-                    .Status = PaymentEngine.Status.Unknown.ToString()
+                    .Status = Bbpos.Status.Unknown.ToString()
             End Select
         End With
         Return status

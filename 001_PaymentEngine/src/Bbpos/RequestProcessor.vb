@@ -7,7 +7,7 @@ Imports System.Text
 Imports System.Threading
 Imports PaymentEngine.BbposEngine
 Imports PaymentEngine.xTransaction
-Imports PaymentEngine.InputRequestParser
+Imports PaymentEngine.Bbpos.InputRequestParser
 Imports ralroRex
 Imports ralroRex.xGateway
 Imports System.Net.Sockets
@@ -95,9 +95,9 @@ Public Module RequestProcessor
                                             vbTab,
                                             transactionRequest.xCommand))
 
-            Dim transactionResponse As Response = Nothing
+            Dim transactionResponse As xTransaction.Response = Nothing
             If transactionRequest.ResponseViaSocket Then
-                transactionResponse = New Response
+                transactionResponse = New xTransaction.Response
                 transactionResponse.xStatus = Status.InProgress.ToString()
                 Dim transactionThread As New Thread(New ThreadStart(Sub() ProcessBbposTransactionRequest(transactionRequest)))
                 transactionThread.Start()
@@ -198,9 +198,9 @@ Public Module RequestProcessor
                                             transactionRequest.xCommand))
 
 
-            Dim transactionResponse As Response = Nothing
+            Dim transactionResponse As xTransaction.Response = Nothing
             If solvodexCore.NzBool(solvodexCore.Nz(transactionRequest.TryGetValue("xResponseViaSocket"), "False"), False) Then
-                transactionResponse = New Response With {.xStatus = Status.InProgress.ToString()}
+                transactionResponse = New xTransaction.Response With {.xStatus = Status.InProgress.ToString()}
                 Dim transactionThread As New Thread(New ThreadStart(Sub() ProcessBbposTransactionRequest(transactionRequest)))
                 transactionThread.Start()
             Else
@@ -244,10 +244,10 @@ Public Module RequestProcessor
     ''' <summary>Method processes the deep link request, creates a transaction request and stores the response</summary>
     ''' <param name="deepLinkRequest">String representation of deep link request</param>
     ''' <returns>Response : Transaction Response object</returns>
-    Friend Function ExecuteDeepLinkRequest(deepLinkRequest As String, isWebviewRequest As Boolean) As Response
+    Friend Function ExecuteDeepLinkRequest(deepLinkRequest As String, isWebviewRequest As Boolean) As xTransaction.Response
 
         Dim transactionRequest As New Request
-        Dim transactionResponse As Response
+        Dim transactionResponse As xTransaction.Response
 
         Try
             Logger.Log("Enter")
@@ -308,7 +308,7 @@ Public Module RequestProcessor
             Logger.Log(ex.Message)
 
             'Prepare deep link error response
-            responseString = PrepareDeepLinkResponseBuilder(New Response(ex))
+            responseString = PrepareDeepLinkResponseBuilder(New xTransaction.Response(ex))
 
             Logger.Log(solvodexCore.MaskSensitiveData(responseString))
 
@@ -395,9 +395,9 @@ Public Module RequestProcessor
 
     End Sub
 
-    Private Function RequestBbposTransaction(transactionRequest As Request) As Response
+    Private Function RequestBbposTransaction(transactionRequest As Request) As xTransaction.Response
 
-        Dim transactionResponse As Response = Nothing
+        Dim transactionResponse As xTransaction.Response = Nothing
 
         Try
 
@@ -406,10 +406,10 @@ Public Module RequestProcessor
 
         Catch ioEx As IOException
             Logger.LogException_LogOnly(ioEx)
-            transactionResponse = New Response(New Exception("Instance already running"))
+            transactionResponse = New xTransaction.Response(New Exception("Instance already running"))
         Catch ex As Exception
             Logger.LogException_LogOnly(ex)
-            transactionResponse = New Response(ex)
+            transactionResponse = New xTransaction.Response(ex)
         End Try
 
         Return transactionResponse
@@ -432,9 +432,9 @@ Public Module RequestProcessor
     End Function
 
 
-    Private Function Process(request As Request) As Response
+    Private Function Process(request As Request) As xTransaction.Response
 
-        Dim transactionResponse As Response
+        Dim transactionResponse As xTransaction.Response
         Dim defaultSettingRequest As Request
         Dim redirectURL As String
         Dim redirectErrorURL As String
@@ -479,7 +479,7 @@ Public Module RequestProcessor
 
         Catch ex As Exception
             Logger.LogException_LogOnly(ex)
-            Return New Response(ex)
+            Return New xTransaction.Response(ex)
         Finally
             TransactionCleanUp(request)
             Logger.Log("Exit")

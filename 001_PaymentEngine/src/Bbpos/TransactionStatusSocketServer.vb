@@ -154,7 +154,7 @@ Public Class TransactionStatusSocketServer
         SendStatus(StatusType.Transaction, newStatus, message)
     End Sub
 
-    Public Sub SendStatus(type As StatusType, status As Status, message As String)
+    Public Sub SendStatus(type As StatusType, status As Status, Optional message As String = Nothing)
         ' While disabled, updates are dropped rather than queued.
         If Not EnableStatusUpdate Then
             Return

@@ -117,6 +117,152 @@ Namespace PaymentEngine.IDTech
         End Function
 
         ''' <summary>
+        ''' Runs start, which sets the reader going, and waits up to the device timeout for what
+        ''' the reader hands back through OnTransactionData, or for a cancel. The wait handle and
+        ''' the callback fields are cleared first, so a cancel left from before does not count.
+        ''' </summary>
+        Protected Function GetRequest(start As Action) As xTransaction.Request
+            Try
+                Logger.Log("Enter", MethodName_Caller)
+                callbackException = Nothing
+                callbackRequest = Nothing
+                waitHandle.Reset()
+
+                start()
+
+                If Not waitHandle.WaitOne(Settings.Device_Timeout) Then Throw New TimeoutException("No response from the reader")
+                If callbackException IsNot Nothing Then Throw callbackException
+                Return callbackRequest
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, MethodName_Caller)
+                Throw
+            Finally
+                Logger.Log("Exit", MethodName_Caller)
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' The reader's card data: its tags become "xTag" + name (upper-case hex), with
+        ''' xDeviceName, on callbackRequest; a failure goes to callbackException. Either way the
+        ''' caller waiting in GetRequest is released.
+        ''' </summary>
+        Protected Sub OnTransactionData(card As IDTTransactionData)
+            Try
+                Logger.Log("Enter", MethodName_Caller)
+                Dim tags = Misc.ProcessCardData(card)
+                If tags Is Nothing Then Throw New IDTechException("Card Data Could Not Be Read")
+
+                Dim data As New solvodexDictionary("xDeviceName", Settings.Device_Name)
+                For Each tag In tags
+                    data("xTag" & tag.Key) = tag.Value.ToUpper
+                Next
+                callbackRequest = data.ToClass(New xTransaction.Request)
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, MethodName_Caller)
+                callbackException = ex
+            Finally
+                waitHandle.Set()
+                Logger.Log("Exit", MethodName_Caller)
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Connects to the reader (USB first, then the COM port).
+        ''' </summary>
+        Public Sub InstantiateSerial() Implements IDevice_Serial.InstantiateSerial
+            Misc.Connect(Settings)
+        End Sub
+
+        Public Function Identifier() As String Implements IDevice_Validate.Identifier
+            Return Misc.GetSerialNumber()
+        End Function
+
+        ''' <summary>
+        ''' The reader connected must be the model the settings name.
+        ''' </summary>
+        Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
+            Dim deviceName = Misc.GetDeviceName()
+            If deviceName <> Settings.Device_Name Then Throw New DeviceException($"Device Mismatch: {deviceName}")
+        End Sub
+
+        ''' <summary>
+        ''' Starts an EMV transaction for amount (12 digits, in cents) and returns the card data
+        ''' the reader gives back.
+        ''' </summary>
+        Public Function Insert(WorkerBee As BackgroundWorker,
+                               Request As xTransaction.Request,
+                               Amount As Decimal,
+                               IsNegativeAmount As Boolean,
+                               IsDebit As Boolean) As solvodexDictionary Implements IDevice_EMV.Insert
+            Dim card = StartTransaction(Amount, NzLng(Math.Abs(Amount) * 100, 0).ToString("000000000000"))
+            If card Is Nothing Then Throw New MissingRequiredValueException("No response received")
+            Return card.ToDictionary.ToCopy(True)
+        End Function
+
+        ''' <summary>
+        ''' The reader takes swipes in the same transaction as chip and tap, so this is Insert's
+        ''' result as a dictionary string.
+        ''' </summary>
+        Public Function Swipe(WorkerBee As BackgroundWorker, Amount As Decimal) As String Implements IDevice_Swipe.Swipe
+            Return Insert(WorkerBee, Nothing, Amount, False, False).ToString
+        End Function
+
+        ''' <summary>
+        ''' Gives the card the host's answer: the reply's issuer scripts (71, 72), then its 8A and
+        ''' 91 ("Z3", unable to go online, when the host gave no decision). The second cryptogram
+        ''' tags go onto Response and its 9F27 gives the result. Both steps go through IDevice_EMV,
+        ''' so a reader class that implements them again (VP6825) is the one that runs them.
+        ''' </summary>
+        Public Function HostResponse(Request As xTransaction.Request,
+                                     ByRef Response As ralroRex.xGateway.Transaction.Response,
+                                     HostDecision As ralroRex.xEMV.EnumHostDecision) As ralroRex.xEMV.EnumCryptogram Implements IDevice_EMV.HostResponse
+            Try
+                Logger.Log("Enter", MethodName_Caller)
+                Dim emv As IDevice_EMV = Me
+                For Each scriptTagName In {"71", "72"}
+                    If Response.TryGetValue("xTag" & scriptTagName) <> "" Then emv.HostResponse_IssuerScript(scriptTagName, Response.TryGetValue("xTag" & scriptTagName))
+                Next
+
+                Dim tag8A As String = If(HostDecision.In(ralroRex.xEMV.EnumHostDecision.HostAuthorized, ralroRex.xEMV.EnumHostDecision.HostDeclined), Response.xTag8A, "5A33")
+                Dim result = emv.HostResponse_2GAC(tag8A, Response.TryGetValue("xTag91"), HostDecision)
+                Call New solvodexDictionary(result, solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToClass(Response)
+                Return ralroRex.xEMV.GetCryptogram(result.xTag9F27)
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, MethodName_Caller)
+                Throw
+            Finally
+                Logger.Log("Exit", MethodName_Caller)
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' The reader asks for the card itself when its transaction ends; nothing is sent.
+        ''' </summary>
+        Public Sub RemoveCard(Optional Line1 As String = "", Optional Line2 As String = "", Optional ShowMessageIfCardRemoved As Boolean = False) Implements IDevice_EMV.RemoveCard
+        End Sub
+
+        ''' <summary>
+        ''' Releases a caller waiting on the reader with a UserCanceledException.
+        ''' </summary>
+        Public Function TryCancelRequest() As Boolean Implements IDevice_Cancel.TryCancelRequest
+            callbackException = New UserCanceledException("Cancelled")
+            waitHandle.Set()
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' The reader shows its own prompts; there is no text to send it.
+        ''' </summary>
+        Public Sub ShowWelcomeScreen() Implements IDevice_Welcome.ShowWelcomeScreen
+        End Sub
+
+        ''' <summary>
+        ''' The reader shows its own prompts; there is no text to send it.
+        ''' </summary>
+        Public Sub ShowMessage(Line1 As String, Optional Line2 As String = "", Optional Line3 As String = "", Optional Line4 As String = "") Implements IDevice_ShowMessage.ShowMessage
+        End Sub
+
+        ''' <summary>
         ''' Always returns Nothing.
         ''' </summary>
         Public Function Signature(workerBee As BackgroundWorker,

@@ -74,7 +74,7 @@ Module modShowItems
             Return True
         End Get
     End Property
-    Public Function GetLineItems(request As Request) As List(Of LineItem)
+    <Runtime.CompilerServices.Extension> Public Function GetLineItems(request As Request) As List(Of LineItem)
         Dim LineItems As New List(Of LineItem)
         ' Reads x1 to x999 in order and stops at the first empty qty. For x1, x2 and x4, only two
         ' lines are returned.

@@ -469,6 +469,27 @@ Partial Public Module xGatewayReceipt
         response._ReceiptBody3.AddLine(" ", "", False)
     End Sub
 
+    ''' <summary>
+    ''' Lists the given eWIC balances (the engine fills their descriptions and units from the
+    ''' state's approved product list) in place of the block built from the reply's own balance,
+    ''' keeping the lines around it; with no block yet, the block is added at the end.
+    ''' </summary>
+    Public Sub AddRemainingBalanceEbtw(response As Transaction.Response, balances As List(Of EwicBalance))
+        response.xRemainingBalanceEBTW = balances.ToJSON
+        Dim before = response._ReceiptBody3.Values.ToList
+        Dim after As New List(Of String)
+        Dim start = before.IndexOf("eWIC Balance") - 1
+        If start >= 0 Then
+            Dim finish = before.FindIndex(start, Function(line) line.StartsWith("Benefits Expire")) + 1
+            after = before.Skip(finish + 1).ToList
+            before = before.Take(start).ToList
+        End If
+        response._ReceiptBody3.Clear()
+        before.ForEach(Sub(line) response._ReceiptBody3.Add(CStr(response._ReceiptBody3.Count), line))
+        AddRemainingBalanceEbtw(response)
+        after.ForEach(Sub(line) response._ReceiptBody3.Add(CStr(response._ReceiptBody3.Count), line))
+    End Sub
+
     Private Sub AddRemainingBalanceEbtw(response As Transaction.Response)
         ' The eWIC block appears only when balance JSON is present.
         If response.xRemainingBalanceEBTW.IsNotNullOrEmpty() Then

@@ -1,0 +1,48 @@
+Imports System.IO
+Imports System.Threading
+Imports PaymentEngine.Bbpos
+
+Namespace PaymentEngine
+''' <summary>
+''' The program's start: one instance takes requests over local HTTP and pushes status to a
+''' client on the status socket, with a message loop for the payment window.
+''' </summary>
+Module Program
+
+    Private Const HttpPort As Integer = 8889
+
+    <STAThread>
+    Public Sub Main()
+        Try
+            Logger.Log("Enter", NameOf(Main))
+
+            Using lock As New FileLock(PaymentEngineExt.GetLockFileName())
+                Try
+                    lock.GetLock()
+                Catch ex As IOException
+                    Console.Error.WriteLine("Instance already running")
+                    Environment.ExitCode = 1
+                    Return
+                End Try
+
+                Dim settings As New PaymentEngineExtSettingsBase
+                settings.Load(PaymentEnginePath("PaymentEngineExt.xml"))
+
+                TransactionStatusSocketServer.Instance().StartSocketListener()
+                Dim listener = HttpListener.Instance(HttpPort, True, True, settings)
+                Dim listenerThread As New Thread(AddressOf listener.StartMonitoring) With {.IsBackground = True}
+                listenerThread.Start()
+                Console.WriteLine($"Listening on port {HttpPort}")
+
+                Application.Run()
+            End Using
+        Catch ex As Exception
+            Logger.LogException_LogOnly(ex, NameOf(Main))
+            Environment.ExitCode = 1
+        Finally
+            Logger.Log("Exit", NameOf(Main))
+        End Try
+    End Sub
+
+End Module
+End Namespace
