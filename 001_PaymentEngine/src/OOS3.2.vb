@@ -52,7 +52,7 @@ Partial Module OOS3
                 'Assign task to wait for response with transaction on cancel
                 Dim awaiter As New Task(Of Byte())(Function()
                                                        Dim tmpCommand = vRequest.ToBytes
-                                                       Return GetPinPadConnectionDetails(MySettings).SendV2(tmpCommand, Function(connection, data) data.xContains(CharETX))
+                                                       Return GetPinPadConnectionDetails(MySettings).SendV2(tmpCommand, Function(connection, data) data.GetString(Nothing).Contains(ETX))
                                                    End Function)
 
                 ' The task is registered before it starts so ClearAnyPreviousCancelledTransactions

@@ -34,7 +34,7 @@ Namespace PaymentEngine
 
                 Dim Value = ""
 
-                For Each Item In responses(1).Split(FS, StringSplitOptions.RemoveEmptyEntries)
+                For Each Item In responses(1).Split({FS}, StringSplitOptions.RemoveEmptyEntries)
                     If Item.xLeft(1) = "D" OrElse Item.xLeft(2) = "D" Then
                         'Splitting
                         'D679:10:00a00000303362aa7e1e

@@ -187,6 +187,7 @@ Friend Class _Engine
     Public ExitFormOnDeviceError As Boolean
 
     Public KeepTopMost As Boolean
+    Public Form_Timeout As Integer
     Public Require_AVS As Boolean
     Public Require_CVV As Boolean
     Public Require_AVS_Zip As Boolean

@@ -35,7 +35,7 @@ Partial Friend Class frmPaymentEngine
                     xThreeByteAscii.Resize(140, 210)
                     lblStatus.Image = xThreeByteAscii.Draw()
                 Case Else
-                    lblStatus.Image = e.SignatureResponse.Base64ToImage
+                    lblStatus.Image = solvodexCoreF.Base64ToImage(e.SignatureResponse)
             End Select
 
             UpdateFormState(PeMainStatus.Complete, PeSubStatus.Idle)
@@ -419,7 +419,7 @@ Partial Friend Class frmPaymentEngine
         End Try
     End Sub
 
-    Private Sub frmPaymentEngine_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub frmPaymentEngine_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Try
             Logger.Log("Enter", NameOf(frmPaymentEngine_FormClosing))
             Cursor = Cursors.WaitCursor

@@ -1,8 +1,5 @@
 Option Explicit On
-Imports xEDCLibrary
 Imports System.ComponentModel
-Imports PaymentEngine.modPaymentEngine.modConversion
-Imports xPLATForm.modFile.modTextFile
 Imports System.Threading
 
 Namespace PaymentEngine

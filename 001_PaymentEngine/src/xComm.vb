@@ -146,7 +146,7 @@ Partial Friend MustInherit Class xComm_Core
     Public Sub Read_Discard(Token As Threading.CancellationToken)
         Try
             Logger.Log("Enter", NameOf(Read_Discard))
-            xThrowIfCancellationRequested(Token)
+            solvodexCore.xThrowIfCancellationRequested(Token)
             ' This is a 1500 ms read with no outgoing data. Errors are logged and rethrown.
             GetData("", 1500)
         Catch ex As Exception
@@ -182,6 +182,31 @@ Friend MustInherit Class xComm
         ' class's own constructor body.
         SetWriteTimeout(MyWriteTimeout)
     End Sub
+    ''' <summary>
+    ''' Sends Message (with an empty one only the link is opened) and returns the device's reply,
+    ''' read for up to OverrideTimeout ms (the read timeout when 0).
+    ''' </summary>
+    Protected Friend Overloads Overrides Function GetData(Message() As Byte, OverrideTimeout As Integer) As Byte()
+        Try
+            Logger.Log("Enter", NameOf(GetData))
+            If Message?.Length > 0 Then Send(Message) Else Open()
+            Return ReadReply(OverrideTimeout)
+        Catch ex As Exception
+            Throw Logger.LogException_LogOnly(ex, NameOf(GetData))
+        Finally
+            Logger.Log("Exit", NameOf(GetData))
+        End Try
+    End Function
+    ''' <summary>
+    ''' A blocking link (TCP) waits up to Timeout ms for the first bytes; a serial port returns what
+    ''' it holds at once.
+    ''' </summary>
+    Protected Friend Overrides Function ReadAvailable(Timeout As Integer) As Byte()
+        Dim data As Byte() = {}
+        SetReadTimeout(Timeout)
+        ReadOffset(data)
+        Return data
+    End Function
     Public Overloads Overrides Sub Send(Message() As Byte, Optional NoResponse As Boolean = Nothing)
         Try
             Logger.Log("Enter", NameOf(Send))
@@ -326,7 +351,7 @@ Friend MustInherit Class xComm
     Public Overloads Sub Write(Data() As Byte, Token As Threading.CancellationToken)
         Try
             Logger.Log("Enter", NameOf(Write))
-            xThrowIfCancellationRequested(Token)
+            solvodexCore.xThrowIfCancellationRequested(Token)
             WriteData(Data, Token)
         Catch ex As Exception
             ' Errors here are logged and not rethrown, so the caller gets no exception from a
@@ -378,6 +403,27 @@ Friend MustInherit Class xComm_v2
     Public Sub New(Settings As PaymentEngineSettings, ReadTimeout As Integer, WriteTimeout As Integer, STX_ETX As Boolean, ACK_EOT As Boolean, AdditionalDeviceWait As Integer, CancelCommand As Byte())
         MyBase.New(Settings, ReadTimeout, WriteTimeout, STX_ETX, ACK_EOT, AdditionalDeviceWait, CancelCommand)
     End Sub
+    ''' <summary>
+    ''' Sends Message (with an empty one only the link is opened) and returns the device's reply,
+    ''' taken from the read queue for up to OverrideTimeout ms (the read timeout when 0).
+    ''' </summary>
+    Protected Friend Overloads Overrides Function GetData(Message() As Byte, OverrideTimeout As Integer) As Byte()
+        Try
+            Logger.Log("Enter", NameOf(GetData))
+            If Message?.Length > 0 Then Send(Message) Else Open()
+            Return ReadReply(OverrideTimeout)
+        Catch ex As Exception
+            Throw Logger.LogException_LogOnly(ex, NameOf(GetData))
+        Finally
+            Logger.Log("Exit", NameOf(GetData))
+        End Try
+    End Function
+    ''' <summary>
+    ''' The reader task fills the queue, so this never waits.
+    ''' </summary>
+    Protected Friend Overrides Function ReadAvailable(Timeout As Integer) As Byte()
+        Return ReadFromBC()
+    End Function
     Public Overloads Overrides Sub Send(Message() As Byte, Optional NoResponse As Boolean = Nothing)
         Try
             Logger.Log("Enter", NameOf(Send))
@@ -489,7 +535,7 @@ Friend MustInherit Class xComm_v2
     Public Overloads Sub Write(Data As CommData, Token As Threading.CancellationToken)
         Try
             Logger.Log("Enter", NameOf(Write))
-            xThrowIfCancellationRequested(Token)
+            solvodexCore.xThrowIfCancellationRequested(Token)
             WriteData(Data.Data, Token)
             ' Done is set here and again by Writer after the call returns. Either way, the waiting
             ' caller is released.

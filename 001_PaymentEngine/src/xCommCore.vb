@@ -1,3 +1,5 @@
+Imports System.Net
+Imports System.Net.NetworkInformation
 Imports System.Threading
 
 Namespace PaymentEngine
@@ -31,6 +33,116 @@ Partial Friend MustInherit Class xComm_Core
     Protected Friend Sub SetCurrentThread(existingThread As Boolean)
         If Not existingThread Then MyThread = Thread.CurrentThread.ManagedThreadId
     End Sub
+
+    ''' <summary>
+    ''' The settings the link was made for (the cache hands a shared link the latest caller's).
+    ''' </summary>
+    Protected Friend ReadOnly Property CommSettings As PaymentEngineSettings
+        Get
+            Return MyCommSettings
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The device's network address and port. With no IP address set, the address is looked up
+    ''' in the ARP table from the device's MAC address.
+    ''' </summary>
+    Protected Friend Function DeviceEndPoint() As IPEndPoint
+        Dim address As IPAddress
+        If CommSettings.Device_IP_Address.IsNullOrWhiteSpace Then
+            address = ArpLookup.GetIpAddress(PhysicalAddress.Parse(CommSettings.Device_MacAddress))
+        Else
+            address = IPAddress.Parse(CommSettings.Device_IP_Address.Trim)
+        End If
+        Return New IPEndPoint(address, NzInt(CommSettings.Device_IP_Port, 0))
+    End Function
+
+    ''' <summary>
+    ''' Returns what the device has sent since the last read, waiting at most Timeout ms where the
+    ''' link reads by blocking. Nothing arrived gives an empty array or a TimeoutException.
+    ''' </summary>
+    Protected Friend MustOverride Function ReadAvailable(Timeout As Integer) As Byte()
+
+    ''' <summary>
+    ''' Reads the device's reply for up to Timeout ms (the read timeout when 0). Without STX_ETX the
+    ''' first bytes to arrive are the reply. With it, the reply is the first frame from STX through
+    ''' ETX and the LRC, returned without them. With ACK_EOT a good frame is answered with ACK and a
+    ''' bad one with NAK, so the device sends it again (three tries); without ACK_EOT a bad frame
+    ''' throws at once.
+    ''' </summary>
+    Protected Friend Function ReadReply(Timeout As Integer) As Byte()
+        Try
+            Logger.Log("Enter", NameOf(ReadReply))
+            If Timeout <= 0 Then Timeout = MyReadTimeout
+
+            For nAttempt = 1 To 3
+                Dim data = ReadUntil(AddressOf IsReplyComplete, Timeout)
+                If MySTX_ETX = False Then Return data
+
+                Dim nStart = Array.IndexOf(data, CByte(&H2))
+                Dim frame = data.Skip(nStart).Take(Array.IndexOf(data, CByte(&H3), nStart) - nStart + 2).ToArray
+                If IsSTX_ETX_LRC(frame) Then
+                    If MyACK_EOT Then Write(&H6, True) 'ACK
+                    Return RemoveSTX_ETX_LRC(frame)
+                End If
+
+                CommLog("Invalid Frame", frame)
+                If MyACK_EOT = False Then Exit For
+                Write(&H15, True) 'NAK
+            Next
+            Throw New Exception("Invalid Data Framing")
+        Catch ex As Exception
+            Throw Logger.LogException_LogOnly(ex, NameOf(ReadReply))
+        Finally
+            Logger.Log("Exit", NameOf(ReadReply))
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Sends Message, then reads until IsComplete accepts what has arrived (it is given the link
+    ''' and the bytes so far), for up to OverrideTimeout ms (the read timeout when 0). The bytes come
+    ''' back as read, framing included.
+    ''' </summary>
+    Public Function SendV2(Message() As Byte, IsComplete As Func(Of IComm, Byte(), Boolean), Optional OverrideTimeout As Integer = 0) As Byte() Implements IComm.SendV2
+        Try
+            Logger.Log("Enter", NameOf(SendV2))
+            Send(Message)
+            Return ReadUntil(Function(data) IsComplete(Me, data), If(OverrideTimeout > 0, OverrideTimeout, MyReadTimeout))
+        Catch ex As Exception
+            Throw Logger.LogException_LogOnly(ex, NameOf(SendV2))
+        Finally
+            Logger.Log("Exit", NameOf(SendV2))
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Without framing any bytes make a reply; with framing an STX, a later ETX and one byte after
+    ''' it (the LRC) must have arrived.
+    ''' </summary>
+    Private Function IsReplyComplete(data As Byte()) As Boolean
+        If MySTX_ETX = False Then Return data.Length <> 0
+        Dim nStart = Array.IndexOf(data, CByte(&H2))
+        Dim nEnd = If(nStart < 0, -1, Array.IndexOf(data, CByte(&H3), nStart))
+        Return nEnd >= 0 AndAlso nEnd < data.Length - 1
+    End Function
+
+    ''' <summary>
+    ''' Gathers what the device sends until IsComplete accepts it. Passing Timeout ms with that not
+    ''' done throws a TimeoutException.
+    ''' </summary>
+    Private Function ReadUntil(IsComplete As Func(Of Byte(), Boolean), Timeout As Integer) As Byte()
+        Dim data As Byte() = {}
+        Dim dtExpire = NowLambda.AddMilliseconds(Timeout)
+        Do
+            VerifyThread()
+            Dim remaining = CInt((dtExpire - NowLambda).TotalMilliseconds)
+            If remaining <= 0 Then Throw New TimeoutException($"Operation timed out (G{Timeout})")
+
+            data = data.Concat(ReadAvailable(remaining)).ToArray
+            If IsComplete(data) Then Return data
+            Thread.Sleep(1)
+        Loop
+    End Function
 
 End Class
 End Namespace

@@ -347,5 +347,37 @@ Public Module xPAX
 
     End Function
 
+    ''' <summary>
+    ''' The terminal variables the drivers read with A02: the terminal's serial number and its
+    ''' open batch.
+    ''' </summary>
+    Public Const SerialNumberVariable As String = "SerialNumber"
+    Public Const BatchNumberVariable As String = "BatchNumber"
+
+    ''' <summary>
+    ''' Reads a terminal variable (A02) over Comm and returns its value. A reply other than OK
+    ''' throws a PaxException with the terminal's message.
+    ''' </summary>
+    Public Function GetVar(ByVal Comm As IComm,
+                           ByVal Version As ApiVersion,
+                           ByVal VarName As String) As String
+
+        Try
+            Logger.Log("Enter", "GetVar")
+
+            Dim Reply As New InputTextResponse(Comm.GetData(A02_GetVar(Version, VarName).ToBytes))
+            If Reply.ResponseCode <> PAX.ResponseCode.Ok Then Throw New PaxException($"{VarName}: {Reply.ResponseMessage}")
+            Return Nz(Reply.Text, "")
+
+        Catch ex As Exception
+
+            Throw Logger.LogException_LogOnly(ex, "GetVar")
+
+        Finally
+            Logger.Log("Exit", "GetVar")
+        End Try
+
+    End Function
+
 End Module
 End Namespace

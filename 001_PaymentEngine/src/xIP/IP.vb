@@ -24,6 +24,26 @@ Namespace PaymentEngine.xIP
         End Sub
 
         ''' <summary>
+        ''' Builds a new socket for the device's address and port; Open connects it.
+        ''' </summary>
+        Protected Friend Overrides Sub Initialize()
+            Try
+                Logger.Log("Enter", "Initialize")
+
+                MyEndPoint = DeviceEndPoint()
+                MySocket = New Socket(MyEndPoint.AddressFamily, SocketType.Stream, ProtocolType.Tcp) With {
+                    .ReceiveTimeout = MyReadTimeout,
+                    .SendTimeout = MyWriteTimeout
+                }
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Initialize")
+            Finally
+                Logger.Log("Exit", "Initialize")
+            End Try
+
+        End Sub
+
+        ''' <summary>
         ''' The socket is reused while it is still connected. A socket that connected once and then
         ''' dropped is never reconnected in place; it is closed and rebuilt.
         ''' </summary>
@@ -162,7 +182,7 @@ Namespace PaymentEngine.xIP
 
                 ' Cancellation is checked before the device wait, so a cancel during the wait
                 ' still lets the send go out.
-                xThrowIfCancellationRequested(Token)
+                solvodexCore.xThrowIfCancellationRequested(Token)
                 Sleep(DeviceWait())
 
                 MySocket.Send(Data)

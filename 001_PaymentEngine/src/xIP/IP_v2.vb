@@ -24,6 +24,26 @@ Namespace PaymentEngine.xIP
         End Sub
 
         ''' <summary>
+        ''' Builds a new socket for the device's address and port; Open connects it.
+        ''' </summary>
+        Protected Friend Overrides Sub Initialize()
+            Try
+                Logger.Log("Enter", "Initialize")
+
+                MyEndPoint = DeviceEndPoint()
+                MySocket = New Socket(MyEndPoint.AddressFamily, SocketType.Stream, ProtocolType.Tcp) With {
+                    .ReceiveTimeout = MyReadTimeout,
+                    .SendTimeout = MyWriteTimeout
+                }
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Initialize")
+            Finally
+                Logger.Log("Exit", "Initialize")
+            End Try
+
+        End Sub
+
+        ''' <summary>
         ''' Same reconnect rule as IP: a socket that connected once and is no longer connected is
         ''' closed and rebuilt before Connect.
         ''' </summary>
@@ -39,7 +59,7 @@ Namespace PaymentEngine.xIP
                     If MySocketDidConnect Then
                         Logger.Log("Socket was connected in the past", "IOpen")
 
-                        Close()
+                        IClose()
                         Initialize()
                     End If
 
@@ -109,7 +129,7 @@ Namespace PaymentEngine.xIP
                     Data(1) = MyBufferLength Mod 256
                 End If
 
-                xThrowIfCancellationRequested(Token)
+                solvodexCore.xThrowIfCancellationRequested(Token)
 
                 ' MyWriting is also cleared in the Catch, so a failed send does not leave Receive
                 ' yielding on every call.

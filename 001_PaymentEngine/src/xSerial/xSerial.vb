@@ -23,6 +23,18 @@ Class xSerialPort
     Private MyEnableSerialPortFixer As Boolean
     Private lockOpenClose As Object
 
+    Public Sub New(Settings As PaymentEngineSettings, STX_ETX As Boolean, ACK_EOT As Boolean, CancelCommand As Byte())
+        MyBase.New(Settings, 4000, 4000, STX_ETX, ACK_EOT, 15, CancelCommand)
+        lockOpenClose = New Object
+    End Sub
+
+    ''' <summary>
+    ''' Builds the port from the device settings; Open opens it.
+    ''' </summary>
+    Protected Friend Overrides Sub Initialize()
+        SP = xSerialCore.NewSerialPort(CommSettings, MyReadTimeout, MyWriteTimeout)
+    End Sub
+
     Protected Friend Overrides Sub Open()
         Try
             Logger.Log("Enter", "Open")
@@ -102,7 +114,9 @@ Class xSerialPort
         Try
             Logger.Log("Enter", "SetWriteTimeout")
 
-            SP.WriteTimeout = WriteTimeout
+            ' The base constructor calls this before the port exists; Initialize then sets the
+            ' same timeout on the new port.
+            If SP IsNot Nothing Then SP.WriteTimeout = WriteTimeout
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, "SetWriteTimeout")
         Finally
@@ -197,6 +211,18 @@ Class xSerialPort_v2
 
     Private MyEnableSerialPortFixer As Boolean
     Private lock As Object
+
+    Public Sub New(Settings As PaymentEngineSettings, STX_ETX As Boolean, ACK_EOT As Boolean, CancelCommand As Byte())
+        MyBase.New(Settings, 2000, 2000, STX_ETX, ACK_EOT, 15, CancelCommand)
+        lock = New Object
+    End Sub
+
+    ''' <summary>
+    ''' Builds the port from the device settings; IOpen opens it.
+    ''' </summary>
+    Protected Friend Overrides Sub Initialize()
+        SP = xSerialCore.NewSerialPort(CommSettings, MyReadTimeout, MyWriteTimeout)
+    End Sub
 
     Protected Friend Overrides Sub IOpen()
         Try
@@ -389,7 +415,7 @@ Module modSerial
         ' The code is every byte from StartPosition to the end. A start at or past the end gives
         ' "" and "UNKNOWN", and a negative start throws.
         For i As Integer = StartPosition To Data.Length - 1
-            str &= ToChrW(Data(i))
+            str &= ToChrW({Data(i)})
         Next
 
         Dim errMsgData As String = ""
@@ -429,6 +455,18 @@ Namespace PaymentEngine
 ''' Port availability checks and open retries shared by both serial classes.
 ''' </summary>
 Module xSerialCore
+
+    ''' <summary>
+    ''' A port for the device's COM settings. Parity is stored as its name or first letter ("E" is
+    ''' Even); an empty one is None. One stop bit.
+    ''' </summary>
+    Friend Function NewSerialPort(settings As PaymentEngineSettings, readTimeout As Integer, writeTimeout As Integer) As IO.Ports.SerialPort
+        Dim parity = [Enum].GetNames(GetType(IO.Ports.Parity)).First(Function(name) name.StartsWith(settings.Device_COM_Parity.Trim, StringComparison.OrdinalIgnoreCase))
+        Return New IO.Ports.SerialPort(settings.Device_COM_Port, NzInt(settings.Device_COM_Baud, 0), [Enum].Parse(GetType(IO.Ports.Parity), parity), NzInt(settings.Device_COM_DataBits, 0), IO.Ports.StopBits.One) With {
+            .ReadTimeout = readTimeout,
+            .WriteTimeout = writeTimeout
+        }
+    End Function
 
     Friend Function IsAvailable(port As IO.Ports.SerialPort) As Boolean
         Try

@@ -126,6 +126,7 @@ Public Class Request
             .ExitFormIfNotApproved = ExitFormIfNotApproved,
             .ExitFormOnDeviceError = ExitFormOnDeviceError,
             .KeepTopMost = KeepTopMost,
+            .Form_Timeout = Form_Timeout,
             .Require_AVS = RequireAVS,
             .Require_AVS_Zip = RequireAVS_Zip,
             .Require_CVV = RequireCVV,

@@ -112,6 +112,7 @@ Namespace xGateway
 		''' Every data environment resolves to the OB1 address on port 59443.
 		''' </summary>
 		Public Function UrlGatewayTls1() As String
+			If Not String.IsNullOrEmpty(BaseUrlOverride) Then Return Url(eHost.X1, "gateway")
 			Select Case solvodexCore.DataEnvironment
 				Case Else : Return xGatewayURL_OB1_59433 & "gateway"
 			End Select
@@ -170,7 +171,14 @@ Namespace xGateway
 		''' <summary>
 		''' With ShouldUseObUrl False, X1 and X2 both resolve to the X2 base address.
 		''' </summary>
+		''' <summary>
+		''' A base address that replaces every host's own address, for a gateway on this machine.
+		''' It starts from the GATEWAY_BASE_URL environment variable; empty keeps the hosts' addresses.
+		''' </summary>
+		Public Property BaseUrlOverride As String = Environment.GetEnvironmentVariable("GATEWAY_BASE_URL")
+
 		Public Function Url(webServer As eHost, path As String) As String
+			If Not String.IsNullOrEmpty(BaseUrlOverride) AndAlso webServer <> eHost.None Then Return BaseUrlOverride.TrimEnd("/"c) & "/" & path
 
 			Select Case webServer
 
