@@ -31,9 +31,9 @@ Namespace PaymentEngine
         ''' </summary>
         Public Sub InstantiateSerial() Implements IDevice_Serial.InstantiateSerial
             If MySettings.Internal.Debug_Comm_V2 Then
-                TryAddOrUpdatePinPad(MySettings, New xSerial.xSerialPort_v2(MySettings, True, False, False, Nothing))
+                TryAddOrUpdatePinPad(MySettings, New xSerial.xSerialPort_v2(MySettings, True, False, Nothing))
             Else
-                TryAddOrUpdatePinPad(MySettings, New xSerial.xSerialPort(MySettings, True, False, False, Nothing))
+                TryAddOrUpdatePinPad(MySettings, New xSerial.xSerialPort(MySettings, True, False, Nothing))
             End If
         End Sub
 

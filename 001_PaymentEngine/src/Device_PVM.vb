@@ -12,6 +12,88 @@ Module PVM
 
         Private Property MySettings As PaymentEngineSettings Implements IDevice.Settings
 
+        Public Sub InstantiateIP() Implements IDevice_IP.InstantiateIP
+            If MySettings.Internal.Debug_Comm_V2 Then
+                TryAddOrUpdatePinPad(MySettings, New xIP.IP_v2(MySettings, False, False, False, Nothing))
+            Else
+                TryAddOrUpdatePinPad(MySettings, New xIP.IP(MySettings, False, False, False, Nothing))
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Sends the command and its fields as one XML request (Command first) and returns the
+        ''' terminal's XML reply.
+        ''' </summary>
+        Private Function PVM_GetText(Command As String, Fields As solvodexDictionary) As String
+            Dim request As New solvodexDictionary("Command", Command)
+            If Fields IsNot Nothing Then
+                For Each field In Fields
+                    request(field.Key) = field.Value
+                Next
+            End If
+            Return PinPad(MySettings).GetData(request.ToXML("Request").ToString, MySettings.Device_Timeout)
+        End Function
+
+        ''' <summary>
+        ''' Runs the request's command on the terminal for its amount (and the record to void) and
+        ''' returns the terminal's answer as a gateway reply: status, error, authorization, card.
+        ''' </summary>
+        Public Function Transaction(WorkerBee As System.ComponentModel.BackgroundWorker, Request As xTransaction.Request, IsDebit As Boolean) As solvodexDictionary Implements IDevice_OOS.Transaction
+            Try
+                Logger.Log("Enter", "Transaction")
+                Dim fields As New solvodexDictionary("Amount", Request.xAmount.ToString("0.00"))
+                If Request.xRefNum <> 0 Then fields("RecNum") = CStr(Request.xRefNum)
+                Dim reply As New solvodexDictionary
+                reply.FromXML(PVM_GetText(GetCommand(Request.xCommandType), fields))
+                Dim result = reply.ToClass(New P, Nothing, solvodexDictionary.EnumListTypes.Fields)
+
+                Dim ReturnValue As New solvodexDictionary
+                ReturnValue("xStatus") = If(result.Result.ToUpper = "APPROVED", "Approved", If(result.Result.ToUpper = "DECLINED", "Declined", "Error"))
+                ReturnValue("xError") = result.ResultText
+                ReturnValue("xErrorCode") = result.ErrorCode
+                ReturnValue("xAuthCode") = result.Authorization
+                ReturnValue("xAuthAmount") = result.AuthAmt
+                ReturnValue("xMaskedCardNumber") = result.CardNumber
+                ReturnValue("xCardType") = result.CardType
+                Return ReturnValue
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Transaction")
+            Finally
+                Logger.Log("Exit", "Transaction")
+            End Try
+        End Function
+
+        Public Function TryCancelRequest() As Boolean Implements IDevice_Cancel.TryCancelRequest
+            Try
+                SendCommand("CANCEL")
+                Return True
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, "TryCancelRequest")
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' The terminal's serial number.
+        ''' </summary>
+        Public Function Identifier() As String Implements IDevice_Validate.Identifier
+            Return SendCommand("SERIALNUMBER")
+        End Function
+
+        ''' <summary>
+        ''' Initializes the host and the pinpad when initialization is required, recording the
+        ''' terminal's serial number, then checks the terminal against it.
+        ''' </summary>
+        Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
+            If MySettings.Internal.PE_Initialize = "Required" Then
+                InitializeDevice()
+                MySettings.Internal.xTag9F1E = Identifier()
+                MySettings.Internal.PE_Initialize = ""
+                MySettings.Internal.Save()
+            End If
+            MySettings.Validate_Identifier(8, Identifier(), False, PinPad(MySettings), Nothing)
+        End Sub
+
         ''' <summary>
         ''' The host is initialized before the pinpad, and the final sleep blocks the calling thread
         ''' for ten seconds.

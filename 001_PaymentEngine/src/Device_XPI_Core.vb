@@ -442,10 +442,10 @@ Partial Class Device_XPI_Core
     End Function
     Private Function U01(AIDs As List(Of String)) As String
         Dim ReturnValue As String = ""
-        For Each AID In AIDs
+        For Each aidHex In AIDs
             ' Each AID is wrapped as tag 4F with its own length. The outer length uses the 8-bit
             ' form, unlike U00 and C30.
-            ReturnValue &= C1("4F" & AID.HexLength8 & AID)
+            ReturnValue &= C1("4F" & aidHex.HexLength8 & aidHex)
         Next
         Return System.Reflection.MethodBase.GetCurrentMethod().Name.ToHex & ReturnValue.HexLength8 & ReturnValue
     End Function
@@ -1030,8 +1030,8 @@ Partial Class Device_XPI_Core
                     ' Tags land in public fields whose names equal the "xTag…" keys. Renaming a
                     ' field sends that tag to UndefinedTags instead. Tags nested inside E2 are
                     ' parsed and mapped the same way afterwards.
-                    Me.RawResponse.TLVs.ToClass(Me, Me.UndefinedTags)
-                    If Me.xTagE2 <> "" Then solvodexParse.EMV.ParseTags(Me.xTagE2.HexToBytes, 0, "xTag").ToClass(Me, Me.UndefinedTags)
+                    Me.RawResponse.TLVs.ToClass(Me, Me.UndefinedTags, solvodexDictionary.EnumListTypes.Fields)
+                    If Me.xTagE2 <> "" Then solvodexParse.EMV.ParseTags(Me.xTagE2.HexToBytes, 0, "xTag").ToClass(Me, Me.UndefinedTags, solvodexDictionary.EnumListTypes.Fields)
                 End If
             End If
         End Sub
@@ -1040,18 +1040,18 @@ Partial Class Device_XPI_Core
             ' filled.
             Me.SetSerialNum(Settings)
             If Me.xTag9F09 = "" OrElse Me.xTag9F33 = "" Then
-                For Each AID In Settings.Internal.AID
-                    Dim AID_Mask As String = AID.Key.ToUpper
+                For Each aidEntry In Settings.Internal.AID
+                    Dim AID_Mask As String = aidEntry.Key.ToUpper
                     ' The longest of 4F, 9F06 and 84 is used as the prefix to match AID keys. Only
                     ' the first matching AID supplies 9F09 and 9F33. 9F33 takes the contactless
                     ' capabilities only when 9F39 maps to contactless entry.
                     If AID_Mask.StartsWith(Nz({Me.xTag4F, Me.xTag9F06, Me.xTag84}.OrderByDescending(Function(s) s?.Length).First, "")) Then
-                        If Me.xTag9F09 = "" Then Me.xTag9F09 = DirectCast(AID.Value, xEMV.clsCertParams_CardBrand).AVN_Primary
+                        If Me.xTag9F09 = "" Then Me.xTag9F09 = DirectCast(aidEntry.Value, xEMV.clsCertParams_CardBrand).AVN_Primary
                         If Me.xTag9F33 = "" Then
-                            If xEMV.xTag9F39ToEntryMethod(Me.xTag9F39) = xEMV.EnumEntryMethod.Contactless Then
-                                Me.xTag9F33 = DirectCast(AID.Value, xEMV.clsCertParams).CtlsTermCap
+                            If xEMV.xTag9F39ToEntryMethod(Me.xTag9F39).In(xEMV.EnumEntryMethod.Contactless_EMV, xEMV.EnumEntryMethod.Contactless_MSD) Then
+                                Me.xTag9F33 = DirectCast(aidEntry.Value, xEMV.clsCertParams).CtlsTermCap
                             Else
-                                Me.xTag9F33 = DirectCast(AID.Value, xEMV.clsCertParams).TermCap
+                                Me.xTag9F33 = DirectCast(aidEntry.Value, xEMV.clsCertParams).TermCap
                             End If
                         End If
                         Exit For
@@ -1312,10 +1312,10 @@ Partial Class Device_XPI_Core
     End Function
     Private Sub EMV_Initialize_FD_PreInsert(Internal As InternalSettings, CVM_Mask As String, WorkerBee As BackgroundWorker)
         Dim Device_Initialize As Device_XPI_Initialize = New Device_XPI_Initialize(Internal)
-        For Each Command In Device_Initialize.EMV_Initialize_FD_D14(CVM_Mask)
+        For Each thisCommand In Device_Initialize.EMV_Initialize_FD_D14(CVM_Mask)
             ' Verify runs before every command, not once, so a stop between commands is honored.
             Verify(WorkerBee)
-            Run(Command)
+            Run(thisCommand)
         Next
     End Sub
 

@@ -1,8 +1,5 @@
 Option Compare Text
 
-Imports System.ComponentModel
-Imports ralroRex
-
 Namespace PaymentEngine
 ''' <summary>
 ''' Identity and loading of an XPI device, its screens and the card, PIN and amount prompts every
@@ -32,6 +29,13 @@ Partial Class Device_XPI_Core
     ''' </summary>
     Public Function Identifier() As String Implements IDevice_Validate.Identifier
         Return GetS95(PinPad(Settings)).SerialNumber
+    End Function
+
+    ''' <summary>
+    ''' The version of the device's XPI application (S95).
+    ''' </summary>
+    Protected Friend Function XpiAppVersion() As String
+        Return GetS95(PinPad(Settings)).AppVersion
     End Function
 
     ''' <summary>
@@ -174,7 +178,7 @@ Partial Class Device_XPI_Core
     ''' Waits for a swipe and returns the card data as a dictionary string.
     ''' </summary>
     Public Function Swipe(WorkerBee As BackgroundWorker, Amount As Decimal) As String Implements IDevice_Swipe.Swipe
-        Return Swipe(WorkerBee, Nothing, Amount, True).ToDictionary.ToCopy(True).ToString
+        Return Swipe(WorkerBee, Nothing, Amount, True).ToDictionary(solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToString
     End Function
 
     ''' <summary>
@@ -189,7 +193,7 @@ Partial Class Device_XPI_Core
     ''' The customer keys the card number, expiry and (when the request requires it) the CVV.
     ''' </summary>
     Public Function KeyedEntry(request As xTransaction.Request) As String Implements IDeviceKeyed.KeyedEntry
-        Return ReadCard(S16Legacy(request.RequireCVV, 90, True)).ToDictionary.ToCopy(True).ToString
+        Return ReadCard(S16Legacy(request.RequireCVV, 90, True)).ToDictionary(solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToString
     End Function
 
     ''' <summary>

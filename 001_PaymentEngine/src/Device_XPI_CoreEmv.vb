@@ -1,9 +1,5 @@
 Option Compare Text
 
-Imports System.ComponentModel
-Imports PaymentEngine.Ewic
-Imports ralroRex
-
 Namespace PaymentEngine
 ''' <summary>
 ''' The chip card flow of the XPI family (C-commands and the card removal prompt) and the offline
@@ -23,7 +19,7 @@ Partial Class Device_XPI_Core
         Try
             Logger.Log("Enter")
             WorkerBee.Verify
-            Dim transactionType = If(IsNegativeAmount, "20", If(Request?.xCashbackAmount > 0, "09", "00"))
+            Dim transactionType = If(IsNegativeAmount, "20", If(Request.xCashbackAmount > 0, "09", "00"))
             Dim contactlessType = If(XPI_D.IsContactless(GetDeviceType(Settings.Internal)), transactionType, "FF")
             Dim reply As New EMVResponse_Standard(GetReply(C30(Amount, contactlessType, transactionType).HexToBytes, Settings.Device_Timeout))
             If reply.ErrorMessage.In("Fallback", "USE_MAG_CARD") Then Return SwipeFallback(WorkerBee, Request)
@@ -135,11 +131,11 @@ Partial Class Device_XPI_Core
     ''' category.
     ''' </summary>
     Protected Friend Function GetEwicBalance(Request As xTransaction.Request) As solvodexDictionary
-        Dim card As New OfflineResponse_11(EwicExchange(OfflineRequest_10(EnumProcessingMode.Normal)))
+        Dim card As New Ewic.modOfflineEwic.OfflineResponse_11(EwicExchange(Ewic.modOfflineEwic.OfflineRequest_10(Ewic.modEnums.EnumProcessingMode.Normal)))
         ThrowEwicErrors(card.ErrorCode, "_10", {})
-        Dim benefits As New OfflineResponse_21
+        Dim benefits As New Ewic.modOfflineEwic.OfflineResponse_21
         While benefits.HasNext
-            benefits.Add(New OfflineResponse_21Block(EwicExchange(OfflineRequest_20(Settings.Internal.Merchant_Ewic_State))))
+            benefits.Add(New Ewic.modOfflineEwic.OfflineResponse_21Block(EwicExchange(Ewic.modOfflineEwic.OfflineRequest_20(Settings.Internal.Merchant_Ewic_State))))
             ThrowEwicErrors(benefits.ErrorCode, "_20", {})
         End While
 
@@ -169,9 +165,9 @@ Partial Class Device_XPI_Core
     ''' </summary>
     Protected Friend Function RestoreEwicBalance(attempts As Integer) As Boolean
         For attempt = 1 To attempts
-            Dim reply As New OfflineResponse_91(EwicExchange(OfflineRequest_90()))
-            ThrowEwicErrors(reply.ErrorCode, "_90", {EnumWSPIReturnCode.WSPI_RESTORE_FAILED})
-            If reply.ErrorCode = EnumWSPIReturnCode.WSPI_OK AndAlso reply.ResultCode = EnumPinResultCode._00 Then Return True
+            Dim reply As New Ewic.modOfflineEwic.OfflineResponse_91(EwicExchange(Ewic.modOfflineEwic.OfflineRequest_90()))
+            ThrowEwicErrors(reply.ErrorCode, "_90", {Ewic.modEnums.EnumWSPIReturnCode.WSPI_RESTORE_FAILED})
+            If reply.ErrorCode = Ewic.modEnums.EnumWSPIReturnCode.WSPI_OK AndAlso reply.ResultCode = Ewic.modEnums.EnumPinResultCode._00 Then Return True
             Logger.Log($"Restore attempt {attempt}: {GetPinResultMessage(reply.ResultCode)}")
         Next
         Return False

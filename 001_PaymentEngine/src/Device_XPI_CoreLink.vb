@@ -1,8 +1,5 @@
 Option Compare Text
 
-Imports System.ComponentModel
-Imports ralroRex
-
 Namespace PaymentEngine
 ''' <summary>
 ''' The device link of the XPI family: opening and closing it, the raw exchange every command goes

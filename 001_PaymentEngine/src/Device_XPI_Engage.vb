@@ -52,11 +52,11 @@ Namespace PaymentEngine
         Public Function OsUpdateAvailable() As Boolean Implements IDevice_UpdateOS.OsUpdateAvailable
             ' Call XVER.
             Try
-                Log("Enter")
+                Logger.Log("Enter")
                 Dim firmwareVersions = New Dictionary(Of String, String)
                 ' Each FS-separated field is read as key=value. Fields without "=" are skipped.
                 ' Only the text between the first and second "=" is kept, so "ADK=a=b" stores "a".
-                For Each field As String In GetString(GetData(GetBytes("XVER"))).Split(ChrW(Keys.FS))
+                For Each field As String In GetString(GetData(GetBytes("XVER"))).Split(xControlCodes.FS)
                     If field.Split("="c).Count > 1 Then
                         ' A key repeated in the reply makes Dictionary.Add throw, and the catch
                         ' below logs and rethrows it.
@@ -74,22 +74,8 @@ Namespace PaymentEngine
             Catch ex As Exception
                 Throw Logger.LogException_LogOnly(ex)
             Finally
-                Log("Exit")
+                Logger.Log("Exit")
             End Try
-        End Function
-
-        Private Function DownloadFirmware(fileName As String) As Byte()
-
-            ' The file name fills the {0} slot of the firmware path.
-            Dim firmwareUrl = F(Url(eHost.PaymentEngineFirmware_Verifone, "pe/fw/verifone/{0}"), fileName)
-            Dim response = DownloadData(firmwareUrl, "", 60000, "", "", "", False)
-
-            ' An empty download counts as a missing file, so callers never receive a zero-length
-            ' image.
-            If response.Length = 0 Then Throw New IO.FileNotFoundException("Download Failed: File Not Found")
-
-            Return response
-
         End Function
 
         Public Sub Download(SourceData As Byte(), Name_CaseSensitive As String, Timeout As Integer) Implements IDevice_Download.Download
@@ -165,6 +151,84 @@ Namespace PaymentEngine
 
         End Function
 
+#Region " Methods: Prompts "
+
+        Public Function PromptForPhone(WorkerBee As BackgroundWorker) As String Implements IDevice_PhonePrompt.PromptForPhone
+
+            Return PromptFormEntry(AddressOf InitializePromptForPhoneForm, WorkerBee)
+
+        End Function
+
+        ''' <summary>
+        ''' "Enter your zip" (S12), five to nine digits.
+        ''' </summary>
+        Public Function PromptForZip(WorkerBee As BackgroundWorker) As String Implements IDevice_ZipPrompt.PromptForZip
+
+            Return New NumericInputPrompter.Builder() _
+                .WithDevice(Me) _
+                .WithLine1MessageId(NumericInputPrompter.Message.EnterYour) _
+                .WithLine2MessageId(NumericInputPrompter.Message.YourZip) _
+                .WithMinLength(5) _
+                .WithMaxLength(9) _
+                .Build().Prompt()
+
+        End Function
+
+        ''' <summary>
+        ''' "Please enter ID number" (S12).
+        ''' </summary>
+        Public Function PromptEntry() As String Implements IDevice_PromptEntry.PromptEntry
+
+            Return New NumericInputPrompter.Builder() _
+                .WithDevice(Me) _
+                .WithLine1MessageId(NumericInputPrompter.Message.PleaseEnter) _
+                .WithLine2MessageId(NumericInputPrompter.Message.IdNumber) _
+                .Build().Prompt()
+
+        End Function
+
+        Public Function PromptForTipMultiOption(amount As Decimal) As Decimal Implements IDeviceTipPromptMultiOption.PromptForTipMultiOption
+
+            Return New DeviceTipMultiOption(MySettings, Me).PromptForTipMultiOption(amount)
+
+        End Function
+
+        ''' <summary>
+        ''' The control id of the button the customer pressed (the next form event).
+        ''' </summary>
+        Protected Function GetLongMessageConfirmationResponse() As Integer
+
+            Return FormAgentEventResponse.Parse(ReadFormEvent()).ControlId
+
+        End Function
+
+#End Region
+
+#Region " Methods: Updates "
+
+        Public Sub UpdateOS() Implements IDevice_UpdateOS.UpdateOS
+
+            Download(DownloadFirmware(LatestADKVersion), LatestADKVersion, MySettings.Device_Timeout)
+
+        End Sub
+
+        ''' <summary>
+        ''' True while the XPI application (S95) is not the latest one.
+        ''' </summary>
+        Public Function FirmwareUpdateAvailable() As Boolean Implements IDevice_UpdateFirmware.FirmwareUpdateAvailable
+
+            Return XpiAppVersion() <> LatestXpiVersion
+
+        End Function
+
+        Public Sub UpdateFirmware() Implements IDevice_UpdateFirmware.UpdateFirmware
+
+            Download(DownloadFirmware(LatestXpiVersion), LatestXpiVersion, MySettings.Device_Timeout)
+
+        End Sub
+
+#End Region
+
 #Region "Supporting Classes"
 
         ''' <summary>
@@ -186,7 +250,7 @@ Namespace PaymentEngine
 
             Private Sub New(Response As String)
 
-                Dim ResponseParts = Response.Split(ChrW(Keys.FS))
+                Dim ResponseParts = Response.Split(xControlCodes.FS)
 
                 ' At least four fields are needed because the control id and data sit in fields 2
                 ' and 3.
@@ -281,23 +345,23 @@ Namespace PaymentEngine
                        CInt(PromptLanguage) & ' First Message Language
                        PadWithZeroesToLength(Line1MessageId, 3) & ' First Message Id
                        PadWithZeroesToLength(Line2MessageId, 3) & ' Second Message Id
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        $"{MinLength}" & ' Minimum Number of allowed digits
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        $"{MaxLength}" & ' Maximum Number of allowed digits
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        $"{InitialValue}" & ' Buffer: Data inside the input buffer on entry (can remain empty)
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        $"{If(MaskInput, 1, 0)}" & ' Whether to show entered dig9its or not. 0 means no, 1 means yes and display only last digit
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        $"{If(RequireInput = False, 1, 0)}" & ' Inverse: Whether input is mandatory. 0 = mandatory, 1 = skip key enabled
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        $"{If(DisplayIdleAfterExecution, 1, 0)}" & ' Whether to show the idle screen upon command completion. 0 means no, 1 means yes.
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        $"{If(ExitOnCorr, 1, 0)}" & ' Whether to treat Corr like an escape key. 0 means no, 1 means yes.
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        "0" & ' reserved; always set to 0
-                       ChrW(Keys.FS) & ' Seperator
+                       xControlCodes.FS & ' Seperator
                        PadWithZeroesToLength(TimeoutInSeconds, 2) ' timeout in seconds
             End Function
 
@@ -428,7 +492,7 @@ Namespace PaymentEngine
                     ' failure is logged and ErrorValue is returned instead of thrown, so callers
                     ' must test for "Error". An option text of "Error" or "Cancel" cannot be told
                     ' apart from these results.
-                    Return ExecuteWithRetry(Of String, Exception)(AddressOf ProcessPrompt, 3, 250)
+                    Return ExecuteWithRetry(Of String)(AddressOf ProcessPrompt, Function(ex) True, 3, 250)
 
                 Catch ex As Exception
 
@@ -481,9 +545,9 @@ Namespace PaymentEngine
                 Dim StringBuilder As New Text.StringBuilder("S13")
                 ' Both message lines are always sent, even when empty, so the options always start
                 ' at the third field.
-                StringBuilder.Append($"{MessageLine1}{ChrW(Keys.FS)}{MessageLine2}")
+                StringBuilder.Append($"{MessageLine1}{xControlCodes.FS}{MessageLine2}")
                 For Each Option_ In Options
-                    StringBuilder.Append($"{ChrW(Keys.FS)}{Option_}")
+                    StringBuilder.Append($"{xControlCodes.FS}{Option_}")
                 Next
 
                 Return StringBuilder.ToString()

@@ -218,7 +218,7 @@ Partial Friend Class Device_XPI_Engage_TouchScreen
 	''' the device is touched.
 	''' </summary>
 	Private Class EngageSignatureCapturer
-		Private SupportedSignatureFormats As SignatureRequest.SignatureFormat() = {SignatureRequest.SignatureFormat.Image}
+		Private SupportedSignatureFormats As SignatureRequest.SignatureFormat() = {SignatureRequest.SignatureFormat.PNG}
 		Private Device As Device_XPI_Engage_TouchScreen
 		Sub New(ByVal Device As Device_XPI_Engage_TouchScreen, ByVal SignatureFormat As SignatureRequest.SignatureFormat)
 			If SignatureFormat.NotIn(Me.SupportedSignatureFormats) Then Throw New Exception($"Signature format '{SignatureFormat}' not supported. Supported signature formats: {String.Join(", ", Me.SupportedSignatureFormats.Select(Function(x) $"'{x}'"))}")

@@ -171,9 +171,9 @@ Namespace PaymentEngine
                 If DeviceType = XPI_D.EnumXpi.XPI_Mx900_Ctls Then
                     cmds.AddRange(D19s_UpdateEMVT())
                     cmds.AddRange(D17s_UpdateEEST())
-                    cmds.Add(D21s_UpdateMCAT(DeviceType))
+                    cmds.AddRange(D21s_UpdateMCAT(DeviceType))
                     cmds.Add(XPI_D.D22_UpdateMCCT("", 0, 300, 0, 0))
-                    cmds.Add(D23s_UpdateMCRT(DeviceType))
+                    cmds.AddRange(D23s_UpdateMCRT(DeviceType))
 
                     ' The contactless reader and kernel are initialised only after every
                     ' contactless table has been loaded.
@@ -184,9 +184,9 @@ Namespace PaymentEngine
                 ElseIf DeviceType = XPI_D.EnumXpi.XPI_Vx_Ctls Then
                     cmds.AddRange(D19s_UpdateEMVT())
                     cmds.AddRange(D17s_UpdateEEST())
-                    cmds.Add(D21s_UpdateMCAT(DeviceType))
+                    cmds.AddRange(D21s_UpdateMCAT(DeviceType))
                     cmds.Add(XPI_D.D22_UpdateMCCT("", 0, 300, 0, 0))
-                    cmds.Add(D23s_UpdateMCRT(DeviceType))
+                    cmds.AddRange(D23s_UpdateMCRT(DeviceType))
 
                     cmds.Add(XPI_D.D18_InitContactlessReaderAndEMVKernel)
 
@@ -321,13 +321,13 @@ Namespace PaymentEngine
         Private Function D19s_UpdateEMVT() As solvodexList
             Dim cmds As New solvodexList
             Dim processedGroups As New List(Of String)
-            For Each AID In MyInternal.AID.Where(Function(x) x.Value.SupportsEMVContactless)
-                If EESTRecordNumber.ContainsKey(AID.Key) Then
+            For Each aidEntry In MyInternal.AID.Where(Function(x) x.Value.SupportsEMVContactless)
+                If EESTRecordNumber.ContainsKey(aidEntry.Key) Then
                     ' One EMVT record per group. The first AID of each group in iteration order
                     ' supplies the values and its EEST number.
-                    If Not processedGroups.Contains(AID.Value.GroupName) Then
-                        cmds.Add(XPI_D.D19_UpdateEMVT(EMVTRecordNumber(AID.Value.GroupName), AID.Value, EESTRecordNumber(AID.Key)))
-                        processedGroups.Add(AID.Value.GroupName)
+                    If Not processedGroups.Contains(aidEntry.Value.GroupName) Then
+                        cmds.Add(XPI_D.D19_UpdateEMVT(EMVTRecordNumber(aidEntry.Value.GroupName), aidEntry.Value, EESTRecordNumber(aidEntry.Key)))
+                        processedGroups.Add(aidEntry.Value.GroupName)
                     End If
                 End If
             Next

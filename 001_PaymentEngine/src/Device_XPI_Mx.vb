@@ -91,5 +91,39 @@ Partial Friend Class Device_XPI_Mx
 	Public Overloads Function GetEwicBalance(ByVal WorkerBee As BackgroundWorker, ByVal Request As xTransaction.Request) As solvodexDictionary Implements IDevice_SupportsOfflineEwic.GetEwicBalance
 		Return Me.GetEwicBalance(Request)
 	End Function
+	Public Function PromptForTipMultiOption(ByVal amount As Decimal) As Decimal Implements IDeviceTipPromptMultiOption.PromptForTipMultiOption
+		Return New DeviceTipMultiOption(MySettings, Me).PromptForTipMultiOption(amount)
+	End Function
+	''' <summary>
+	''' The message on the LongMessage form (control 1).
+	''' </summary>
+	Public Sub ShowLongMessage(ByVal Message As String) Implements IDevice_ShowLongMessage.ShowLongMessage
+		Dim FormAgent As New FormAgentClient(Me)
+		FormAgent.ClearScreen()
+		FormAgent.InitForm("LongMessage", True)
+		FormAgent.SetPropertyValue(1, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Message)
+		FormAgent.ShowForm(FormAgentClient.PresentationMode.Normal)
+	End Sub
+	''' <summary>
+	''' The message on the Confirmation form with the two button captions (controls 3 and 4).
+	''' Returns the caption of the button pressed (the control id in field 2 of the form event),
+	''' or "" for any other event.
+	''' </summary>
+	Public Function ShowLongMessageWithConfirmation(ByVal Message As String, ByVal Button1Text As String, ByVal Button2Text As String) As String Implements IDevice_ShowLongMessageWithConfirmation.ShowLongMessageWithConfirmation
+		Dim FormAgent As New FormAgentClient(Me)
+		FormAgent.ClearScreen()
+		FormAgent.InitForm("Confirmation", True)
+		FormAgent.SetPropertyValue(1, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Message)
+		FormAgent.SetPropertyValue(3, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Button1Text)
+		FormAgent.SetPropertyValue(4, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Button2Text)
+		FormAgent.ShowForm(FormAgentClient.PresentationMode.Normal)
+		Dim ControlId = ReadFormEvent().Split(xControlCodes.FS).ElementAtOrDefault(2)
+		FormAgent.ClearScreen()
+		Select Case ControlId
+			Case "3" : Return Button1Text
+			Case "4" : Return Button2Text
+			Case Else : Return ""
+		End Select
+	End Function
 End Class
 End Namespace

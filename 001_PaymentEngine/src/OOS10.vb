@@ -34,6 +34,7 @@ Namespace PaymentEngine
             Private _MySettings As PaymentEngineSettings
 
             Private MyTimeoutPath As String
+            Private MyIdentifier As String
             Const Delimiter As String = "^"
 
             Private Property Settings As PaymentEngineSettings Implements IDevice.Settings
@@ -103,6 +104,79 @@ Namespace PaymentEngine
             Public Function DefaultPort() As String Implements IDevice_IP.DefaultPort
                 Return "9999"
             End Function
+
+            ''' <summary>
+            ''' The unframed link, kept in the device cache for these settings.
+            ''' </summary>
+            Public Sub InstantiateIP() Implements IDevice_IP.InstantiateIP
+                TryAddOrUpdatePinPad(Settings, New xIP.IP(Settings, False, False, False, Nothing))
+            End Sub
+
+            Public Sub Send(ByVal Data As Byte())
+                PinPad(Settings).Send(Data)
+            End Sub
+
+            ''' <summary>
+            ''' Sends Data and waits up to the device timeout for the whole reply: five digits giving
+            ''' the length of what follows, then that many characters.
+            ''' </summary>
+            Public Function GetData(ByVal Data As Byte()) As Byte()
+                Return PinPad(Settings).SendV2(Data, Function(Comm, Reply) Reply.Length >= 5 AndAlso Reply.Length >= 5 + NzInt(Reply.GetString(Nothing).Substring(0, 5), 0), Settings.Device_Timeout)
+            End Function
+
+            ''' <summary>
+            ''' Sends Command as the transaction type and returns the terminal's reply as received.
+            ''' </summary>
+            Public Function SendCommand(ByVal Command As String) As String Implements IDevice_OOS.SendCommand
+                Return GetData(BuildRequest("transactiontype" & Delimiter & Command & Delimiter))
+            End Function
+
+            ''' <summary>
+            ''' Sends the transaction type, amount, invoice and (for a void) the reference number, and
+            ''' turns the terminal's reply into the engine's result: approved when its response code is
+            ''' 00, otherwise declined with the terminal's message, with the terminal's reference
+            ''' number and approval code. The terminal prints the receipts. Any failure comes back as
+            ''' an error result.
+            ''' </summary>
+            Public Function Transaction(WorkerBee As ComponentModel.BackgroundWorker, Request As xTransaction.Request, IsDebit As Boolean) As ralroRex.solvodexDictionary Implements IDevice_OOS.Transaction
+                Try
+                    Logger.Log("Enter",)
+                    Dim Fields As New ralroRex.solvodexList From {"transactiontype", GetCommand(Request.xCommandType), "amount", Request.xAmount.ToString("0.00"), "invoicenumber", Request.xInvoice}
+                    If Request.xRefNum <> 0 Then Fields.AddRange({"referencenumber", Request.xRefNum.ToString})
+
+                    Dim Reply = ResponseToDictionary(GetData(BuildRequest(Fields)))
+                    Dim Approved = Reply.TryGetValue("responsecode") = "00"
+                    Dim r As New xGateway.Receipt With {
+                        .xCommandType = Request.xCommandType,
+                        .xResult = If(Approved, "A", "D"),
+                        .xStatus = If(Approved, xGateway.xStatus_Approved, xGateway.xStatus_Declined),
+                        .xError = If(Approved, "", Reply.TryGetValue("responsemessage")),
+                        .xAmount = Request.xAmount.ToString("0.00"),
+                        .xAuthAmount = If(Approved, Request.xAmount.ToString("0.00"), "0.00"),
+                        .xInvoice = Request.xInvoice,
+                        .xRefNum = Reply.TryGetValue("referencenumber"),
+                        .xAuthCode = Reply.TryGetValue("approvalcode")
+                    }
+                    Return New ralroRex.solvodexDictionary(r, ralroRex.solvodexDictionary.EnumListTypes.Properties).ToCopy(True)
+                Catch ex As Exception
+                    Logger.LogException_LogOnly(ex)
+                    Return xGateway.ExceptionResponse(ex)
+                Finally
+                    Logger.Log("Exit",)
+                End Try
+            End Function
+
+            ''' <summary>
+            ''' The terminal's serial number and merchant ID, read once per driver.
+            ''' </summary>
+            Public Function Identifier() As String Implements IDevice_Validate.Identifier
+                If MyIdentifier Is Nothing Then MyIdentifier = GetSerialNumber()
+                Return MyIdentifier
+            End Function
+
+            Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
+                ValidateOOSIdentifier(Settings, Identifier())
+            End Sub
 
         End Class
     End Module

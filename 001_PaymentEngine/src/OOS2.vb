@@ -11,6 +11,63 @@ Partial Friend Module OOS2
         Private Sender As xIP.IP
         Private Property MySettings As PaymentEngineSettings Implements IDevice.Settings
 
+        ''' <summary>
+        ''' The terminal ID, read once per driver.
+        ''' </summary>
+        Private MyIdentifier As String
+
+        ''' <summary>
+        ''' A new unframed link to the terminal; GetData closes it after each exchange.
+        ''' </summary>
+        Public Sub InstantiateIP() Implements IDevice_IP.InstantiateIP
+            Sender = New xIP.IP(MySettings, False, False, False, Nothing)
+        End Sub
+
+        ''' <summary>
+        ''' Sends the command with the amount in cents (tag 109) and the invoice (tag 110), and the
+        ''' terminal runs it. The outcome is then read back as the terminal's stored response (91),
+        ''' which must carry the same amount and invoice; a reply that timed out is recovered the
+        ''' same way.
+        ''' </summary>
+        Public Function Transaction(WorkerBee As ComponentModel.BackgroundWorker, Request As xTransaction.Request, IsDebit As Boolean) As solvodexDictionary Implements IDevice_OOS.Transaction
+            Try
+                Logger.Log("Enter", "Transaction")
+
+                InstantiateIP()
+                Try
+                    GetData($"{GetCommand(Request.xCommandType)}{CharFS}109={CLng(Request.xAmount * 100)}{CharFS}110={Request.xInvoice}")
+                Catch ex As TimeoutException
+                    Logger.Log("Timeout: Retrieving the stored response", "Transaction")
+                End Try
+
+                Return TryGetPreviousStoredTransaction(Request.xAmount.ToString("0.00"), Request.xInvoice)
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, "Transaction")
+                Return ExceptionResponse(ex)
+            Finally
+                Logger.Log("Exit", "Transaction")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' The terminal ID (tag 601) from the terminal's stored response (91).
+        ''' </summary>
+        Public Function Identifier() As String Implements IDevice_Validate.Identifier
+            If MyIdentifier Is Nothing Then
+                InstantiateIP()
+                MyIdentifier = Nz(GetData("91").xMid(8).Split(CharFS).Where(Function(Field) Field.xLeft(3) = "601").Select(Function(Field) Field.xMid(4)).FirstOrDefault, "")
+            End If
+            Return MyIdentifier
+        End Function
+
+        Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
+            ValidateOOSIdentifier(MySettings, Identifier())
+        End Sub
+
+        Private Function GetOriginalTransaction(RefNum As Long) As DataView
+            Return modOOS.GetOriginalTransaction(MySettings, RefNum)
+        End Function
+
         Public Function SendCommand(Command As String) As String Implements IDevice_OOS.SendCommand
             Try
                 Logger.Log("Enter", "SendCommand")
@@ -204,8 +261,8 @@ Partial Friend Module OOS2
                         xDictionary.Add(Field.xLeft(3), Field.xMid(4))
                     Next
 
-                    xDictionary.TryGetValue("109", r.xAmount)
-                    xDictionary.TryGetValue("110", r.xInvoice)
+                    r.xAmount = xDictionary.TryGetValue("109")
+                    r.xInvoice = xDictionary.TryGetValue("110")
 
                     'Validate Amount and Invoice
                     r.xAmount = FormatAmount(r.xAmount)
@@ -267,20 +324,20 @@ Partial Friend Module OOS2
                     End If
 
                     Dim tmpCommandType As String = ""
-                    xDictionary.TryGetValue("100", tmpCommandType)
+                    tmpCommandType = xDictionary.TryGetValue("100")
                     ' If tag 100 is missing or unknown, this throws and the whole recovery becomes
                     ' an exception response.
                     r.xCommandType = GetCommandType(tmpCommandType)
 
-                    xDictionary.TryGetValue("102", r.xTag9A)
-                    xDictionary.TryGetValue("103", r.xTag9F21) 'Time
+                    r.xTag9A = xDictionary.TryGetValue("102")
+                    r.xTag9F21 = xDictionary.TryGetValue("103") 'Time
 
-                    xDictionary.TryGetValue("110", r.xInvoice)
-                    xDictionary.TryGetValue("300", r.xCardType)
-                    xDictionary.TryGetValue("302", r.xMaskedCardNumber)
+                    r.xInvoice = xDictionary.TryGetValue("110")
+                    r.xCardType = xDictionary.TryGetValue("300")
+                    r.xMaskedCardNumber = xDictionary.TryGetValue("302")
                     r.xTransactionMode = CardEntryMode(xDictionary.TryGetValue("306"))
 
-                    xDictionary.TryGetValue("601", r.xTID)
+                    r.xTID = xDictionary.TryGetValue("601")
 
                     Return New solvodexDictionary(r, solvodexDictionary.EnumListTypes.Properties).ToCopy(True)
                 Else

@@ -30,6 +30,14 @@ Module OOS5
             Return ""
         End Function
 
+        Public Function Identifier() As String Implements IDevice_Validate.Identifier
+            Return GetSerialNumber()
+        End Function
+
+        Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
+            ValidateOOSIdentifier(Settings, Identifier())
+        End Sub
+
         Friend Sub InstantiateOtherComm() Implements IDevice_OtherComm.InstantiateOtherComm
             If Not ralroRex.xIO.PortOpen(System.Net.IPAddress.Parse("127.0.0.1"), 8123) Then
                 ralroRex.xIO.Process_Start("C:\SVN\solvodex\Misc\DalsafenPOS\trunk\PaymentEngine5\PaymentEngine5.exe", "", "", 1000, True)

@@ -154,6 +154,16 @@ Module XPI_D
             Nz(Convert.ToInt32([internal].Merchant_SupportsPinBypass), ""), terminalCategoryCode)
     End Function
 
+    ''' <summary>
+    ''' The terminal capabilities with their second byte (the CVM methods) ANDed with cvmMask, two
+    ''' hex digits. An empty mask leaves them as they are: "E0F8C8" with "B8" gives "E0B8C8".
+    ''' </summary>
+    Friend Function CVM_MaskValue(termCap As String, cvmMask As String) As String
+        If cvmMask.IsNullOrWhiteSpace OrElse Nz(termCap, "").Length < 4 Then Return termCap
+        Dim cvmByte = Convert.ToByte(termCap.Substring(2, 2), 16) And Convert.ToByte(cvmMask.xLeft(2), 16)
+        Return termCap.Substring(0, 2) & cvmByte.ToString("X2") & termCap.Substring(4)
+    End Function
+
     Friend Function D14_UpdateMVT(
          recordNumber As Integer,
          targetRsPercent As Short,
@@ -318,6 +328,21 @@ Module XPI_D
         command &= tableNumber.ToString("00").ToHex()
         command &= recordCount.ToString("000").ToHex
         Return "D16".ToHex() & command
+    End Function
+
+    ''' <summary>
+    ''' One contactless AID of the EEST: like D13 for the EST, plus the number of the EMVT record
+    ''' (the card group) the AID uses. Carries a HexLength16 prefix.
+    ''' </summary>
+    Friend Function D17_UpdateEEST(aid As xEMV.clsAID, recordNumber As Integer, emvtRecordNumber As Integer, aidNumber As Integer, partialSelectionFlag As Byte) As String
+        Dim command As String = ""
+        command &= recordNumber.ToString("00").ToHex()
+        command &= aidNumber.ToString("00").ToHex
+        command &= aid.AID.ToHexNullPadRight(32)
+        command &= partialSelectionFlag.ToHex()
+        command &= emvtRecordNumber.ToString("000").ToHex
+        command &= aid.RecommendedName.ToUpper.ToHexNullPadRight(16)
+        Return "D17".ToHex & command.HexLength16 & command
     End Function
 
     Friend Function D18_InitContactlessReaderAndEMVKernel() As String

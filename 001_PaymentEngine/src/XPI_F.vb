@@ -37,13 +37,13 @@ Module XPI_F
 
         solvodexCore.NowLambda()
 
-        Dim OutputHex As String = Tagify("9F02", solvodexExtensions.PadLeftHex((solvodexCore.NzDec_Round(Amount) * 100).ToString))
+        Dim OutputHex As String = Tagify("9F02", solvodexExtensions.PadLeftHex((solvodexCore.NzDec_Round(Amount, 2) * 100).ToString))
 
         OutputHex &= Tagify("9C", solvodexCore.Nz(TransactionTypeHexStrings.TryGetValue(TransactionType), "00"))
 
         ' Cashback is scaled to cents, converted to Long and written in hexadecimal. For example,
         ' 12.34 becomes 1234, which is "4D2" before padding.
-        OutputHex &= Tagify("9F03", solvodexExtensions.PadLeftHex(solvodexCore.NzLng(solvodexCore.NzDec_Round(CashbackAmount) * 100).ToString("X")))
+        OutputHex &= Tagify("9F03", solvodexExtensions.PadLeftHex(solvodexCore.NzLng(solvodexCore.NzDec_Round(CashbackAmount, 2) * 100).ToString("X")))
 
         ' This holds eleven one-byte flags that the device reads by position, so the order of the
         ' appends below is part of the format.

@@ -286,6 +286,64 @@ Partial Public Module XPI_INI
     End Function
 
 
+    ''' <summary>
+    ''' One section per scheme, named after the group, holding each of its AIDs under its number
+    ''' (AID1, AID2 …) with version numbers, capabilities, action codes, data object lists and the
+    ''' risk values. A contactless file takes the contactless capabilities and action codes.
+    ''' </summary>
+    Private Function GetAidSection(aidGroup As IGrouping(Of String, xEMV.clsAID), isContactless As Boolean, settings As PaymentEngineSettings) As String
+        Return AidSection(aidGroup, isContactless, settings, False)
+    End Function
+
+    ''' <summary>
+    ''' The AID section with each AID's TTQ and Mastercard configuration as well.
+    ''' </summary>
+    Private Function GetAidSectionV2(aidGroup As IGrouping(Of String, xEMV.clsAID), isContactless As Boolean, settings As PaymentEngineSettings) As String
+        Return AidSection(aidGroup, isContactless, settings, True)
+    End Function
+
+    Private Function AidSection(aidGroup As IGrouping(Of String, xEMV.clsAID), isContactless As Boolean, settings As PaymentEngineSettings, withSchemeValues As Boolean) As String
+        Dim builder As New System.Text.StringBuilder()
+        builder.AppendLine($"[{aidGroup.Key}]")
+        For i = 1 To aidGroup.Count
+            Dim aid = aidGroup.ElementAt(i - 1)
+            builder.AppendLine($"AID{i}={aid.AID}")
+            AddTermAVN(builder, i, aid)
+            builder.AppendLine($"PartialSelection{i}={If(aid.AllowPartialMatch, 1, 0)}")
+            builder.AppendLine($"TermCapabilities{i}={If(isContactless, aid.CtlsTermCap, CVM_MaskValue(aid.TermCap, settings.Internal.PE_CVM))}")
+            builder.AppendLine($"AddTermCapabilities{i}={aid.AddtlTermCap}")
+            builder.AppendLine($"TACDefault{i}={If(isContactless, aid.CtlsTACDefault, aid.TACDefault)}")
+            builder.AppendLine($"TACDenial{i}={If(isContactless, aid.CtlsTACDenial, aid.TACDenial)}")
+            builder.AppendLine($"TACOnline{i}={If(isContactless, aid.CtlsTACOnline, aid.TACOnline)}")
+            builder.AppendLine($"DefaultTDOL{i}={aid.DefaultTDOL}")
+            builder.AppendLine($"DefaultDDOL{i}={aid.DefaultDDOL}")
+            builder.AppendLine($"FloorLimit{i}={aid.FloorLimit}")
+            builder.AppendLine($"Threshold{i}={aid.RSThreshold}")
+            builder.AppendLine($"TargetPercent{i}={aid.TargetRSPercent}")
+            builder.AppendLine($"MaxTargetPercent{i}={aid.MaxTargetRSPercent}")
+            If withSchemeValues Then
+                AddTtq(builder, i, aid)
+                AddMasterConfiguration(builder, i, aid)
+            End If
+        Next
+        builder.AppendLine()
+        Return builder.ToString()
+    End Function
+
+    ''' <summary>
+    ''' The scheme's contactless limits, from its first AID: floor, transaction and CVM limit.
+    ''' </summary>
+    Private Function GetCtlsConfigSection(aidGroup As IGrouping(Of String, xEMV.clsAID), isContactless As Boolean, settings As PaymentEngineSettings) As String
+        Dim aid = aidGroup.First
+        Dim builder As New System.Text.StringBuilder()
+        builder.AppendLine($"[{aidGroup.Key}.Config]")
+        builder.AppendLine($"FloorLimit={aid.CtlsFloorLimit}")
+        builder.AppendLine($"TxnLimit={aid.CtlsTRNLimit}")
+        builder.AppendLine($"CVMLimit={aid.CtlsCVMLimit}")
+        builder.AppendLine()
+        Return builder.ToString()
+    End Function
+
 #Region "CAPK"
 
     ''' <summary>

@@ -159,7 +159,7 @@ Partial Friend MustInherit Class xComm_Core
         ' This throws when the calling thread is not the one recorded in MyThread, so a superseded
         ' caller stops between steps.
         If MyThread <> Threading.Thread.CurrentThread.ManagedThreadId Then
-            Throw New Exception_Info($"{"Aborting due to thread ID"} {MyThread}")
+            Throw New Exception_Info($"{MSG_Aborting_due_to_thread_ID} {MyThread}")
         End If
     End Sub
 
