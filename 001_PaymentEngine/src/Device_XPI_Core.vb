@@ -185,7 +185,7 @@ Partial Class Device_XPI_Core
                 RemoveCard_EMV("", "", False)
             End If
 
-            Dim ReturnValue As solvodexDictionary = Swipe(workerBee, request, 0, False).ToDictionary.ToCopy(True)
+            Dim ReturnValue As solvodexDictionary = Swipe(workerBee, request, 0, False).ToDictionary(solvodexDictionary.EnumListTypes.Fields).ToCopy(True)
 
             ' The result is marked with entry mode "80" so it is not taken for a plain swipe.
             ReturnValue.Add("xPOSEntryMode", "80")
