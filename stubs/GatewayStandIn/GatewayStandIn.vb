@@ -3,6 +3,7 @@
 ' program sends once GATEWAY_BASE_URL points at it (e.g. http://127.0.0.1:8890):
 '   POST /gateway  transactions (cc:*, check:*, gift:*, trn:signature)
 '   POST /report   look-ups (report:transactions, xgetaplurls / report:ebtwapl, eplclient, report:merchantload4)
+'   POST /pesettings/load  the settings service's load (no settings are kept: an empty set)
 '   GET  /status   "Online"
 '   GET  /files/…  the list files named in its own report replies
 ' Anything else gets 404. Requests are URL-encoded form posts and replies are URL-encoded
@@ -115,6 +116,10 @@ Module GatewayStandIn
                 SyncLock Store
                     body = Encode(If(path = "gateway", Gateway(form), Report(form)))
                 End SyncLock
+            ElseIf request.HttpMethod = "POST" AndAlso path = "pesettings/load" Then
+                Using reader As New StreamReader(request.InputStream, request.ContentEncoding)
+                    contentType = "application/json" : body = SettingsLoad(reader.ReadToEnd())
+                End Using
             ElseIf request.HttpMethod = "GET" AndAlso path = "status" Then
                 contentType = "text/plain" : body = "Online"
             ElseIf request.HttpMethod = "GET" AndAlso path.StartsWith("files/") Then
@@ -132,6 +137,16 @@ Module GatewayStandIn
         context.Response.Close()
         Console.WriteLine($"{request.HttpMethod} {request.Url.AbsolutePath} {code}")
     End Sub
+
+    ''' <summary>
+    ''' The settings service's load: no settings are kept here, so a request with a key gets an
+    ''' empty set (the program keeps its own), and one without gets the error.
+    ''' </summary>
+    Private Function SettingsLoad(json As String) As String
+        Dim key = Regex.Match(json, """xKey""\s*:\s*""([^""]*)""").Groups(1).Value
+        If key = "" Then Return "{""xResult"":""E"",""xStatus"":""Error"",""xError"":""Required: xKey""}"
+        Return "{""xResult"":""S"",""xStatus"":""Success"",""xError"":"""",""xResultData"":{}}"
+    End Function
 
 #Region "Gateway"
 

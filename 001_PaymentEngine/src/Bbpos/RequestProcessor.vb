@@ -96,7 +96,7 @@ Public Module RequestProcessor
                                             transactionRequest.xCommand))
 
             Dim transactionResponse As xTransaction.Response = Nothing
-            If transactionRequest.ResponseViaSocket Then
+            If solvodexCore.NzBool(transactionRequest.TryGetValue("xResponseViaSocket"), False) Then
                 transactionResponse = New xTransaction.Response
                 transactionResponse.xStatus = Status.InProgress.ToString()
                 Dim transactionThread As New Thread(New ThreadStart(Sub() ProcessBbposTransactionRequest(transactionRequest)))

@@ -227,7 +227,7 @@ Public Class TransactionStatusSocketServer
     ''' reaches a gap. Entries stay in the dictionary.
     ''' </summary>
     Private Function ResetAllWaitObjects() As Boolean
-        For i = BbposStatus.LastKnownStatusId - 1 To 1 Step -1
+        For i = BbposStatus.LastKnownStatusId To 1 Step -1
             If waitEventDict.ContainsKey(i) Then
                 Dim waitObject = GetWaitObjectFor(i)
                 If Not waitObject Is Nothing Then

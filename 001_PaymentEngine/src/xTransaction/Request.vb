@@ -95,6 +95,13 @@ Public Class Request
     <xNonSerialized()> Public Property Form_Timeout As Integer
     ''' <summary>The local service answers at once and sends the result over its status socket.</summary>
     <xNonSerialized()> Public Property ResponseViaSocket As Boolean
+    ''' <summary>
+    ''' How the local service answers (KVP, XML or JSON) and where it redirects the caller; kept
+    ''' here because PrepareRequest clears the request's other values.
+    ''' </summary>
+    <xNonSerialized()> Public Property xResponseFormat As String = ""
+    <xNonSerialized()> Public Property xRedirectURL As String = ""
+    <xNonSerialized()> Public Property xRedirectErrorURL As String = ""
     ''' <summary>The signature image format (SignatureRequest.SignatureFormat name); empty is PNG.</summary>
     <xNonSerialized()> Public Property SignatureFormat As String = ""
     ''' <summary>The card number the device shows in place of an encrypted one.</summary>
@@ -277,9 +284,11 @@ Public Class Request
     ''' <summary>
     ''' Loads the settings kept for this merchant key and program on the settings service onto
     ''' Settings. The answer is cached in options.CacheDirectory and the cache is used when the
-    ''' service cannot be reached (or, unless options.ReloadCache, before asking it).
+    ''' service cannot be reached (or, unless options.ReloadCache, before asking it). Without a
+    ''' merchant key there is nothing to load, and Settings stay as they are.
     ''' </summary>
     Public Sub Settings_Load(Optional options As LoadSettingsOptions = Nothing)
+        If xKey = "" Then Exit Sub
         options = If(options, New LoadSettingsOptions)
         Dim cacheFile = Path.Combine(Nz(options.CacheDirectory, PaymentEnginePath("Settings")), $"{MD5($"{xKey}|{xSoftwareName}|{CustomSettings?.Type}")}.json")
         Dim loaded As solvodexDictionary = Nothing
