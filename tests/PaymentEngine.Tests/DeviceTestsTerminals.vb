@@ -1,0 +1,151 @@
+Imports System.Collections.Concurrent
+Imports System.Reflection
+Imports PaymentEngine
+
+''' <summary>
+''' One request per terminal family, made through the program's BaseRequest against a loopback
+''' peer that answers in the family's own framing: the bytes the driver sent, and what it made of
+''' the reply. The terminals that run the transaction themselves (PAX, OOS2, OOS10) are made without
+''' the identifier check, which asks the gateway (oos:validate).
+''' </summary>
+Public Class DeviceTestsTerminals
+    Implements IDisposable
+
+    Private Const Address As String = "127.0.0.1"
+    Private Const STX As Byte = &H2, ETX As Byte = &H3, ACK As Byte = &H6, Heartbeat As Byte = &H11
+    Private Shared ReadOnly FS As String = ChrW(28)
+
+    Public Sub New()
+        ForgetLink()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ForgetLink()
+    End Sub
+
+    <Fact>
+    Public Sub IngenicoRbaChecksTheSerialNumberAndReadsCashbackInCents()
+        Using peer As New LoopbackDevice(Function(block)
+                                             Dim message = Unframe(block)
+                                             If message = "07." Then Return Acked(Frame($"07.Maker{FS}Model{FS}12345678"))
+                                             If message.StartsWith("21.") Then Return Acked(Frame("21.0500"))
+                                             Return {ACK}
+                                         End Function)
+            Dim settings = NewSettings("Ingenico_iSC250.6", peer)
+            settings.Internal.xTag9F1E = "3132333435363738"
+            Using request As New BaseRequest(settings, True)
+                Assert.Equal(5D, request.PromptForCashback(10D, ""))
+            End Using
+            Assert.Equal(Text(Frame("10.1"), Frame("07."), Frame("21.Cashback Amount")), peer.ReceivedText())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PaxV13ReadsTheSerialNumberVariable()
+        Using peer As New LoopbackDevice(Function(block) Acked(Frame(Fields("0", "A03", "1.47", "000000", "OK", "53012345"))))
+            Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)
+                Assert.Equal("53012345", request.Identifier())
+            End Using
+            Assert.Equal(Text(Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", ""))), peer.ReceivedText())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Oos2ReadsTheTerminalIdFromTheStoredResponse()
+        Using peer As New LoopbackDevice(Function(block) {Heartbeat}.Concat(StoredResponse("00", "601TID00042", "1090000001250")).ToArray)
+            Using request As New BaseRequest(NewSettings("Ingenico_iCT250.2", peer), False)
+                Assert.Equal("TID00042", request.Identifier())
+            End Using
+            Assert.Equal("91", peer.ReceivedText())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Oos10PingsForTheSerialNumberAndMerchantId()
+        Using peer As New LoopbackDevice(Function(block) LengthPrefixed("transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^"))
+            Using request As New BaseRequest(NewSettings("Ingenico_iCT250.10", peer), False)
+                Assert.Equal("SN777:M42", request.Identifier())
+            End Using
+            Assert.Equal("00021transactiontype^ping^", peer.ReceivedText())
+        End Using
+    End Sub
+
+#Region "Settings and link"
+
+    ''' <summary>Settings for a network device on the peer's port, kept in no file.</summary>
+    Private Shared Function NewSettings(deviceName As String, peer As LoopbackDevice) As PaymentEngineSettings
+        Return New PaymentEngineSettings(Function(fileName As String) New NoSettingsFile) With {
+            .Device_Name = deviceName, .Device_IP_Address = Address, .Device_IP_Port = peer.Port.ToString, .Device_Timeout = 3000}
+    End Function
+
+    Private Class NoSettingsFile
+        Implements ISettingsXml
+        Public Sub Create(settings As Object) Implements ISettingsXml.Create
+        End Sub
+        Public Sub Load(settings As Object) Implements ISettingsXml.Load
+        End Sub
+        Public Sub Save(settings As Object) Implements ISettingsXml.Save
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' The program keeps one device link per address for the whole run (modDevice's cache); the
+    ''' loopback address's link is dropped before and after each test, so every driver opens its own
+    ''' link, with its own framing, to its own peer.
+    ''' </summary>
+    Private Shared Sub ForgetLink()
+        Dim cache = GetType(BaseRequest).Assembly.GetType("PaymentEngine.modDevice").GetField("MyPinPad", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim link As IComm = Nothing
+        If CType(cache.GetValue(Nothing), ConcurrentDictionary(Of String, IComm)).TryRemove(Address, link) Then TryCast(link, xComm_Core)?.Close()
+    End Sub
+
+#End Region
+
+#Region "Replies"
+
+    ''' <summary>STX, the message, ETX, then the LRC: the Xor of the message and ETX.</summary>
+    Private Shared Function Frame(message As String) As Byte()
+        Dim body = Ascii(message).Concat({ETX}).ToArray
+        Return {STX}.Concat(body).Concat({body.Aggregate(CByte(0), Function(lrc, b) lrc Xor b)}).ToArray
+    End Function
+
+    ''' <summary>The message inside a frame; "" for anything else.</summary>
+    Private Shared Function Unframe(block As Byte()) As String
+        If block.Length < 4 OrElse block(0) <> STX Then Return ""
+        Return Text(block.Skip(1).Take(block.Length - 3).ToArray)
+    End Function
+
+    ''' <summary>The terminal's ACK of the program's frame, then its own frame.</summary>
+    Private Shared Function Acked(reply As Byte()) As Byte()
+        Return {ACK}.Concat(reply).ToArray
+    End Function
+
+    Private Shared Function Fields(ParamArray values As String()) As String
+        Return String.Join(FS, values)
+    End Function
+
+    ''' <summary>
+    ''' An OOS2 stored response (91) as the driver reads it: the command in characters 1-2, the
+    ''' result in 4-5, and from character 8 the FS-separated fields, each a three-digit tag and its
+    ''' value.
+    ''' </summary>
+    Private Shared Function StoredResponse(result As String, ParamArray tagFields As String()) As Byte()
+        Return Ascii($"91{FS}{result}{FS}0" & Fields(tagFields))
+    End Function
+
+    ''' <summary>An OOS10 message: five digits giving the length of the text that follows.</summary>
+    Private Shared Function LengthPrefixed(message As String) As Byte()
+        Return Ascii(message.Length.ToString("00000") & message)
+    End Function
+
+    Private Shared Function Ascii(message As String) As Byte()
+        Return System.Text.Encoding.ASCII.GetBytes(message)
+    End Function
+
+    Private Shared Function Text(ParamArray blocks As Byte()()) As String
+        Return String.Concat(blocks.Select(Function(b) System.Text.Encoding.ASCII.GetString(b)))
+    End Function
+
+#End Region
+
+End Class

@@ -1,0 +1,211 @@
+Imports System.Collections.Concurrent
+Imports System.Reflection
+Imports System.Text
+Imports System.Xml.Linq
+Imports PaymentEngine
+
+''' <summary>
+''' The XPI and PVM drivers through the program's own BaseRequest, each against a loopback peer
+''' that answers in the family's protocol as the driver reads it. Device_Verifone1000 opens only a
+''' serial port (it has no IP link), so it has no test here.
+''' </summary>
+Public Class DeviceTestsVerifone
+    Implements IDisposable
+
+    Private Const STX As Byte = &H2
+    Private Const ETX As Byte = &H3
+    Private Const ACK As Byte = &H6
+    Private Shared ReadOnly FS As String = ChrW(28)
+
+    Private peer As LoopbackDevice
+
+    Public Sub New()
+        ForgetDeviceLinks()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ForgetDeviceLinks()
+        peer?.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' An Mx model over TCP: every message goes out as a two-byte length, STX, the command, ETX and
+    ''' LRC and is acknowledged. Building the request cancels ("72") and checks the serial number
+    ''' (S95); the PIN request then asks for online PIN with S23 and returns PIN block and KSN.
+    ''' </summary>
+    <Fact>
+    Public Sub XpiMxPinRequestSendsFramedS23AndReturnsPinBlockAndKsn()
+        Const serial = "2610080112345678"
+        Dim frames As New List(Of String)
+        peer = New LoopbackDevice(
+            Function(block)
+                Dim command = XpiUnframe(block)
+                If command Is Nothing Then Return Nothing
+                SyncLock frames
+                    frames.Add(command)
+                End SyncLock
+                Dim answer As String = Nothing
+                If command = "S95" Then answer = XpiS95Reply(serial)
+                If command.StartsWith("S23") Then answer = $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF"
+                Dim reply = LengthPrefixed({ACK})
+                If answer IsNot Nothing Then reply = reply.Concat(LengthPrefixed(Frame(answer))).ToArray
+                Return reply
+            End Function)
+        Dim settings = DeviceSettings("Verifone_Mx915.4", serial)
+
+        Dim request As New PinRequest(settings, 12.50D, "4111111111111111", Nothing, True, "cc:sale", False)
+        Dim pin = RunToCompletion(request)
+
+        Assert.Equal(New Byte() {0, 5, STX, &H37, &H32, ETX, &H6}, peer.Received(0))
+        Assert.Equal({"72", "S95", $"S230{FS}1{FS}03{FS}12.50{FS}4111111111111111{FS}0{FS}0{FS}1{FS}0"}, frames)
+        Assert.Equal("1234567890ABCDEF" & "FFFF9876543210E00001", pin)
+        Assert.Equal(serial, request.Identifier())
+    End Sub
+
+    ''' <summary>
+    ''' The PVM terminal over TCP takes plain XML requests (Command and its fields) and answers in
+    ''' XML. Building the request cancels and reads the serial number; the sale goes out as CCSALE
+    ''' with the amount and comes back as the gateway fields.
+    ''' </summary>
+    <Fact>
+    Public Sub PvmSaleSendsXmlCommandAndReturnsGatewayFields()
+        Const serial = "SN-0042-87654321"
+        Dim requests As New List(Of XElement)
+        peer = New LoopbackDevice(
+            Function(block)
+                Dim xml As XElement
+                Try
+                    xml = XElement.Parse(Encoding.UTF8.GetString(block))
+                Catch ex As Exception
+                    Return Nothing
+                End Try
+                SyncLock requests
+                    requests.Add(xml)
+                End SyncLock
+                Select Case xml.Element("Command")?.Value
+                    Case "CANCEL" : Return PvmReply(New XElement("Result", "OK"), New XElement("ResultText", "CANCELLED"))
+                    Case "SERIALNUMBER" : Return PvmReply(New XElement("Result", "OK"), New XElement("ResultText", serial))
+                    Case "CCSALE"
+                        Return PvmReply(New XElement("Result", "APPROVED"), New XElement("ResultText", "APPROVAL"),
+                                        New XElement("ErrorCode", "000"), New XElement("Authorization", "A12345"),
+                                        New XElement("AuthAmt", "12.34"), New XElement("CardNumber", "xxxxxxxxxxxx1111"),
+                                        New XElement("CardType", "Visa"), New XElement("RecNum", "17"))
+                    Case Else : Return Nothing
+                End Select
+            End Function)
+        Dim sale As New PaymentEngine.xTransaction.Request(AddressOf MemorySettings.Factory) With {.xCommand = "cc:sale", .xAmount = 12.34D}
+        ConfigureDevice(sale.Settings, "Verifone_Vx820.1", serial)
+
+        Dim request As New TransactionRequest(sale.Settings, sale, False)
+        Dim reply = Web.HttpUtility.ParseQueryString(RunToCompletion(request))
+
+        Assert.Equal({"CANCEL", "SERIALNUMBER", "CCSALE"}, requests.Select(Function(x) x.Element("Command").Value))
+        Assert.Equal("Request", requests(2).Name.LocalName)
+        Assert.Equal("12.34", requests(2).Element("Amount")?.Value)
+        Assert.Equal("Approved", reply("xStatus"))
+        Assert.Equal("APPROVAL", reply("xError"))
+        Assert.Equal("A12345", reply("xAuthCode"))
+        Assert.Equal("12.34", reply("xAuthAmount"))
+        Assert.Equal("xxxxxxxxxxxx1111", reply("xMaskedCardNumber"))
+        Assert.Equal("Visa", reply("xCardType"))
+    End Sub
+
+#Region "Helpers"
+    ''' <summary>
+    ''' Settings for a network device at the peer, remembered (as after its initialization) with
+    ''' the given serial number, kept in memory only.
+    ''' </summary>
+    Private Function DeviceSettings(deviceName As String, serial As String) As PaymentEngineSettings
+        Dim settings As New PaymentEngineSettings(AddressOf MemorySettings.Factory)
+        ConfigureDevice(settings, deviceName, serial)
+        Return settings
+    End Function
+
+    Private Sub ConfigureDevice(settings As PaymentEngineSettings, deviceName As String, serial As String)
+        settings.Device_Name = deviceName
+        settings.Device_IP_Address = "127.0.0.1"
+        settings.Device_IP_Port = CStr(peer.Port)
+        settings.Device_Timeout = 5000
+        settings.Internal.xTag9F1E = serial
+    End Sub
+
+    ''' <summary>
+    ''' Runs the request's worker without the cancel window and returns what it hands the caller.
+    ''' </summary>
+    Private Shared Function RunToCompletion(request As BaseRequest) As String
+        Dim result As String = Nothing
+        Dim done As New Threading.ManualResetEventSlim
+        request.Request(Sub(data)
+                            result = data
+                            done.Set()
+                        End Sub, False, "", True)
+        Assert.True(done.Wait(15000), "The request did not complete")
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The program keeps one link per COM port and address; each test starts and ends without one,
+    ''' so a driver never inherits another test's link to 127.0.0.1.
+    ''' </summary>
+    Private Shared Sub ForgetDeviceLinks()
+        Dim cache = GetType(BaseRequest).Assembly.GetType("PaymentEngine.modDevice").GetField("MyPinPad", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim links = DirectCast(cache.GetValue(Nothing), ConcurrentDictionary(Of String, IComm))
+        For Each link In links.Values
+            TryCast(link, xComm_Core)?.Close()
+        Next
+        links.Clear()
+    End Sub
+
+    ''' <summary>STX, the text, ETX and the LRC (the XOR of the text and ETX).</summary>
+    Private Shared Function Frame(text As String) As Byte()
+        Dim body = Encoding.ASCII.GetBytes(text).Concat({ETX}).ToArray
+        Return {STX}.Concat(body).Concat({body.Aggregate(CByte(0), Function(lrc, b) lrc Xor b)}).ToArray
+    End Function
+
+    Private Shared Function LengthPrefixed(data As Byte()) As Byte()
+        Return New Byte() {CByte(data.Length \ 256), CByte(data.Length Mod 256)}.Concat(data).ToArray
+    End Function
+
+    ''' <summary>
+    ''' The command in a length-prefixed STX/ETX/LRC block, or Nothing when the block is not one.
+    ''' </summary>
+    Private Shared Function XpiUnframe(block As Byte()) As String
+        If block.Length < 6 OrElse block(0) * 256 + block(1) <> block.Length - 2 Then Return Nothing
+        Dim framed = block.Skip(2).ToArray
+        Dim text = Encoding.ASCII.GetString(framed, 1, framed.Length - 3)
+        If Not Frame(text).SequenceEqual(framed) Then Return Nothing
+        Return text
+    End Function
+
+    ''' <summary>
+    ''' S95 status "00", then in fixed columns: terminal name (2, 16 wide), application version
+    ''' (19, 8), library and kernel versions (28 and 37, 9 each), serial number (46, 16), OS (63, 9)
+    ''' and contactless firmware (72, 20), with one-space gaps at 18, 27 and 62.
+    ''' </summary>
+    Private Shared Function XpiS95Reply(serial As String) As String
+        Return $"00{"MX915",-16} XPI53.0a CORE1.00 KRNL7.01 {serial} RFS30251 {"CTLS4.011609",-20}"
+    End Function
+
+    Private Shared Function PvmReply(ParamArray fields As XElement()) As Byte()
+        Return Encoding.UTF8.GetBytes(New XElement("Response", fields).ToString)
+    End Function
+
+    ''' <summary>Settings files that are neither read nor written.</summary>
+    Private Class MemorySettings
+        Implements ISettingsXml
+
+        Public Shared Function Factory(fileName As String) As ISettingsXml
+            Return New MemorySettings
+        End Function
+
+        Public Sub Create(settings As Object) Implements ISettingsXml.Create
+        End Sub
+
+        Public Sub Load(settings As Object) Implements ISettingsXml.Load
+        End Sub
+
+        Public Sub Save(settings As Object) Implements ISettingsXml.Save
+        End Sub
+    End Class
+#End Region
+End Class

@@ -1,0 +1,90 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports PaymentEngine.Bbpos
+
+''' <summary>
+''' The local payment service: requests sent over a loopback socket to the program's own HTTP
+''' listener and RequestProcessor, answered through the gateway stand-in.
+''' </summary>
+Public Class ServiceTests
+    Implements IClassFixture(Of GatewayStandInFixture)
+
+    Private Const Card As String = "xKey=key&xVersion=5.0.0&xSoftwareName=Tests&xSoftwareVersion=1.0&xCardNum=4111111111111111&xExp=1230"
+    Private Shared ReadOnly Port As Integer = StartService()
+
+    Private Shared Function StartService() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim freePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim listener = PaymentEngine.Bbpos.HttpListener.Instance(freePort, True, True, Nothing)
+        Dim thread As New Threading.Thread(AddressOf listener.StartMonitoring) With {.IsBackground = True}
+        thread.Start()
+        Threading.Thread.Sleep(300)
+        Return freePort
+    End Function
+
+    ''' <summary>Sends a GET with this query and reads the whole answer.</summary>
+    Private Shared Function Send(query As String) As String
+        Using client As New TcpClient("127.0.0.1", Port)
+            Dim stream = client.GetStream()
+            Dim request = Text.Encoding.ASCII.GetBytes($"GET /?{query} HTTP/1.1{vbCrLf}Host: 127.0.0.1{vbCrLf}{vbCrLf}")
+            stream.Write(request, 0, request.Length)
+            stream.ReadTimeout = 30000
+            Using reader As New IO.StreamReader(stream)
+                Return reader.ReadToEnd()
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub MissingKeyComesBackAsThatErrorInTheRequestedFormat()
+        Dim answer = Send("xCommand=cc:sale&xAmount=1.00&xEnableSilentMode=True&xResponseFormat=JSON")
+        Assert.StartsWith("HTTP/1.0 200 OK", answer)
+        Assert.Contains("{""xResult"":""E"",""xError"":""Required Variable: xKey""", answer)
+    End Sub
+
+    <Fact>
+    Public Sub CardSaleWithRedirectIsAnsweredByTheRedirect()
+        Dim answer = Send($"xCommand=cc:sale&xAmount=3.00&{Card}&xRedirectURL=http://127.0.0.1:9/done")
+        Assert.True(answer.StartsWith("HTTP/1.0 307 Temporary Redirect"), answer)
+        Dim location = answer.Split({vbCrLf, vbLf}, StringSplitOptions.None).Single(Function(line) line.StartsWith("Location: "))
+        Assert.StartsWith("Location: http://127.0.0.1:9/done?", location)
+        Assert.Contains("xStatus=Approved", location)
+        Assert.DoesNotContain("xRedirectURL", location)
+    End Sub
+
+    <Fact>
+    Public Sub StatusClientReceivesTheTransactionResult()
+        Assert.True(TransactionStatusSocketServer.Instance().StartSocketListener())
+        Try
+            StatusClientReceives()
+        Finally
+            TransactionStatusSocketServer.Instance().StopSocketListener()
+        End Try
+    End Sub
+
+    Private Shared Sub StatusClientReceives()
+        Using client As New TcpClient("127.0.0.1", 8899)
+            Dim answer = Send($"xCommand=cc:sale&xAmount=10.13&{Card}&xResponseViaSocket=True")
+            Assert.Contains("xStatus=InProgress", answer)
+
+            Dim received As New Text.StringBuilder
+            Dim buffer(4095) As Byte
+            client.GetStream().ReadTimeout = 20000
+            While Not received.ToString.Contains("""StatusType"":""Transaction""")
+                Dim count = client.GetStream().Read(buffer, 0, buffer.Length)
+                If count <= 0 Then Exit While
+                received.Append(Text.Encoding.ASCII.GetString(buffer, 0, count))
+            End While
+            Assert.Contains("""StatusType"":""Transaction"",""Status"":""Failure"",""Message"":""Insufficient Funds""", received.ToString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeepLinkIsAnsweredWithItsRedirect()
+        Dim answer = RequestProcessor.ProcessDeepLinkRequest($"pos://pay/transaction?xCommand=cc:sale&xAmount=2.00&{Card}&xRedirectURL=http://127.0.0.1:9/back")
+        Assert.StartsWith("http://127.0.0.1:9/back?", answer)
+        Assert.Contains("xStatus=Approved", answer)
+    End Sub
+End Class
