@@ -185,12 +185,15 @@ Partial Friend Class frmPaymentEngine
     End Sub
 
     ''' <summary>
-    ''' Starts the idle timeout over, once FinishedPaymentEngineInitialize has armed it.
+    ''' Starts the idle timeout over, once FinishedPaymentEngineInitialize has armed it. A timer
+    ''' ticks on the thread that starts it, so it is always started on the window's thread.
     ''' </summary>
     Private Sub RestartTimeout()
         If Not EnableTimeout Then Return
-        Timeout.Stop()
-        Timeout.Start()
+        BeginInvoke(Sub()
+                        Timeout.Stop()
+                        Timeout.Start()
+                    End Sub)
     End Sub
 
 #End Region

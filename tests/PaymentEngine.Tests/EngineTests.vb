@@ -1,5 +1,6 @@
 Imports System.Windows.Forms
 Imports PaymentEngine
+Imports PaymentEngine.modPaymentEngine
 Imports ralroRex.xGateway
 
 ''' <summary>The engine's jobs through xTransaction.Request, against the gateway stand-in.</summary>
@@ -9,16 +10,21 @@ Public Class EngineTests
     Friend Shared Function NewRequest(command As String, amount As Decimal) As PaymentEngine.xTransaction.Request
         Return New PaymentEngine.xTransaction.Request With {
             .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0",
-            .xCommand = command, .xAmount = amount}
+            .xCommand = command, .xAmount = amount, .EnableKeyedEntry = True}
     End Function
 
-    ''' <summary>Waits, keeping the window responsive, until the engine takes keyed entry.</summary>
-    Friend Shared Sub WaitForEntry(form As frmPaymentEngine)
+    ''' <summary>Waits, keeping the window responsive, while the condition holds (at most 20 s).</summary>
+    Friend Shared Sub WaitWhile(condition As Func(Of Boolean))
         Dim until = Date.Now.AddSeconds(20)
-        While (form.PaymentEngineInitializeBackgroundWorker.IsBusy OrElse Not form.cmdSubmit.Enabled) AndAlso Date.Now < until
+        While condition() AndAlso Date.Now < until
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         End While
+    End Sub
+
+    ''' <summary>Waits until the engine takes keyed entry.</summary>
+    Friend Shared Sub WaitForEntry(form As frmPaymentEngine)
+        WaitWhile(Function() form.PE.PeStatus.SubStatus <> PeSubStatus.Idle OrElse Not form.cmdSubmit.Enabled)
     End Sub
 
     ''' <summary>Types a card into the window and presses Process Payment.</summary>
@@ -33,6 +39,21 @@ Public Class EngineTests
         form.cmdSubmit.PerformClick()
     End Sub
 
+    ''' <summary>Runs the request's payment window, keys the card, and returns what the window showed.</summary>
+    Private Shared Function KeyedInWindow(request As PaymentEngine.xTransaction.Request, cardNumber As String, showing As Func(Of frmPaymentEngine, Boolean), ByRef shown As String) As Transaction.Response
+        Dim status = ""
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() request.ProcessOutOfScope(),
+            Sub(form)
+                KeyCard(form, cardNumber)
+                WaitWhile(Function() Not showing(form))
+                status = form.lblStatus.Text
+                form.Close()
+            End Sub)
+        shown = status
+        Return response
+    End Function
+
     <Fact>
     Public Sub SilentRequestWithoutKeyIsAnsweredWithTheError()
         Dim request = NewRequest("cc:sale", 4.25D)
@@ -46,11 +67,26 @@ Public Class EngineTests
     <Fact>
     Public Sub KeyedSaleInTheWindowIsApprovedAndClosesIt()
         Dim request = NewRequest("cc:sale", 12D)
-        request.EnableKeyedEntry = True
         request.ExitFormIfApproved = True
-        Dim response = WithOpenForm(Of frmPaymentEngine, ralroRex.xGateway.Transaction.Response)(
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
             Function() request.ProcessOutOfScope(), Sub(form) KeyCard(form, "4111111111111111"))
         Assert.True(response.Approved, response.FormattedResponse)
         Assert.True(response.xRefNum > 0)
+    End Sub
+
+    <Fact>
+    Public Sub DeclineShowsInTheWindowAndReachesTheCaller()
+        Dim shown = ""
+        Dim response = KeyedInWindow(NewRequest("cc:sale", 10.13D), "4111111111111111", Function(form) form.lblStatus.Text.Contains("Insufficient Funds"), shown)
+        Assert.Contains("Insufficient Funds", shown)
+        Assert.Equal("D", response.xResult)
+    End Sub
+
+    <Fact>
+    Public Sub ShortCardNumberIsCaughtBeforeTheGateway()
+        Dim shown = ""
+        Dim response = KeyedInWindow(NewRequest("cc:sale", 5D), "411111", Function(form) form.lblStatus.Text.Contains("Invalid Card #"), shown)
+        Assert.Contains("Invalid Card # (Length = 6)", shown)
+        Assert.False(response.Approved)
     End Sub
 End Class

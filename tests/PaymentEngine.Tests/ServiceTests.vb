@@ -12,6 +12,12 @@ Public Class ServiceTests
     Private Const Card As String = "xKey=key&xVersion=5.0.0&xSoftwareName=Tests&xSoftwareVersion=1.0&xCardNum=4111111111111111&xExp=1230"
     Private Shared ReadOnly Port As Integer = StartService()
 
+    Public Sub New()
+        ' The service's listener starts first: a status client's connection otherwise starts the
+        ' listener singleton on the program's own port.
+        Assert.True(Port > 0)
+    End Sub
+
     Private Shared Function StartService() As Integer
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()

@@ -1,0 +1,54 @@
+Imports PaymentEngine
+Imports PaymentEngine.modPaymentEngine
+Imports ralroRex.xGateway
+
+''' <summary>The payment window's own controls, used as a cashier would.</summary>
+Public Class WindowTests
+    Implements IClassFixture(Of GatewayStandInFixture)
+
+    <Fact>
+    Public Sub EditedAmountGoesToTheEngine()
+        Dim amount As Decimal
+        WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
+            Sub(form)
+                EngineTests.WaitForEntry(form)
+                form.cmdAmountEdit.PerformClick()
+                Assert.True(form.txtAmount.Enabled)
+                form.txtAmount.Text = "15.00"
+                form.txtCardNumber.Focus()
+                EngineTests.WaitWhile(Function() form.txtAmount.Enabled)
+                amount = form.PE.MyRequest.xAmount
+                form.Close()
+            End Sub)
+        Assert.Equal(15D, amount)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionMenuChoosesTheGatewayHost()
+        Dim host = "", primaryChecked = True, secondaryChecked = False
+        WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
+            Sub(form)
+                EngineTests.WaitForEntry(form)
+                form.mnuConnectionSecondary.PerformClick()
+                host = form.PE.MyEngine.Settings.GatewayURL
+                primaryChecked = form.mnuConnectionPrimary.Checked
+                secondaryChecked = form.mnuConnectionSecondary.Checked
+                form.Close()
+            End Sub)
+        Assert.Equal("B1", host)
+        Assert.False(primaryChecked)
+        Assert.True(secondaryChecked)
+    End Sub
+
+    <Fact>
+    Public Sub IdleWindowClosesAfterTheRequestsTimeout()
+        Dim request = EngineTests.NewRequest("cc:sale", 12D)
+        request.Form_Timeout = 1
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() request.ProcessOutOfScope(), Sub(form) EngineTests.WaitForEntry(form))
+        Assert.False(response.Approved)
+        Assert.Contains("Transaction timed out", response.xError)
+    End Sub
+End Class
