@@ -1,7 +1,7 @@
 ' Stand-in for the payment gateway server, which can't be had here. It is not the real gateway.
 ' It listens on 127.0.0.1 only (port from the first argument, default 8890) and answers what the
 ' program sends once GATEWAY_BASE_URL points at it (e.g. http://127.0.0.1:8890):
-'   POST /gateway  transactions (cc:*, check:*, gift:*, trn:signature)
+'   POST /gateway  transactions (cc:*, check:*, gift:*, trn:signature, oos:validate)
 '   POST /report   look-ups (report:transactions, xgetaplurls / report:ebtwapl, eplclient, report:merchantload4)
 '   POST /pesettings/load  the settings service's load (no settings are kept: an empty set)
 '   GET  /status   "Online"
@@ -157,6 +157,11 @@ Module GatewayStandIn
         Dim command = V(f, "xCommand").ToLower
         Dim family = command.Split(":"c)(0), action = command.Substring(family.Length).TrimStart(":"c)
         If command = "trn:signature" Then Return Signature(f)
+        If command = "oos:validate" Then
+            ' A terminal may be used when the request names it.
+            If V(f, "xOOSIdentifier") = "" Then Return Failure("Required: xOOSIdentifier")
+            Return New Dictionary(Of String, String) From {{"xResult", "A"}, {"xStatus", "Approved"}, {"xError", ""}, {"xErrorCode", "00000"}}
+        End If
         If Not Commands.ContainsKey(family) OrElse Not Commands(family).Contains(action) Then Return Failure("Invalid Command")
 
         Dim t As New Txn With {.Command = command, .Family = family, .Action = action, .Invoice = V(f, "xInvoice"), .Entered = Date.Now, .Batch = CurrentBatch}

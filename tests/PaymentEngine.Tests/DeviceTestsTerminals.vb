@@ -1,5 +1,3 @@
-Imports System.Collections.Concurrent
-Imports System.Reflection
 Imports PaymentEngine
 
 ''' <summary>
@@ -16,19 +14,19 @@ Public Class DeviceTestsTerminals
     Private Shared ReadOnly FS As String = ChrW(28)
 
     Public Sub New()
-        ForgetLink()
+        LoopbackDevice.ForgetDeviceLinks()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ForgetLink()
+        LoopbackDevice.ForgetDeviceLinks()
     End Sub
 
     <Fact>
     Public Sub IngenicoRbaChecksTheSerialNumberAndReadsCashbackInCents()
         Using peer As New LoopbackDevice(Function(block)
                                              Dim message = Unframe(block)
-                                             If message = "07." Then Return Acked(Frame($"07.Maker{FS}Model{FS}12345678"))
-                                             If message.StartsWith("21.") Then Return Acked(Frame("21.0500"))
+                                             If message = "07." Then Return Acked(LoopbackDevice.Frame($"07.Maker{FS}Model{FS}12345678"))
+                                             If message.StartsWith("21.") Then Return Acked(LoopbackDevice.Frame("21.0500"))
                                              Return {ACK}
                                          End Function)
             Dim settings = NewSettings("Ingenico_iSC250.6", peer)
@@ -36,17 +34,17 @@ Public Class DeviceTestsTerminals
             Using request As New BaseRequest(settings, True)
                 Assert.Equal(5D, request.PromptForCashback(10D, ""))
             End Using
-            Assert.Equal(Text(Frame("10.1"), Frame("07."), Frame("21.Cashback Amount")), peer.ReceivedText())
+            Assert.Equal(Text(LoopbackDevice.Frame("10.1"), LoopbackDevice.Frame("07."), LoopbackDevice.Frame("21.Cashback Amount")), peer.ReceivedText())
         End Using
     End Sub
 
     <Fact>
     Public Sub PaxV13ReadsTheSerialNumberVariable()
-        Using peer As New LoopbackDevice(Function(block) Acked(Frame(Fields("0", "A03", "1.47", "000000", "OK", "53012345"))))
+        Using peer As New LoopbackDevice(Function(block) Acked(LoopbackDevice.Frame(Fields("0", "A03", "1.47", "000000", "OK", "53012345"))))
             Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)
                 Assert.Equal("53012345", request.Identifier())
             End Using
-            Assert.Equal(Text(Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", ""))), peer.ReceivedText())
+            Assert.Equal(Text(LoopbackDevice.Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", ""))), peer.ReceivedText())
         End Using
     End Sub
 
@@ -74,40 +72,15 @@ Public Class DeviceTestsTerminals
 
     ''' <summary>Settings for a network device on the peer's port, kept in no file.</summary>
     Private Shared Function NewSettings(deviceName As String, peer As LoopbackDevice) As PaymentEngineSettings
-        Return New PaymentEngineSettings(Function(fileName As String) New NoSettingsFile) With {
+        Return New PaymentEngineSettings(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
             .Device_Name = deviceName, .Device_IP_Address = Address, .Device_IP_Port = peer.Port.ToString, .Device_Timeout = 3000}
     End Function
 
-    Private Class NoSettingsFile
-        Implements ISettingsXml
-        Public Sub Create(settings As Object) Implements ISettingsXml.Create
-        End Sub
-        Public Sub Load(settings As Object) Implements ISettingsXml.Load
-        End Sub
-        Public Sub Save(settings As Object) Implements ISettingsXml.Save
-        End Sub
-    End Class
 
-    ''' <summary>
-    ''' The program keeps one device link per address for the whole run (modDevice's cache); the
-    ''' loopback address's link is dropped before and after each test, so every driver opens its own
-    ''' link, with its own framing, to its own peer.
-    ''' </summary>
-    Private Shared Sub ForgetLink()
-        Dim cache = GetType(BaseRequest).Assembly.GetType("PaymentEngine.modDevice").GetField("MyPinPad", BindingFlags.NonPublic Or BindingFlags.Static)
-        Dim link As IComm = Nothing
-        If CType(cache.GetValue(Nothing), ConcurrentDictionary(Of String, IComm)).TryRemove(Address, link) Then TryCast(link, xComm_Core)?.Close()
-    End Sub
 
 #End Region
 
 #Region "Replies"
-
-    ''' <summary>STX, the message, ETX, then the LRC: the Xor of the message and ETX.</summary>
-    Private Shared Function Frame(message As String) As Byte()
-        Dim body = Ascii(message).Concat({ETX}).ToArray
-        Return {STX}.Concat(body).Concat({body.Aggregate(CByte(0), Function(lrc, b) lrc Xor b)}).ToArray
-    End Function
 
     ''' <summary>The message inside a frame; "" for anything else.</summary>
     Private Shared Function Unframe(block As Byte()) As String

@@ -1,5 +1,3 @@
-Imports System.Collections.Concurrent
-Imports System.Reflection
 Imports System.Text
 Imports System.Xml.Linq
 Imports PaymentEngine
@@ -20,11 +18,11 @@ Public Class DeviceTestsVerifone
     Private peer As LoopbackDevice
 
     Public Sub New()
-        ForgetDeviceLinks()
+        LoopbackDevice.ForgetDeviceLinks()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ForgetDeviceLinks()
+        LoopbackDevice.ForgetDeviceLinks()
         peer?.Dispose()
     End Sub
 
@@ -48,7 +46,7 @@ Public Class DeviceTestsVerifone
                 If command = "S95" Then answer = XpiS95Reply(serial)
                 If command.StartsWith("S23") Then answer = $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF"
                 Dim reply = LengthPrefixed({ACK})
-                If answer IsNot Nothing Then reply = reply.Concat(LengthPrefixed(Frame(answer))).ToArray
+                If answer IsNot Nothing Then reply = reply.Concat(LengthPrefixed(LoopbackDevice.Frame(answer))).ToArray
                 Return reply
             End Function)
         Dim settings = DeviceSettings("Verifone_Mx915.4", serial)
@@ -93,7 +91,7 @@ Public Class DeviceTestsVerifone
                     Case Else : Return Nothing
                 End Select
             End Function)
-        Dim sale As New PaymentEngine.xTransaction.Request(AddressOf MemorySettings.Factory) With {.xCommand = "cc:sale", .xAmount = 12.34D}
+        Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCommand = "cc:sale", .xAmount = 12.34D}
         ConfigureDevice(sale.Settings, "Verifone_Vx820.1", serial)
 
         Dim request As New TransactionRequest(sale.Settings, sale, False)
@@ -116,7 +114,7 @@ Public Class DeviceTestsVerifone
     ''' the given serial number, kept in memory only.
     ''' </summary>
     Private Function DeviceSettings(deviceName As String, serial As String) As PaymentEngineSettings
-        Dim settings As New PaymentEngineSettings(AddressOf MemorySettings.Factory)
+        Dim settings As New PaymentEngineSettings(AddressOf LoopbackDevice.NoSettingsFile.Factory)
         ConfigureDevice(settings, deviceName, serial)
         Return settings
     End Function
@@ -143,24 +141,7 @@ Public Class DeviceTestsVerifone
         Return result
     End Function
 
-    ''' <summary>
-    ''' The program keeps one link per COM port and address; each test starts and ends without one,
-    ''' so a driver never inherits another test's link to 127.0.0.1.
-    ''' </summary>
-    Private Shared Sub ForgetDeviceLinks()
-        Dim cache = GetType(BaseRequest).Assembly.GetType("PaymentEngine.modDevice").GetField("MyPinPad", BindingFlags.NonPublic Or BindingFlags.Static)
-        Dim links = DirectCast(cache.GetValue(Nothing), ConcurrentDictionary(Of String, IComm))
-        For Each link In links.Values
-            TryCast(link, xComm_Core)?.Close()
-        Next
-        links.Clear()
-    End Sub
 
-    ''' <summary>STX, the text, ETX and the LRC (the XOR of the text and ETX).</summary>
-    Private Shared Function Frame(text As String) As Byte()
-        Dim body = Encoding.ASCII.GetBytes(text).Concat({ETX}).ToArray
-        Return {STX}.Concat(body).Concat({body.Aggregate(CByte(0), Function(lrc, b) lrc Xor b)}).ToArray
-    End Function
 
     Private Shared Function LengthPrefixed(data As Byte()) As Byte()
         Return New Byte() {CByte(data.Length \ 256), CByte(data.Length Mod 256)}.Concat(data).ToArray
@@ -173,7 +154,7 @@ Public Class DeviceTestsVerifone
         If block.Length < 6 OrElse block(0) * 256 + block(1) <> block.Length - 2 Then Return Nothing
         Dim framed = block.Skip(2).ToArray
         Dim text = Encoding.ASCII.GetString(framed, 1, framed.Length - 3)
-        If Not Frame(text).SequenceEqual(framed) Then Return Nothing
+        If Not LoopbackDevice.Frame(text).SequenceEqual(framed) Then Return Nothing
         Return text
     End Function
 
@@ -190,22 +171,5 @@ Public Class DeviceTestsVerifone
         Return Encoding.UTF8.GetBytes(New XElement("Response", fields).ToString)
     End Function
 
-    ''' <summary>Settings files that are neither read nor written.</summary>
-    Private Class MemorySettings
-        Implements ISettingsXml
-
-        Public Shared Function Factory(fileName As String) As ISettingsXml
-            Return New MemorySettings
-        End Function
-
-        Public Sub Create(settings As Object) Implements ISettingsXml.Create
-        End Sub
-
-        Public Sub Load(settings As Object) Implements ISettingsXml.Load
-        End Sub
-
-        Public Sub Save(settings As Object) Implements ISettingsXml.Save
-        End Sub
-    End Class
 #End Region
 End Class

@@ -65,4 +65,39 @@ Public Class LoopbackDevice
     Public Sub Dispose() Implements IDisposable.Dispose
         listener.Stop()
     End Sub
+
+    ''' <summary>STX, the message, ETX, then the LRC: the Xor of the message and ETX.</summary>
+    Public Shared Function Frame(message As String) As Byte()
+        Dim body = Text.Encoding.ASCII.GetBytes(message).Concat({CByte(3)}).ToArray
+        Return {CByte(2)}.Concat(body).Concat({body.Aggregate(CByte(0), Function(lrc, b) lrc Xor b)}).ToArray
+    End Function
+
+    ''' <summary>
+    ''' The program keeps one device link per COM port and address for the whole run (modDevice's
+    ''' cache); dropping them all before and after a test keeps a driver from inheriting another
+    ''' test's link to 127.0.0.1.
+    ''' </summary>
+    Public Shared Sub ForgetDeviceLinks()
+        Dim cache = GetType(PaymentEngine.BaseRequest).Assembly.GetType("PaymentEngine.modDevice").GetField("MyPinPad", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim links = DirectCast(cache.GetValue(Nothing), Concurrent.ConcurrentDictionary(Of String, PaymentEngine.IComm))
+        For Each link In links.Values
+            TryCast(link, PaymentEngine.xComm_Core)?.Close()
+        Next
+        links.Clear()
+    End Sub
+
+    ''' <summary>Settings files that are neither read nor written.</summary>
+    Public Class NoSettingsFile
+        Implements PaymentEngine.modPaymentEngine.ISettingsXml
+
+        Public Shared Function Factory(fileName As String) As PaymentEngine.modPaymentEngine.ISettingsXml
+            Return New NoSettingsFile
+        End Function
+        Public Sub Create(settings As Object) Implements PaymentEngine.modPaymentEngine.ISettingsXml.Create
+        End Sub
+        Public Sub Load(settings As Object) Implements PaymentEngine.modPaymentEngine.ISettingsXml.Load
+        End Sub
+        Public Sub Save(settings As Object) Implements PaymentEngine.modPaymentEngine.ISettingsXml.Save
+        End Sub
+    End Class
 End Class
