@@ -139,7 +139,7 @@ Partial Class Device_XPI_Core
             ThrowEwicErrors(benefits.ErrorCode, "_20", {})
         End While
 
-        Dim balances = benefits.Items.Select(Function(x) New EwicBalance With {.CategoryCode = x.CategoryCode, .SubCategoryCode = x.SubcategoryCode, .RemainingBalance = x.Quantity})
+        Dim balances = benefits.Items.Select(Function(x) New EwicBalance With {.CategoryCode = x.CategoryCode, .SubCategoryCode = x.SubcategoryCode, .RemainingBalanceDecimal = x.Quantity})
         Dim ReturnValue As New solvodexDictionary
         ReturnValue("xCardNum") = card.Pan
         ReturnValue("xFirstBenefitDate") = benefits.FirstBenefitDate.ToString("yyyyMMdd")
@@ -151,11 +151,23 @@ Partial Class Device_XPI_Core
 
     ''' <summary>
     ''' Reads the eWIC card for the sale, which must be the card of the balance inquiry when one
-    ''' is kept.
+    ''' is kept, and takes the requested items off the card's benefits (_30): each item's category
+    ''' comes from the approved product list, and the items of one category go as one. A decline
+    ''' afterwards puts the benefits back (RestoreEwicBalance).
     ''' </summary>
     Protected Friend Function InsertOfflineEwic(Request As xTransaction.Request, BalanceStore As xGateway.TempStore) As solvodexDictionary
         Dim ReturnValue = GetEwicBalance(Request)
         If BalanceStore?.xCardNum <> "" AndAlso BalanceStore.xCardNum <> ReturnValue("xCardNum") Then Throw New Exception_Info("Card does not match the balance inquiry")
+
+        Ewic.ValidateEwicRequest(Request, Settings)
+        Dim products = Ewic.Apl.GetApl(Request).Products
+        Dim items = xTransaction.modShowItems.GetLineItems(Request).Select(
+            Function(item)
+                Dim product = products.First(Function(p) p.UPC_PLU = item.UPC)
+                Return New Ewic.WicItem(item, product.CategoryCode, product.SubCategoryCode)
+            End Function).ToList
+        Dim purchase As New Ewic.modOfflineEwic.OfflineResponse_31(EwicExchange(New Ewic.modOfflineEwic.OfflineRequest_30(Settings.Internal.Merchant_Ewic_State, Ewic.WicItem.GroupByCategory(items)).Request))
+        ThrowEwicErrors(purchase.ErrorCode, "_30", {})
         Return ReturnValue
     End Function
 

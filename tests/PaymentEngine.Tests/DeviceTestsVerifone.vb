@@ -5,10 +5,12 @@ Imports PaymentEngine
 ''' <summary>
 ''' The XPI and PVM drivers through the program's own BaseRequest, each against a loopback peer
 ''' that answers in the family's protocol as the driver reads it. Device_Verifone1000 opens only a
-''' serial port (it has no IP link), so it has no test here.
+''' serial port (it has no IP link), so it has no test here. The offline eWIC sale takes the
+''' approved product list from the gateway stand-in.
 ''' </summary>
 Public Class DeviceTestsVerifone
     Implements IDisposable
+    Implements IClassFixture(Of GatewayStandInFixture)
 
     Private Const STX As Byte = &H2
     Private Const ETX As Byte = &H3
@@ -106,6 +108,58 @@ Public Class DeviceTestsVerifone
         Assert.Equal("12.34", reply("xAuthAmount"))
         Assert.Equal("xxxxxxxxxxxx1111", reply("xMaskedCardNumber"))
         Assert.Equal("Visa", reply("xCardType"))
+    End Sub
+
+    ''' <summary>
+    ''' An offline eWIC sale on an Mx model: the reader's WSPI messages go out in the same framing.
+    ''' The card (_10) and its one benefit block (_20) are read; the items, placed in categories by
+    ''' the gateway's approved product list, go out as one _30 record per category and subcategory
+    ''' (the two milk lines as one); the card number and benefits come back.
+    ''' </summary>
+    <Fact>
+    Public Sub XpiMxOfflineEwicSaleSendsItemsGroupedByCategoryAndReturnsCardBenefits()
+        Const serial = "2610080112345678"
+        Dim frames As New List(Of String)
+        peer = New LoopbackDevice(
+            Function(block)
+                Dim command = XpiUnframe(block)
+                If command Is Nothing Then Return Nothing
+                SyncLock frames
+                    frames.Add(command)
+                End SyncLock
+                Dim answer As String = Nothing
+                If command = "S95" Then answer = XpiS95Reply(serial)
+                If command.StartsWith("_10") Then answer = "_110000OH166104000012345678"
+                If command.StartsWith("_20") Then answer = "_210000OH02026063020260601OHWIC0000000001010202" & "0100100400" & "0200000300"
+                If command.StartsWith("_30") Then answer = "_310000OH08A1B2C3D4"
+                Dim reply = LengthPrefixed({ACK})
+                If answer IsNot Nothing Then reply = reply.Concat(LengthPrefixed(LoopbackDevice.Frame(answer))).ToArray
+                Return reply
+            End Function)
+        Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
+            .xCommand = "ebtw:sale", .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0"}
+        sale.UpdateItems("json", "[{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}," &
+                                 "{""xupc"":""041000000024"",""xdescription"":""Cheese"",""xqty"":1.5}," &
+                                 "{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}]")
+        ConfigureDevice(sale.Settings, "Verifone_Mx915.4", serial)
+        With sale.Settings.Internal
+            .Merchant_State = "OH" : .Merchant_Ewic_State = "OH" : .Merchant_Ewic_Type = "offline" : .Merchant_Enable_Ewic = True
+        End With
+
+        Dim result = Web.HttpUtility.ParseQueryString(RunToCompletion(New OfflineEwicSaleRequest(sale.Settings, sale, Nothing)))
+
+        Assert.Equal({"72", "S95"}, frames.Take(2))
+        Assert.Matches("^_10\d{14}00$", frames(2))
+        Assert.Matches("^_20OH\d{14}$", frames(3))
+        Assert.Equal("_30OH0000202" & "0100100200" & "0200000150", frames(4))
+        Assert.Equal(5, frames.Count)
+        Assert.Equal("6104000012345678", result("xCardNum"))
+        Assert.Equal("20260601", result("xFirstBenefitDate"))
+        Assert.Equal("20260630", result("xLastBenefitDate"))
+        Assert.Equal("OHWIC0000000001", result("xBenefitsIssuingIdentity"))
+        Dim balances = result("xRemainingBalanceEBTW").DeserializeJSON(Of List(Of EwicBalance))()
+        Assert.Equal({"01001", "02000"}, balances.Select(Function(b) b.CategoryCode & b.SubCategoryCode))
+        Assert.Equal({400D, 300D}, balances.Select(Function(b) b.RemainingBalance))
     End Sub
 
 #Region "Helpers"
