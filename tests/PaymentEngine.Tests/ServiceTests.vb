@@ -72,19 +72,25 @@ Public Class ServiceTests
 
     Private Shared Sub StatusClientReceives()
         Using client As New TcpClient("127.0.0.1", 8899)
+            Dim received As New Text.StringBuilder
+            ' The service greets a new status client first; the request goes once that is in.
+            ReadUntil(client, received, """StatusType"":""BBPOS""")
             Dim answer = Send($"xCommand=cc:sale&xAmount=10.13&{Card}&xResponseViaSocket=True")
             Assert.Contains("xStatus=InProgress", answer)
 
-            Dim received As New Text.StringBuilder
-            Dim buffer(4095) As Byte
-            client.GetStream().ReadTimeout = 20000
-            While Not received.ToString.Contains("""StatusType"":""Transaction""")
-                Dim count = client.GetStream().Read(buffer, 0, buffer.Length)
-                If count <= 0 Then Exit While
-                received.Append(Text.Encoding.ASCII.GetString(buffer, 0, count))
-            End While
+            ReadUntil(client, received, """StatusType"":""Transaction""")
             Assert.Contains("""StatusType"":""Transaction"",""Status"":""Failure"",""Message"":""Insufficient Funds""", received.ToString)
         End Using
+    End Sub
+
+    Private Shared Sub ReadUntil(client As TcpClient, received As Text.StringBuilder, expected As String)
+        Dim buffer(4095) As Byte
+        client.GetStream().ReadTimeout = 20000
+        While Not received.ToString.Contains(expected)
+            Dim count = client.GetStream().Read(buffer, 0, buffer.Length)
+            If count <= 0 Then Exit While
+            received.Append(Text.Encoding.ASCII.GetString(buffer, 0, count))
+        End While
     End Sub
 
     <Fact>
