@@ -7,28 +7,37 @@ Imports PaymentEngine.Bbpos
 ''' listener and RequestProcessor, answered through the gateway stand-in.
 ''' </summary>
 Public Class ServiceTests
-    Implements IClassFixture(Of GatewayStandInFixture)
+    Implements IClassFixture(Of GatewayStandInFixture), IClassFixture(Of ServiceTests.Service)
 
     Private Const Card As String = "xKey=key&xVersion=5.0.0&xSoftwareName=Tests&xSoftwareVersion=1.0&xCardNum=4111111111111111&xExp=1230"
-    Private Shared ReadOnly Port As Integer = StartService()
+    Private Shared Port As Integer
 
-    Public Sub New()
-        ' The service's listener starts first: a status client's connection otherwise starts the
-        ' listener singleton on the program's own port.
-        Assert.True(Port > 0)
-    End Sub
+    ''' <summary>
+    ''' The program's HTTP listener on a free port, started before any test touches the status
+    ''' socket (a status client's connection otherwise starts it on the program's own port).
+    ''' </summary>
+    Public Class Service
+        Implements IDisposable
 
-    Private Shared Function StartService() As Integer
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim freePort = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim listener = PaymentEngine.Bbpos.HttpListener.Instance(freePort, True, True, Nothing)
-        Dim thread As New Threading.Thread(AddressOf listener.StartMonitoring) With {.IsBackground = True}
-        thread.Start()
-        Threading.Thread.Sleep(300)
-        Return freePort
-    End Function
+        Public Sub New()
+            Dim probe As New TcpListener(IPAddress.Loopback, 0)
+            probe.Start()
+            Port = CType(probe.LocalEndpoint, IPEndPoint).Port
+            probe.Stop()
+            Dim listener = PaymentEngine.Bbpos.HttpListener.Instance(Port, True, True, Nothing)
+            Dim thread As New Threading.Thread(AddressOf listener.StartMonitoring) With {.IsBackground = True}
+            thread.Start()
+            Threading.Thread.Sleep(300)
+        End Sub
+
+        ''' <summary>
+        ''' A status waits up to half a second for the previous one's acknowledgement; the listener
+        ''' is left idle before the test run ends.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Threading.Thread.Sleep(1000)
+        End Sub
+    End Class
 
     ''' <summary>Sends a GET with this query and reads the whole answer.</summary>
     Private Shared Function Send(query As String) As String
@@ -74,19 +83,22 @@ Public Class ServiceTests
         Using client As New TcpClient("127.0.0.1", 8899)
             Dim received As New Text.StringBuilder
             ' The service greets a new status client first; the request goes once that is in.
-            ReadUntil(client, received, """StatusType"":""BBPOS""")
+            ReadUntil(client, received, Function(text) text.Contains("""StatusType"":""BBPOS"""))
             Dim answer = Send($"xCommand=cc:sale&xAmount=10.13&{Card}&xResponseViaSocket=True")
             Assert.Contains("xStatus=InProgress", answer)
 
-            ReadUntil(client, received, """StatusType"":""Transaction""")
+            ' The listener greets again when it takes the request; both greetings and the result
+            ' are in before the client leaves, so no status is left waiting on it.
+            ReadUntil(client, received, Function(text) text.Contains("""StatusType"":""Transaction""") AndAlso
+                                                       System.Text.RegularExpressions.Regex.Matches(text, """StatusType"":""BBPOS""").Count >= 2)
             Assert.Contains("""StatusType"":""Transaction"",""Status"":""Failure"",""Message"":""Insufficient Funds""", received.ToString)
         End Using
     End Sub
 
-    Private Shared Sub ReadUntil(client As TcpClient, received As Text.StringBuilder, expected As String)
+    Private Shared Sub ReadUntil(client As TcpClient, received As Text.StringBuilder, done As Func(Of String, Boolean))
         Dim buffer(4095) As Byte
         client.GetStream().ReadTimeout = 20000
-        While Not received.ToString.Contains(expected)
+        While Not done(received.ToString)
             Dim count = client.GetStream().Read(buffer, 0, buffer.Length)
             If count <= 0 Then Exit While
             received.Append(Text.Encoding.ASCII.GetString(buffer, 0, count))
