@@ -37,20 +37,8 @@ Public Class DeviceTestsVerifone
     Public Sub XpiMxPinRequestSendsFramedS23AndReturnsPinBlockAndKsn()
         Const serial = "2610080112345678"
         Dim frames As New List(Of String)
-        peer = New LoopbackDevice(
-            Function(block)
-                Dim command = XpiUnframe(block)
-                If command Is Nothing Then Return Nothing
-                SyncLock frames
-                    frames.Add(command)
-                End SyncLock
-                Dim answer As String = Nothing
-                If command = "S95" Then answer = XpiS95Reply(serial)
-                If command.StartsWith("S23") Then answer = $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF"
-                Dim reply = LengthPrefixed({ACK})
-                If answer IsNot Nothing Then reply = reply.Concat(LengthPrefixed(LoopbackDevice.Frame(answer))).ToArray
-                Return reply
-            End Function)
+        peer = XpiPeer(serial, frames,
+            Function(command) If(command.StartsWith("S23"), $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF", Nothing))
         Dim settings = DeviceSettings("Verifone_Mx915.4", serial)
 
         Dim request As New PinRequest(settings, 12.50D, "4111111111111111", Nothing, True, "cc:sale", False)
@@ -120,21 +108,12 @@ Public Class DeviceTestsVerifone
     Public Sub XpiMxOfflineEwicSaleSendsItemsGroupedByCategoryAndReturnsCardBenefits()
         Const serial = "2610080112345678"
         Dim frames As New List(Of String)
-        peer = New LoopbackDevice(
-            Function(block)
-                Dim command = XpiUnframe(block)
-                If command Is Nothing Then Return Nothing
-                SyncLock frames
-                    frames.Add(command)
-                End SyncLock
-                Dim answer As String = Nothing
-                If command = "S95" Then answer = XpiS95Reply(serial)
-                If command.StartsWith("_10") Then answer = "_110000OH166104000012345678"
-                If command.StartsWith("_20") Then answer = "_210000OH02026063020260601OHWIC0000000001010202" & "0100100400" & "0200000300"
-                If command.StartsWith("_30") Then answer = "_310000OH08A1B2C3D4"
-                Dim reply = LengthPrefixed({ACK})
-                If answer IsNot Nothing Then reply = reply.Concat(LengthPrefixed(LoopbackDevice.Frame(answer))).ToArray
-                Return reply
+        peer = XpiPeer(serial, frames,
+            Function(command)
+                If command.StartsWith("_10") Then Return "_110000OH166104000012345678"
+                If command.StartsWith("_20") Then Return "_210000OH02026063020260601OHWIC0000000001010202" & "0100100400" & "0200000300"
+                If command.StartsWith("_30") Then Return "_310000OH08A1B2C3D4"
+                Return Nothing
             End Function)
         Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
             .xCommand = "ebtw:sale", .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0"}
@@ -163,6 +142,26 @@ Public Class DeviceTestsVerifone
     End Sub
 
 #Region "Helpers"
+    ''' <summary>
+    ''' An XPI reader over TCP: it records each command it takes, acknowledges it, and answers S95
+    ''' with the serial number and the other commands with what answer gives (Nothing: the ACK
+    ''' alone), each reply length-prefixed and framed.
+    ''' </summary>
+    Private Shared Function XpiPeer(serial As String, frames As List(Of String), answer As Func(Of String, String)) As LoopbackDevice
+        Return New LoopbackDevice(
+            Function(block)
+                Dim command = XpiUnframe(block)
+                If command Is Nothing Then Return Nothing
+                SyncLock frames
+                    frames.Add(command)
+                End SyncLock
+                Dim text = If(command = "S95", XpiS95Reply(serial), answer(command))
+                Dim reply = LengthPrefixed({ACK})
+                If text IsNot Nothing Then reply = reply.Concat(LengthPrefixed(LoopbackDevice.Frame(text))).ToArray
+                Return reply
+            End Function)
+    End Function
+
     ''' <summary>
     ''' Settings for a network device at the peer, remembered (as after its initialization) with
     ''' the given serial number, kept in memory only.
