@@ -142,6 +142,15 @@ Namespace PaymentEngine.IDTech
         End Function
 
         ''' <summary>
+        ''' The reader takes the PIN in its own card read: this runs one for amount and returns the
+        ''' PIN block and KSN it gives (xTag99 followed by xTagDFEE51, as PinCvm makes xDUKPT).
+        ''' </summary>
+        Protected Function PinFromCardRead(workerBee As BackgroundWorker, amount As Decimal) As String
+            Dim data = Insert(workerBee, Nothing, amount, False, True)
+            Return data.TryGetValue("xTag99") & data.TryGetValue("xTagDFEE51")
+        End Function
+
+        ''' <summary>
         ''' The reader's card data: its tags become "xTag" + name (upper-case hex), with
         ''' xDeviceName, on callbackRequest; a failure goes to callbackException. Either way the
         ''' caller waiting in GetRequest is released.

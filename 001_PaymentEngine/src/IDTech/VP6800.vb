@@ -33,17 +33,13 @@ Namespace PaymentEngine.IDTech
             End Try
         End Function
 
-        ''' <summary>
-        ''' The reader takes the PIN in its own card read: this runs one for amount and returns the
-        ''' PIN block and KSN it gives (xTag99 followed by xTagDFEE51, as PinCvm makes xDUKPT).
-        ''' </summary>
+        ''' <summary>The PIN comes in the reader's own card read (PinFromCardRead).</summary>
         Public Function Pin(workerBee As BackgroundWorker,
                             amount As Decimal,
                             cardNumber As String,
                             isCardNumberEncrypted As Boolean,
                             command As String) As String Implements IDevice_Pin.Pin
-            Dim data = Insert(workerBee, Nothing, amount, False, True)
-            Return data.TryGetValue("xTag99") & data.TryGetValue("xTagDFEE51")
+            Return PinFromCardRead(workerBee, amount)
         End Function
 
     End Class
