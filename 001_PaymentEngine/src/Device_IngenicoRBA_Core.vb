@@ -116,9 +116,16 @@ Namespace PaymentEngine
 
         ''' <summary>
         ''' Checks the terminal's serial number (as hex, like tag 9F1E) against the one kept for it.
+        ''' When initialization is required, the terminal's serial number is kept first.
         ''' </summary>
         Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
-            SetSerialNum(MySettings, Identifier().ToHex.RemoveHexWhitespace)
+            Dim serialNumber = Identifier().ToHex.RemoveHexWhitespace
+            If MySettings.Internal.PE_Initialize = "Required" Then
+                MySettings.Internal.xTag9F1E = serialNumber
+                MySettings.Internal.PE_Initialize = ""
+                MySettings.Internal.Save()
+            End If
+            SetSerialNum(MySettings, serialNumber)
         End Sub
 
 #End Region

@@ -22,7 +22,7 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
-    Public Sub IngenicoRbaChecksTheSerialNumberAndReadsCashbackInCents()
+    Public Sub IngenicoRbaKeepsTheSerialNumberOnInitializationAndReadsCashbackInCents()
         Using peer As New LoopbackDevice(Function(block)
                                              Dim message = Unframe(block)
                                              If message = "07." Then Return Acked(LoopbackDevice.Frame($"07.Maker{FS}Model{FS}12345678"))
@@ -30,10 +30,11 @@ Public Class DeviceTestsTerminals
                                              Return {ACK}
                                          End Function)
             Dim settings = NewSettings("Ingenico_iSC250.6", peer)
-            settings.Internal.xTag9F1E = "3132333435363738"
+            settings.SetDevice_Initialization_Required("Test")
             Using request As New BaseRequest(settings, True)
                 Assert.Equal(5D, request.PromptForCashback(10D, ""))
             End Using
+            Assert.Equal("3132333435363738", settings.Internal.xTag9F1E)
             Assert.Equal(Text(LoopbackDevice.Frame("10.1"), LoopbackDevice.Frame("07."), LoopbackDevice.Frame("21.Cashback Amount")), peer.ReceivedText())
         End Using
     End Sub
