@@ -78,9 +78,37 @@ Namespace IDTechSDK
         End Function
     End Class
 
+    ''' <summary>What a device reports through its <see cref="IDT_Device.Callback"/>.</summary>
+    Public Enum DeviceState As Integer
+        ''' <summary>A card was read: the callback's card data holds it.</summary>
+        TransactionData = 1
+        ''' <summary>The transaction ended without card data: the callback's return code says why.</summary>
+        TransactionFailed = 2
+    End Enum
+
+    ''' <summary>A step of an EMV transaction the device asks about; the project only passes it.</summary>
+    Public NotInheritable Class EMV_Callback
+        Private Sub New()
+        End Sub
+    End Class
+
     ''' <summary>Finding and opening a device.</summary>
     Public Class IDT_Device
         Protected Sub New()
+        End Sub
+
+        ''' <summary>How a device reports what it did.</summary>
+        Public Delegate Sub Callback(type As IDT_DEVICE_Types,
+                                     state As DeviceState,
+                                     data As Byte(),
+                                     cardData As IDTTransactionData,
+                                     emvCallback As EMV_Callback,
+                                     transactionResultCode As RETURN_CODE)
+
+        ''' <summary>
+        ''' Sets the handler a device reports through. No device is attached, so nothing calls it.
+        ''' </summary>
+        Public Shared Sub setCallback(handler As Callback)
         End Sub
 
         ''' <summary>Watches for a USB device. There is none to find; does nothing.</summary>

@@ -69,6 +69,18 @@ Public Class DeviceTestsTerminals
         End Using
     End Sub
 
+    <Fact>
+    Public Sub IdTechCardDataKeepsMaskedTagsApartAndPairsThePinBlockWithItsKsn()
+        Dim card As New IDTechSDK.IDTTransactionData(Nothing) With {
+            .emv_unencryptedTags = IDTechSDK.Common.getByteArray("9F4104000000015A03476173"),
+            .emv_maskedTags = IDTechSDK.Common.getByteArray("5A03476173"),
+            .emv_resultCode = IDTechSDK.EMV_RESULT_CODE.EMV_RESULT_CODE_MAGSTRIPE_FALLBACK_SUCCESS,
+            .pin_pinblock = "0123456789ABCDEF", .pin_KSN = "FFFF9876543210E00001"}
+        Dim tags = PaymentEngine.IDTech.Misc.ProcessCardData(card)
+        Assert.Equal({"9F41=00000001", "5A=476173", "5A_=476173", "IDTechFallback=1", "99=0123456789ABCDEF", "DFEE51=FFFF9876543210E00001"},
+                     tags.Select(Function(tag) $"{tag.Key}={tag.Value}"))
+    End Sub
+
 #Region "Settings and link"
 
     ''' <summary>Settings for a network device on the peer's port, kept in no file.</summary>

@@ -176,10 +176,31 @@ Namespace PaymentEngine.IDTech
         End Sub
 
         ''' <summary>
-        ''' Connects to the reader (USB first, then the COM port).
+        ''' Connects to the reader (USB first, then the COM port); what it reports comes to
+        ''' OnDeviceMessage.
         ''' </summary>
         Public Sub InstantiateSerial() Implements IDevice_Serial.InstantiateSerial
             Misc.Connect(Settings)
+            IDT_Device.setCallback(AddressOf OnDeviceMessage)
+        End Sub
+
+        ''' <summary>
+        ''' The reader's card data goes to OnTransactionData; a transaction that failed releases
+        ''' the waiting caller with its return code.
+        ''' </summary>
+        Private Sub OnDeviceMessage(type As IDT_DEVICE_Types,
+                                    state As DeviceState,
+                                    data As Byte(),
+                                    cardData As IDTTransactionData,
+                                    emvCallback As EMV_Callback,
+                                    transactionResultCode As RETURN_CODE)
+            Select Case state
+                Case DeviceState.TransactionData
+                    OnTransactionData(cardData)
+                Case DeviceState.TransactionFailed
+                    callbackException = New IDTechException("Device Transaction Error", transactionResultCode)
+                    waitHandle.Set()
+            End Select
         End Sub
 
         Public Function Identifier() As String Implements IDevice_Validate.Identifier
