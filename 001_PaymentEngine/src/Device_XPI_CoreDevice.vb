@@ -32,6 +32,14 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
+    ''' The serial number as the card reads carry it in tag 9F1E (eight bytes, as hex): its last
+    ''' eight characters.
+    ''' </summary>
+    Private Shared Function SerialNumberTag(serialNumber As String) As String
+        Return serialNumber.Trim.xRight(8).ToHex.RemoveHexWhitespace
+    End Function
+
+    ''' <summary>
     ''' The version of the device's XPI application (S95).
     ''' </summary>
     Protected Friend Function XpiAppVersion() As String
@@ -46,7 +54,7 @@ Partial Class Device_XPI_Core
         Try
             Logger.Log("Enter")
             If Settings.Internal.PE_Initialize = "Required" Then InitializeDevice()
-            Settings.Validate_Identifier(8, Identifier(), True, PinPad(Settings), Nothing)
+            Settings.Validate_Identifier(16, SerialNumberTag(Identifier()), True, PinPad(Settings), Nothing)
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex)
         Finally
@@ -76,7 +84,7 @@ Partial Class Device_XPI_Core
             Logger.Log("Enter")
             Dim internal = Settings.Internal
             Dim s95 = GetS95(PinPad(Settings))
-            internal.xTag9F1E = s95.SerialNumber
+            internal.xTag9F1E = SerialNumberTag(s95.SerialNumber)
             internal.Device_SerialNumber = s95.SerialNumber
             internal.Device_V_Name = Settings.Device_Name
             internal.Device_V_Key = Settings.Merchant_Key
@@ -160,13 +168,22 @@ Partial Class Device_XPI_Core
     End Sub
 
     ''' <summary>
-    ''' Mx models draw the lines as text on a cleared screen; the others show them with S14.
+    ''' Mx models draw the lines as text on a cleared screen, in the model's own text area where
+    ''' GetDefaultDisplayTextOptions has one and over the whole screen otherwise; the others show
+    ''' them with S14.
     ''' </summary>
     Public Sub ShowMessage(Line1 As String, Optional Line2 As String = "", Optional Line3 As String = "", Optional Line4 As String = "") Implements IDevice_ShowMessage.ShowMessage
         If MyIsMx Then
+            Dim options As FormAgentClient.DisplayTextOptions
+            Try
+                options = GetDefaultDisplayTextOptions(Settings.Device_Name)
+            Catch ex As Exception
+                options = New FormAgentClient.DisplayTextOptions With {.OptionFlags = FormAgentClient.DisplayTextOptionFlags.Visible Or FormAgentClient.DisplayTextOptionFlags.StripLeadingBlanks Or FormAgentClient.DisplayTextOptionFlags.WrapText}
+                DeviceSize(options, False)
+            End Try
             Dim FormAgent As New FormAgentClient(Me)
             FormAgent.ClearScreen()
-            FormAgent.DisplayText({Line1, Line2, Line3, Line4}.Where(Function(x) x <> "").ToJoin(vbLf), GetDefaultDisplayTextOptions(Settings.Device_Name))
+            FormAgent.DisplayText({Line1, Line2, Line3, Line4}.Where(Function(x) x <> "").ToJoin(vbLf), options)
         Else
             Send(S14(Line1, Line2, Line3, Line4).HexToBytes)
         End If

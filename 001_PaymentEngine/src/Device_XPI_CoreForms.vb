@@ -172,13 +172,16 @@ Partial Class Device_XPI_Core
 
     ''' <summary>
     ''' An Mx800 whose OS (S95) is one of the old ones; an Mx900 likewise, or one whose contactless
-    ''' kernel is not the current one on a contactless model.
+    ''' kernel is not the current one on a contactless model. S95 gives the first nine characters
+    ''' of the OS version, so an old version is matched by its start.
     ''' </summary>
     Protected Friend Function OsUpdateAvailable_Core() As Boolean
         Dim s95 = GetS95(PinPad(Settings))
         Dim deviceType = GetDeviceType(Settings.Internal)
-        If deviceType = XPI_D.EnumXpi.XPI_Mx800 Then Return s95.OSVersion.In(Mx800_OldOSVersions)
-        Return s95.OSVersion.In(Mx900_OldOSVersions) OrElse (XPI_D.IsContactless(deviceType) AndAlso s95.CTLSFirmwareVersion <> Mx900_CurrentCtlsVersion)
+        Dim osVersion = s95.OSVersion.Trim
+        Dim isOld = Function(versions As String()) osVersion <> "" AndAlso versions.Any(Function(version) version.StartsWith(osVersion))
+        If deviceType = XPI_D.EnumXpi.XPI_Mx800 Then Return isOld(Mx800_OldOSVersions)
+        Return isOld(Mx900_OldOSVersions) OrElse (XPI_D.IsContactless(deviceType) AndAlso s95.CTLSFirmwareVersion <> Mx900_CurrentCtlsVersion)
     End Function
 
     ''' <summary>
@@ -190,7 +193,7 @@ Partial Class Device_XPI_Core
     End Sub
 
     Protected Friend Function FirmwareUpdateAvailable_Core() As Boolean
-        Return ContactlessFirmwareUpdateAvailable()
+        Return XPI_D.IsContactless(GetDeviceType(Settings.Internal)) AndAlso ContactlessFirmwareUpdateAvailable()
     End Function
 
     ''' <summary>

@@ -577,7 +577,7 @@ Module XPI_D
     Friend Function D50_UploadINICommand(blockNumber As Integer, fileName As String, fileSize As Integer, dataSize As Integer, data As Byte(), checkSum As String) As String
         Dim command As String = ""
         Dim length As Integer = System.IO.Path.GetFileName(fileName).Length
-        command &= "DFE0" & 1.ToString("00") & length & fileName.ToHex
+        command &= "DFE0" & 1.ToString("00") & length.ToString("X2") & fileName.ToHex
         ' Tag DFE002 carries 01 for the first block (blockNumber 0) and 02 for every later block.
         command &= "DFE0" & 2.ToString("00") & 1.ToString("00") & If(blockNumber = 0, "01", "02")
         If Not checkSum.IsNullOrEmpty Then

@@ -16,6 +16,8 @@ Public Class DeviceTestsVerifone
     Private Const ETX As Byte = &H3
     Private Const ACK As Byte = &H6
     Private Shared ReadOnly FS As String = ChrW(28)
+    ''' <summary>The XPI serial number the settings remember: its last eight characters as hex (tag 9F1E).</summary>
+    Private Const XpiSerialTag As String = "3132333435363738"
 
     Private peer As LoopbackDevice
 
@@ -39,7 +41,7 @@ Public Class DeviceTestsVerifone
         Dim frames As New List(Of String)
         peer = XpiPeer(serial, frames,
             Function(command) If(command.StartsWith("S23"), $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF", Nothing))
-        Dim settings = DeviceSettings("Verifone_Mx915.4", serial)
+        Dim settings = DeviceSettings("Verifone_Mx915.4", XpiSerialTag)
 
         Dim request As New PinRequest(settings, 12.50D, "4111111111111111", Nothing, True, "cc:sale", False)
         Dim pin = RunToCompletion(request)
@@ -96,6 +98,7 @@ Public Class DeviceTestsVerifone
         Assert.Equal("12.34", reply("xAuthAmount"))
         Assert.Equal("xxxxxxxxxxxx1111", reply("xMaskedCardNumber"))
         Assert.Equal("Visa", reply("xCardType"))
+        Assert.Equal("17", reply("xRefNum"))
     End Sub
 
     ''' <summary>
@@ -120,7 +123,7 @@ Public Class DeviceTestsVerifone
         sale.UpdateItems("json", "[{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}," &
                                  "{""xupc"":""041000000024"",""xdescription"":""Cheese"",""xqty"":1.5}," &
                                  "{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}]")
-        ConfigureDevice(sale.Settings, "Verifone_Mx915.4", serial)
+        ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
         With sale.Settings.Internal
             .Merchant_State = "OH" : .Merchant_Ewic_State = "OH" : .Merchant_Ewic_Type = "offline" : .Merchant_Enable_Ewic = True
         End With
@@ -139,6 +142,12 @@ Public Class DeviceTestsVerifone
         Dim balances = result("xRemainingBalanceEBTW").DeserializeJSON(Of List(Of EwicBalance))()
         Assert.Equal({"01001", "02000"}, balances.Select(Function(b) b.CategoryCode & b.SubCategoryCode))
         Assert.Equal({400D, 300D}, balances.Select(Function(b) b.RemainingBalance))
+    End Sub
+
+    <Fact>
+    Public Sub XpiFileUploadGivesTheFileNameLengthInHex()
+        Dim command = PaymentEngine.XPI_D.D50_UploadINICommand(0, "ContactAIDs.INI", 1, 1, {&H41}, "")
+        Assert.Contains("DFE0010F" & String.Concat("ContactAIDs.INI".Select(Function(c) AscW(c).ToString("X2"))) & "DFE0020101", command.ToUpper)
     End Sub
 
 #Region "Helpers"
@@ -164,20 +173,20 @@ Public Class DeviceTestsVerifone
 
     ''' <summary>
     ''' Settings for a network device at the peer, remembered (as after its initialization) with
-    ''' the given serial number, kept in memory only.
+    ''' the serial number in the form the driver keeps it, kept in memory only.
     ''' </summary>
-    Private Function DeviceSettings(deviceName As String, serial As String) As PaymentEngineSettings
+    Private Function DeviceSettings(deviceName As String, rememberedSerial As String) As PaymentEngineSettings
         Dim settings As New PaymentEngineSettings(AddressOf LoopbackDevice.NoSettingsFile.Factory)
-        ConfigureDevice(settings, deviceName, serial)
+        ConfigureDevice(settings, deviceName, rememberedSerial)
         Return settings
     End Function
 
-    Private Sub ConfigureDevice(settings As PaymentEngineSettings, deviceName As String, serial As String)
+    Private Sub ConfigureDevice(settings As PaymentEngineSettings, deviceName As String, rememberedSerial As String)
         settings.Device_Name = deviceName
         settings.Device_IP_Address = "127.0.0.1"
         settings.Device_IP_Port = CStr(peer.Port)
         settings.Device_Timeout = 5000
-        settings.Internal.xTag9F1E = serial
+        settings.Internal.xTag9F1E = rememberedSerial
     End Sub
 
     ''' <summary>
