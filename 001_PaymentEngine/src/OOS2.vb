@@ -35,7 +35,7 @@ Partial Friend Module OOS2
 
                 InstantiateIP()
                 Try
-                    GetData($"{GetCommand(Request.xCommandType)}{CharFS}109={CLng(Request.xAmount * 100)}{CharFS}110={Request.xInvoice}")
+                    GetData($"{GetCommand(Request.xCommandType)}{CharFS}109{CLng(Request.xAmount * 100)}{CharFS}110{Request.xInvoice}")
                 Catch ex As TimeoutException
                     Logger.Log("Timeout: Retrieving the stored response", "Transaction")
                 End Try
