@@ -36,7 +36,8 @@ Module PVM
 
         ''' <summary>
         ''' Runs the request's command on the terminal for its amount (and the record to void) and
-        ''' returns the terminal's answer as a gateway reply: status, error, authorization, card.
+        ''' returns the terminal's answer as a gateway reply: status, error, authorization, card and
+        ''' the terminal's record number (xRefNum, which a void sends back as RecNum).
         ''' </summary>
         Public Function Transaction(WorkerBee As System.ComponentModel.BackgroundWorker, Request As xTransaction.Request, IsDebit As Boolean) As solvodexDictionary Implements IDevice_OOS.Transaction
             Try
@@ -55,6 +56,7 @@ Module PVM
                 ReturnValue("xAuthAmount") = result.AuthAmt
                 ReturnValue("xMaskedCardNumber") = result.CardNumber
                 ReturnValue("xCardType") = result.CardType
+                ReturnValue("xRefNum") = result.RecNum
                 Return ReturnValue
             Catch ex As Exception
                 Throw Logger.LogException_LogOnly(ex, "Transaction")
