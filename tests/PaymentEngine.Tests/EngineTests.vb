@@ -72,6 +72,7 @@ Public Class EngineTests
             Function() request.ProcessOutOfScope(), Sub(form) KeyCard(form, "4111111111111111"))
         Assert.True(response.Approved, response.FormattedResponse)
         Assert.True(response.xRefNum > 0)
+        Assert.Equal("", Nz(response.xRemainingBalanceEBTW, ""))
     End Sub
 
     <Fact>

@@ -472,9 +472,11 @@ Partial Public Module xGatewayReceipt
     ''' <summary>
     ''' Lists the given eWIC balances (the engine fills their descriptions and units from the
     ''' state's approved product list) in place of the block built from the reply's own balance,
-    ''' keeping the lines around it; with no block yet, the block is added at the end.
+    ''' keeping the lines around it; with no block yet, the block is added at the end. No
+    ''' balances (a reply that is not eWIC) leave the reply and receipt as they are.
     ''' </summary>
     Public Sub AddRemainingBalanceEbtw(response As Transaction.Response, balances As List(Of EwicBalance))
+        If balances Is Nothing OrElse balances.Count = 0 Then Exit Sub
         response.xRemainingBalanceEBTW = balances.ToJSON
         Dim before = response._ReceiptBody3.Values.ToList
         Dim after As New List(Of String)
