@@ -64,6 +64,40 @@ Public Class EngineTests
         Assert.Equal("Required Variable: xKey", response.xError)
     End Sub
 
+    ''' <summary>
+    ''' A sale on a terminal that runs the transaction itself (OOS10 over TCP), made silently: the
+    ''' engine checks the terminal with the gateway under the request's key, the terminal approves,
+    ''' and the result is reported to the gateway.
+    ''' </summary>
+    <Fact>
+    Public Sub SilentSaleOnATerminalIsApprovedByTheTerminal()
+        Dim sent As New List(Of String)
+        Using peer As New LoopbackDevice(
+            Function(block)
+                Dim message = Text.Encoding.ASCII.GetString(block).Substring(5)
+                SyncLock sent
+                    sent.Add(message)
+                End SyncLock
+                Dim reply = If(message.StartsWith("transactiontype^ping^"),
+                    "transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^",
+                    "transactiontype^sale^responsecode^00^referencenumber^88^approvalcode^A77^")
+                Return Text.Encoding.ASCII.GetBytes(reply.Length.ToString("00000") & reply)
+            End Function)
+            LoopbackDevice.ForgetDeviceLinks()
+            Dim request = NewRequest("cc:sale", 12.5D)
+            request.EnableDeviceInsertSwipeTap = True
+            With request.Settings
+                .EnableSilentMode = True : .Device_Name = "Ingenico_iCT250.10"
+                .Device_IP_Address = "127.0.0.1" : .Device_IP_Port = peer.Port.ToString : .Device_Timeout = 10000
+            End With
+            Dim response = request.ProcessOutOfScope()
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.True(response.Approved, response.FormattedResponse)
+            Assert.Equal("A77", response.xAuthCode)
+            Assert.Contains("transactiontype^sale^amount^12.50^", sent.Last)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub KeyedSaleInTheWindowIsApprovedAndClosesIt()
         Dim request = NewRequest("cc:sale", 12D)

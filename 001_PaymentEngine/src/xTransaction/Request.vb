@@ -115,8 +115,10 @@ Public Class Request
     ''' <summary>
     ''' Runs the request through the engine: the payment window (on a thread of its own when the
     ''' caller's thread cannot show one), or the silent loop when Settings.EnableSilentMode is set.
+    ''' The settings take the request's merchant key, which the engine's own gateway calls use.
     ''' </summary>
     Public Function ProcessOutOfScope() As Response
+        Settings.Merchant_Key = xKey
         Dim engine As New _Engine With {
             .Settings = Settings,
             .EnableDeviceInsertTapSwipe = EnableDeviceInsertSwipeTap,
@@ -159,6 +161,7 @@ Public Class Request
 
 #Region "Device"
     Private Function NewDevice() As BaseRequest
+        Settings.Merchant_Key = xKey
         Return New BaseRequest(Settings, True)
     End Function
 
