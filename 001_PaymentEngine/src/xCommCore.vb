@@ -64,16 +64,16 @@ Partial Friend MustInherit Class xComm_Core
     Protected Friend MustOverride Function ReadAvailable(Timeout As Integer) As Byte()
 
     ''' <summary>
-    ''' Reads the device's reply for up to Timeout ms (the read timeout when 0). Without STX_ETX the
-    ''' first bytes to arrive are the reply. With it, the reply is the first frame from STX through
-    ''' ETX and the LRC, returned without them. With ACK_EOT a good frame is answered with ACK and a
-    ''' bad one with NAK, so the device sends it again (three tries); without ACK_EOT a bad frame
-    ''' throws at once.
+    ''' Reads the device's reply for up to Timeout ms (when 0, the device timeout of the settings, as
+    ''' a reply may wait on the customer). Without STX_ETX the first bytes to arrive are the reply.
+    ''' With it, the reply is the first frame from STX through ETX and the LRC, returned without
+    ''' them, and a good frame is answered with ACK. With ACK_EOT a bad frame is answered with NAK,
+    ''' so the device sends it again (three tries); without ACK_EOT a bad frame throws at once.
     ''' </summary>
     Protected Friend Function ReadReply(Timeout As Integer) As Byte()
         Try
             Logger.Log("Enter", NameOf(ReadReply))
-            If Timeout <= 0 Then Timeout = MyReadTimeout
+            If Timeout <= 0 Then Timeout = If(CommSettings.Device_Timeout > 0, CommSettings.Device_Timeout, MyReadTimeout)
 
             For nAttempt = 1 To 3
                 Dim data = ReadUntil(AddressOf IsReplyComplete, Timeout)
@@ -82,7 +82,7 @@ Partial Friend MustInherit Class xComm_Core
                 Dim nStart = Array.IndexOf(data, CByte(&H2))
                 Dim frame = data.Skip(nStart).Take(Array.IndexOf(data, CByte(&H3), nStart) - nStart + 2).ToArray
                 If IsSTX_ETX_LRC(frame) Then
-                    If MyACK_EOT Then Write(&H6, True) 'ACK
+                    Write(&H6, True) 'ACK
                     Return RemoveSTX_ETX_LRC(frame)
                 End If
 

@@ -25,6 +25,7 @@ Public Class DeviceTestsTerminals
     Public Sub IngenicoRbaKeepsTheSerialNumberOnInitializationAndReadsCashbackInCents()
         Using peer As New LoopbackDevice(Function(block)
                                              Dim message = Unframe(block)
+                                             If IsAck(block) Then Return Nothing
                                              If message = "07." Then Return Acked(LoopbackDevice.Frame($"07.Maker{FS}Model{FS}12345678"))
                                              If message.StartsWith("21.") Then Return Acked(LoopbackDevice.Frame("21.0500"))
                                              Return {ACK}
@@ -35,17 +36,17 @@ Public Class DeviceTestsTerminals
                 Assert.Equal(5D, request.PromptForCashback(10D, ""))
             End Using
             Assert.Equal("3132333435363738", settings.Internal.xTag9F1E)
-            Assert.Equal(Text(LoopbackDevice.Frame("10.1"), LoopbackDevice.Frame("07."), LoopbackDevice.Frame("21.Cashback Amount")), peer.ReceivedText())
+            Assert.Equal(Text(LoopbackDevice.Frame("10.1"), LoopbackDevice.Frame("07."), {ACK}, LoopbackDevice.Frame("21.Cashback Amount"), {ACK}), peer.ReceivedText())
         End Using
     End Sub
 
     <Fact>
     Public Sub PaxV13ReadsTheSerialNumberVariable()
-        Using peer As New LoopbackDevice(Function(block) Acked(LoopbackDevice.Frame(Fields("0", "A03", "1.47", "000000", "OK", "53012345"))))
+        Using peer As New LoopbackDevice(Function(block) If(IsAck(block), Nothing, Acked(LoopbackDevice.Frame(Fields("0", "A03", "1.47", "000000", "OK", "53012345")))))
             Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)
                 Assert.Equal("53012345", request.Identifier())
             End Using
-            Assert.Equal(Text(LoopbackDevice.Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", ""))), peer.ReceivedText())
+            Assert.Equal(Text(LoopbackDevice.Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", "")), {ACK}), peer.ReceivedText())
         End Using
     End Sub
 
@@ -99,6 +100,11 @@ Public Class DeviceTestsTerminals
     Private Shared Function Unframe(block As Byte()) As String
         If block.Length < 4 OrElse block(0) <> STX Then Return ""
         Return Text(block.Skip(1).Take(block.Length - 3).ToArray)
+    End Function
+
+    ''' <summary>The program's ACK of the terminal's frame, which needs no answer.</summary>
+    Private Shared Function IsAck(block As Byte()) As Boolean
+        Return block.Length = 1 AndAlso block(0) = ACK
     End Function
 
     ''' <summary>The terminal's ACK of the program's frame, then its own frame.</summary>
