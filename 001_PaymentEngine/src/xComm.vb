@@ -184,7 +184,7 @@ Friend MustInherit Class xComm
     End Sub
     ''' <summary>
     ''' Sends Message (with an empty one only the link is opened) and returns the device's reply,
-    ''' read for up to OverrideTimeout ms (the read timeout when 0).
+    ''' read for up to OverrideTimeout ms (the device timeout when 0).
     ''' </summary>
     Protected Friend Overloads Overrides Function GetData(Message() As Byte, OverrideTimeout As Integer) As Byte()
         Try
@@ -405,7 +405,7 @@ Friend MustInherit Class xComm_v2
     End Sub
     ''' <summary>
     ''' Sends Message (with an empty one only the link is opened) and returns the device's reply,
-    ''' taken from the read queue for up to OverrideTimeout ms (the read timeout when 0).
+    ''' taken from the read queue for up to OverrideTimeout ms (the device timeout when 0).
     ''' </summary>
     Protected Friend Overloads Overrides Function GetData(Message() As Byte, OverrideTimeout As Integer) As Byte()
         Try
