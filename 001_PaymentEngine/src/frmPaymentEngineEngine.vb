@@ -285,6 +285,9 @@ Partial Friend Class frmPaymentEngine
                 cmdSubmit.Text = If(PE.MyEngine.IsBalanceInquiry, "&Submit", PE.MyEngine.ProcessPaymentText)
             End If
 
+            ' Without keyed entry, or with a terminal that takes the card itself, only the device
+            ' takes the card: the entry boxes and keypad are hidden.
+            If e.ShowOnlyDeviceMenu Then pnlMiddle.Visible = False
             If e.Initialize AndAlso txtCardNumber.Text = "" Then SetFocus(txtCardNumber)
 
             UpdateFormState(e.Status, e.SubStatus)

@@ -43,6 +43,21 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub WithoutKeyedEntryTheCardBoxesAreHidden()
+        Dim entryShown = True
+        Dim request = EngineTests.NewRequest("cc:sale", 12D)
+        request.EnableKeyedEntry = False
+        WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() request.ProcessOutOfScope(),
+            Sub(form)
+                EngineTests.WaitForEntry(form)
+                entryShown = form.pnlMiddle.Visible
+                form.Close()
+            End Sub)
+        Assert.False(entryShown)
+    End Sub
+
+    <Fact>
     Public Sub IdleWindowClosesAfterTheRequestsTimeout()
         Dim request = EngineTests.NewRequest("cc:sale", 12D)
         request.Form_Timeout = 1
