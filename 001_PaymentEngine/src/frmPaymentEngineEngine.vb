@@ -156,6 +156,16 @@ Partial Friend Class frmPaymentEngine
         Return If(checkedItem Is Nothing, 0, NzInt(checkedItem.Text))
     End Function
 
+    ''' <summary>
+    ''' One installment count is checked at a time: checking one unchecks the others, as the EBT
+    ''' items do.
+    ''' </summary>
+    Private Sub mnuInstallments_Click(sender As Object, e As EventArgs) Handles mnuInstallments_02.Click, mnuInstallments_03.Click, mnuInstallments_04.Click, mnuInstallments_05.Click, mnuInstallments_06.Click, mnuInstallments_07.Click, mnuInstallments_08.Click, mnuInstallments_09.Click, mnuInstallments_10.Click, mnuInstallments_11.Click, mnuInstallments_12.Click
+        For Each item In mnuInstallments.DropDownItems.OfType(Of ToolStripMenuItem)()
+            If item IsNot sender Then item.Checked = False
+        Next
+    End Sub
+
     Friend Function mnuDebit_Checked() As Boolean
         Return mnuDebit.Checked
     End Function

@@ -58,6 +58,21 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub TheLastInstallmentCountCheckedIsTheOneSent()
+        Dim installments = 0
+        WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
+            Sub(form)
+                EngineTests.WaitForEntry(form)
+                form.mnuInstallments_03.PerformClick()
+                form.mnuInstallments_06.PerformClick()
+                installments = form.GetInstallments()
+                form.Close()
+            End Sub)
+        Assert.Equal(6, installments)
+    End Sub
+
+    <Fact>
     Public Sub IdleWindowClosesAfterTheRequestsTimeout()
         Dim request = EngineTests.NewRequest("cc:sale", 12D)
         request.Form_Timeout = 1
