@@ -28,8 +28,10 @@ Module Program
                 Dim settings As New PaymentEngineExtSettingsBase
                 settings.Load(PaymentEnginePath("PaymentEngineExt.xml"))
 
-                TransactionStatusSocketServer.Instance().StartSocketListener()
+                ' The listener is made with the settings first: a status client that connects starts
+                ' the same listener by its Instance, which keeps the first call's settings.
                 Dim listener = HttpListener.Instance(HttpPort, True, True, settings)
+                TransactionStatusSocketServer.Instance().StartSocketListener()
                 Dim listenerThread As New Thread(AddressOf listener.StartMonitoring) With {.IsBackground = True}
                 listenerThread.Start()
                 Console.WriteLine($"Listening on port {HttpPort}")
