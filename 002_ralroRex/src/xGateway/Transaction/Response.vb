@@ -159,12 +159,13 @@ Public Class Response
     End Function
 
     ''' <summary>
-    ''' Writes the signature image (xSignature, base64) to fileName as a JPEG.
+    ''' Writes the signature image (xSignature, base64) to fileName as a PNG, the format the engine
+    ''' keeps signatures in.
     ''' </summary>
     Public Sub xSignature_Save(fileName As String)
         Using stream As New IO.MemoryStream(xSignature.Base64ToBytes)
             Using image As Image = Image.FromStream(stream)
-                image.Save(fileName, Imaging.ImageFormat.Jpeg)
+                image.Save(fileName, Imaging.ImageFormat.Png)
             End Using
         End Using
     End Sub
