@@ -73,6 +73,27 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub FsaEligibilityCountsOnlyListedProducts()
+        Dim request = EngineTests.NewRequest("cc:sale", 14D)
+        For Each item In {("1", "030000000019", "2", "4.50"), ("2", "099999999999", "1", "5.00")}
+            request.AdditionalParameters($"x{item.Item1}upc") = item.Item2
+            request.AdditionalParameters($"x{item.Item1}qty") = item.Item3
+            request.AdditionalParameters($"x{item.Item1}unitprice") = item.Item4
+        Next
+        Dim total = ""
+        WithOpenForm(Of FsaEligibilityForm, Boolean)(
+            Function()
+                request.ShowFsaEligibility()
+                Return True
+            End Function,
+            Sub(form)
+                total = form.EligibleFsaAmountLabel.Text
+                form.Close()
+            End Sub)
+        Assert.Equal(9D.ToString("c"), total)
+    End Sub
+
+    <Fact>
     Public Sub IdleWindowClosesAfterTheRequestsTimeout()
         Dim request = EngineTests.NewRequest("cc:sale", 12D)
         request.Form_Timeout = 1

@@ -283,6 +283,19 @@ Public Class Request
     End Function
 #End Region
 
+#Region "FSA"
+    ''' <summary>
+    ''' Shows the request's items (x1upc, x1qty, x1unitprice … in AdditionalParameters) with how
+    ''' much of each the eligible products list allows for FSA/HSA, and the eligible total.
+    ''' </summary>
+    Public Sub ShowFsaEligibility()
+        Dim items = Fsa.GetLineItemsWithFsaEligibility(Me, Fsa.Epl.GetEpl(Me))
+        Using form As New FsaEligibilityForm(items, items.Sum(Function(item) item.EligibleQuantity * item.UnitPrice))
+            form.ShowDialog()
+        End Using
+    End Sub
+#End Region
+
 #Region "Cloud settings"
     ''' <summary>
     ''' Loads the settings kept for this merchant key and program on the settings service onto
