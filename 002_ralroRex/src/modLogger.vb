@@ -1,10 +1,10 @@
 ''' <summary>
-''' The process-wide logger. It writes to Logs\{date}.log beside the program until a program sets
-''' Logger to a solvodexLogger of its own.
+''' The process-wide logger. It writes to xLog\{date}.log in the temporary folder, where the
+''' support email gathers the latest logs, until a program sets Logger to a solvodexLogger of its own.
 ''' </summary>
 Public Module modLogger
 
-    Public Logger As solvodexLogger = New solvodexLogger(IO.Path.Combine(ApplicationDirectoryPath(), "Logs", "${shortdate}.log"))
+    Public Logger As solvodexLogger = New solvodexLogger(IO.Path.Combine(IO.Path.GetTempPath(), "xLog", "${shortdate}.log"))
 
     ''' <summary>
     ''' The process-wide queue for background work; Nothing until a program creates one.
