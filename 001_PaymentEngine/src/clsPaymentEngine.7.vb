@@ -143,7 +143,7 @@ Namespace PaymentEngine
 
                 If IsIDevice_Validate(MyDevice) Then ts.xOOSIdentifier = MyDevice.Identifier
 
-                ts.AdditionalParameters.Add("xResponseBatch ", MyEngine.Response.xBatch)
+                ts.AdditionalParameters.Add("xResponseBatch", MyEngine.Response.xBatch)
                 ts.xBatch = ""
 
                 ts.AdditionalParameters.Add("xIsSwiped", solvodexCore.Nz(MyEngine.Response.xIsSwiped, ""))
