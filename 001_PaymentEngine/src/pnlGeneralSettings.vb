@@ -61,7 +61,7 @@ Public Class pnlGeneralSettings
 
     End Function
 
-    Private Sub EnableStoredAccountsChkBox_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub EnableStoredAccountsChkBox_CheckedChanged(sender As Object, e As EventArgs) Handles EnableStoredAccountsCheckBox.CheckedChanged
         StoredAccountMessageTextBox.Enabled = EnableStoredAccountsCheckBox.Checked
     End Sub
     Public Overrides Function SaveSettings() As Boolean
