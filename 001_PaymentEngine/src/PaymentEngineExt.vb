@@ -270,6 +270,10 @@ Public Module PaymentEngineExt
                 request.Device_Download(xFormPath, xFormName)
                 result.xStatus_Set("Success")
 
+            Case EnumCommandType.Device_Initialize
+                request.Device_ForceInitialize()
+                result.xStatus_Set("Success")
+
             Case EnumCommandType.Device_PromptForConfirmation
                 Dim xStatus = request.Device_PromptForConfirmation(xConfirmationMessage1, xConfirmationMessage2)
                 result.xDeviceData = xStatus

@@ -60,6 +60,24 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub DeviceDownloadReachesTheFileItNames()
+        Dim answer = Send("xCommand=device:download&xKey=key&xFormPath=missing-form.K3Z&xFormName=FORM.K3Z&xResponseFormat=JSON")
+        Assert.Contains("File not found: missing-form.K3Z", answer)
+    End Sub
+
+    <Fact>
+    Public Sub DeviceInitializeConnectsToTheTerminal()
+        Const ping = "transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^"
+        Using peer As New LoopbackDevice(Function(block) Text.Encoding.ASCII.GetBytes(ping.Length.ToString("00000") & ping))
+            LoopbackDevice.ForgetDeviceLinks()
+            Dim answer = Send($"xCommand=device:initialize&xKey=key&xDeviceName=Ingenico_iCT250.10&xDeviceIPAddress=127.0.0.1&xDeviceIPPort={peer.Port}&xResponseFormat=JSON")
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.Contains("""xStatus"":""Success""", answer)
+            Assert.StartsWith("00021transactiontype^ping^", peer.ReceivedText())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CardSaleWithRedirectIsAnsweredByTheRedirect()
         Dim answer = Send($"xCommand=cc:sale&xAmount=3.00&{Card}&xRedirectURL=http://127.0.0.1:9/done")
         Assert.True(answer.StartsWith("HTTP/1.0 307 Temporary Redirect"), answer)

@@ -102,6 +102,16 @@ Public Class Request
     <xNonSerialized()> Public Property xResponseFormat As String = ""
     <xNonSerialized()> Public Property xRedirectURL As String = ""
     <xNonSerialized()> Public Property xRedirectErrorURL As String = ""
+    ''' <summary>
+    ''' What the local service's device commands take (signature file and message, confirmation
+    ''' lines, form to download); kept here for the same reason.
+    ''' </summary>
+    <xNonSerialized()> Public Property xSignaturePath As String = ""
+    <xNonSerialized()> Public Property xSignatureMessage As String = ""
+    <xNonSerialized()> Public Property xConfirmationMessage1 As String = ""
+    <xNonSerialized()> Public Property xConfirmationMessage2 As String = ""
+    <xNonSerialized()> Public Property xFormName As String = ""
+    <xNonSerialized()> Public Property xFormPath As String = ""
     ''' <summary>The signature image format (SignatureRequest.SignatureFormat name); empty is PNG.</summary>
     <xNonSerialized()> Public Property SignatureFormat As String = ""
     ''' <summary>The card number the device shows in place of an encrypted one.</summary>
