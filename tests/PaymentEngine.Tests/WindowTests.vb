@@ -94,6 +94,19 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub CancelFromTheCallerClosesTheWindowWithItsMessage()
+        Dim request = EngineTests.NewRequest("cc:sale", 12D)
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() request.ProcessOutOfScope(),
+            Sub(form)
+                EngineTests.WaitForEntry(form)
+                request.Cancel("Cancelled at the register")
+            End Sub)
+        Assert.False(response.Approved)
+        Assert.Contains("Cancelled at the register", response.xError)
+    End Sub
+
+    <Fact>
     Public Sub IdleWindowClosesAfterTheRequestsTimeout()
         Dim request = EngineTests.NewRequest("cc:sale", 12D)
         request.Form_Timeout = 1

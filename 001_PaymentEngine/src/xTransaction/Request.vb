@@ -154,6 +154,7 @@ Public Class Request
             .TransactionCompleteHandler = OnTransactionComplete
         }
         If Not SignatureFormat.IsNullOrWhiteSpace Then engine.SignatureFormat = xEnum.ConvertFrom(Of SignatureRequest.SignatureFormat)(SignatureFormat)
+        MyEngine = engine
 
         Dim request = Me.ToDictionary
         Dim result As ralroRex.xGateway.Transaction.Response = Nothing
@@ -167,6 +168,23 @@ Public Class Request
         End If
         Return New Response(result)
     End Function
+
+    ''' <summary>The engine of the payment ProcessOutOfScope is running, for Cancel and RetryDevicePrompt.</summary>
+    Private MyEngine As _Engine
+
+    ''' <summary>
+    ''' Ends the running payment (its window or silent loop) with the message as its error.
+    ''' </summary>
+    Public Sub Cancel(defaultMessage As String)
+        MyEngine?.Cancel(defaultMessage)
+    End Sub
+
+    ''' <summary>
+    ''' Asks the device for the card again in the running payment.
+    ''' </summary>
+    Public Sub RetryDevicePrompt()
+        MyEngine?.RetryDevicePrompt()
+    End Sub
 #End Region
 
 #Region "Device"
