@@ -88,7 +88,7 @@ Partial Class Device_XPI_Core
             internal.Device_SerialNumber = s95.SerialNumber
             internal.Device_V_Name = Settings.Device_Name
             internal.Device_V_Key = Settings.Merchant_Key
-            internal.Device_XpiAppVersionAtLeast5300 = MyIsMx AndAlso New XpiVersion(s95.AppVersion) >= New XpiVersion(53, 0, "a"c)
+            internal.Device_XpiAppVersionAtLeast5300 = MyIsMx AndAlso New XpiVersion(s95.AppVersion.Trim) >= New XpiVersion(53, 0, "a"c)
             Dim deviceType = GetDeviceType(internal)
 
             If IsFormAgentDevice Then
