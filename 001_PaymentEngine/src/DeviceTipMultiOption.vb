@@ -235,7 +235,7 @@ Public Class DeviceTipMultiOption
                     Dim response = modDevice.PinPad(Settings).GetData("", 15000, Nothing).Split(FS_c) ' 15 sec timeout
                     ' Button N maps to the Nth raw non-empty entry ("c", "0", "$5", "15"), not to
                     ' its display text.
-                    Dim tipOptionsPopup = solvodexCore.Nz(Settings.TipPromptOption, "").Split(","c).Where(Function(x) x.IsNotNullOrEmpty)
+                    Dim tipOptionsPopup = solvodexCore.Nz(Settings.TipPromptOption, "").Split(","c, ";"c).Where(Function(x) x.IsNotNullOrEmpty)
 
                     Select Case response(0)
                         Case "XEVT"
