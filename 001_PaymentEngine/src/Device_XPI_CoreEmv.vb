@@ -152,7 +152,9 @@ Partial Class Device_XPI_Core
     ''' <summary>
     ''' Reads the eWIC card for the sale, which must be the card of the balance inquiry when one
     ''' is kept, and takes the requested items off the card's benefits (_30): each item's category
-    ''' comes from the approved product list, and the items of one category go as one. A decline
+    ''' comes from the approved product list, and the items of one category go as one. An item
+    ''' takes its benefit units (quantity times the product's benefit quantity in hundredths), or,
+    ''' in category 19 (fruits and vegetables), its price, as EwicPos counts them. A decline
     ''' afterwards puts the benefits back (RestoreEwicBalance).
     ''' </summary>
     Protected Friend Function InsertOfflineEwic(Request As xTransaction.Request, BalanceStore As xGateway.TempStore) As solvodexDictionary
@@ -164,7 +166,8 @@ Partial Class Device_XPI_Core
         Dim items = xTransaction.modShowItems.GetLineItems(Request).Select(
             Function(item)
                 Dim product = products.First(Function(p) p.UPC_PLU = item.UPC)
-                Return New Ewic.WicItem(item, product.CategoryCode, product.SubCategoryCode)
+                Dim units = If(product.CategoryCode = "19", NzDec_Round(item.UnitPrice * item.Quantity, 2, 0D, MidpointRounding.ToEven), item.Quantity * NzDec(product.BenefitQuantity) / 100)
+                Return New Ewic.WicItem(product.CategoryCode, product.SubCategoryCode, units)
             End Function).ToList
         Dim purchase As New Ewic.modOfflineEwic.OfflineResponse_31(EwicExchange(New Ewic.modOfflineEwic.OfflineRequest_30(Settings.Internal.Merchant_Ewic_State, Ewic.WicItem.GroupByCategory(items)).Request))
         ThrowEwicErrors(purchase.ErrorCode, "_30", {})

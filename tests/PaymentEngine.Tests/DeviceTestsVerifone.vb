@@ -105,7 +105,8 @@ Public Class DeviceTestsVerifone
     ''' An offline eWIC sale on an Mx model: the reader's WSPI messages go out in the same framing.
     ''' The card (_10) and its one benefit block (_20) are read; the items, placed in categories by
     ''' the gateway's approved product list, go out as one _30 record per category and subcategory
-    ''' (the two milk lines as one); the card number and benefits come back.
+    ''' (the two milk lines as one), in benefit units (two 12 oz cereals are 24 oz); the card
+    ''' number and benefits come back.
     ''' </summary>
     <Fact>
     Public Sub XpiMxOfflineEwicSaleSendsItemsGroupedByCategoryAndReturnsCardBenefits()
@@ -122,7 +123,8 @@ Public Class DeviceTestsVerifone
             .xCommand = "ebtw:sale", .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0"}
         sale.UpdateItems("json", "[{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}," &
                                  "{""xupc"":""041000000024"",""xdescription"":""Cheese"",""xqty"":1.5}," &
-                                 "{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}]")
+                                 "{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}," &
+                                 "{""xupc"":""041000000031"",""xdescription"":""Cereal"",""xqty"":2}]")
         ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
         With sale.Settings.Internal
             .Merchant_State = "OH" : .Merchant_Ewic_State = "OH" : .Merchant_Ewic_Type = "offline" : .Merchant_Enable_Ewic = True
@@ -133,7 +135,7 @@ Public Class DeviceTestsVerifone
         Assert.Equal({"72", "S95"}, frames.Take(2))
         Assert.Matches("^_10\d{14}00$", frames(2))
         Assert.Matches("^_20OH\d{14}$", frames(3))
-        Assert.Equal("_30OH0000202" & "0100100200" & "0200000150", frames(4))
+        Assert.Equal("_30OH0000303" & "0100100200" & "0200000150" & "0500002400", frames(4))
         Assert.Equal(5, frames.Count)
         Assert.Equal("6104000012345678", result("xCardNum"))
         Assert.Equal("20260601", result("xFirstBenefitDate"))
