@@ -99,7 +99,9 @@ Public Module RequestProcessor
             If solvodexCore.NzBool(transactionRequest.TryGetValue("xResponseViaSocket"), False) Then
                 transactionResponse = New xTransaction.Response
                 transactionResponse.xStatus = Status.InProgress.ToString()
-                Dim transactionThread As New Thread(New ThreadStart(Sub() ProcessBbposTransactionRequest(transactionRequest)))
+                ' The thread gets the request itself: the variable is cleared below once the answer is sent.
+                Dim queuedRequest = transactionRequest
+                Dim transactionThread As New Thread(New ThreadStart(Sub() ProcessBbposTransactionRequest(queuedRequest)))
                 transactionThread.Start()
             Else
                 TransactionStatusSocketServer.Instance().EnableStatusUpdate = False
@@ -201,7 +203,9 @@ Public Module RequestProcessor
             Dim transactionResponse As xTransaction.Response = Nothing
             If solvodexCore.NzBool(solvodexCore.Nz(transactionRequest.TryGetValue("xResponseViaSocket"), "False"), False) Then
                 transactionResponse = New xTransaction.Response With {.xStatus = Status.InProgress.ToString()}
-                Dim transactionThread As New Thread(New ThreadStart(Sub() ProcessBbposTransactionRequest(transactionRequest)))
+                ' The thread gets the request itself: the variable is cleared below once the answer is sent.
+                Dim queuedRequest = transactionRequest
+                Dim transactionThread As New Thread(New ThreadStart(Sub() ProcessBbposTransactionRequest(queuedRequest)))
                 transactionThread.Start()
             Else
                 TransactionStatusSocketServer.Instance().EnableStatusUpdate = False
