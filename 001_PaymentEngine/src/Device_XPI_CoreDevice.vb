@@ -66,8 +66,7 @@ Partial Class Device_XPI_Core
     ''' True when the device at ipAddress reports serialNumber (S95), over a link of its own.
     ''' </summary>
     Public Function VerifySerialNumber(serialNumber As String, ipAddress As String) As Boolean Implements IDeviceIpVerifySerialNumber.VerifySerialNumber
-        Dim probeSettings As New PaymentEngineSettings With {.Device_Name = Settings.Device_Name, .Device_IP_Address = ipAddress, .Device_IP_Port = Settings.Device_IP_Port}
-        Dim comm = GetPinPadConnectionDetails(probeSettings, MyIsMx)
+        Dim comm = GetPinPadConnectionDetails(Settings.ForIpAddress(ipAddress), MyIsMx)
         Try
             Return GetS95(comm).SerialNumber.xRight(serialNumber.Length) = serialNumber
         Finally
