@@ -79,8 +79,7 @@ Partial Friend MustInherit Class xComm_Core
                 Dim data = ReadUntil(AddressOf IsReplyComplete, Timeout)
                 If MySTX_ETX = False Then Return data
 
-                Dim nStart = Array.IndexOf(data, CByte(&H2))
-                Dim frame = data.Skip(nStart).Take(Array.IndexOf(data, CByte(&H3), nStart) - nStart + 2).ToArray
+                Dim frame = FirstFrame(data)
                 If IsSTX_ETX_LRC(frame) Then
                     Write(&H6, True) 'ACK
                     Return RemoveSTX_ETX_LRC(frame)
@@ -116,14 +115,36 @@ Partial Friend MustInherit Class xComm_Core
     End Function
 
     ''' <summary>
-    ''' Without framing any bytes make a reply; with framing an STX, a later ETX and one byte after
-    ''' it (the LRC) must have arrived.
+    ''' Without framing any bytes make a reply; with framing a frame must have arrived: one whose
+    ''' LRC checks, or one that ends the data read so far (checked, and refused, by ReadReply).
     ''' </summary>
     Private Function IsReplyComplete(data As Byte()) As Boolean
         If MySTX_ETX = False Then Return data.Length <> 0
+        Dim frame = FirstFrame(data)
+        Return IsSTX_ETX_LRC(frame) OrElse (frame.Length > 0 AndAlso frame.Length = data.Length - Array.IndexOf(data, CByte(&H2)))
+    End Function
+
+    ''' <summary>
+    ''' The first frame in data, from STX through an ETX and the LRC after it. A reply may carry
+    ''' binary data with ETX bytes inside, so the frame ends at an ETX whose LRC checks: the one
+    ''' that ends what has arrived when it checks, else the first that does; when none does, the
+    ''' last ETX with a byte after it. Empty when no STX, ETX and byte after it have arrived.
+    ''' </summary>
+    Private Shared Function FirstFrame(data As Byte()) As Byte()
         Dim nStart = Array.IndexOf(data, CByte(&H2))
-        Dim nEnd = If(nStart < 0, -1, Array.IndexOf(data, CByte(&H3), nStart))
-        Return nEnd >= 0 AndAlso nEnd < data.Length - 1
+        Dim frame As Byte() = {}
+        Dim firstChecked As Byte() = Nothing
+        If nStart < 0 Then Return frame
+        Dim nEnd = Array.IndexOf(data, CByte(&H3), nStart + 1)
+        While nEnd >= 0 AndAlso nEnd < data.Length - 1
+            frame = data.Skip(nStart).Take(nEnd - nStart + 2).ToArray
+            If IsSTX_ETX_LRC(frame) Then
+                If nEnd = data.Length - 2 Then Return frame
+                If firstChecked Is Nothing Then firstChecked = frame
+            End If
+            nEnd = Array.IndexOf(data, CByte(&H3), nEnd + 1)
+        End While
+        Return If(firstChecked, frame)
     End Function
 
     ''' <summary>

@@ -147,6 +147,15 @@ Public Class DeviceTestsVerifone
     End Sub
 
     <Fact>
+    Public Sub XpiReplyWithAnEtxInsideIsReadWhole()
+        Dim reply = "T01" & ChrW(3) & ChrW(1) & "Z"
+        peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command = "T01", reply, Nothing))
+        Using request As New BaseRequest(DeviceSettings("Verifone_Mx915.4", XpiSerialTag), True)
+            Assert.Equal(reply, Encoding.ASCII.GetString(request.GetData(Encoding.ASCII.GetBytes("T01"))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub XpiFileUploadGivesTheFileNameLengthInHex()
         Dim command = PaymentEngine.XPI_D.D50_UploadINICommand(0, "ContactAIDs.INI", 1, 1, {&H41}, "")
         Assert.Contains("DFE0010F" & String.Concat("ContactAIDs.INI".Select(Function(c) AscW(c).ToString("X2"))) & "DFE0020101", command.ToUpper)
