@@ -115,11 +115,12 @@ Namespace PaymentEngine
         End Function
 
         ''' <summary>
-        ''' Checks the terminal's serial number (as hex, like tag 9F1E) against the one kept for it.
-        ''' When initialization is required, the terminal's serial number is kept first.
+        ''' Checks the terminal's serial number against the one kept for it, in the form chip reads
+        ''' carry it in tag 9F1E (its last eight characters, as hex). When initialization is
+        ''' required, the terminal's serial number is kept first.
         ''' </summary>
         Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
-            Dim serialNumber = Identifier().ToHex.RemoveHexWhitespace
+            Dim serialNumber = Identifier().Trim.xRight(8).ToHex.RemoveHexWhitespace
             If MySettings.Internal.PE_Initialize = "Required" Then
                 MySettings.Internal.xTag9F1E = serialNumber
                 MySettings.Internal.PE_Initialize = ""
@@ -249,7 +250,8 @@ Namespace PaymentEngine
         ''' <summary>
         ''' Starts a sale (a return for a negative amount) for Amount and waits for the card. A
         ''' chip card's tags (33.02, then 33.03, the authorization request) come back with its
-        ''' serial number checked; a swipe comes back as xMagstripe.
+        ''' serial number checked and tag 57's track as xMagstripe; a swipe comes back as
+        ''' xMagstripe.
         ''' </summary>
         Public Function Insert(WorkerBee As System.ComponentModel.BackgroundWorker, Request As xTransaction.Request, Amount As Decimal, IsNegativeAmount As Boolean, IsDebit As Boolean) As solvodexDictionary Implements IDevice_EMV.Insert
             Try
@@ -272,6 +274,7 @@ Namespace PaymentEngine
                         Case "33.03"
                             Data.AddOrUpdateRange(ParseTags(Reply))
                             SetSerialNum(MySettings, Data.TryGetValue("xTag9F1E"))
+                            Data("xMagstripe") = solvodexParse.solvodexParse.xTag57ToMagstripe(Data.TryGetValue("xTag57"))
                             Return Data
                         Case Else
                             If Reply.StartsWith("23.") OrElse Reply.StartsWith("87.") Then Return ParseCardRead(Reply)
