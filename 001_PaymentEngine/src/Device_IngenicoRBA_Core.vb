@@ -288,27 +288,10 @@ Namespace PaymentEngine
         End Function
 
         ''' <summary>
-        ''' Gives the card the host's answer: the reply's issuer scripts (71, 72), then its 8A and
-        ''' 91 ("Z3", unable to go online, when the host gave no decision). The card's second
-        ''' cryptogram tags go onto Response and its 9F27 gives the result.
+        ''' Gives the card the host's answer (HostResponse_EMV).
         ''' </summary>
         Public Function HostResponse(Request As xTransaction.Request, ByRef Response As xGateway.Transaction.Response, HostDecision As EnumHostDecision) As EnumCryptogram Implements IDevice_EMV.HostResponse
-            Try
-                Logger.Log("Enter", "HostResponse")
-
-                For Each ScriptTagName In {"71", "72"}
-                    If Response.TryGetValue("xTag" & ScriptTagName) <> "" Then HostResponse_IssuerScript(ScriptTagName, Response.TryGetValue("xTag" & ScriptTagName))
-                Next
-
-                Dim Tag8A As String = If(HostDecision.In(EnumHostDecision.HostAuthorized, EnumHostDecision.HostDeclined), Response.xTag8A, "5A33")
-                Dim Result = HostResponse_2GAC(Tag8A, Response.TryGetValue("xTag91"), HostDecision)
-                Call New solvodexDictionary(Result, solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToClass(Response)
-                Return GetCryptogram(Result.xTag9F27)
-            Catch ex As Exception
-                Throw Logger.LogException_LogOnly(ex, "HostResponse")
-            Finally
-                Logger.Log("Exit", "HostResponse")
-            End Try
+            Return HostResponse_EMV(Me, Request, Response, HostDecision)
         End Function
 
         ''' <summary>

@@ -54,29 +54,6 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
-    ''' Gives the card the host's answer: the reply's issuer scripts (71, 72), then its 8A and 91
-    ''' ("Z3", unable to go online, when the host gave no decision). The card's second cryptogram
-    ''' tags go onto Response and its 9F27 gives the result.
-    ''' </summary>
-    Protected Friend Function HostResponse_EMV(device As IDevice_EMV, Request As xTransaction.Request, ByRef Response As xGateway.Transaction.Response, HostDecision As xEMV.EnumHostDecision) As xEMV.EnumCryptogram
-        Try
-            Logger.Log("Enter")
-            For Each scriptTagName In {"71", "72"}
-                If Response.TryGetValue("xTag" & scriptTagName) <> "" Then device.HostResponse_IssuerScript(scriptTagName, Response.TryGetValue("xTag" & scriptTagName))
-            Next
-
-            Dim tag8A As String = If(HostDecision.In(xEMV.EnumHostDecision.HostAuthorized, xEMV.EnumHostDecision.HostDeclined), Response.xTag8A, "5A33")
-            Dim result = device.HostResponse_2GAC(tag8A, Response.TryGetValue("xTag91"), HostDecision)
-            Call New solvodexDictionary(result, solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToClass(Response)
-            Return xEMV.GetCryptogram(result.xTag9F27)
-        Catch ex As Exception
-            Throw Logger.LogException_LogOnly(ex)
-        Finally
-            Logger.Log("Exit")
-        End Try
-    End Function
-
-    ''' <summary>
     ''' Sends the host's decision, 8A and 91 (C34) and returns the card's second cryptogram tags.
     ''' </summary>
     Protected Friend Function HostResponse_2GAC_EMV(Tag8A As String, Tag91 As String, HostDecision As xEMV.EnumHostDecision) As modPaymentEngine.HostResponse_2GAC

@@ -226,5 +226,31 @@ Module modDevice
         ' first.
         Return IsEngageDeviceName(settings.Device_Name) AndAlso settings.Internal.Merchant_Currency.Trim = "Cad"
     End Function
+    ''' <summary>
+    ''' Gives the card the host's answer through device: the reply's issuer scripts (71, 72), then
+    ''' its 8A and 91 ("Z3", unable to go online, when the host gave no decision). The host's tags
+    ''' come in the reply's EMV data (xEMVResponseData), or as reply fields of their own. The
+    ''' card's second cryptogram tags go onto Response and its 9F27 gives the result.
+    ''' </summary>
+    Friend Function HostResponse_EMV(device As IDevice_EMV, Request As xTransaction.Request, ByRef Response As xGateway.Transaction.Response, HostDecision As xEMV.EnumHostDecision) As xEMV.EnumCryptogram
+        Try
+            Logger.Log("Enter")
+            Dim hostTags = solvodexParse.EMV.ParseTags(Nz(Response.xEMVResponseData, "").HexToBytes, 0)
+            Dim reply = Response
+            Dim hostTag = Function(name As String) Nz(hostTags.TryGetValue("xTag" & name), reply.TryGetValue("xTag" & name))
+            For Each scriptTagName In {"71", "72"}
+                If hostTag(scriptTagName) <> "" Then device.HostResponse_IssuerScript(scriptTagName, hostTag(scriptTagName))
+            Next
+
+            Dim tag8A As String = If(HostDecision.In(xEMV.EnumHostDecision.HostAuthorized, xEMV.EnumHostDecision.HostDeclined), hostTag("8A"), "5A33")
+            Dim result = device.HostResponse_2GAC(tag8A, hostTag("91"), HostDecision)
+            Call New solvodexDictionary(result, solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToClass(Response)
+            Return xEMV.GetCryptogram(result.xTag9F27)
+        Catch ex As Exception
+            Throw Logger.LogException_LogOnly(ex)
+        Finally
+            Logger.Log("Exit")
+        End Try
+    End Function
 End Module
 End Namespace

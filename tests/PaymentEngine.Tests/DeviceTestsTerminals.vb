@@ -41,6 +41,22 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub IngenicoRbaGivesTheCardTheHostsEmvData()
+        Using peer As New LoopbackDevice(Function(block)
+                                             If IsAck(block) Then Return Nothing
+                                             If Unframe(block).StartsWith("33.04") Then Return Acked(LoopbackDevice.Frame($"33.05.0000{FS}T9F27:0001:h40"))
+                                             Return {ACK}
+                                         End Function)
+            Dim response As New ralroRex.xGateway.Transaction.Response With {.xEMVResponseData = "8A023030"}
+            Using request As New BaseRequest(NewSettings("Ingenico_iSC250.6", peer), False)
+                Assert.Equal(ralroRex.xEMV.EnumCryptogram.TC, request.HostResponse(Nothing, response, ralroRex.xEMV.EnumHostDecision.HostAuthorized))
+            End Using
+            Assert.Contains("33.04.0000" & FS & "T8A", peer.ReceivedText())
+            Assert.Contains(":h3030", peer.ReceivedText())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PaxV13ReadsTheSerialNumberVariable()
         Using peer As New LoopbackDevice(Function(block) If(IsAck(block), Nothing, Acked(LoopbackDevice.Frame(Fields("0", "A03", "1.47", "000000", "OK", "53012345")))))
             Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)

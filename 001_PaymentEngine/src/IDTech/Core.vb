@@ -238,31 +238,14 @@ Namespace PaymentEngine.IDTech
         End Function
 
         ''' <summary>
-        ''' Gives the card the host's answer: the reply's issuer scripts (71, 72), then its 8A and
-        ''' 91 ("Z3", unable to go online, when the host gave no decision). The second cryptogram
-        ''' tags go onto Response and its 9F27 gives the result. Both steps go through IDevice_EMV,
-        ''' so a reader class that implements them again (VP6825) is the one that runs them.
+        ''' Gives the card the host's answer (HostResponse_EMV). Both of its steps go through
+        ''' IDevice_EMV, so a reader class that implements them again (VP6825) is the one that runs
+        ''' them.
         ''' </summary>
         Public Function HostResponse(Request As xTransaction.Request,
                                      ByRef Response As ralroRex.xGateway.Transaction.Response,
                                      HostDecision As ralroRex.xEMV.EnumHostDecision) As ralroRex.xEMV.EnumCryptogram Implements IDevice_EMV.HostResponse
-            Try
-                Logger.Log("Enter", MethodName_Caller)
-                Dim emv As IDevice_EMV = Me
-                For Each scriptTagName In {"71", "72"}
-                    If Response.TryGetValue("xTag" & scriptTagName) <> "" Then emv.HostResponse_IssuerScript(scriptTagName, Response.TryGetValue("xTag" & scriptTagName))
-                Next
-
-                Dim tag8A As String = If(HostDecision.In(ralroRex.xEMV.EnumHostDecision.HostAuthorized, ralroRex.xEMV.EnumHostDecision.HostDeclined), Response.xTag8A, "5A33")
-                Dim result = emv.HostResponse_2GAC(tag8A, Response.TryGetValue("xTag91"), HostDecision)
-                Call New solvodexDictionary(result, solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToClass(Response)
-                Return ralroRex.xEMV.GetCryptogram(result.xTag9F27)
-            Catch ex As Exception
-                Logger.LogException_LogOnly(ex, MethodName_Caller)
-                Throw
-            Finally
-                Logger.Log("Exit", MethodName_Caller)
-            End Try
+            Return HostResponse_EMV(Me, Request, Response, HostDecision)
         End Function
 
         ''' <summary>
