@@ -1,7 +1,7 @@
 ' Stand-in for the payment gateway server, which can't be had here. It is not the real gateway.
 ' It listens on 127.0.0.1 only (port from the first argument, default 8890) and answers what the
 ' program sends once GATEWAY_BASE_URL points at it (e.g. http://127.0.0.1:8890):
-'   POST /gateway  transactions (cc:*, check:*, gift:*, trn:signature, oos:validate)
+'   POST /gateway  transactions (cc:*, check:*, gift:*, ebtw:*, trn:signature, oos:validate)
 '   POST /report   look-ups (report:transactions, xgetaplurls / report:ebtwapl, eplclient, report:merchantload4)
 '   POST /pesettings/load  the settings service's load (no settings are kept: an empty set)
 '   GET  /status   "Online"
@@ -11,7 +11,8 @@
 '
 ' Rule: a new card or check transaction whose amount ends in 13 cents (10.13, 0.13 …) is declined
 ' "Insufficient Funds"; one that passes the field and card checks is otherwise approved. A gift card
-' holds what gift:issue put on it, and gift:redeem beyond that is declined the same way.
+' holds what gift:issue put on it, and gift:redeem beyond that is declined the same way. An eWIC
+' (ebtw) card carries its own benefits here (offline eWIC): the balance posted with it is answered.
 ' xErrorCode is 00000 approved, 00001 declined, 00002 error.
 '
 ' Everything it answered is kept in memory only, and is gone when it stops.
@@ -67,7 +68,8 @@ Module GatewayStandIn
     Private ReadOnly Commands As New Dictionary(Of String, String())(StringComparer.OrdinalIgnoreCase) From {
         {"cc", {"sale", "authonly", "postauth", "credit", "save", "capture", "void", "voidrefund", "voidrelease", "creditvoid", "refund", "adjust"}},
         {"check", {"sale", "credit", "save", "void", "voidrefund", "refund", "adjust"}},
-        {"gift", {"issue", "redeem", "activate", "balance"}}}
+        {"gift", {"issue", "redeem", "activate", "balance"}},
+        {"ebtw", {"sale", "balance", "void"}}}
     Private ReadOnly FollowUps As String() = {"capture", "void", "voidrefund", "voidrelease", "creditvoid", "refund", "adjust"}
 
     ''' <summary>eWIC approved product list: UPC/PLU, description, category, subcategory, unit, size, benefit quantity (hundredths), price.</summary>
@@ -180,7 +182,9 @@ Module GatewayStandIn
         t.RefNum = NextRefNum : NextRefNum += 1
         Transactions(t.RefNum) = t
         Console.WriteLine($"  {t.Command} {Money(t.Amount)} invoice '{t.Invoice}' -> {t.Status} {t.ErrorText} ({t.RefNum})")
-        Return Reply(t)
+        Dim answer = Reply(t)
+        If t.Family = "ebtw" AndAlso V(f, "xRemainingBalanceEBTW") <> "" Then answer("xRemainingBalanceEBTW") = V(f, "xRemainingBalanceEBTW")
+        Return answer
     End Function
 
     ''' <summary>A sale, authorization, credit, save, gift issue/redeem/balance: the account from the request.</summary>
@@ -310,7 +314,7 @@ Module GatewayStandIn
         card.Number = Regex.Replace(card.Number, "[\s-]", "")
         If card.Number = "" Then problem = "Card Number Required" : Return Nothing
         If Not Regex.IsMatch(card.Number, "^\d{12,19}$") Then problem = "Invalid Card Number" : Return Nothing
-        If family = "gift" Then Return card
+        If family = "gift" OrElse family = "ebtw" Then Return card
         If Not Luhn(card.Number) Then problem = "Invalid Card Number" : Return Nothing
         If card.Exp = "" Then problem = "Expiration Date Required" : Return Nothing
         Dim month = If(Regex.IsMatch(card.Exp, "^\d{4}$"), CInt(card.Exp.Substring(0, 2)), 0)

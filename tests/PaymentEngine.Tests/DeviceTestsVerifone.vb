@@ -161,6 +161,39 @@ Public Class DeviceTestsVerifone
         Assert.Contains("DFE0010F" & String.Concat("ContactAIDs.INI".Select(Function(c) AscW(c).ToString("X2"))) & "DFE0020101", command.ToUpper)
     End Sub
 
+    ''' <summary>
+    ''' The same offline eWIC sale made silently through the engine: the reader takes the benefits
+    ''' off the card and the sale, with the card's balances, is approved by the gateway.
+    ''' </summary>
+    <Fact>
+    Public Sub SilentOfflineEwicSaleIsApprovedWithTheCardsBalances()
+        Dim frames As New List(Of String)
+        peer = XpiPeer("2610080112345678", frames, AddressOf EwicCard)
+        Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
+            .xCommand = "ebtw:sale", .xAmount = 3.49D, .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0", .EnableDeviceInsertSwipeTap = True}
+        sale.UpdateItems("json", "[{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1,""xunitprice"":3.49}]")
+        ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
+        sale.Settings.EnableSilentMode = True
+        With sale.Settings.Internal
+            .Merchant_State = "OH" : .Merchant_Ewic_State = "OH" : .Merchant_Ewic_Type = "offline" : .Merchant_Enable_Ewic = True
+        End With
+
+        Dim response = sale.ProcessOutOfScope()
+
+        Assert.True(response.Approved, response.FormattedResponse)
+        Assert.Contains("_30OH0000101" & "0100100100", frames)
+        Assert.Contains("""CategoryCode"":""01""", response.xRemainingBalanceEBTW)
+    End Sub
+
+    Private Shared Function EwicCard(command As String) As String
+        If command.StartsWith("_10") Then Return "_110000OH166104000012345678"
+        If command.StartsWith("_20") Then Return "_210000OH02026063020260601OHWIC0000000001010202" & "0100100400" & "0200000300"
+        If command.StartsWith("_30") Then Return "_310000OH08A1B2C3D4"
+        If command = "I050" Then Return "I050"
+        If command.StartsWith("X") Then Return command.Split(FS(0))(0) & FS & "1"
+        Return Nothing
+    End Function
+
 #Region "Helpers"
     ''' <summary>
     ''' An XPI reader over TCP: it records each command it takes, acknowledges it, and answers S95
