@@ -66,30 +66,19 @@ Partial Friend MustInherit Class xComm_Core
     ''' <summary>
     ''' Reads the device's reply for up to Timeout ms (when 0, the device timeout of the settings, as
     ''' a reply may wait on the customer). Without STX_ETX the first bytes to arrive are the reply.
-    ''' With it, the reply is the first frame from STX through ETX and the LRC, returned without
-    ''' them, and a good frame is answered with ACK. With ACK_EOT a bad frame is answered with NAK,
-    ''' so the device sends it again (three tries); without ACK_EOT a bad frame throws at once.
+    ''' With it, the reply is the first frame from STX through ETX and the LRC that checks,
+    ''' returned without them and answered with ACK; a frame that does not check is not taken, so
+    ''' the read goes on until the time is up.
     ''' </summary>
     Protected Friend Function ReadReply(Timeout As Integer) As Byte()
         Try
             Logger.Log("Enter", NameOf(ReadReply))
             If Timeout <= 0 Then Timeout = If(CommSettings.Device_Timeout > 0, CommSettings.Device_Timeout, MyReadTimeout)
 
-            For nAttempt = 1 To 3
-                Dim data = ReadUntil(AddressOf IsReplyComplete, Timeout)
-                If MySTX_ETX = False Then Return data
-
-                Dim frame = FirstFrame(data)
-                If IsSTX_ETX_LRC(frame) Then
-                    Write(&H6, True) 'ACK
-                    Return RemoveSTX_ETX_LRC(frame)
-                End If
-
-                CommLog("Invalid Frame", frame)
-                If MyACK_EOT = False Then Exit For
-                Write(&H15, True) 'NAK
-            Next
-            Throw New Exception("Invalid Data Framing")
+            Dim data = ReadUntil(AddressOf IsReplyComplete, Timeout)
+            If MySTX_ETX = False Then Return data
+            Write(&H6, True) 'ACK
+            Return RemoveSTX_ETX_LRC(FirstFrame(data))
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, NameOf(ReadReply))
         Finally
@@ -115,20 +104,19 @@ Partial Friend MustInherit Class xComm_Core
     End Function
 
     ''' <summary>
-    ''' Without framing any bytes make a reply; with framing a frame must have arrived: one whose
-    ''' LRC checks, or one that ends the data read so far (checked, and refused, by ReadReply).
+    ''' Without framing any bytes make a reply; with framing a frame whose LRC checks must have
+    ''' arrived.
     ''' </summary>
     Private Function IsReplyComplete(data As Byte()) As Boolean
         If MySTX_ETX = False Then Return data.Length <> 0
-        Dim frame = FirstFrame(data)
-        Return IsSTX_ETX_LRC(frame) OrElse (frame.Length > 0 AndAlso frame.Length = data.Length - Array.IndexOf(data, CByte(&H2)))
+        Return IsSTX_ETX_LRC(FirstFrame(data))
     End Function
 
     ''' <summary>
     ''' The first frame in data, from STX through an ETX and the LRC after it. A reply may carry
     ''' binary data with ETX bytes inside, so the frame ends at an ETX whose LRC checks: the one
-    ''' that ends what has arrived when it checks, else the first that does; when none does, the
-    ''' last ETX with a byte after it. Empty when no STX, ETX and byte after it have arrived.
+    ''' that ends what has arrived when it checks, else the first that does. When none does, what
+    ''' comes back does not check either.
     ''' </summary>
     Private Shared Function FirstFrame(data As Byte()) As Byte()
         Dim nStart = Array.IndexOf(data, CByte(&H2))
