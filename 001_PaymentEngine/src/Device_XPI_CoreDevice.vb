@@ -238,12 +238,19 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
-    ''' Online PIN for the card, returned as the PIN block and KSN.
+    ''' Online PIN for the card, returned as the PIN block and KSN; "" when the customer cancels or
+    ''' the prompt times out.
     ''' </summary>
     Public Function Pin(workerBee As BackgroundWorker, amount As Decimal, cardNumber As String, isCardNumberEncrypted As Boolean, command As String) As String Implements IDevice_Pin.Pin
         workerBee.Verify
-        Dim pinData = PromptS23(amount, PromptIndexArray.EnterOnlinePIN, cardNumber)
-        If pinData = "" Then Throw New Exception_Info("Pin Cancelled")
+        Dim pinData As String
+        Try
+            pinData = PromptS23(amount, PromptIndexArray.EnterOnlinePIN, cardNumber)
+        Catch ex As TimeoutException
+            pinData = ""
+        End Try
+        ' A cancel or timeout gives no PIN block, which the engine takes as a failed PIN entry.
+        If pinData = "" Then Return ""
         Return xSerial.ParsePin(pinData)
     End Function
 
@@ -255,10 +262,11 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
-    ''' The tip the customer enters; -1 when the customer skips.
+    ''' The tip the customer enters; 0 when the customer skips (the prompt's -1, which only the
+    ''' option list reads, as asking for the list again).
     ''' </summary>
     Public Function PromptForTip(Amount As Decimal) As Decimal Implements IDevice_TipPrompt.PromptForTip
-        Return DeviceTipMultiOption.PromptForTipEnhanced(Settings, Amount, "")
+        Return Math.Max(0D, DeviceTipMultiOption.PromptForTipEnhanced(Settings, Amount, ""))
     End Function
 
     ''' <summary>

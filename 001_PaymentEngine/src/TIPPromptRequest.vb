@@ -93,7 +93,7 @@ Friend Class TipPromptRequest
         Try
             xLogger.Log("Enter")
             If solvodexExtensions.IsNotNullOrEmpty(MySettings.TipPromptOption) Then
-                Dim parts = solvodexCore.Nz(MySettings.TipPromptOption, "").Split(","c).Where(Function(x) solvodexExtensions.IsNotNullOrEmpty(x))
+                Dim parts = solvodexCore.Nz(MySettings.TipPromptOption, "").Split(","c, ";"c).Where(Function(x) solvodexExtensions.IsNotNullOrEmpty(x))
                 textList = New List(Of String)
                 numberList = New List(Of String)
                 For Each item In parts
