@@ -36,8 +36,9 @@ Module PVM
 
         ''' <summary>
         ''' Runs the request's command on the terminal for its amount (and the record to void) and
-        ''' returns the terminal's answer as a gateway reply: status, error, authorization, card and
-        ''' the terminal's record number (xRefNum, which a void sends back as RecNum).
+        ''' returns the terminal's answer as a gateway reply: result (A, D or E) and status, error,
+        ''' authorization, card and the terminal's record number (xRefNum, which a void sends back
+        ''' as RecNum). A failure comes back as an error reply, as from the other terminals.
         ''' </summary>
         Public Function Transaction(WorkerBee As System.ComponentModel.BackgroundWorker, Request As xTransaction.Request, IsDebit As Boolean) As solvodexDictionary Implements IDevice_OOS.Transaction
             Try
@@ -50,6 +51,7 @@ Module PVM
 
                 Dim ReturnValue As New solvodexDictionary
                 ReturnValue("xStatus") = If(result.Result.ToUpper = "APPROVED", "Approved", If(result.Result.ToUpper = "DECLINED", "Declined", "Error"))
+                ReturnValue("xResult") = ReturnValue("xStatus").Substring(0, 1)
                 ReturnValue("xError") = result.ResultText
                 ReturnValue("xErrorCode") = result.ErrorCode
                 ReturnValue("xAuthCode") = result.Authorization
@@ -59,7 +61,8 @@ Module PVM
                 ReturnValue("xRefNum") = result.RecNum
                 Return ReturnValue
             Catch ex As Exception
-                Throw Logger.LogException_LogOnly(ex, "Transaction")
+                Logger.LogException_LogOnly(ex, "Transaction")
+                Return xGateway.ExceptionResponse(ex)
             Finally
                 Logger.Log("Exit", "Transaction")
             End Try

@@ -93,6 +93,7 @@ Public Class DeviceTestsVerifone
         Assert.Equal("Request", requests(2).Name.LocalName)
         Assert.Equal("12.34", requests(2).Element("Amount")?.Value)
         Assert.Equal("Approved", reply("xStatus"))
+        Assert.Equal("A", reply("xResult"))
         Assert.Equal("APPROVAL", reply("xError"))
         Assert.Equal("A12345", reply("xAuthCode"))
         Assert.Equal("12.34", reply("xAuthAmount"))
