@@ -66,8 +66,10 @@ Public Class TransactionStatusSocketServer
         While Not stopListening
             Try
                 Dim acceptCallBck As AsyncCallback = New AsyncCallback(AddressOf AcceptCallback)
-                serverSocket.BeginAccept(acceptCallBck, serverSocket)
+                ' Reset before the accept is posted: a client already waiting can complete it at
+                ' once, and its signal must not be cleared afterwards.
                 connectDone.Reset()
+                serverSocket.BeginAccept(acceptCallBck, serverSocket)
                 connectDone.WaitOne()
 
                 Logger.Log("Status: Server is waiting for another connection ", "StartListening")
