@@ -296,8 +296,13 @@ Partial Friend Class frmPaymentEngine
             End If
 
             ' Without keyed entry, or with a terminal that takes the card itself, only the device
-            ' takes the card: the entry boxes and keypad are hidden.
-            If e.ShowOnlyDeviceMenu Then pnlMiddle.Visible = False
+            ' takes the card: the entry boxes, their labels and the keypad are hidden, the buttons
+            ' stay.
+            If e.ShowOnlyDeviceMenu Then
+                For Each entry As Control In {Panel2, Panel4, pnlCvvBorder, pnlNameBorder, pnlStreetBorder, pnlZipBorder, lblCCNum, lblExp, lblCVV, lblName, lblStreet, lblZip, pnlKeyPad}
+                    entry.Visible = False
+                Next
+            End If
             If e.Initialize AndAlso txtCardNumber.Text = "" Then SetFocus(txtCardNumber)
 
             UpdateFormState(e.Status, e.SubStatus)

@@ -44,17 +44,19 @@ Public Class WindowTests
 
     <Fact>
     Public Sub WithoutKeyedEntryTheCardBoxesAreHidden()
-        Dim entryShown = True
+        Dim entryShown = True, submitShown = False
         Dim request = EngineTests.NewRequest("cc:sale", 12D)
         request.EnableKeyedEntry = False
         WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
             Function() request.ProcessOutOfScope(),
             Sub(form)
                 EngineTests.WaitForEntry(form)
-                entryShown = form.pnlMiddle.Visible
+                entryShown = form.txtCardNumber.Visible
+                submitShown = form.cmdSubmit.Visible
                 form.Close()
             End Sub)
         Assert.False(entryShown)
+        Assert.True(submitShown)
     End Sub
 
     <Fact>
