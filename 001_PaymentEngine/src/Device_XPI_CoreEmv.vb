@@ -131,8 +131,9 @@ Partial Class Device_XPI_Core
     ''' is kept, and takes the requested items off the card's benefits (_30): each item's category
     ''' comes from the approved product list, and the items of one category go as one. An item
     ''' takes its benefit units (quantity times the product's benefit quantity in hundredths), or,
-    ''' in category 19 (fruits and vegetables), its price, as EwicPos counts them. A decline
-    ''' afterwards puts the benefits back (RestoreEwicBalance).
+    ''' in category 19 (fruits and vegetables), its price, as EwicPos counts them. The balances
+    ''' returned are what remains after the purchase. A decline afterwards puts the benefits back
+    ''' (RestoreEwicBalance).
     ''' </summary>
     Protected Friend Function InsertOfflineEwic(Request As xTransaction.Request, BalanceStore As xGateway.TempStore) As solvodexDictionary
         Dim ReturnValue = GetEwicBalance(Request)
@@ -146,8 +147,17 @@ Partial Class Device_XPI_Core
                 Dim units = If(product.CategoryCode = "19", NzDec_Round(item.UnitPrice * item.Quantity, 2, 0D, MidpointRounding.ToEven), item.Quantity * NzDec(product.BenefitQuantity) / 100)
                 Return New Ewic.WicItem(product.CategoryCode, product.SubCategoryCode, units)
             End Function).ToList
-        Dim purchase As New Ewic.modOfflineEwic.OfflineResponse_31(EwicExchange(New Ewic.modOfflineEwic.OfflineRequest_30(Settings.Internal.Merchant_Ewic_State, Ewic.WicItem.GroupByCategory(items)).Request))
+        Dim bought = Ewic.WicItem.GroupByCategory(items)
+        Dim purchase As New Ewic.modOfflineEwic.OfflineResponse_31(EwicExchange(New Ewic.modOfflineEwic.OfflineRequest_30(Settings.Internal.Merchant_Ewic_State, bought).Request))
         ThrowEwicErrors(purchase.ErrorCode, "_30", {})
+
+        ' What remains on the card: each category and subcategory bought goes down by what was taken.
+        Dim balances = ReturnValue("xRemainingBalanceEBTW").DeserializeJSON(Of List(Of EwicBalance))()
+        For Each item In bought
+            Dim balance = balances.FirstOrDefault(Function(b) b.CategoryCode = item.CategoryCode AndAlso b.SubCategoryCode = item.SubCategoryCode)
+            If balance IsNot Nothing Then balance.RemainingBalanceDecimal -= item.Quantity
+        Next
+        ReturnValue("xRemainingBalanceEBTW") = balances.ToJSON
         Return ReturnValue
     End Function
 

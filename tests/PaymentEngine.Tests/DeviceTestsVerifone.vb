@@ -107,7 +107,7 @@ Public Class DeviceTestsVerifone
     ''' The card (_10) and its one benefit block (_20) are read; the items, placed in categories by
     ''' the gateway's approved product list, go out as one _30 record per category and subcategory
     ''' (the two milk lines as one), in benefit units (two 12 oz cereals are 24 oz); the card
-    ''' number and benefits come back.
+    ''' number and what remains of its benefits come back.
     ''' </summary>
     <Fact>
     Public Sub XpiMxOfflineEwicSaleSendsItemsGroupedByCategoryAndReturnsCardBenefits()
@@ -144,7 +144,7 @@ Public Class DeviceTestsVerifone
         Assert.Equal("OHWIC0000000001", result("xBenefitsIssuingIdentity"))
         Dim balances = result("xRemainingBalanceEBTW").DeserializeJSON(Of List(Of EwicBalance))()
         Assert.Equal({"01001", "02000"}, balances.Select(Function(b) b.CategoryCode & b.SubCategoryCode))
-        Assert.Equal({400D, 300D}, balances.Select(Function(b) b.RemainingBalance))
+        Assert.Equal({200D, 150D}, balances.Select(Function(b) b.RemainingBalance))
     End Sub
 
     <Fact>
