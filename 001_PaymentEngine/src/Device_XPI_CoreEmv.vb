@@ -43,12 +43,14 @@ Partial Class Device_XPI_Core
 
     ''' <summary>
     ''' When the card chose online PIN (9F34) and no PIN came with its data, the customer enters
-    ''' it for the card number now; the PIN block goes into the data as xDUKPT.
+    ''' it for the card number now; the PIN block goes into the data as xDUKPT. A cancelled or
+    ''' timed-out PIN entry throws, as the card cannot go on without it.
     ''' </summary>
     Protected Friend Function CVM_EMV(workerBee As BackgroundWorker, amount As Decimal, isNegativeAmount As Boolean, data As solvodexDictionary, command As String) As solvodexDictionary
         Dim cvm = data.TryGetValue("xTag9F34")
         If data.TryGetValue("xDUKPT") = "" AndAlso cvm.Length >= 2 AndAlso (cvm.HexToBytes()(0) And &H3F) = 2 Then
             data("xDUKPT") = Pin(workerBee, amount, GetCreditCardNumber(data.TryGetValue("xMagstripe")), False, command)
+            If data("xDUKPT") = "" Then Throw New Exception_Info("Pin Cancelled")
         End If
         Return data
     End Function
