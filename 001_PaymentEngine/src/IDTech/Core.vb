@@ -152,8 +152,8 @@ Namespace PaymentEngine.IDTech
 
         ''' <summary>
         ''' The reader's card data: its tags become "xTag" + name (upper-case hex), with
-        ''' xDeviceName, on callbackRequest; a failure goes to callbackException. Either way the
-        ''' caller waiting in GetRequest is released.
+        ''' xDeviceName and tag 57's track as xMagstripe, on callbackRequest; a failure goes to
+        ''' callbackException. Either way the caller waiting in GetRequest is released.
         ''' </summary>
         Protected Sub OnTransactionData(card As IDTTransactionData)
             Try
@@ -165,6 +165,7 @@ Namespace PaymentEngine.IDTech
                 For Each tag In tags
                     data("xTag" & tag.Key) = tag.Value.ToUpper
                 Next
+                If data.TryGetValue("xTag57") <> "" Then data("xMagstripe") = solvodexParse.solvodexParse.xTag57ToMagstripe(data.TryGetValue("xTag57"))
                 callbackRequest = data.ToClass(New xTransaction.Request)
             Catch ex As Exception
                 Logger.LogException_LogOnly(ex, MethodName_Caller)
