@@ -262,11 +262,11 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
-    ''' The tip the customer enters; 0 when the customer skips (the prompt's -1, which only the
-    ''' option list reads, as asking for the list again).
+    ''' The tip the customer enters; -1 when the customer skips (the option list then shows
+    ''' itself again).
     ''' </summary>
     Public Function PromptForTip(Amount As Decimal) As Decimal Implements IDevice_TipPrompt.PromptForTip
-        Return Math.Max(0D, DeviceTipMultiOption.PromptForTipEnhanced(Settings, Amount, ""))
+        Return DeviceTipMultiOption.PromptForTipEnhanced(Settings, Amount, "")
     End Function
 
     ''' <summary>

@@ -45,7 +45,8 @@ Friend Class TipPromptRequest
             Else
                 PromptTip = TryCast(MyDevice, IDevice_TipPrompt)
                 If PromptTip Is Nothing Then Throw New Exception_Info("Device not supported")
-                e.Result = PromptTip.PromptForTip(amount)
+                ' Skip (-1) on the single prompt is no tip.
+                e.Result = Math.Max(0D, PromptTip.PromptForTip(amount))
 
             End If
 
