@@ -159,13 +159,14 @@ Public Class Response
     End Function
 
     ''' <summary>
-    ''' Writes the signature image (xSignature, base64) to fileName as a PNG, the format the engine
-    ''' keeps signatures in.
+    ''' Writes the signature image (xSignature, base64) to fileName, as a PNG when its extension is
+    ''' .png and as a JPEG otherwise.
     ''' </summary>
     Public Sub xSignature_Save(fileName As String)
+        Dim format = If(IO.Path.GetExtension(fileName).Equals(".png", StringComparison.OrdinalIgnoreCase), Imaging.ImageFormat.Png, Imaging.ImageFormat.Jpeg)
         Using stream As New IO.MemoryStream(xSignature.Base64ToBytes)
             Using image As Image = Image.FromStream(stream)
-                image.Save(fileName, Imaging.ImageFormat.Png)
+                image.Save(fileName, format)
             End Using
         End Using
     End Sub
