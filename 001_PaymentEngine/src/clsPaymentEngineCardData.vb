@@ -12,13 +12,13 @@ Partial Friend Class clsPaymentEngine
     End Function
 
     ''' <summary>
-    ''' A transaction kept to be posted later must not keep the card in the clear: while processing
-    ''' offline, card data not yet encrypted with the merchant's key is encrypted with it. The
-    ''' answer does not depend on the card being present, because the caller asks again after it
-    ''' has replaced data with an empty request.
+    ''' A transaction kept to be posted later must not keep the card in the clear: clear card data
+    ''' is encrypted with the merchant's key while processing offline. The caller asks again after
+    ''' it has replaced data with a request emptied of the card, and that gets the same answer.
     ''' </summary>
     Private Function RequiresRSAv2Encryption(data As xTransaction.Request) As Boolean
-        Return IsProcessingOffline AndAlso Not RSA_IsEncryptedV2CardData(data.xMagstripe)
+        Dim card = If(data.xMagstripe <> "", data.xMagstripe, data.xCardNum)
+        Return IsProcessingOffline AndAlso (card = "" OrElse modEncryption.RequiresRSAv2Encryption(card))
     End Function
 
     ''' <summary>
