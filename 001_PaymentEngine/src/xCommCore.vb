@@ -115,24 +115,28 @@ Partial Friend MustInherit Class xComm_Core
     ''' <summary>
     ''' The first frame in data, from STX through an ETX and the LRC after it. A reply may carry
     ''' binary data with ETX bytes inside, so the frame ends at an ETX whose LRC checks: the one
-    ''' that ends what has arrived when it checks, else the first that does. When none does, what
-    ''' comes back does not check either.
+    ''' that ends what has arrived when it checks, else the first that does. A frame that never
+    ''' checks (a damaged one the device sends again) is passed over for the next STX. When none
+    ''' checks, what comes back does not check either.
     ''' </summary>
     Private Shared Function FirstFrame(data As Byte()) As Byte()
-        Dim nStart = Array.IndexOf(data, CByte(&H2))
         Dim frame As Byte() = {}
-        Dim firstChecked As Byte() = Nothing
-        If nStart < 0 Then Return frame
-        Dim nEnd = Array.IndexOf(data, CByte(&H3), nStart + 1)
-        While nEnd >= 0 AndAlso nEnd < data.Length - 1
-            frame = data.Skip(nStart).Take(nEnd - nStart + 2).ToArray
-            If IsSTX_ETX_LRC(frame) Then
-                If nEnd = data.Length - 2 Then Return frame
-                If firstChecked Is Nothing Then firstChecked = frame
-            End If
-            nEnd = Array.IndexOf(data, CByte(&H3), nEnd + 1)
+        Dim nStart = Array.IndexOf(data, CByte(&H2))
+        While nStart >= 0
+            Dim firstChecked As Byte() = Nothing
+            Dim nEnd = Array.IndexOf(data, CByte(&H3), nStart + 1)
+            While nEnd >= 0 AndAlso nEnd < data.Length - 1
+                frame = data.Skip(nStart).Take(nEnd - nStart + 2).ToArray
+                If IsSTX_ETX_LRC(frame) Then
+                    If nEnd = data.Length - 2 Then Return frame
+                    If firstChecked Is Nothing Then firstChecked = frame
+                End If
+                nEnd = Array.IndexOf(data, CByte(&H3), nEnd + 1)
+            End While
+            If firstChecked IsNot Nothing Then Return firstChecked
+            nStart = Array.IndexOf(data, CByte(&H2), nStart + 1)
         End While
-        Return If(firstChecked, frame)
+        Return frame
     End Function
 
     ''' <summary>
