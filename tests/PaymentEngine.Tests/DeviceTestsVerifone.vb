@@ -157,6 +157,24 @@ Public Class DeviceTestsVerifone
     End Sub
 
     <Fact>
+    Public Sub XpiDamagedReplyIsPassedOverForTheOneSentAgain()
+        Dim good = LoopbackDevice.Frame("T02OK")
+        Dim damaged = good.Take(good.Length - 1).Concat({CByte(good.Last Xor &HFF)}).ToArray
+        peer = New LoopbackDevice(
+            Function(block)
+                Dim command = XpiUnframe(block)
+                If command Is Nothing Then Return Nothing
+                Dim reply = LengthPrefixed({ACK})
+                If command = "S95" Then reply = reply.Concat(LengthPrefixed(LoopbackDevice.Frame(XpiS95Reply("2610080112345678")))).ToArray
+                If command = "T02" Then reply = reply.Concat(LengthPrefixed(damaged)).Concat(LengthPrefixed(good)).ToArray
+                Return reply
+            End Function)
+        Using request As New BaseRequest(DeviceSettings("Verifone_Mx915.4", XpiSerialTag), True)
+            Assert.Equal("T02OK", Encoding.ASCII.GetString(request.GetData(Encoding.ASCII.GetBytes("T02"))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub XpiFileUploadGivesTheFileNameLengthInHex()
         Dim command = PaymentEngine.XPI_D.D50_UploadINICommand(0, "ContactAIDs.INI", 1, 1, {&H41}, "")
         Assert.Contains("DFE0010F" & String.Concat("ContactAIDs.INI".Select(Function(c) AscW(c).ToString("X2"))) & "DFE0020101", command.ToUpper)
