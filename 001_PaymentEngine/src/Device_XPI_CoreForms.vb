@@ -21,6 +21,23 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
+    ''' Shows the named form (LongMessage or Confirmation) with message in control 1 and the button
+    ''' captions, when given, in controls 3 and 4. The screen is cleared before the form loads so no
+    ''' earlier content shows under the message.
+    ''' </summary>
+    Protected Friend Function ShowMessageForm(formName As String, message As String, ParamArray buttonTexts As String()) As FormAgentClient
+        Dim FormAgent As New FormAgentClient(Me)
+        FormAgent.ClearScreen()
+        FormAgent.InitForm(formName, True)
+        FormAgent.SetPropertyValue(1, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, message)
+        For button = 0 To buttonTexts.Length - 1
+            FormAgent.SetPropertyValue(3 + button, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, buttonTexts(button))
+        Next
+        FormAgent.ShowForm(FormAgentClient.PresentationMode.Normal)
+        Return FormAgent
+    End Function
+
+    ''' <summary>
     ''' Shows an entry form (loaded by initForm), waits for the customer to finish and returns the
     ''' entry field's text (control 2).
     ''' </summary>

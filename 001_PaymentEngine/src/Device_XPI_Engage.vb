@@ -110,26 +110,14 @@ Namespace PaymentEngine
 
         Public Overridable Sub ShowLongMessage(Message As String) Implements IDevice_ShowLongMessage.ShowLongMessage
 
-            Dim FormAgent As New FormAgentClient(Me)
-            ' The screen is cleared before the form loads so no earlier content shows under the
-            ' message.
-            FormAgent.ClearScreen()
-            FormAgent.InitForm("LongMessage", True)
-            FormAgent.SetPropertyValue(1, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Message)
-            FormAgent.ShowForm(FormAgentClient.PresentationMode.Normal)
+            ShowMessageForm("LongMessage", Message)
 
         End Sub
 
         Public Overridable Function ShowLongMessageWithConfirmation(Message As String, Button1Text As String, Button2Text As String) As String _
             Implements IDevice_ShowLongMessageWithConfirmation.ShowLongMessageWithConfirmation
 
-            Dim FormAgent As New FormAgentClient(Me)
-            FormAgent.ClearScreen()
-            FormAgent.InitForm("Confirmation", True)
-            FormAgent.SetPropertyValue(1, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Message)
-            FormAgent.SetPropertyValue(3, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Button1Text)
-            FormAgent.SetPropertyValue(4, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Button2Text)
-            FormAgent.ShowForm(FormAgentClient.PresentationMode.Normal)
+            Dim FormAgent = ShowMessageForm("Confirmation", Message, Button1Text, Button2Text)
 
             Dim Response As Integer = GetLongMessageConfirmationResponse()
 

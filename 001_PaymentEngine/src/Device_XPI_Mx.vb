@@ -98,11 +98,7 @@ Partial Friend Class Device_XPI_Mx
 	''' The message on the LongMessage form (control 1).
 	''' </summary>
 	Public Sub ShowLongMessage(ByVal Message As String) Implements IDevice_ShowLongMessage.ShowLongMessage
-		Dim FormAgent As New FormAgentClient(Me)
-		FormAgent.ClearScreen()
-		FormAgent.InitForm("LongMessage", True)
-		FormAgent.SetPropertyValue(1, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Message)
-		FormAgent.ShowForm(FormAgentClient.PresentationMode.Normal)
+		ShowMessageForm("LongMessage", Message)
 	End Sub
 	''' <summary>
 	''' The message on the Confirmation form with the two button captions (controls 3 and 4).
@@ -110,13 +106,7 @@ Partial Friend Class Device_XPI_Mx
 	''' or "" for any other event.
 	''' </summary>
 	Public Function ShowLongMessageWithConfirmation(ByVal Message As String, ByVal Button1Text As String, ByVal Button2Text As String) As String Implements IDevice_ShowLongMessageWithConfirmation.ShowLongMessageWithConfirmation
-		Dim FormAgent As New FormAgentClient(Me)
-		FormAgent.ClearScreen()
-		FormAgent.InitForm("Confirmation", True)
-		FormAgent.SetPropertyValue(1, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Message)
-		FormAgent.SetPropertyValue(3, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Button1Text)
-		FormAgent.SetPropertyValue(4, FormAgentClient.FormAgentPropertyName.Caption, FormAgentClient.FormAgentPropertyType.String, Button2Text)
-		FormAgent.ShowForm(FormAgentClient.PresentationMode.Normal)
+		Dim FormAgent = ShowMessageForm("Confirmation", Message, Button1Text, Button2Text)
 		Dim ControlId = ReadFormEvent().Split(xControlCodes.FS).ElementAtOrDefault(2)
 		FormAgent.ClearScreen()
 		Select Case ControlId
