@@ -120,7 +120,7 @@ Namespace PaymentEngine
         ''' required, the terminal's serial number is kept first.
         ''' </summary>
         Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
-            Dim serialNumber = Identifier().Trim.xRight(8).ToHex.RemoveHexWhitespace
+            Dim serialNumber = SerialNumberTag(Identifier())
             If MySettings.Internal.PE_Initialize = "Required" Then
                 MySettings.Internal.xTag9F1E = serialNumber
                 MySettings.Internal.PE_Initialize = ""

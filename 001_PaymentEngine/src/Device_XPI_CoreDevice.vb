@@ -32,14 +32,6 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
-    ''' The serial number as the card reads carry it in tag 9F1E (eight bytes, as hex): its last
-    ''' eight characters.
-    ''' </summary>
-    Private Shared Function SerialNumberTag(serialNumber As String) As String
-        Return serialNumber.Trim.xRight(8).ToHex.RemoveHexWhitespace
-    End Function
-
-    ''' <summary>
     ''' The version of the device's XPI application (S95).
     ''' </summary>
     Protected Friend Function XpiAppVersion() As String

@@ -227,6 +227,14 @@ Module modDevice
         Return IsEngageDeviceName(settings.Device_Name) AndAlso settings.Internal.Merchant_Currency.Trim = "Cad"
     End Function
     ''' <summary>
+    ''' A terminal's serial number as its chip reads carry it in tag 9F1E (eight bytes, as hex):
+    ''' its last eight characters.
+    ''' </summary>
+    Friend Function SerialNumberTag(serialNumber As String) As String
+        Return serialNumber.Trim.xRight(8).ToHex.RemoveHexWhitespace
+    End Function
+
+    ''' <summary>
     ''' Gives the card the host's answer through device: the reply's issuer scripts (71, 72), then
     ''' its 8A and 91 ("Z3", unable to go online, when the host gave no decision). The host's tags
     ''' come in the reply's EMV data (xEMVResponseData), or as reply fields of their own. The
