@@ -160,10 +160,38 @@ Partial Module OOS3
         End Function
 
         ''' <summary>
-        ''' No signature capture message for this terminal is known to the driver, so this throws.
+        ''' Has the terminal take a signature on its own screen (A20), reads its points back in
+        ''' pieces (A08) and returns them drawn as a Base64 PNG. The points come as "x,y^x,y^...~",
+        ''' with "0,65535" lifting the pen, the form solvodexCoreF.PointsToBitmap draws. The
+        ''' terminal shows its own prompt, so Message is not sent.
         ''' </summary>
         Protected Function Signature_Core(WorkerBee As BackgroundWorker, Message As String) As String
-            Throw New Exception_Info("Signature capture not available on this terminal")
+            Try
+                Logger.Log("Enter", "Signature_Core")
+
+                SignatureReply({"A20", PaxVersion.Description, "0", "", "", (MySettings.Device_Timeout \ 100).ToString}, MySettings.Device_Timeout)
+                Dim Points As String = ""
+                Do
+                    Dim Reply = SignatureReply({"A08", PaxVersion.Description, Points.Length.ToString, "4000"}, 0)
+                    Points &= Reply.ElementAtOrDefault(7)
+                    If Nz(Reply.ElementAtOrDefault(7), "") = "" OrElse Points.Length >= NzInt(Reply.ElementAtOrDefault(5), 0) Then Exit Do
+                Loop
+                Return ralroRex.Forms.solvodexCoreF.ImageToBase64(ralroRex.Forms.solvodexCoreF.PointsToBitmap(Points), System.Drawing.Imaging.ImageFormat.Png)
+            Catch ex As Exception
+                Throw Logger.LogException_LogOnly(ex, "Signature_Core")
+            Finally
+                Logger.Log("Exit", "Signature_Core")
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Sends a signature command and returns the reply's fields (status, command, version,
+        ''' response code, message, then the command's own); a code other than OK throws.
+        ''' </summary>
+        Private Function SignatureReply(Command As String(), Timeout As Integer) As String()
+            Dim Fields = PinPad(MySettings).GetData(Command.ToJoin(CharFS).ToBytes, Timeout).GetString(Nothing).Split(CharFS)
+            If CType(NzInt(Fields.ElementAtOrDefault(3), -1), ResponseCode) <> ResponseCode.Ok Then Throw New PaxException($"{Command(0)}: {Fields.ElementAtOrDefault(4)}")
+            Return Fields
         End Function
 
         ''' <summary>

@@ -585,7 +585,7 @@ Partial Class clsPaymentEngine
             'Only display the actual cardnumber if EMV Zero is ON
             If MyEngine.Settings.Internal.Debug_EMVZero Then
                 ' Even with EMV Zero on, xCardNum gets the encrypted value from xCardNumEncrypted.
-                Result.AdditionalParameters.Add("xCardNum", Data.TryGetValue("xCardNumEncrypted"))
+                Result.xCardNum = Data.TryGetValue("xCardNumEncrypted")
             End If
 
             Return Result

@@ -67,6 +67,29 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub PaxSignatureIsReadInPiecesAndDrawnWithThePenLifted()
+        Dim pieces = {"10,10^20,20^0,65535^", "30,10^40,40^~"}
+        Dim total = pieces.Sum(Function(p) p.Length).ToString
+        Using peer As New LoopbackDevice(Function(block)
+                                             If IsAck(block) Then Return Nothing
+                                             Dim message = Unframe(block).Split(FS(0))
+                                             If message(0) = "A20" Then Return Acked(LoopbackDevice.Frame(Fields("0", "A21", "1.26", "000000", "OK")))
+                                             Dim piece = pieces(If(message(2) = "0", 0, 1))
+                                             Return Acked(LoopbackDevice.Frame(Fields("0", "A09", "1.26", "000000", "OK", total, piece.Length.ToString, piece)))
+                                         End Function)
+            Dim signature = DeviceTestsVerifone.RunToCompletion(New SignatureRequest(NewSettings("Pax_A920.3", peer), "Sign", False, SignatureRequest.SignatureFormat.PNG))
+            Using image As New System.Drawing.Bitmap(New IO.MemoryStream(Convert.FromBase64String(signature)))
+                Assert.True(image.GetPixel(15, 15).R < 128, "first stroke")
+                Assert.True(image.GetPixel(35, 25).R < 128, "second stroke")
+                Assert.True(image.GetPixel(25, 15).R > 128, "no line while the pen is lifted")
+            End Using
+            Assert.Equal(Text(LoopbackDevice.Frame(Fields("A20", "1.26", "0", "", "", "30")), {ACK},
+                              LoopbackDevice.Frame(Fields("A08", "1.26", "0", "4000")), {ACK},
+                              LoopbackDevice.Frame(Fields("A08", "1.26", "20", "4000")), {ACK}), peer.ReceivedText())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Oos2ReadsTheTerminalIdFromTheStoredResponse()
         Using peer As New LoopbackDevice(Function(block) {Heartbeat}.Concat(StoredResponse("00", "601TID00042", "1090000001250")).ToArray)
             Using request As New BaseRequest(NewSettings("Ingenico_iCT250.2", peer), False)

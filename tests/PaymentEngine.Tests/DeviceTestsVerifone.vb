@@ -255,7 +255,7 @@ Public Class DeviceTestsVerifone
     ''' <summary>
     ''' Runs the request's worker without the cancel window and returns what it hands the caller.
     ''' </summary>
-    Private Shared Function RunToCompletion(request As BaseRequest) As String
+    Friend Shared Function RunToCompletion(request As BaseRequest) As String
         Dim result As String = Nothing
         Dim done As New Threading.ManualResetEventSlim
         request.Request(Sub(data)
