@@ -120,8 +120,10 @@ Namespace PaymentEngine
         ''' required, the terminal's serial number is kept first.
         ''' </summary>
         Public Sub Validate_Identifier() Implements IDevice_Validate.Validate_Identifier
-            Dim serialNumber = SerialNumberTag(Identifier())
+            Dim terminalSerial = Identifier()
+            Dim serialNumber = SerialNumberTag(terminalSerial)
             If MySettings.Internal.PE_Initialize = "Required" Then
+                MySettings.Internal.Device_SerialNumber = terminalSerial
                 MySettings.Internal.xTag9F1E = serialNumber
                 MySettings.Internal.PE_Initialize = ""
                 MySettings.Internal.Save()
@@ -216,14 +218,23 @@ Namespace PaymentEngine
         End Function
 
         ''' <summary>
-        ''' Shows the amount, asks for the PIN of cardNumber and returns the PIN block and KSN.
+        ''' Shows the amount, asks for the PIN of cardNumber and returns the PIN block and KSN; "" when
+        ''' the customer cancels or the prompt times out.
         ''' </summary>
         Public Function Pin(WorkerBee As System.ComponentModel.BackgroundWorker, Amount As Decimal, CardNumber As String, isCardNumberEncrypted As Boolean, Command As String) As String Implements IDevice_Pin.Pin
             Try
                 Logger.Log("Enter", "Pin")
 
                 Send(Amount_13(Amount))
-                Return xSerial.ParsePin(Run(PinEntry_31(CardNumber)).xMid(5))
+                Dim Reply As String
+                Try
+                    Reply = PinPad(MySettings).GetData(PinEntry_31(CardNumber), MySettings.Device_Timeout)
+                Catch ex As TimeoutException
+                    Reply = ""
+                End Try
+                ' A cancel or timeout gives no PIN block, which the engine takes as a failed PIN entry.
+                If ReplyStatus(Reply) <> "0" Then Return ""
+                Return xSerial.ParsePin(Reply.xMid(5))
             Catch ex As Exception
                 Throw Logger.LogException_LogOnly(ex, "Pin")
             Finally
@@ -233,12 +244,14 @@ Namespace PaymentEngine
 
         ''' <summary>
         ''' When the card asked for an online PIN (9F34, first byte, low six bits 2) and none was
-        ''' taken yet, asks for it and adds it as xDUKPT.
+        ''' taken yet, asks for it for the card number of the chip's track (tag 57) and adds it as
+        ''' xDUKPT. A cancelled or timed-out PIN entry throws, as the card cannot go on without it.
         ''' </summary>
         Public Function PinCvm(WorkerBee As System.ComponentModel.BackgroundWorker, Amount As Decimal, IsNegativeAmount As Boolean, Data As solvodexDictionary, Command As String) As solvodexDictionary Implements IDeviceEmvPinCvm.PinCvm
             Dim Tag9F34 As String = Data.TryGetValue("xTag9F34")
             If Data.TryGetValue("xDUKPT") = "" AndAlso Tag9F34 <> "" AndAlso (Tag9F34.HexToBytes()(0) And &H3F) = 2 Then
-                Data("xDUKPT") = Pin(WorkerBee, Amount, Data.TryGetValue("xTag5A"), False, Command)
+                Data("xDUKPT") = Pin(WorkerBee, Amount, solvodexParse.solvodexParse.CreditCard(Data.TryGetValue("xMagstripe"), True).CardNumber, False, Command)
+                If Data("xDUKPT") = "" Then Throw New Exception_Info("Pin Cancelled")
             End If
             Return Data
         End Function

@@ -434,7 +434,7 @@ Partial Class clsPaymentEngine
                         ' case waits about 135 seconds. After the loop, ReverseResponse holds the
                         ' last attempt.
                         For Index = 1 To 3
-                            ReverseResponse = ReverseRequest.Process(GatewayURL.ToString, 45000)
+                            ReverseResponse = New xTransaction.Response(ReverseRequest.Process(GatewayURL.ToString, 45000))
                             If ReverseResponse.Approved Then Exit For
 
                             Logger.LogException(New Exception(F("Reversal after card decline failed.  ({0} {1})", Nz(ReverseResponse.xRefNumCurrent, ReverseResponse.xRefNum), GatewayURL)), NameOf(ProcessAutoReversal))

@@ -204,7 +204,8 @@ Friend MustInherit Class xComm
     Protected Friend Overrides Function ReadAvailable(Timeout As Integer) As Byte()
         Dim data As Byte() = {}
         SetReadTimeout(Timeout)
-        ReadOffset(data)
+        Dim count = ReadOffset(data)
+        ReDim Preserve data(count - 1)
         Return data
     End Function
     Public Overloads Overrides Sub Send(Message() As Byte, Optional NoResponse As Boolean = Nothing)

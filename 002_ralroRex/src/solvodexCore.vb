@@ -420,11 +420,12 @@ Public Module solvodexCore
     End Function
 
     ''' <summary>
-    ''' amount.NzDec_RoundDown: rounded down to a whole number, so 2.5 gives 2.
+    ''' amount.NzDec_RoundDown: rounded down to a whole number, so 2.5 gives 2. The value is first
+    ''' rounded to 12 places, so a quotient such as (1 / 3) * 3 counts as the 1 it stands for.
     ''' </summary>
     <Runtime.CompilerServices.Extension()>
     Public Function NzDec_RoundDown(value As Decimal) As Decimal
-        Return NzDec_RoundDown(CObj(value), 0)
+        Return NzDec_RoundDown(CObj(Math.Round(value, 12)), 0)
     End Function
 
     <DebuggerStepThrough>

@@ -67,6 +67,17 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub IngenicoRbaCancelledPinGivesNoPinBlock()
+        Using peer As New LoopbackDevice(Function(block)
+                                             If IsAck(block) Then Return Nothing
+                                             If Unframe(block).StartsWith("31.") Then Return Acked(LoopbackDevice.Frame("31.1"))
+                                             Return {ACK}
+                                         End Function)
+            Assert.Equal("", DeviceTestsVerifone.RunToCompletion(New PinRequest(NewSettings("Ingenico_iSC250.6", peer), 12.5D, "4111111111111111", Nothing, False, "cc:sale", False)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PaxSignatureIsReadInPiecesAndDrawnWithThePenLifted()
         Dim pieces = {"10,10^20,20^0,65535^", "30,10^40,40^~"}
         Dim total = pieces.Sum(Function(p) p.Length).ToString

@@ -118,6 +118,19 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub EwicEligibilityCountsTheWholeItemsTheBalanceCovers()
+        Dim request = NewRequest("ebtw:sale", 12D)
+        request.AdditionalParameters.Add("x001upc", "041000000017")
+        request.AdditionalParameters.Add("x001qty", "3")
+        request.AdditionalParameters.Add("x001unitprice", "4.00")
+        Dim apl As New PaymentEngine.Ewic.Apl("PA") With {.Products = New List(Of PaymentEngine.Ewic.AplProduct) From {
+            New PaymentEngine.Ewic.AplProduct With {.UPC_PLU = "041000000017", .CategoryCode = "05", .SubCategoryCode = "001", .BenefitQuantity = "100", .BenefitUnitDescription = "CTR", .UnitOfMeasure = "EA"}}}
+        Dim balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100}]")
+        Assert.Equal(1D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, apl, balance).Single.EligibleQuantity)
+        Assert.Equal(0D, balance("05001").RemainingBalance)
+    End Sub
+
+    <Fact>
     Public Sub ShortCardNumberIsCaughtBeforeTheGateway()
         Dim shown = ""
         Dim response = KeyedInWindow(NewRequest("cc:sale", 5D), "411111", Function(form) form.lblStatus.Text.Contains("Invalid Card #"), shown)
