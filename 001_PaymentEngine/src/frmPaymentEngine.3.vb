@@ -428,6 +428,11 @@ Partial Friend Class frmPaymentEngine
             ' "User Canceled" in place of the stored message.
             e.Cancel = PE.CustomClose(e.CloseReason, solvodexCore.Nz(MyDefaultMessage, "User Canceled"))
             Cursor = Cursors.Default
+        Catch ex As CancelationException
+            ' A payment in progress refuses the cancel: the window stays open.
+            Logger.LogException_LogOnly(ex, NameOf(frmPaymentEngine_FormClosing))
+            Cursor = Cursors.Default
+            e.Cancel = True
         Catch ex As Exception
             Logger.LogException(ex, NameOf(frmPaymentEngine_FormClosing))
             Throw

@@ -17,12 +17,13 @@ Partial Friend Class frmPaymentEngine
 
     ''' <summary>
     ''' The window was left idle for the request's Form_Timeout. While the engine is processing a
-    ''' payment the window is not idle, and the next tick looks again.
+    ''' payment (in progress and not waiting for entry) the window is not idle, and the next tick
+    ''' looks again.
     ''' </summary>
     Private Sub Timeout_Tick(sender As Object, e As EventArgs) Handles Timeout.Tick
         Try
             Logger.Log("Enter", NameOf(Timeout_Tick))
-            If PE.PeStatus.SubStatus = PeSubStatus.Processing Then Return
+            If PE.PeStatus.SubStatus = PeSubStatus.Processing OrElse (PE.PeStatus.Status = PeMainStatus.InProgress AndAlso PE.PeStatus.SubStatus <> PeSubStatus.Idle) Then Return
             Timeout.Stop()
             CloseWithMessage("Transaction timed out")
         Catch ex As Exception

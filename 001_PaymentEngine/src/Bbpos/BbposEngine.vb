@@ -32,7 +32,7 @@ Friend Module BbposEngine
 
     ''' <summary>Reads one HTTP request from an encrypted connection.</summary>
     Friend Function GetHttpsRequest(sslStream As SslStream) As StringBuilder
-        Return ReadHttpMessage(sslStream, New PaymentEngineExtSettingsBase().Stream_Read_Wait)
+        Return ReadHttpMessage(sslStream, If(RequestProcessor.PaymentSettings, New PaymentEngineExtSettingsBase).Stream_Read_Wait)
     End Function
 
     ''' <summary>

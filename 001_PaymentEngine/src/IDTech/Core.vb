@@ -152,8 +152,9 @@ Namespace PaymentEngine.IDTech
 
         ''' <summary>
         ''' The reader's card data: its tags become "xTag" + name (upper-case hex), with
-        ''' xDeviceName and tag 57's track as xMagstripe, on callbackRequest; a failure goes to
-        ''' callbackException. Either way the caller waiting in GetRequest is released.
+        ''' xDeviceName, tag 57's track as xMagstripe and a PIN taken as xDUKPT, on callbackRequest;
+        ''' a failure goes to callbackException. Either way the caller waiting in GetRequest is
+        ''' released.
         ''' </summary>
         Protected Sub OnTransactionData(card As IDTTransactionData)
             Try
@@ -165,7 +166,10 @@ Namespace PaymentEngine.IDTech
                 For Each tag In tags
                     data("xTag" & tag.Key) = tag.Value.ToUpper
                 Next
-                If data.TryGetValue("xTag57") <> "" Then data("xMagstripe") = solvodexParse.solvodexParse.xTag57ToMagstripe(data.TryGetValue("xTag57"))
+                ' An encrypted tag 57 comes with its masked copy (57_) and is no track.
+                If data.TryGetValue("xTag57") <> "" AndAlso data.TryGetValue("xTag57_") = "" Then data("xMagstripe") = solvodexParse.solvodexParse.xTag57ToMagstripe(data.TryGetValue("xTag57"))
+                ' A PIN the reader took in this read is the PIN block and KSN, as PinCvm joins them.
+                If data.TryGetValue("xTag99") <> "" Then data("xDUKPT") = data.TryGetValue("xTag99") & data.TryGetValue("xTagDFEE51")
                 callbackRequest = data.ToClass(New xTransaction.Request)
             Catch ex As Exception
                 Logger.LogException_LogOnly(ex, MethodName_Caller)
