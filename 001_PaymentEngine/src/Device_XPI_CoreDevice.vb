@@ -98,9 +98,10 @@ Partial Class Device_XPI_Core
     End Sub
 
     ''' <summary>
-    ''' Engage models take the AIDs and keys as INI files; the others take the D-commands, sent
-    ''' again only when they differ from the last load (their hash is kept on the device). Then the
-    ''' preferred AID list and the PIN bypass flag are brought in line with the merchant.
+    ''' Engage models take the AIDs and keys as INI files and their EMV flags (contactless, and
+    ''' Interac in Canada) as D25; the others take the D-commands, sent again only when they
+    ''' differ from the last load (their hash is kept on the device). Then the preferred AID list
+    ''' and the PIN bypass flag are brought in line with the merchant.
     ''' </summary>
     Private Sub LoadEmvTables(deviceType As XPI_D.EnumXpi)
         Dim internal = Settings.Internal
@@ -108,6 +109,7 @@ Partial Class Device_XPI_Core
             MxDld(XPI_INI.GetContactAidFile(internal.AID.Values.Where(Function(x) x.SupportsEMVContact), Settings).ToBytes_UTF8, "ContactAIDs.INI", True, 30000, True)
             If XPI_D.IsContactless(deviceType) Then MxDld(XPI_INI.GetContactLessAidFile(internal.AID.Values.Where(Function(x) x.SupportsEMVContactless), Settings).ToBytes_UTF8, "ContactlessAIDs.INI", True, 30000, True)
             MxDld(XPI_INI.GenerateCapkFile(internal.CAPK).ToBytes_UTF8, "CAPK.INI", True, 30000, True)
+            Run(XPI_D.D25_SetOptionalEMVFlags_CAM(True, XPI_D.IsContactless(deviceType), True, True, 2, True, 2, 2, 2, IsEngageCanada(Settings)))
         Else
             Dim commands = New Device_XPI_Initialize(internal).EMV_Initialize_FD(deviceType)
             Dim commandHash = MD5(commands.ToJoin(""))

@@ -27,7 +27,7 @@ Partial Class Device_XPI_Core
             If reply.ErrorCode <> "00" AndAlso reply.xTagC2 = "" Then Throw reply.Exception()
 
             Dim missingTags = GetRequiredTagsString(reply.RawResponse.TLVs)
-            If missingTags <> "" Then reply.Merge(New EMVResponse_Standard(GetReply(C36(missingTags).HexToBytes)).RawResponse.TLVs)
+            If missingTags <> "" Then reply.Merge(New solvodexDictionary(New EMVResponse_Standard(GetReply(C36(missingTags).HexToBytes)), solvodexDictionary.EnumListTypes.Fields))
             reply.SetStandardTags(Settings)
 
             Dim ReturnValue = New solvodexDictionary(reply, solvodexDictionary.EnumListTypes.Fields).ToCopy(True)
@@ -61,7 +61,8 @@ Partial Class Device_XPI_Core
     Protected Friend Function HostResponse_2GAC_EMV(Tag8A As String, Tag91 As String, HostDecision As xEMV.EnumHostDecision) As modPaymentEngine.HostResponse_2GAC
         Dim reply As New EMVResponse_Standard(GetReply(C34(Tag8A, Tag91, HostDecision).HexToBytes, Settings.Device_Timeout))
         If reply.ErrorCode <> "00" Then Throw reply.Exception()
-        Return reply.RawResponse.TLVs.ToClass(New modPaymentEngine.HostResponse_2GAC, Nothing, solvodexDictionary.EnumListTypes.Fields)
+        ' The reply's fields hold its tags, those nested in E2 too.
+        Return New solvodexDictionary(reply, solvodexDictionary.EnumListTypes.Fields).ToClass(New modPaymentEngine.HostResponse_2GAC, Nothing, solvodexDictionary.EnumListTypes.Fields)
     End Function
 
     ''' <summary>
