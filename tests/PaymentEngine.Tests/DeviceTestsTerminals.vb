@@ -78,6 +78,16 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub DeviceCommandSendsOnlyItsOwnMessage()
+        Using peer As New LoopbackDevice(Function(block) {ACK})
+            Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xKey = "key"}
+            request.Settings = NewSettings("Pax_A920.3", peer)
+            request.Device_Send("A26")
+            Assert.Equal(Text(LoopbackDevice.Frame("A26")), peer.ReceivedText())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PaxSignatureIsReadInPiecesAndDrawnWithThePenLifted()
         Dim pieces = {"10,10^20,20^0,65535^", "30,10^40,40^~"}
         Dim total = pieces.Sum(Function(p) p.Length).ToString

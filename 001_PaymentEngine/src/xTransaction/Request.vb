@@ -188,9 +188,23 @@ Public Class Request
 #End Region
 
 #Region "Device"
-    Private Function NewDevice() As BaseRequest
-        Settings.Merchant_Key = xKey
-        Return New BaseRequest(Settings, True)
+    ''' <summary>
+    ''' The request's merchant key, or the one its settings already hold when the request has
+    ''' none (a device command made with settings alone).
+    ''' </summary>
+    Private ReadOnly Property MerchantKey As String
+        Get
+            Return Nz(xKey, Settings.Merchant_Key)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The device of these settings. Only initialization checks its identifier first: the check
+    ''' talks to the device, which would take the reply a device command waits for.
+    ''' </summary>
+    Private Function NewDevice(Optional validateIdentifier As Boolean = False) As BaseRequest
+        Settings.Merchant_Key = MerchantKey
+        Return New BaseRequest(Settings, validateIdentifier)
     End Function
 
     Public Sub Device_Send(data As Byte())
@@ -250,17 +264,17 @@ Public Class Request
     ''' there is none.
     ''' </summary>
     Public Function Device_PromptForConfirmation(messageLine1 As String, Optional messageLine2 As String = "") As String
-        Return GetDeviceData(EnumRequestTypes.Confirmation, xKey, Settings, False, 0D, Nothing, messageLine1, Me, messageLine2)
+        Return GetDeviceData(EnumRequestTypes.Confirmation, MerchantKey, Settings, False, 0D, Nothing, messageLine1, Me, messageLine2)
     End Function
 
     ''' <summary>Asks the cardholder for an entry (such as a PIN) on the device.</summary>
     Public Function Device_PromptEntry() As String
-        Return GetDeviceData(EnumRequestTypes.PromptEntry, xKey, Settings, False, xAmount, Nothing, "", Me)
+        Return GetDeviceData(EnumRequestTypes.PromptEntry, MerchantKey, Settings, False, xAmount, Nothing, "", Me)
     End Function
 
     ''' <summary>Asks the cardholder for a tip on the amount; returns the tip.</summary>
     Public Function DevicePromptForTip() As String
-        Return GetDeviceData(EnumRequestTypes.PromptTip, xKey, Settings, False, xAmount, Nothing, "", Me)
+        Return GetDeviceData(EnumRequestTypes.PromptTip, MerchantKey, Settings, False, xAmount, Nothing, "", Me)
     End Function
 
     ''' <summary>
@@ -270,14 +284,14 @@ Public Class Request
     Public Sub Device_ForceInitialize()
         Settings.SetDevice_Initialization_Required("Requested")
         Settings.Internal.Save()
-        Using device = NewDevice()
+        Using device = NewDevice(True)
             device.InstantiatePinpad()
         End Using
     End Sub
 
     ''' <summary>Captures the cardholder's signature on the device, in base64.</summary>
     Public Function GetSignature(Optional message As String = "") As String
-        Return GetDeviceData(EnumRequestTypes.Signature, xKey, Settings, False, 0D, Nothing, message, Me)
+        Return GetDeviceData(EnumRequestTypes.Signature, MerchantKey, Settings, False, 0D, Nothing, message, Me)
     End Function
 
     ''' <summary>
