@@ -88,6 +88,12 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub PaxFoodStampSaleIsAnEbtSaleOfFoodBenefits()
+        Dim payload = PaymentEngine.PAX.xPAX.Payload(New PaymentEngine.PAX.xPAX.Request With {.CommandType = ralroRex.xGateway.EnumCommandType.Ebtfs_Sale, .Amount = 5D, .Invoice = "123"}, False, "", 0)
+        Assert.Equal({"T04", "1.26", "01", "500" & ChrW(31), "F"}, payload.Take(5))
+    End Sub
+
+    <Fact>
     Public Sub PaxSignatureIsReadInPiecesAndDrawnWithThePenLifted()
         Dim pieces = {"10,10^20,20^0,65535^", "30,10^40,40^~"}
         Dim total = pieces.Sum(Function(p) p.Length).ToString

@@ -206,11 +206,14 @@ Public Module xPAX
         Select Case Command
             Case ralroRex.xGateway.EnumCommandType.CC_Sale,
                  ralroRex.xGateway.EnumCommandType.Ebtcb_Sale,
+                 ralroRex.xGateway.EnumCommandType.Ebtfs_Sale,
                  ralroRex.xGateway.EnumCommandType.Gift_Redeem,
                  ralroRex.xGateway.EnumCommandType.Gift_Redeem
                 Return "01"
 
             Case ralroRex.xGateway.EnumCommandType.CC_Credit,
+                 ralroRex.xGateway.EnumCommandType.Ebtfs_Return,
+                 ralroRex.xGateway.EnumCommandType.Ebtfs_Credit,
                  ralroRex.xGateway.EnumCommandType.GiftIssueReturn
                 Return "02"
 
@@ -234,6 +237,7 @@ Public Module xPAX
 
             Case ralroRex.xGateway.EnumCommandType.CC_Balance,
                  ralroRex.xGateway.EnumCommandType.Ebtcb_Balance,
+                 ralroRex.xGateway.EnumCommandType.Ebtfs_Balance,
                  ralroRex.xGateway.EnumCommandType.Gift_Balance
                 Return "16"
 
