@@ -131,6 +131,8 @@ Partial Friend Class clsPaymentEngine
         Me.MyRequest.RequireCVV = Me.MyEngine.Require_CVV
         Me.MyRequest.RequireAVS = Me.MyEngine.Require_AVS
         Me.MyRequest.RequireAVS_Zip = Me.MyEngine.Require_AVS_Zip
+        ' The request's own lookups (approved product list, device prompts) use the engine's settings.
+        Me.MyRequest.Settings = Me.MyEngine.Settings
 
         Me.Form = setForm
 
