@@ -90,6 +90,9 @@ Public Class OfflineSettingsPanel
             End If
 
             Dim settings As New PaymentEngineSettings
+            ' The public key is asked of the merchant's gateway with the merchant's key.
+            settings.Merchant_Key = solvodexCore.Nz(Me.settings.xKey, Me.settings.Settings.Merchant_Key)
+            settings.GatewayURL = Me.settings.Settings.GatewayURL
 
             If Me.EnableOfflineTxnCheckBox.Checked Then
                 ' Tries to load the key only when it is empty, then checks again.
