@@ -155,6 +155,7 @@ Partial Friend Class frmPaymentEngine
             cmdSubmit.Enabled = False
             cmdStoredAccount.Enabled = False
             Logger.Log("cmdStoredAccount.Enabled = False", NameOf(clsPaymentEngine_StartedProcessing))
+            IsProcessing = True
             UpdateFormState(PeMainStatus.InProgress, PeSubStatus.Processing)
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, NameOf(clsPaymentEngine_StartedProcessing))
@@ -174,6 +175,7 @@ Partial Friend Class frmPaymentEngine
             ' Lets pending messages run before the form is set back to idle, including handlers
             ' queued with BeginInvoke.
             Application.DoEvents()
+            IsProcessing = False
             UpdateFormState(PeMainStatus.InProgress, PeSubStatus.Idle)
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, NameOf(clsPaymentEngine_EndedProcessing))

@@ -149,11 +149,11 @@ Partial Friend Class frmPaymentEngine
 
     ''' <summary>
     ''' The number of installments checked in the Installments menu (each item's text is its
-    ''' number), or the request's own when none is checked.
+    ''' number), or, when none is checked, what the caller's request gave.
     ''' </summary>
     Friend Function GetInstallments() As Integer
         Dim checkedItem = mnuInstallments.DropDownItems.OfType(Of ToolStripMenuItem)().FirstOrDefault(Function(item) item.Checked)
-        Return If(checkedItem Is Nothing, PE.MyRequest.xInstallments, NzInt(checkedItem.Text))
+        Return If(checkedItem Is Nothing, NzInt(PE.MyEngine.Request.TryGetValue("xInstallments"), 0), NzInt(checkedItem.Text))
     End Function
 
     ''' <summary>

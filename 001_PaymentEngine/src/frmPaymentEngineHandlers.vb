@@ -16,14 +16,18 @@ Partial Friend Class frmPaymentEngine
     Private Shared ReadOnly EntryBorderFocusColor As Color = Color.FromArgb(55, 87, 208)
 
     ''' <summary>
+    ''' True from StartedProcessing to EndedProcessing, while the engine processes a payment.
+    ''' </summary>
+    Private IsProcessing As Boolean
+
+    ''' <summary>
     ''' The window was left idle for the request's Form_Timeout. While the engine is processing a
-    ''' payment (in progress and not waiting for entry) the window is not idle, and the next tick
-    ''' looks again.
+    ''' payment the window is not idle, and the next tick looks again.
     ''' </summary>
     Private Sub Timeout_Tick(sender As Object, e As EventArgs) Handles Timeout.Tick
         Try
             Logger.Log("Enter", NameOf(Timeout_Tick))
-            If PE.PeStatus.SubStatus = PeSubStatus.Processing OrElse (PE.PeStatus.Status = PeMainStatus.InProgress AndAlso PE.PeStatus.SubStatus <> PeSubStatus.Idle) Then Return
+            If IsProcessing OrElse PE.PeStatus.SubStatus = PeSubStatus.Processing Then Return
             Timeout.Stop()
             CloseWithMessage("Transaction timed out")
         Catch ex As Exception

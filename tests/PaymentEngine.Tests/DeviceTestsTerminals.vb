@@ -73,7 +73,12 @@ Public Class DeviceTestsTerminals
                                              If Unframe(block).StartsWith("31.") Then Return Acked(LoopbackDevice.Frame("31.1"))
                                              Return {ACK}
                                          End Function)
-            Assert.Equal("", DeviceTestsVerifone.RunToCompletion(New PinRequest(NewSettings("Ingenico_iSC250.6", peer), 12.5D, "4111111111111111", Nothing, False, "cc:sale", False)))
+            ' The engine's PIN request carries the card data; with no PIN block it comes back without
+            ' xDUKPT, which the engine reads as a failed PIN entry (a thrown prompt came back empty).
+            Dim data As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCardNum = "4111111111111111"}
+            Dim result = DeviceTestsVerifone.RunToCompletion(New PinRequest(NewSettings("Ingenico_iSC250.6", peer), 12.5D, "4111111111111111", data, False, "cc:sale", False))
+            Assert.Contains("=", result)
+            Assert.Single(peer.Received, Function(block) Unframe(block).StartsWith("31."))
         End Using
     End Sub
 

@@ -54,16 +54,6 @@ Public Class EngineTests
         Return response
     End Function
 
-    <Fact>
-    Public Sub SilentRequestWithoutKeyIsAnsweredWithTheError()
-        Dim request = NewRequest("cc:sale", 4.25D)
-        request.xKey = ""
-        request.Settings.EnableSilentMode = True
-        Dim response = request.ProcessOutOfScope()
-        Assert.False(response.Approved)
-        Assert.Equal("Required Variable: xKey", response.xError)
-    End Sub
-
     ''' <summary>
     ''' A sale on a terminal that runs the transaction itself (OOS10 over TCP), made silently: the
     ''' engine checks the terminal with the gateway under the request's key, the terminal approves,

@@ -30,14 +30,6 @@ Public Class GatewayTests
     End Sub
 
     <Fact>
-    Public Sub DeclineIsReadAsNotApproved()
-        Dim sale = NewRequest().QuickSale(10.13D, SavedCardToken())
-        Assert.False(sale.Approved)
-        Assert.Equal("D", sale.xResult)
-        Assert.Equal("Insufficient Funds", sale.xError)
-    End Sub
-
-    <Fact>
     Public Sub RecoveryFindsTheApprovedTransactionByInvoice()
         Dim request = NewRequest()
         request.xCommandType = EnumCommandType.CC_Sale

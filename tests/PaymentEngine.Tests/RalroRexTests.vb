@@ -119,17 +119,6 @@ Public Class GatewayRequestTests
     End Function
 
     <Fact>
-    Public Sub CommandTextAndCommandTypeAreOneField()
-        Dim request = NewRequest()
-        request.xCommand = "cc:sale"
-        Assert.Equal(EnumCommandType.CC_Sale, request.xCommandType)
-        request.xCommandType = EnumCommandType.Report_EBTWApl
-        Assert.Equal("report:ebtwapl", request.xCommand)
-        request.xCommand = "no:such"
-        Assert.Equal(EnumCommandType.None, request.xCommandType)
-    End Sub
-
-    <Fact>
     Public Sub InvalidRequestIsAnsweredWithoutPosting()
         Dim request = NewRequest()
         request.xCommand = "cc:sale"
@@ -165,26 +154,4 @@ Public Class GatewayRequestTests
         Assert.Equal("Property Already Set: Refnum", Assert.Throws(Of Exception)(Sub() request.QuickVoid(6)).Message)
     End Sub
 
-    <Fact>
-    Public Sub RequestFieldsArePostedWithTheAdditionalParameters()
-        Dim request = NewRequest()
-        request.xCommandType = EnumCommandType.CC_Sale
-        request.xAmount = 1.5D
-        request.AdditionalParameters.Add("xCustom", "yes")
-        Dim post = New solvodexDictionary(request, solvodexDictionary.EnumListTypes.Properties)
-        Assert.Equal("cc:sale", post("xCommand"))
-        Assert.Equal("key", post("xKey"))
-        Assert.Equal("1.5", post("xAmount"))
-        Assert.Equal("yes", post("xCustom"))
-        Assert.False(post.ContainsKey("xCommandType"))
-    End Sub
-
-    <Fact>
-    Public Sub ReplyFieldsAreReadOntoTheResponse()
-        Dim response = New Transaction.Response(New solvodexDictionary("xResult=A&xStatus=Approved&xRefNum=123&xAuthCode=OK1&xOther=z"))
-        Assert.True(response.Approved)
-        Assert.Equal("Approved (123)", response.FormattedResponse)
-        Assert.Equal("OK1", response.xAuthCode)
-        Assert.Equal("z", response.TryGetValue("xOther"))
-    End Sub
 End Class

@@ -454,12 +454,6 @@ Public Module RequestProcessor
                     EbtwBalanceRequest = request
                 ElseIf request.xCommandType = EnumCommandType.setEBTWbalance AndAlso EbtwBalanceRequest IsNot Nothing Then
                     request.ToDictionary.ToClass(EbtwBalanceRequest)
-                    ' The answer's form and addresses are members ToDictionary leaves out.
-                    With EbtwBalanceRequest
-                        .xResponseFormat = solvodexCore.Nz(request.xResponseFormat, .xResponseFormat)
-                        .xRedirectURL = solvodexCore.Nz(request.xRedirectURL, .xRedirectURL)
-                        .xRedirectErrorURL = solvodexCore.Nz(request.xRedirectErrorURL, .xRedirectErrorURL)
-                    End With
                     request = EbtwBalanceRequest
                     request.AdditionalParameters.Add("UsingEbtwBalance", "1")
                     EbtwBalanceRequest = Nothing
