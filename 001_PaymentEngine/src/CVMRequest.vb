@@ -17,7 +17,7 @@ Namespace PaymentEngine
         ''' <summary>
         ''' Runs on the background worker thread. Exceptions are logged and not rethrown, so the
         ''' completed handler sees no Error and must treat "-1" as failure. That includes a device
-        ''' that is not IDevice_EMV. A Nothing result from the device becomes "".
+        ''' that is not IDeviceEmvPinCvm. A Nothing result from the device becomes "".
         ''' </summary>
         Private Sub WorkerBee_DoWork(sender As System.Object, e As System.ComponentModel.DoWorkEventArgs) Handles WorkerBee.DoWork
             Try

@@ -263,7 +263,8 @@ Namespace PaymentEngine
         ''' <summary>
         ''' Starts a sale (a return for a negative amount) for Amount and waits for the card. A
         ''' chip card's tags (33.02, then 33.03, the authorization request) come back with its
-        ''' serial number checked and tag 57's track as xMagstripe; a swipe comes back as
+        ''' serial number checked (the kept one when the reply has no 9F1E) and tag 57's track as
+        ''' xMagstripe; a swipe comes back as
         ''' xMagstripe.
         ''' </summary>
         Public Function Insert(WorkerBee As System.ComponentModel.BackgroundWorker, Request As xTransaction.Request, Amount As Decimal, IsNegativeAmount As Boolean, IsDebit As Boolean) As solvodexDictionary Implements IDevice_EMV.Insert
@@ -286,7 +287,9 @@ Namespace PaymentEngine
                             Data.AddOrUpdateRange(ParseTags(Reply))
                         Case "33.03"
                             Data.AddOrUpdateRange(ParseTags(Reply))
-                            SetSerialNum(MySettings, Data.TryGetValue("xTag9F1E"))
+                            Dim serialNumber = Data.TryGetValue("xTag9F1E")
+                            SetSerialNum(MySettings, serialNumber)
+                            Data("xTag9F1E") = serialNumber
                             Data("xMagstripe") = solvodexParse.solvodexParse.xTag57ToMagstripe(Data.TryGetValue("xTag57"))
                             Return Data
                         Case Else

@@ -132,7 +132,7 @@ Module PVM
 
 
         ''' <summary>
-        ''' Maps each command type to the terminal's command text. EBTFoodVoid and EBTCashVoid both
+        ''' Maps each command type to the terminal's command text. Ebtfs_Void and Ebtcb_Void both
         ''' send EBTVOID, and any type not listed throws.
         ''' </summary>
         Private Function GetCommand(CommandType As xGateway.EnumCommandType) As String

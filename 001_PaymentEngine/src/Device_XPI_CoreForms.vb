@@ -84,7 +84,8 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
-    ''' Sets the text area to the whole screen, less the bottom quarter where a form's buttons sit.
+    ''' Sets the text area to the whole screen, less the bottom quarter where a form's buttons sit
+    ''' when leaveRoomForButtons.
     ''' </summary>
     Protected Friend Sub DeviceSize(options As FormAgentClient.DisplayTextOptions, leaveRoomForButtons As Boolean)
         Dim size = GetDeviceScreenSize(Settings.Device_Name).Split("x"c)

@@ -85,8 +85,7 @@ Partial Friend Module OOS2
                 Case xGateway.EnumCommandType.CC_Sale : Return "00"
                 Case xGateway.EnumCommandType.CC_Void : Return "03"
                 Case xGateway.EnumCommandType.CC_Credit : Return "04"
-                ' PostAuth and Force share code "05", so GetCommandType turns "05" back into
-                ' PostAuth and a Force cannot be told apart once it has been sent.
+                ' "05" is CC_PostAuth both ways (GetCommandType).
                 Case xGateway.EnumCommandType.CC_PostAuth : Return "05"
                 Case xGateway.EnumCommandType.CC_AuthOnly : Return "07"
                 Case xGateway.EnumCommandType.CC_Settle : Return "20"
@@ -186,7 +185,7 @@ Partial Friend Module OOS2
         End Function
 
         ''' <summary>
-        ''' For PostAuth or Force, the original record must exist, be in BatchNumber (compared as
+        ''' For CC_PostAuth, the original record must exist, be in BatchNumber (compared as
         ''' text), carry this device's OOS identifier and have a non-empty OOS refnum. Any failure
         ''' is logged and returns 0, so callers must read 0 as no usable original.
         ''' </summary>
@@ -229,10 +228,10 @@ Partial Friend Module OOS2
         End Function
 
         ''' <summary>
-        ''' Recovers the terminal's last stored response with command "91" after a timeout. It is
-        ''' accepted only when its amount and invoice match the pending request. Every failure comes
-        ''' back as an exception response telling the operator to contact support, never as a thrown
-        ''' exception.
+        ''' Reads the terminal's last stored response (command "91"), after each request and after a
+        ''' timeout. It is accepted only when its amount and invoice match the pending request. Every
+        ''' failure comes back as an exception response telling the operator to contact support,
+        ''' never as a thrown exception.
         ''' </summary>
         Private Function TryGetPreviousStoredTransaction(amount As String, invoice As String) As solvodexDictionary
             Try

@@ -110,7 +110,7 @@ Partial Class clsPaymentEngine
                     End If
 
                     ' Any non-empty xDUKPT marks the transaction as debit. That flag later decides
-                    ' SignatureRequired and the Offline_Pin CVM.
+                    ' SignatureRequired and the VerifiedByPin CVM.
                     IsDebitTrans = SecureRequest.TryGetValue("xDUKPT") <> ""
 
                     'We no longer need the Pin
@@ -281,7 +281,7 @@ Partial Class clsPaymentEngine
                     MyEngine.Response.xSignatureRequired = False
 
                     If Not CardIsEmv Then
-                        'Set CVM = Offline Pin for Debit .12 
+                        'Set CVM = VerifiedByPin for Debit .12 
                         If IsDebitTrans = True Then MyEngine.Response.CVM = EnumCVM.VerifiedByPin
                     End If
                 End If
@@ -558,7 +558,7 @@ Partial Class clsPaymentEngine
                     HostDecision = EnumHostDecision.HostDeclined
                 End If
             Catch ex As Exception
-                ' If recovery throws, HostDecision stays CouldNotConnectPleaseTryAgainLater and
+                ' If recovery throws, HostDecision stays FailedToConnect and
                 ' Response keeps the earlier connection error.
                 Logger.LogException_LogOnly(ex, NameOf(SendTransactionToGateway))
             End Try

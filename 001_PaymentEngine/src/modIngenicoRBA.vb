@@ -17,7 +17,7 @@ Namespace PaymentEngine
             Return "D{0}:{1}:h{2}".F(T.PadLeftHex, V.HexLength16, V)
         End Function
 
-        Public Sub SetSerialNum(Settings As PaymentEngineSettings, xTag9F1E As String)
+        Public Sub SetSerialNum(Settings As PaymentEngineSettings, ByRef xTag9F1E As String)
             Try
                 Logger.Log("Enter", "SetSerialNum")
 

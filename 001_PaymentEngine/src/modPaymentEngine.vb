@@ -174,8 +174,8 @@ Partial Public Module modPaymentEngine
         Public Property Merchant_Key As String = ""
 
         ''' <summary>
-        ''' The gateway address to use when the host's name does not resolve: the backup host's
-        ''' address when GatewayURL names one, else none.
+        ''' The gateway address to use when the host's name does not resolve (Gateway_BackupIP),
+        ''' whatever host GatewayURL names.
         ''' </summary>
         Public Function GetBackupIP() As String
             Return Internal.Gateway_BackupIP
@@ -185,7 +185,7 @@ Partial Public Module modPaymentEngine
 #Region "Entry and prompts"
         Public Property EnableSilentMode As Boolean
         Public Property EnableTipPrompt As Boolean
-        ''' <summary>The tip choices, comma separated (percentages, or amounts with $).</summary>
+        ''' <summary>The tip choices, separated by commas or semicolons (percentages, or amounts with $).</summary>
         Public Property TipPromptOption As String = ""
         Public Property EnableCashback As Boolean
         Public Property CashbackAmountIncludedInAmount As Boolean = True

@@ -191,7 +191,7 @@ Public Enum EnumCommandType
 
     Crypto_Initiate
     ''' <summary>
-    ''' Crypto_Sale is last, so new members placed after it leave existing numbers unchanged.
+    ''' New members go at the end of the list, so existing numbers stay unchanged.
     ''' </summary>
     Crypto_Sale
 

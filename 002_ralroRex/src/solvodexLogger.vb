@@ -108,8 +108,8 @@ Public Class solvodexLogger
   End Sub
   <DebuggerStepThrough()>
   Public Sub Log(message As String)
-    ' On computers whose name contains "-BTCH-", these two overloads log nothing. The overloads
-    ' taking an explicit caller, the dictionary overloads and LogBatchUpload still write.
+    ' On computers whose name contains "-BTCH-", this and the other short overloads log nothing.
+    ' Log(message, level, caller), the dictionary overloads and LogBatchUpload still write.
     If ComputerName.Contains("-BTCH-", StringComparison.OrdinalIgnoreCase) Then Exit Sub
     LogToFile(Me, message, LogLevel.Info, GetKnownMethodName(1))
   End Sub

@@ -15,8 +15,8 @@ Class xSerialPort
 
     ''' <summary>
     ''' SP is Nothing before the first Open and after every Close, and only Open rebuilds it through
-    ''' Initialize. Until then, every member except Open, Close and DiscardInBuffer throws a
-    ''' NullReferenceException.
+    ''' Initialize. Until then, every member except Open, Close, DiscardInBuffer and SetWriteTimeout
+    ''' throws a NullReferenceException.
     ''' </summary>
     Private SP As SerialPort
 

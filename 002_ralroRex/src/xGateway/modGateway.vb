@@ -109,7 +109,8 @@ Namespace xGateway
 			Return Url(webServer, "gatewayjson")
 		End Function
 		''' <summary>
-		''' Every data environment resolves to the OB1 address on port 59443.
+		''' Every data environment resolves to the OB1 address on port 59443 (X1's address when
+		''' BaseUrlOverride is set).
 		''' </summary>
 		Public Function UrlGatewayTls1() As String
 			If Not String.IsNullOrEmpty(BaseUrlOverride) Then Return Url(eHost.X1, "gateway")
@@ -169,14 +170,15 @@ Namespace xGateway
 		End Function
 
 		''' <summary>
-		''' With ShouldUseObUrl False, X1 and X2 both resolve to the X2 base address.
-		''' </summary>
-		''' <summary>
 		''' A base address that replaces every host's own address, for a gateway on this machine.
 		''' It starts from the GATEWAY_BASE_URL environment variable; empty keeps the hosts' addresses.
 		''' </summary>
 		Public Property BaseUrlOverride As String = Environment.GetEnvironmentVariable("GATEWAY_BASE_URL")
 
+		''' <summary>
+		''' With ShouldUseObUrl False, X1 and X2 both resolve to the X2 base address; BaseUrlOverride,
+		''' when set, replaces every host's address but None's.
+		''' </summary>
 		Public Function Url(webServer As eHost, path As String) As String
 			If Not String.IsNullOrEmpty(BaseUrlOverride) AndAlso webServer <> eHost.None Then Return BaseUrlOverride.TrimEnd("/"c) & "/" & path
 
