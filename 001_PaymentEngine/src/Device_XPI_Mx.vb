@@ -82,14 +82,23 @@ Partial Friend Class Device_XPI_Mx
 	''' not receive it.
 	''' </summary>
 	Public Overloads Function InsertOfflineEwic(ByVal WorkerBee As BackgroundWorker, ByVal Request As xTransaction.Request, ByVal BalanceStore As xGateway.TempStore) As solvodexDictionary Implements IDevice_SupportsOfflineEwic.InsertOfflineEwic
-		Return InsertOfflineEwic(Request, BalanceStore)
+		' A failure comes back as an error result, as a terminal's transaction does.
+		Try
+			Return InsertOfflineEwic(Request, BalanceStore)
+		Catch ex As Exception
+			Return xGateway.modGateway.ExceptionResponse(ex)
+		End Try
 	End Function
 	Public Overloads Function RestoreEwicBalance(ByVal Request As xTransaction.Request) As Boolean Implements IDevice_SupportsOfflineEwic.RestoreEwicBalance
 		' Calls the base overload with 3 rather than the request.
 		Return MyBase.RestoreEwicBalance(3)
 	End Function
 	Public Overloads Function GetEwicBalance(ByVal WorkerBee As BackgroundWorker, ByVal Request As xTransaction.Request) As solvodexDictionary Implements IDevice_SupportsOfflineEwic.GetEwicBalance
-		Return Me.GetEwicBalance(Request)
+		Try
+			Return Me.GetEwicBalance(Request)
+		Catch ex As Exception
+			Return xGateway.modGateway.ExceptionResponse(ex)
+		End Try
 	End Function
 	Public Function PromptForTipMultiOption(ByVal amount As Decimal) As Decimal Implements IDeviceTipPromptMultiOption.PromptForTipMultiOption
 		Return New DeviceTipMultiOption(MySettings, Me).PromptForTipMultiOption(amount)

@@ -478,13 +478,13 @@ Partial Friend Class clsPaymentEngine
         Dim pinElements As solvodexDictionary = MyData.ToDictionary()
         Dim DUKPT As String = pinElements.TryGetValue("xDUKPT")
 
-        ' A PIN result with xDUKPT replaces the card data with the whole PIN payload. Data with
-        ' "=" but no xDUKPT marks the PIN as "-1". Anything else, such as "-1" itself, leaves
-        ' MyPin unchanged and reprocesses the existing card data.
+        ' A PIN result with xDUKPT replaces the card data with the whole PIN payload. Anything
+        ' else, "-1" from a failed PIN request included, marks the PIN as "-1" (a PIN error), so
+        ' the existing card data is not sent to the PIN pad again and again.
         If DUKPT <> "" Then
             CardData = MyData
             MyPin = DUKPT
-        ElseIf MyData.Contains("=") Then
+        Else
             MyPin = "-1"
         End If
 

@@ -148,6 +148,16 @@ Public Class DeviceTestsVerifone
     End Sub
 
     <Fact>
+    Public Sub XpiMxOfflineEwicCardRefusedComesBackAsAnErrorResult()
+        peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command.StartsWith("_10"), "_110001", Nothing))
+        Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCommand = "ebtw:sale"}
+        ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
+        Dim result = Web.HttpUtility.ParseQueryString(RunToCompletion(New OfflineEwicSaleRequest(sale.Settings, sale, Nothing)))
+        Assert.Equal("E", result("xResult"))
+        Assert.NotEmpty(result("xError"))
+    End Sub
+
+    <Fact>
     Public Sub XpiReplyWithAnEtxInsideIsReadWhole()
         Dim reply = "T01" & ChrW(3) & ChrW(1) & "Z"
         peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command = "T01", reply, Nothing))
