@@ -88,6 +88,42 @@ Public Class EngineTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The same on a PAX terminal: its serial (A02) is checked with the gateway, the sale goes out
+    ''' as T00 and the terminal's approval fields become the engine's response.
+    ''' </summary>
+    <Fact>
+    Public Sub SilentSaleOnAPaxTerminalReadsItsApproval()
+        Dim FS = ChrW(28), US = ChrW(31)
+        Dim sent As New List(Of String)
+        Using peer As New LoopbackDevice(
+            Function(block)
+                If block.Length = 1 Then Return Nothing
+                Dim message = Text.Encoding.ASCII.GetString(block, 1, block.Length - 3)
+                SyncLock sent
+                    sent.Add(message)
+                End SyncLock
+                Dim fields = If(message.StartsWith("A02"),
+                    {"0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7")},
+                    {"0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1250", String.Join(US, "1111", "4", "", "", "", "", "01")})
+                Return {CByte(6)}.Concat(LoopbackDevice.Frame(String.Join(FS, fields))).ToArray
+            End Function)
+            LoopbackDevice.ForgetDeviceLinks()
+            Dim request = NewRequest("cc:sale", 12.5D)
+            request.EnableDeviceInsertSwipeTap = True
+            With request.Settings
+                .EnableSilentMode = True : .Device_Name = "Pax_A920.3"
+                .Device_IP_Address = "127.0.0.1" : .Device_IP_Port = peer.Port.ToString : .Device_Timeout = 10000
+            End With
+            Dim response = request.ProcessOutOfScope()
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.True(response.Approved, response.FormattedResponse)
+            Assert.Equal("A12345", response.xAuthCode)
+            Assert.Equal("Visa", response.xCardType)
+            Assert.StartsWith(String.Join(FS, "T00", "1.26", "01", "1250" & US), sent.First(Function(m) m.StartsWith("T00")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub KeyedSaleInTheWindowIsApprovedAndClosesIt()
         Dim request = NewRequest("cc:sale", 12D)
