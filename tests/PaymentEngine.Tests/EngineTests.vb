@@ -124,6 +124,46 @@ Public Class EngineTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A chip sale (Ingenico RBA, quick chip off) that the gateway approves and the card then
+    ''' declines (AAC in its second cryptogram) is voided, and the caller gets the card's decline.
+    ''' </summary>
+    <Fact>
+    Public Sub ChipSaleTheCardDeclinesAfterApprovalIsVoided()
+        Dim FS = ChrW(28)
+        Dim sent As New List(Of String)
+        Using peer As New LoopbackDevice(
+            Function(block)
+                If block.Length = 1 Then Return Nothing
+                Dim message = Text.Encoding.ASCII.GetString(block, 1, block.Length - 3)
+                SyncLock sent
+                    sent.Add(message)
+                End SyncLock
+                Dim reply As String = Nothing
+                If message = "07." Then reply = $"07.Maker{FS}Model{FS}12345678"
+                If message.StartsWith("23.") Then reply = String.Join(FS, "33.03.0000", "T9F1E:0008:h3132333435363738", "T57:0011:h4111111111111111D30121010000000000",
+                                                                      "T5A:0008:h4111111111111111", "T9F39:0001:h05", "T9F34:0003:h1E0300", "T9F27:0001:h80")
+                If message.StartsWith("33.04") Then reply = $"33.05.0000{FS}T9F27:0001:h00"
+                Return If(reply Is Nothing, {CByte(6)}, {CByte(6)}.Concat(LoopbackDevice.Frame(reply)).ToArray)
+            End Function)
+            LoopbackDevice.ForgetDeviceLinks()
+            Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
+                .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0",
+                .xCommand = "cc:sale", .xAmount = 12.5D, .EnableDeviceInsertSwipeTap = True}
+            With request.Settings
+                .EnableSilentMode = True : .Device_Name = "Ingenico_iSC250.6"
+                .Device_IP_Address = "127.0.0.1" : .Device_IP_Port = peer.Port.ToString : .Device_Timeout = 10000
+                .SetDevice_Initialization_Required("Test")
+                .Internal.Device_DisableQuickChip = True
+            End With
+            Dim response = request.ProcessOutOfScope()
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.False(response.Approved)
+            Assert.Equal("Terminal Decline (RA 2GAC)", response.xError)
+            Assert.Contains(sent, Function(m) m.StartsWith("33.04"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub KeyedSaleInTheWindowIsApprovedAndClosesIt()
         Dim request = NewRequest("cc:sale", 12D)
