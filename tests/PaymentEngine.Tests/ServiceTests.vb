@@ -79,10 +79,10 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub CardSaleWithRedirectIsAnsweredByTheRedirect()
-        Dim answer = Send($"xCommand=cc:sale&xAmount=3.00&{Card}&xRedirectURL=http://127.0.0.1:9/done")
+        Dim answer = Send($"xCommand=cc:sale&xAmount=3.00&{Card}&xRedirectURL=http://127.0.0.1:9/done%3Forder%3D5")
         Assert.True(answer.StartsWith("HTTP/1.0 307 Temporary Redirect"), answer)
         Dim location = answer.Split({vbCrLf, vbLf}, StringSplitOptions.None).Single(Function(line) line.StartsWith("Location: "))
-        Assert.StartsWith("Location: http://127.0.0.1:9/done?", location)
+        Assert.StartsWith("Location: http://127.0.0.1:9/done?order=5&", location)
         Assert.Contains("xStatus=Approved", location)
         Assert.DoesNotContain("xRedirectURL", location)
     End Sub

@@ -47,12 +47,13 @@ Friend Module BbposEngine
             If count <= 0 Then Exit Do
             message.Write(buffer, 0, count)
 
-            Dim text = Encoding.UTF8.GetString(message.ToArray)
+            ' One character per byte, so the header's end is found at its byte offset.
+            Dim text = Encoding.GetEncoding(28591).GetString(message.ToArray)
             Dim headerEnd = text.IndexOf(vbCrLf & vbCrLf, StringComparison.Ordinal)
             If headerEnd >= 0 Then
                 Dim lengthMatch = RegularExpressions.Regex.Match(text.Substring(0, headerEnd), "^Content-Length:\s*(\d+)", RegularExpressions.RegexOptions.IgnoreCase Or RegularExpressions.RegexOptions.Multiline)
                 Dim bodyLength = If(lengthMatch.Success, CInt(lengthMatch.Groups(1).Value), 0)
-                If message.Length - Encoding.UTF8.GetByteCount(text.Substring(0, headerEnd + 4)) >= bodyLength Then Exit Do
+                If message.Length - (headerEnd + 4) >= bodyLength Then Exit Do
             End If
             Thread.Sleep(readWait)
         Loop
@@ -108,6 +109,10 @@ Friend Module BbposEngine
             transactionRequest.Settings_Load()
         End If
         request.ToClass(transactionRequest)
+        ' As over plain HTTP, the redirect addresses also go with the request's parameters.
+        For Each key In {"xRedirectURL", "xRedirectErrorURL"}
+            If request.ContainsKey(key) Then transactionRequest.AdditionalParameters(key) = request(key)
+        Next
         Return transactionRequest
     End Function
 

@@ -132,7 +132,9 @@ Public Module RequestProcessor
 
         Dim responseBuilder = New StringBuilder
         If transactionResponse.AdditionalParameters.ContainsKey("xRedirectURL") Then
-            responseBuilder.AppendLine($"{transactionResponse.AdditionalParameters("xRedirectURL")}?{BuildRedirectResponse(transactionResponse)}")
+            Dim redirectUrl As String = transactionResponse.AdditionalParameters("xRedirectURL")
+            ' An address with a query of its own gets the reply's values added to it.
+            responseBuilder.AppendLine($"{redirectUrl}{If(redirectUrl.Contains("?"), "&", "?")}{BuildRedirectResponse(transactionResponse)}")
         End If
 
         Return responseBuilder.ToString()
@@ -173,7 +175,7 @@ Public Module RequestProcessor
         Else
 
             responseBuilder.AppendLine("HTTP/1.0 307 Temporary Redirect")
-            responseBuilder.AppendLine(solvodexCore.F("Location: {0}?{1}", redirectUri.AbsoluteUri, BuildRedirectResponse(transactionResponse)))
+            responseBuilder.AppendLine(solvodexCore.F("Location: {0}{1}{2}", redirectUri.AbsoluteUri, If(redirectUri.Query <> "", "&", "?"), BuildRedirectResponse(transactionResponse)))
             responseBuilder.AppendLine()
 
         End If
