@@ -22,6 +22,19 @@ Public Class EngineTests
         End While
     End Sub
 
+    ''' <summary>Runs the request silently with the card taken by the device at the peer (over TCP).</summary>
+    Friend Shared Function SilentDeviceSale(request As PaymentEngine.xTransaction.Request, deviceName As String, peer As LoopbackDevice) As PaymentEngine.xTransaction.Response
+        LoopbackDevice.ForgetDeviceLinks()
+        request.EnableDeviceInsertSwipeTap = True
+        With request.Settings
+            .EnableSilentMode = True : .Device_Name = deviceName
+            .Device_IP_Address = "127.0.0.1" : .Device_IP_Port = peer.Port.ToString : .Device_Timeout = 10000
+        End With
+        Dim response = request.ProcessOutOfScope()
+        LoopbackDevice.ForgetDeviceLinks()
+        Return response
+    End Function
+
     ''' <summary>Waits until the engine takes keyed entry.</summary>
     Friend Shared Sub WaitForEntry(form As frmPaymentEngine)
         WaitWhile(Function() form.PE.PeStatus.SubStatus <> PeSubStatus.Idle OrElse Not form.cmdSubmit.Enabled)
@@ -73,15 +86,7 @@ Public Class EngineTests
                     "transactiontype^sale^responsecode^00^referencenumber^88^approvalcode^A77^")
                 Return Text.Encoding.ASCII.GetBytes(reply.Length.ToString("00000") & reply)
             End Function)
-            LoopbackDevice.ForgetDeviceLinks()
-            Dim request = NewRequest("cc:sale", 12.5D)
-            request.EnableDeviceInsertSwipeTap = True
-            With request.Settings
-                .EnableSilentMode = True : .Device_Name = "Ingenico_iCT250.10"
-                .Device_IP_Address = "127.0.0.1" : .Device_IP_Port = peer.Port.ToString : .Device_Timeout = 10000
-            End With
-            Dim response = request.ProcessOutOfScope()
-            LoopbackDevice.ForgetDeviceLinks()
+            Dim response = SilentDeviceSale(NewRequest("cc:sale", 12.5D), "Ingenico_iCT250.10", peer)
             Assert.True(response.Approved, response.FormattedResponse)
             Assert.Equal("A77", response.xAuthCode)
             Assert.Contains("transactiontype^sale^amount^12.50^", sent.Last)
@@ -108,15 +113,7 @@ Public Class EngineTests
                     {"0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1250", String.Join(US, "1111", "4", "", "", "", "", "01")})
                 Return {CByte(6)}.Concat(LoopbackDevice.Frame(String.Join(FS, fields))).ToArray
             End Function)
-            LoopbackDevice.ForgetDeviceLinks()
-            Dim request = NewRequest("cc:sale", 12.5D)
-            request.EnableDeviceInsertSwipeTap = True
-            With request.Settings
-                .EnableSilentMode = True : .Device_Name = "Pax_A920.3"
-                .Device_IP_Address = "127.0.0.1" : .Device_IP_Port = peer.Port.ToString : .Device_Timeout = 10000
-            End With
-            Dim response = request.ProcessOutOfScope()
-            LoopbackDevice.ForgetDeviceLinks()
+            Dim response = SilentDeviceSale(NewRequest("cc:sale", 12.5D), "Pax_A920.3", peer)
             Assert.True(response.Approved, response.FormattedResponse)
             Assert.Equal("A12345", response.xAuthCode)
             Assert.Equal("Visa", response.xCardType)
@@ -146,18 +143,11 @@ Public Class EngineTests
                 If message.StartsWith("33.04") Then reply = $"33.05.0000{FS}T9F27:0001:h00"
                 Return If(reply Is Nothing, {CByte(6)}, {CByte(6)}.Concat(LoopbackDevice.Frame(reply)).ToArray)
             End Function)
-            LoopbackDevice.ForgetDeviceLinks()
             Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
-                .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0",
-                .xCommand = "cc:sale", .xAmount = 12.5D, .EnableDeviceInsertSwipeTap = True}
-            With request.Settings
-                .EnableSilentMode = True : .Device_Name = "Ingenico_iSC250.6"
-                .Device_IP_Address = "127.0.0.1" : .Device_IP_Port = peer.Port.ToString : .Device_Timeout = 10000
-                .SetDevice_Initialization_Required("Test")
-                .Internal.Device_DisableQuickChip = True
-            End With
-            Dim response = request.ProcessOutOfScope()
-            LoopbackDevice.ForgetDeviceLinks()
+                .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0", .xCommand = "cc:sale", .xAmount = 12.5D}
+            request.Settings.SetDevice_Initialization_Required("Test")
+            request.Settings.Internal.Device_DisableQuickChip = True
+            Dim response = SilentDeviceSale(request, "Ingenico_iSC250.6", peer)
             Assert.False(response.Approved)
             Assert.Equal("Terminal Decline (RA 2GAC)", response.xError)
             Assert.Contains(sent, Function(m) m.StartsWith("33.04"))
