@@ -35,6 +35,23 @@ Public Class EngineTests
         Return response
     End Function
 
+    ''' <summary>
+    ''' A terminal that takes STX/ETX/LRC frames: each message is kept in sent and acknowledged, then
+    ''' answered with the frame of what answer gives (nothing more when it gives Nothing).
+    ''' </summary>
+    Private Shared Function FramedPeer(sent As List(Of String), answer As Func(Of String, String)) As LoopbackDevice
+        Return New LoopbackDevice(
+            Function(block)
+                If block.Length = 1 Then Return Nothing
+                Dim message = Text.Encoding.ASCII.GetString(block, 1, block.Length - 3)
+                SyncLock sent
+                    sent.Add(message)
+                End SyncLock
+                Dim reply = answer(message)
+                Return If(reply Is Nothing, {CByte(6)}, {CByte(6)}.Concat(LoopbackDevice.Frame(reply)).ToArray)
+            End Function)
+    End Function
+
     ''' <summary>Waits until the engine takes keyed entry.</summary>
     Friend Shared Sub WaitForEntry(form As frmPaymentEngine)
         WaitWhile(Function() form.PE.PeStatus.SubStatus <> PeSubStatus.Idle OrElse Not form.cmdSubmit.Enabled)
@@ -101,18 +118,10 @@ Public Class EngineTests
     Public Sub SilentSaleOnAPaxTerminalReadsItsApproval()
         Dim FS = ChrW(28), US = ChrW(31)
         Dim sent As New List(Of String)
-        Using peer As New LoopbackDevice(
-            Function(block)
-                If block.Length = 1 Then Return Nothing
-                Dim message = Text.Encoding.ASCII.GetString(block, 1, block.Length - 3)
-                SyncLock sent
-                    sent.Add(message)
-                End SyncLock
-                Dim fields = If(message.StartsWith("A02"),
-                    {"0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7")},
-                    {"0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1250", String.Join(US, "1111", "4", "", "", "", "", "01")})
-                Return {CByte(6)}.Concat(LoopbackDevice.Frame(String.Join(FS, fields))).ToArray
-            End Function)
+        Using peer = FramedPeer(sent,
+            Function(message) String.Join(FS, If(message.StartsWith("A02"),
+                {"0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7")},
+                {"0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1250", String.Join(US, "1111", "4", "", "", "", "", "01")})))
             Dim response = SilentDeviceSale(NewRequest("cc:sale", 12.5D), "Pax_A920.3", peer)
             Assert.True(response.Approved, response.FormattedResponse)
             Assert.Equal("A12345", response.xAuthCode)
@@ -129,19 +138,14 @@ Public Class EngineTests
     Public Sub ChipSaleTheCardDeclinesAfterApprovalIsVoided()
         Dim FS = ChrW(28)
         Dim sent As New List(Of String)
-        Using peer As New LoopbackDevice(
-            Function(block)
-                If block.Length = 1 Then Return Nothing
-                Dim message = Text.Encoding.ASCII.GetString(block, 1, block.Length - 3)
-                SyncLock sent
-                    sent.Add(message)
-                End SyncLock
+        Using peer = FramedPeer(sent,
+            Function(message)
                 Dim reply As String = Nothing
                 If message = "07." Then reply = $"07.Maker{FS}Model{FS}12345678"
                 If message.StartsWith("23.") Then reply = String.Join(FS, "33.03.0000", "T9F1E:0008:h3132333435363738", "T57:0011:h4111111111111111D30121010000000000",
                                                                       "T5A:0008:h4111111111111111", "T9F39:0001:h05", "T9F34:0003:h1E0300", "T9F27:0001:h80")
                 If message.StartsWith("33.04") Then reply = $"33.05.0000{FS}T9F27:0001:h00"
-                Return If(reply Is Nothing, {CByte(6)}, {CByte(6)}.Concat(LoopbackDevice.Frame(reply)).ToArray)
+                Return reply
             End Function)
             Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
                 .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0", .xCommand = "cc:sale", .xAmount = 12.5D}
