@@ -47,6 +47,9 @@ Friend Class _Engine
             If NowLambda() > MyMasterTimeout Then
                 Logger.Log("Transaction timed out", "SilentTransaction")
                 Cancel("Transaction timed out")
+                ' The loop ends here, so the close that Cancel queued runs now: the device stops waiting
+                ' for a card once the caller is told the payment timed out.
+                SilentModeInvoke?.Invoke()
                 Throw New TimeoutException(TransactionTimeoutMessage)
             End If
             Thread.Sleep(1)
