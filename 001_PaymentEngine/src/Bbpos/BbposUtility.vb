@@ -68,9 +68,10 @@ Module BbposUtility
         With status
 
             ' Option Compare Text makes these matches case-insensitive, so "approved" also maps to
-            ' Successful. Any other xStatus, including an empty one, maps to Unknown.
+            ' Successful, as does a device command's "Success". Any other xStatus, including an
+            ' empty one, maps to Unknown.
             Select Case response.xStatus
-                Case "Approved"
+                Case "Approved", "Success"
                     .Status = Bbpos.Status.Successful.ToString()
                 Case "Declined", "Error"
                     .Status = Bbpos.Status.Failure.ToString()
