@@ -264,8 +264,7 @@ Namespace PaymentEngine
         ''' Starts a sale (a return for a negative amount) for Amount and waits for the card. A
         ''' chip card's tags (33.02, then 33.03, the authorization request) come back with its
         ''' serial number checked (the kept one when the reply has no 9F1E) and tag 57's track as
-        ''' xMagstripe; a swipe comes back as
-        ''' xMagstripe.
+        ''' xMagstripe; a swipe comes back as xMagstripe.
         ''' </summary>
         Public Function Insert(WorkerBee As System.ComponentModel.BackgroundWorker, Request As xTransaction.Request, Amount As Decimal, IsNegativeAmount As Boolean, IsDebit As Boolean) As solvodexDictionary Implements IDevice_EMV.Insert
             Try

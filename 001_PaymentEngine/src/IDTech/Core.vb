@@ -143,11 +143,10 @@ Namespace PaymentEngine.IDTech
 
         ''' <summary>
         ''' The reader takes the PIN in its own card read: this runs one for amount and returns the
-        ''' PIN block and KSN it gives (xTag99 followed by xTagDFEE51, as PinCvm makes xDUKPT).
+        ''' PIN block and KSN it gives (the read's xDUKPT, see OnTransactionData).
         ''' </summary>
         Protected Function PinFromCardRead(workerBee As BackgroundWorker, amount As Decimal) As String
-            Dim data = Insert(workerBee, Nothing, amount, False, True)
-            Return data.TryGetValue("xTag99") & data.TryGetValue("xTagDFEE51")
+            Return Insert(workerBee, Nothing, amount, False, True).TryGetValue("xDUKPT")
         End Function
 
         ''' <summary>
