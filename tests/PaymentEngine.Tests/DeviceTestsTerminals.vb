@@ -23,13 +23,7 @@ Public Class DeviceTestsTerminals
 
     <Fact>
     Public Sub IngenicoRbaKeepsTheSerialNumberOnInitializationAndReadsCashbackInCents()
-        Using peer As New LoopbackDevice(Function(block)
-                                             Dim message = Unframe(block)
-                                             If IsAck(block) Then Return Nothing
-                                             If message = "07." Then Return Acked(LoopbackDevice.Frame($"07.Maker{FS}Model{FS}12345678"))
-                                             If message.StartsWith("21.") Then Return Acked(LoopbackDevice.Frame("21.0500"))
-                                             Return {ACK}
-                                         End Function)
+        Using peer = LoopbackDevice.Framed(Function(message) If(message = "07.", $"07.Maker{FS}Model{FS}12345678", If(message.StartsWith("21."), "21.0500", Nothing)))
             Dim settings = NewSettings("Ingenico_iSC250.6", peer)
             settings.SetDevice_Initialization_Required("Test")
             Using request As New BaseRequest(settings, True)
@@ -42,11 +36,7 @@ Public Class DeviceTestsTerminals
 
     <Fact>
     Public Sub IngenicoRbaGivesTheCardTheHostsEmvData()
-        Using peer As New LoopbackDevice(Function(block)
-                                             If IsAck(block) Then Return Nothing
-                                             If Unframe(block).StartsWith("33.04") Then Return Acked(LoopbackDevice.Frame($"33.05.0000{FS}T9F27:0001:h40"))
-                                             Return {ACK}
-                                         End Function)
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("33.04"), $"33.05.0000{FS}T9F27:0001:h40", Nothing))
             Dim response As New ralroRex.xGateway.Transaction.Response With {.xEMVResponseData = "8A023030"}
             Using request As New BaseRequest(NewSettings("Ingenico_iSC250.6", peer), False)
                 Assert.Equal(ralroRex.xEMV.EnumCryptogram.TC, request.HostResponse(Nothing, response, ralroRex.xEMV.EnumHostDecision.HostAuthorized))
@@ -58,7 +48,7 @@ Public Class DeviceTestsTerminals
 
     <Fact>
     Public Sub PaxV13ReadsTheSerialNumberVariable()
-        Using peer As New LoopbackDevice(Function(block) If(IsAck(block), Nothing, Acked(LoopbackDevice.Frame(Fields("0", "A03", "1.47", "000000", "OK", "53012345")))))
+        Using peer = LoopbackDevice.Framed(Function(message) Fields("0", "A03", "1.47", "000000", "OK", "53012345"))
             Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)
                 Assert.Equal("53012345", request.Identifier())
             End Using
@@ -68,11 +58,7 @@ Public Class DeviceTestsTerminals
 
     <Fact>
     Public Sub IngenicoRbaCancelledPinGivesNoPinBlock()
-        Using peer As New LoopbackDevice(Function(block)
-                                             If IsAck(block) Then Return Nothing
-                                             If Unframe(block).StartsWith("31.") Then Return Acked(LoopbackDevice.Frame("31.1"))
-                                             Return {ACK}
-                                         End Function)
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("31."), "31.1", Nothing))
             ' The engine's PIN request carries the card data; with no PIN block it comes back without
             ' xDUKPT, which the engine reads as a failed PIN entry (a thrown prompt came back empty).
             Dim data As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCardNum = "4111111111111111"}
@@ -102,13 +88,12 @@ Public Class DeviceTestsTerminals
     Public Sub PaxSignatureIsReadInPiecesAndDrawnWithThePenLifted()
         Dim pieces = {"10,10^20,20^0,65535^", "30,10^40,40^~"}
         Dim total = pieces.Sum(Function(p) p.Length).ToString
-        Using peer As New LoopbackDevice(Function(block)
-                                             If IsAck(block) Then Return Nothing
-                                             Dim message = Unframe(block).Split(FS(0))
-                                             If message(0) = "A20" Then Return Acked(LoopbackDevice.Frame(Fields("0", "A21", "1.26", "000000", "OK")))
-                                             Dim piece = pieces(If(message(2) = "0", 0, 1))
-                                             Return Acked(LoopbackDevice.Frame(Fields("0", "A09", "1.26", "000000", "OK", total, piece.Length.ToString, piece)))
-                                         End Function)
+        Using peer = LoopbackDevice.Framed(Function(message)
+                                               Dim parts = message.Split(FS(0))
+                                               If parts(0) = "A20" Then Return Fields("0", "A21", "1.26", "000000", "OK")
+                                               Dim piece = pieces(If(parts(2) = "0", 0, 1))
+                                               Return Fields("0", "A09", "1.26", "000000", "OK", total, piece.Length.ToString, piece)
+                                           End Function)
             Dim signature = DeviceTestsVerifone.RunToCompletion(New SignatureRequest(NewSettings("Pax_A920.3", peer), "Sign", False, SignatureRequest.SignatureFormat.PNG))
             Using image As New System.Drawing.Bitmap(New IO.MemoryStream(Convert.FromBase64String(signature)))
                 Assert.True(image.GetPixel(15, 15).R < 128, "first stroke")
@@ -171,16 +156,6 @@ Public Class DeviceTestsTerminals
     Private Shared Function Unframe(block As Byte()) As String
         If block.Length < 4 OrElse block(0) <> STX Then Return ""
         Return Text(block.Skip(1).Take(block.Length - 3).ToArray)
-    End Function
-
-    ''' <summary>The program's ACK of the terminal's frame, which needs no answer.</summary>
-    Private Shared Function IsAck(block As Byte()) As Boolean
-        Return block.Length = 1 AndAlso block(0) = ACK
-    End Function
-
-    ''' <summary>The terminal's ACK of the program's frame, then its own frame.</summary>
-    Private Shared Function Acked(reply As Byte()) As Byte()
-        Return {ACK}.Concat(reply).ToArray
     End Function
 
     Private Shared Function Fields(ParamArray values As String()) As String

@@ -35,23 +35,6 @@ Public Class EngineTests
         Return response
     End Function
 
-    ''' <summary>
-    ''' A terminal that takes STX/ETX/LRC frames: each message is kept in sent and acknowledged, then
-    ''' answered with the frame of what answer gives (nothing more when it gives Nothing).
-    ''' </summary>
-    Private Shared Function FramedPeer(sent As List(Of String), answer As Func(Of String, String)) As LoopbackDevice
-        Return New LoopbackDevice(
-            Function(block)
-                If block.Length = 1 Then Return Nothing
-                Dim message = Text.Encoding.ASCII.GetString(block, 1, block.Length - 3)
-                SyncLock sent
-                    sent.Add(message)
-                End SyncLock
-                Dim reply = answer(message)
-                Return If(reply Is Nothing, {CByte(6)}, {CByte(6)}.Concat(LoopbackDevice.Frame(reply)).ToArray)
-            End Function)
-    End Function
-
     ''' <summary>Waits until the engine takes keyed entry.</summary>
     Friend Shared Sub WaitForEntry(form As frmPaymentEngine)
         WaitWhile(Function() form.PE.PeStatus.SubStatus <> PeSubStatus.Idle OrElse Not form.cmdSubmit.Enabled)
@@ -118,10 +101,10 @@ Public Class EngineTests
     Public Sub SilentSaleOnAPaxTerminalReadsItsApproval()
         Dim FS = ChrW(28), US = ChrW(31)
         Dim sent As New List(Of String)
-        Using peer = FramedPeer(sent,
+        Using peer = LoopbackDevice.Framed(
             Function(message) String.Join(FS, If(message.StartsWith("A02"),
                 {"0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7")},
-                {"0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1250", String.Join(US, "1111", "4", "", "", "", "", "01")})))
+                {"0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1250", String.Join(US, "1111", "4", "", "", "", "", "01")})), sent)
             Dim response = SilentDeviceSale(NewRequest("cc:sale", 12.5D), "Pax_A920.3", peer)
             Assert.True(response.Approved, response.FormattedResponse)
             Assert.Equal("A12345", response.xAuthCode)
@@ -138,7 +121,7 @@ Public Class EngineTests
     Public Sub ChipSaleTheCardDeclinesAfterApprovalIsVoided()
         Dim FS = ChrW(28)
         Dim sent As New List(Of String)
-        Using peer = FramedPeer(sent,
+        Using peer = LoopbackDevice.Framed(
             Function(message)
                 Dim reply As String = Nothing
                 If message = "07." Then reply = $"07.Maker{FS}Model{FS}12345678"
@@ -146,7 +129,7 @@ Public Class EngineTests
                                                                       "T5A:0008:h4111111111111111", "T9F39:0001:h05", "T9F34:0003:h1E0300", "T9F27:0001:h80")
                 If message.StartsWith("33.04") Then reply = $"33.05.0000{FS}T9F27:0001:h00"
                 Return reply
-            End Function)
+            End Function, sent)
             Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
                 .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0", .xCommand = "cc:sale", .xAmount = 12.5D}
             request.Settings.SetDevice_Initialization_Required("Test")

@@ -66,6 +66,26 @@ Public Class LoopbackDevice
         listener.Stop()
     End Sub
 
+    ''' <summary>
+    ''' A terminal that takes STX/ETX/LRC frames: each message is kept in sent (when given) and
+    ''' acknowledged, then answered with the frame of what answer gives (nothing more when it gives
+    ''' Nothing). The program's own ACKs get no answer.
+    ''' </summary>
+    Public Shared Function Framed(answer As Func(Of String, String), Optional sent As List(Of String) = Nothing) As LoopbackDevice
+        Return New LoopbackDevice(
+            Function(block)
+                If block.Length = 1 Then Return Nothing
+                Dim message = Text.Encoding.ASCII.GetString(block, 1, block.Length - 3)
+                If sent IsNot Nothing Then
+                    SyncLock sent
+                        sent.Add(message)
+                    End SyncLock
+                End If
+                Dim reply = answer(message)
+                Return If(reply Is Nothing, {CByte(6)}, {CByte(6)}.Concat(Frame(reply)).ToArray)
+            End Function)
+    End Function
+
     ''' <summary>STX, the message, ETX, then the LRC: the Xor of the message and ETX.</summary>
     Public Shared Function Frame(message As String) As Byte()
         Dim body = Text.Encoding.ASCII.GetBytes(message).Concat({CByte(3)}).ToArray
