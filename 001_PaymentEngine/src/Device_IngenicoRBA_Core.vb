@@ -179,14 +179,15 @@ Namespace PaymentEngine
         End Function
 
         ''' <summary>
-        ''' Captures the signature (three-byte ASCII points after the status) and returns it as a
-        ''' Base64 PNG.
+        ''' Captures the signature (three-byte ASCII points after the status) and returns it in
+        ''' Base64: the points themselves when three-byte ASCII is asked for, else drawn as a PNG.
         ''' </summary>
-        Protected Friend Function Signature_Core(WorkerBee As System.ComponentModel.BackgroundWorker, Message As String) As String
+        Protected Friend Function Signature_Core(WorkerBee As System.ComponentModel.BackgroundWorker, Message As String, Optional SignatureFormat As SignatureRequest.SignatureFormat = SignatureRequest.SignatureFormat.PNG) As String
             Try
                 Logger.Log("Enter", "Signature_Core")
 
                 Dim Points As Byte() = Run(Signature_20(Message)).xMid(5).ToBytes_UTF8
+                If SignatureFormat = SignatureRequest.SignatureFormat.THREEBA Then Return Convert.ToBase64String(Points)
                 xThreeByteAscii.Load(Points, Points.Length, True)
                 xThreeByteAscii.Resize(140, 210)
                 Return ralroRex.Forms.solvodexCoreF.ImageToBase64(xThreeByteAscii.Draw, System.Drawing.Imaging.ImageFormat.Png)

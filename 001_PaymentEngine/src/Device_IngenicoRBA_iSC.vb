@@ -9,7 +9,7 @@ Namespace PaymentEngine
         End Sub
 
         Public Function Signature(WorkerBee As System.ComponentModel.BackgroundWorker, Message As String, SignatureFormat As SignatureRequest.SignatureFormat) As String Implements IDevice_Signature.Signature
-            Return Signature_Core(WorkerBee, Message)
+            Return Signature_Core(WorkerBee, Message, SignatureFormat)
         End Function
 
     End Class

@@ -69,6 +69,14 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub IngenicoRbaSignatureInThreeByteAsciiIsTheTerminalsOwnPoints()
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("20."), "20.0p?@q", Nothing))
+            Dim signature = DeviceTestsVerifone.RunToCompletion(New SignatureRequest(NewSettings("Ingenico_iSC250.6", peer), "Sign", False, SignatureRequest.SignatureFormat.THREEBA))
+            Assert.Equal("p?@q", Text(Convert.FromBase64String(signature)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DeviceCommandSendsOnlyItsOwnMessage()
         Using peer As New LoopbackDevice(Function(block) {ACK})
             Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xKey = "key"}
