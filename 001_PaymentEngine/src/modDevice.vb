@@ -237,8 +237,9 @@ Module modDevice
     ''' <summary>
     ''' Gives the card the host's answer through device: the reply's issuer scripts (71, 72), then
     ''' its 8A and 91 ("Z3", unable to go online, when the host gave no decision). The host's tags
-    ''' come in the reply's EMV data (xEMVResponseData), or as reply fields of their own. The
-    ''' card's second cryptogram tags go onto Response and its 9F27 gives the result.
+    ''' come in the reply's EMV data (xEMVResponseData), or as reply fields of their own. A
+    ''' partial approval first gives the card the approved amount. The card's second cryptogram
+    ''' tags go onto Response and its 9F27 gives the result.
     ''' </summary>
     Friend Function HostResponse_EMV(device As IDevice_EMV, Request As xTransaction.Request, ByRef Response As xGateway.Transaction.Response, HostDecision As xEMV.EnumHostDecision) As xEMV.EnumCryptogram
         Try
@@ -250,6 +251,8 @@ Module modDevice
                 If hostTag(scriptTagName) <> "" Then device.HostResponse_IssuerScript(scriptTagName, hostTag(scriptTagName))
             Next
 
+            Dim authAmount = NzDec(Response.xAuthAmount, 0D)
+            If Request IsNot Nothing AndAlso HostDecision = xEMV.EnumHostDecision.HostAuthorized AndAlso authAmount > 0 AndAlso authAmount <> Request.xAmount Then device.HostResponse_ChangeAuthAmount(authAmount)
             Dim tag8A As String = If(HostDecision.In(xEMV.EnumHostDecision.HostAuthorized, xEMV.EnumHostDecision.HostDeclined), hostTag("8A"), "5A33")
             Dim result = device.HostResponse_2GAC(tag8A, hostTag("91"), HostDecision)
             Call New solvodexDictionary(result, solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToClass(Response)

@@ -35,14 +35,16 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
-    Public Sub IngenicoRbaGivesTheCardTheHostsEmvData()
+    Public Sub IngenicoRbaGivesTheCardTheHostsEmvDataAndAPartialApprovalsAmount()
         Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("33.04"), $"33.05.0000{FS}T9F27:0001:h40", Nothing))
-            Dim response As New ralroRex.xGateway.Transaction.Response With {.xEMVResponseData = "8A023030"}
+            Dim response As New ralroRex.xGateway.Transaction.Response With {.xEMVResponseData = "8A023030", .xAuthAmount = "12.50"}
+            Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xAmount = 20D}
             Using request As New BaseRequest(NewSettings("Ingenico_iSC250.6", peer), False)
-                Assert.Equal(ralroRex.xEMV.EnumCryptogram.TC, request.HostResponse(Nothing, response, ralroRex.xEMV.EnumHostDecision.HostAuthorized))
+                Assert.Equal(ralroRex.xEMV.EnumCryptogram.TC, request.HostResponse(sale, response, ralroRex.xEMV.EnumHostDecision.HostAuthorized))
             End Using
-            Assert.Contains("33.04.0000" & FS & "T8A", peer.ReceivedText())
-            Assert.Contains(":h3030", peer.ReceivedText())
+            Dim sent = peer.ReceivedText()
+            Assert.InRange(sent.IndexOf("13.1250"), 0, sent.IndexOf("33.04.0000" & FS & "T8A"))
+            Assert.Contains(":h3030", sent)
         End Using
     End Sub
 
