@@ -1312,7 +1312,7 @@ Partial Class Device_XPI_Core
     End Function
     Private Sub EMV_Initialize_FD_PreInsert(Internal As InternalSettings, CVM_Mask As String, WorkerBee As BackgroundWorker)
         Dim Device_Initialize As Device_XPI_Initialize = New Device_XPI_Initialize(Internal)
-        For Each thisCommand In Device_Initialize.EMV_Initialize_FD_D14(CVM_Mask)
+        For Each thisCommand In Device_Initialize.D14s_UpdateMVT(CVM_Mask, GetDeviceType(Internal))
             ' Verify runs before every command, not once, so a stop between commands is honored.
             Verify(WorkerBee)
             Run(thisCommand)

@@ -37,7 +37,7 @@ Module XPI_F
 
         solvodexCore.NowLambda()
 
-        Dim OutputHex As String = Tagify("9F02", solvodexExtensions.PadLeftHex((solvodexCore.NzDec_Round(Amount, 2) * 100).ToString))
+        Dim OutputHex As String = Tagify("9F02", solvodexExtensions.PadLeftHex(solvodexCore.NzLng(solvodexCore.NzDec_Round(Amount, 2) * 100).ToString))
 
         OutputHex &= Tagify("9C", solvodexCore.Nz(TransactionTypeHexStrings.TryGetValue(TransactionType), "00"))
 
