@@ -180,4 +180,31 @@ Public Class EngineTests
         Assert.Contains("Invalid Card # (Length = 6)", shown)
         Assert.False(response.Approved)
     End Sub
+    ''' <summary>Keeps what the offline processor reports, as the host's store of offline payments would.</summary>
+    Private Class StoredPayments
+        Inherits OfflineProcessingInteractorBase
+        Public ReadOnly Results As New List(Of modOfflineTransaction.OnlineResponse)
+        Public Overrides Function GetTransactionListDataView() As DataView
+            Return Nothing
+        End Function
+        Public Overrides Function DeleteTransactionEntry(offlineId As Integer) As Integer
+            Return 0
+        End Function
+        Public Overrides Sub OnTransactionProcessingFinished(response As modOfflineTransaction.OnlineResponse)
+            Results.Add(response)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub StoredOfflinePaymentsArePostedAndADeclineIsReportedAsAnError()
+        Dim save As New Transaction.Request(New RequestSettings("key", "5.0.0", "Tests", "1.0")) With {.xCommandType = EnumCommandType.CC_Save, .xCardNum = "4111111111111111", .xExp = "1230"}
+        Dim token = save.Process().xToken
+        Dim store As New StoredPayments
+        Dim processor As New OfflineProcessor(NewRequest("cc:sale", 0D), store)
+        For Each entry In {(Id:=1, Amount:="5.00"), (Id:=2, Amount:="5.13")}
+            Dim stored = $"<Transaction><xCommand>cc:sale</xCommand><xAmount>{entry.Amount}</xAmount><xToken>{token}</xToken></Transaction>"
+            processor.ProcessOnline(New KeyValuePair(Of Integer, (Id As Integer, Xml As String))(entry.Id, (entry.Id, stored)), Threading.CancellationToken.None)
+        Next
+        Assert.Equal("Approved Error", String.Join(" ", store.Results.Select(Function(r) r.Status)))
+    End Sub
 End Class
