@@ -252,7 +252,7 @@ Module modDevice
             Next
 
             Dim authAmount = NzDec(Response.xAuthAmount, 0D)
-            If Request IsNot Nothing AndAlso HostDecision = xEMV.EnumHostDecision.HostAuthorized AndAlso authAmount > 0 AndAlso authAmount <> Request.xAmount Then device.HostResponse_ChangeAuthAmount(authAmount)
+            If Request IsNot Nothing AndAlso HostDecision = xEMV.EnumHostDecision.HostAuthorized AndAlso authAmount > 0 AndAlso authAmount < Request.xAmount Then device.HostResponse_ChangeAuthAmount(authAmount)
             Dim tag8A As String = If(HostDecision.In(xEMV.EnumHostDecision.HostAuthorized, xEMV.EnumHostDecision.HostDeclined), hostTag("8A"), "5A33")
             Dim result = device.HostResponse_2GAC(tag8A, hostTag("91"), HostDecision)
             Call New solvodexDictionary(result, solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToClass(Response)
