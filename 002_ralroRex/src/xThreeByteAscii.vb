@@ -158,8 +158,8 @@ Public NotInheritable Class xThreeByteAscii
     Public Shared Sub Draw(ByVal fileName As String, ByVal imageType As Drawing.Imaging.ImageFormat)
 
         'We want to draw the image on an image whose width and height are multiples of 16 pixels
-        Dim width As Integer = _sigPtData.bounds.width() \ 16 * 16
-        Dim height As Integer = _sigPtData.bounds.height() \ 16 * 16
+        Dim width As Integer = (_sigPtData.bounds.width() \ 16) * 16
+        Dim height As Integer = (_sigPtData.bounds.height() \ 16) * 16
 
         'If width and height are not evenly divisible, add another 16 pixels
         width += If(_sigPtData.bounds.width() Mod 16 > 0, 16, 0)
@@ -198,8 +198,8 @@ Public NotInheritable Class xThreeByteAscii
 
     Public Shared Function Draw() As Bitmap
         'We want to draw the image on an image whose width and height are multiples of 16 pixels
-        Dim width As Integer = _sigPtData.bounds.width() \ 16 * 16
-        Dim height As Integer = _sigPtData.bounds.height() \ 16 * 16
+        Dim width As Integer = (_sigPtData.bounds.width() \ 16) * 16
+        Dim height As Integer = (_sigPtData.bounds.height() \ 16) * 16
         'If width and height are not evenly divisible, add another 16 pixels
         width += If(_sigPtData.bounds.width() Mod 16 > 0, 16, 0)
         height += If(_sigPtData.bounds.height() Mod 16 > 0, 16, 0)

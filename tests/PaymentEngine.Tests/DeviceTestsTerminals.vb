@@ -71,10 +71,17 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
-    Public Sub IngenicoRbaSignatureInThreeByteAsciiIsTheTerminalsOwnPoints()
-        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("20."), "20.0p?@q", Nothing))
+    Public Sub IngenicoRbaSignatureIsTheTerminalsThreeByteAsciiOrItsDrawing()
+        ' Two full points, (0,0) and (200,100), joined by one stroke.
+        Dim points = "`   `9,$"
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("20."), "20.0" & points, Nothing))
             Dim signature = DeviceTestsVerifone.RunToCompletion(New SignatureRequest(NewSettings("Ingenico_iSC250.6", peer), "Sign", False, SignatureRequest.SignatureFormat.THREEBA))
-            Assert.Equal("p?@q", Text(Convert.FromBase64String(signature)))
+            Assert.Equal(points, Text(Convert.FromBase64String(signature)))
+            signature = DeviceTestsVerifone.RunToCompletion(New SignatureRequest(NewSettings("Ingenico_iSC250.6", peer), "Sign", False, SignatureRequest.SignatureFormat.PNG))
+            Using image As New System.Drawing.Bitmap(New IO.MemoryStream(Convert.FromBase64String(signature)))
+                ' Scaled to 210 by 140, the stroke crosses the middle of the image.
+                Assert.Contains(Enumerable.Range(60, 20), Function(y) image.GetPixel(105, y).R < 128)
+            End Using
         End Using
     End Sub
 
