@@ -47,7 +47,7 @@ Public Module modInputBox
         Else
             IB.AcceptButton = Nothing
         End If
-        IB.ShowDialog(Prompt, Title, DefaultResponse, Width, False, False, AcceptButton)
+        IB.ShowDialog(Prompt, Title, DefaultResponse, Width, TopMost, False, AcceptButton)
         Return IB.ReturnValue
     End Function
     ''' <summary>
