@@ -52,6 +52,7 @@ Module GatewayStandIn
         Public Entered As Date
         Public Batch As Integer
         Public Voided As Boolean, Captured As Boolean
+        Public EmvResponse As String = "", OOSIdentifier As String = "", OOSRefNum As String = ""
     End Class
 
     Private ReadOnly Store As New Object
@@ -164,12 +165,16 @@ Module GatewayStandIn
             If V(f, "xOOSIdentifier") = "" Then Return Failure("Required: xOOSIdentifier")
             Return New Dictionary(Of String, String) From {{"xResult", "A"}, {"xStatus", "Approved"}, {"xError", ""}, {"xErrorCode", "00000"}}
         End If
-        If Not Commands.ContainsKey(family) OrElse Not Commands(family).Contains(action) Then Return Failure("Invalid Command")
+        Dim reported = V(f, "xResponseResult") <> ""
+        If Not reported AndAlso (Not Commands.ContainsKey(family) OrElse Not Commands(family).Contains(action)) Then Return Failure("Invalid Command")
 
         Dim t As New Txn With {.Command = command, .Family = family, .Action = action, .Invoice = V(f, "xInvoice"), .Entered = Date.Now, .Batch = CurrentBatch}
-        If V(f, "xResponseResult") <> "" Then
-            ' A transaction the device authorized itself, reported afterwards: kept as the request states it.
+        If reported Then
+            ' A transaction the device authorized itself, reported afterwards: kept as the request
+            ' states it, with the terminal's identity, reference number and batch.
             t.Amount = Amount(f) : t.AuthCode = V(f, "xAuthCode") : t.ErrorText = V(f, "xResponseError")
+            t.OOSIdentifier = V(f, "xOOSIdentifier") : t.OOSRefNum = V(f, "xResponseRefnum")
+            If V(f, "xResponseBatch") <> "" Then t.Batch = CInt(V(f, "xResponseBatch"))
             t.Status = V(f, "xResponseResult") : t.Result = t.Status.Substring(0, 1).ToUpper
             t.ErrorCode = If(t.Result = "A", "00000", If(t.Result = "D", "00001", "00002"))
             t.Account = New Account With {.Kind = family, .Number = V(f, "xCardNum"), .Exp = V(f, "xExp"), .Name = V(f, "xName")}
@@ -177,6 +182,8 @@ Module GatewayStandIn
             FollowUp(f, t)
         Else
             NewTransaction(f, t)
+            ' A chip card's request gets the host's answer for the card: 8A, "00" approved or "05" declined.
+            If V(f, "xTag9F26") <> "" AndAlso t.Result <> "E" Then t.EmvResponse = "8A02" & If(t.Result = "A", "3030", "3035")
         End If
 
         t.RefNum = NextRefNum : NextRefNum += 1
@@ -289,7 +296,13 @@ Module GatewayStandIn
         Dim card As New Account With {.Kind = family, .Number = V(f, "xCardNum"), .Exp = V(f, "xExp").Replace("/", ""), .Name = V(f, "xName"), .EntryMethod = "Keyed"}
         Dim track = V(f, "xMagstripe")
         For Each encrypted In {card.Number, track}.Where(Function(x) x.Contains("RSAv2:"))
-            Dim opened = OpenRSAv2(encrypted)
+            Dim opened As String
+            Try
+                opened = OpenRSAv2(encrypted)
+            Catch ex As Exception
+                ' Not opened by this stand-in's key (or not in its form): refused, as card data.
+                problem = "Invalid Encrypted Card Data" : Return Nothing
+            End Try
             Dim inner = HttpUtility.ParseQueryString(opened)
             If inner("xCardNum") <> "" OrElse inner("xMagstripe") <> "" Then
                 card.Number = If(inner("xCardNum"), "") : card.Exp = If(inner("xExp"), "") : track = If(inner("xMagstripe"), "")
@@ -357,6 +370,7 @@ Module GatewayStandIn
 
     Private Function Reply(t As Txn) As Dictionary(Of String, String)
         Dim r As New Dictionary(Of String, String) From {{"xResult", t.Result}, {"xStatus", t.Status}, {"xError", t.ErrorText}, {"xErrorCode", t.ErrorCode}, {"xRefNum", t.RefNum.ToString}}
+        If t.EmvResponse <> "" Then r("xEMVResponseData") = t.EmvResponse
         If t.Result = "A" Then
             r("xAuthCode") = t.AuthCode : r("xAuthAmount") = Money(t.Amount) : r("xBatch") = t.Batch.ToString
             If t.Token <> "" Then r("xToken") = t.Token
@@ -424,10 +438,10 @@ Module GatewayStandIn
             {"xRefNum", t.RefNum.ToString}, {"xInvoice", t.Invoice}, {"xCommand", t.Command}, {"xAmount", Money(t.Amount)},
             {"xEnteredDate", t.Entered.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)},
             {"xResponseResult", t.Status}, {"xResponseAuthCode", t.AuthCode}, {"xResponseError", t.ErrorText}, {"xErrorCode", t.ErrorCode},
-            {"xResponseBatch", t.Batch.ToString}, {"xResponseAVSCode", ""}, {"xResponseCVVCode", ""}, {"xResponseEMVData", ""},
+            {"xResponseBatch", t.Batch.ToString}, {"xResponseAVSCode", ""}, {"xResponseCVVCode", ""}, {"xResponseEMVData", t.EmvResponse},
             {"xCardType", If(a.Kind = "cc", CardType(a.Number), If(a.Kind = "gift", "GiftCard", a.Kind))}, {"xEntryMethod", a.EntryMethod},
             {"xExp", a.Exp}, {"xName", a.Name}, {"xMaskedCardNumber", Mask(a.Number, If(a.Kind = "check", 0, 1))}, {"xToken", t.Token},
-            {"xVoid", If(t.Voided, 1, 0)}}
+            {"xOOSIdentifier", t.OOSIdentifier}, {"xOOSRefnum", t.OOSRefNum}, {"xVoid", If(t.Voided, 1, 0)}}
     End Function
 
     ''' <summary>The list files named by xgetaplurls and eplclient, made from the tables above.</summary>

@@ -110,6 +110,13 @@ Public Class EngineTests
             Assert.Equal("A12345", response.xAuthCode)
             Assert.Equal("Visa", response.xCardType)
             Assert.StartsWith(String.Join(FS, "T00", "1.26", "01", "1250" & US), sent.First(Function(m) m.StartsWith("T00")))
+
+            ' A post-auth names the sale by the gateway's reference number; the terminal is sent its own (99).
+            Dim postAuth = NewRequest("cc:postauth", 12.5D)
+            postAuth.xRefNum = CLng(response.xRefNum)
+            Dim captured = SilentDeviceSale(postAuth, "Pax_A920.3", peer)
+            Assert.True(captured.Approved, captured.FormattedResponse)
+            Assert.Equal("99", sent.Last(Function(m) m.StartsWith("T00")).Split(FS)(5).Split(US)(3))
         End Using
     End Sub
 
