@@ -99,7 +99,7 @@ Partial Friend Class clsPaymentEngine
         MySecureRequest.xDeviceName = MyEngine.Settings.Device_Name
 
         If IsEmv Then
-            If MyData.xTag9F39 = "07" AndAlso MyData.xTag9F27 = "00" AndAlso MyData.xCommand.ToLower.In({"cc:sale", "cc:authonly"}) Then
+            If MyData.xTag9F39 = "07" AndAlso MyData.xTag9F27 = "00" AndAlso MySecureRequest.xCommand.ToLower.In({"cc:sale", "cc:authonly"}) Then
                 'SWIFT-2737 - Some cards masquerade as contactless cards. Their chip detects the contactless tap
                 'and gives an immediate TC. The chip doesn't support EMV transactions. These cards will have a
                 'termination type of 7 and a CID of 0. They can only be processed as a magstripe transaction.
@@ -424,9 +424,9 @@ Partial Friend Class clsPaymentEngine
         If Form Is Nothing OrElse Form.mnuDebit_Checked = False Then
             If MyPrompt = "Debit" Then Return True
             If MyRequest.TryGetValue("xCommand").ToUpper.StartsWith("EBT") AndAlso IsOfflineEwic() = False Then Return True
-            ' Only an exact "0" cashback gives credit here. Every other path ends in debit,
-            ' including a blank cashback value.
-            If MyRequest.TryGetValue("xCashbackAmount") = "0" Then Return False
+            ' Only a zero cashback (0, 0.00 or none) gives credit here. Every other path ends in
+            ' debit.
+            If MyRequest.xCashbackAmount = 0 Then Return False
         End If
         Return True
     End Function
