@@ -178,6 +178,13 @@ Public Class EngineTests
         Dim balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100}]")
         Assert.Equal(1D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, apl, balance).Single.EligibleQuantity)
         Assert.Equal(0D, balance("05001").RemainingBalance)
+
+        ' In a state that dates its products (TX), a product still counts on its last effective day.
+        Dim product = apl.Products.Single
+        product.DateEffective = Date.Today.AddDays(-30).ToString("yyyyMMdd") : product.DateEnd = Date.Today.ToString("yyyyMMdd")
+        Dim dated As New PaymentEngine.Ewic.Apl("TX") With {.Products = apl.Products}
+        balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100}]")
+        Assert.Equal(1D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Single.EligibleQuantity)
     End Sub
 
     <Fact>

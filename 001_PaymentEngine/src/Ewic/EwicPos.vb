@@ -78,7 +78,7 @@ Module EwicPos
         Dim EndOk As Boolean = Date.TryParseExact(Product.DateEnd, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, EndDate)
         ' Unparseable dates, or a current date outside the effective window, make the item
         ' ineligible.
-        If Not StartOk OrElse Not EndOk OrElse StartDate > Date.Now OrElse EndDate < Date.Now Then Return 0
+        If Not StartOk OrElse Not EndOk OrElse StartDate > Date.Now OrElse EndDate < Date.Today Then Return 0
       End If
 
       ' Leading zeros are stripped, then codes of seven or more digits are padded back to twelve.
