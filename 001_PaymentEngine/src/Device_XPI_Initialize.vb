@@ -233,11 +233,13 @@ Namespace PaymentEngine
         End Function
 
 
+        ' Each AID goes into the EST record D15s_UpdateEST gave its RID (after the placeholder on
+        ' XPI_Vx_Ctls).
         Private Function D13s_UpdateAIDInEST(DeviceType As XPI_D.EnumXpi) As solvodexList
             Dim cmds As New solvodexList
 
             For Each E In MyInternal.AID.Where(Function(KVP) KVP.Value.SupportsEMVContact)
-                cmds.Add(XPI_D.D13_UpdateAIDInEST(E.Value, MVTRecordNumber(E.Key), 1, DeviceType))
+                cmds.Add(XPI_D.D13_UpdateAIDInEST(E.Value, MVTRecordNumber(E.Key) + If(DeviceType = XPI_D.EnumXpi.XPI_Vx_Ctls, 1, 0), 1, DeviceType))
             Next
 
             Return cmds
