@@ -245,8 +245,10 @@ Public Class Request
         End Using
     End Sub
 
+    ''' <summary>Shows the device's welcome screen; a device without one is refused.</summary>
     Public Sub Device_ShowWelcomeScreen()
         Using device = NewDevice()
+            If Not IsIDevice_Welcome(device) Then Throw New Exception_Info("Device not supported")
             device.ShowWelcomeScreen(True)
         End Using
     End Sub
