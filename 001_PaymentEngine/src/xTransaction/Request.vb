@@ -88,6 +88,8 @@ Public Class Request
     <xNonSerialized()> Public Property RequireAVS_Zip As Boolean
     <xNonSerialized()> Public Property RequireCVV As Boolean
     <xNonSerialized()> Public Property ShowMenu_Debit As Boolean
+    ''' <summary>The food-benefit part of the amount when the engine finds an EBT card; 0 asks no food-or-cash question.</summary>
+    <xNonSerialized()> Public Property xEBTFSAmount As Decimal
     ''' <summary>The payment window's size in pixels; 0 keeps the designed size.</summary>
     <xNonSerialized()> Public Property Form_Width As Integer
     <xNonSerialized()> Public Property Form_Height As Integer
@@ -151,6 +153,7 @@ Public Class Request
             .Require_CVV = RequireCVV,
             .ShowMenu_Debit = ShowMenu_Debit,
             .TipPromptOption = TipPromptOption,
+            .xEBTFSAmount = xEBTFSAmount,
             .TransactionCompleteHandler = OnTransactionComplete
         }
         If Not SignatureFormat.IsNullOrWhiteSpace Then engine.SignatureFormat = xEnum.ConvertFrom(Of SignatureRequest.SignatureFormat)(SignatureFormat)
