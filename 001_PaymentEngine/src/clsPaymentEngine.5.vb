@@ -157,7 +157,7 @@ Partial Class clsPaymentEngine
 			If data.xToken = "" AndAlso Not isIDTechKB AndAlso Not RSA_IsEncryptedV2CardData(secureCardData.ToUnsecureString) Then
 				' no track token and not daptor or kb, do checks, and parse cc data
 				' PARSE CREDIT CARD
-				Dim ccInfo As CreditCardInfo = solvodexParse.solvodexParse.CreditCard(Nz(data.xCardNum, data.xMagstripe), data.xCardNum = "")
+				Dim ccInfo As CreditCardInfo = solvodexParse.solvodexParse.CreditCard(Nz(data.xCardNum, data.xMagstripe), data.xCardNum = "", isGiftCommand:=MyRequest.xCommand.ToLower.StartsWith("gift:"))
 
 				Try
 					If Not isEMV Then

@@ -188,6 +188,15 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub KeyedGiftCardShorterThanACreditCardIsIssued()
+        Dim request = NewRequest("gift:issue", 10D)
+        request.ExitFormIfApproved = True
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() request.ProcessOutOfScope(), Sub(form) KeyCard(form, "601234567890"))
+        Assert.True(response.Approved, response.FormattedResponse)
+    End Sub
+
+    <Fact>
     Public Sub ShortCardNumberIsCaughtBeforeTheGateway()
         Dim shown = ""
         Dim response = KeyedInWindow(NewRequest("cc:sale", 5D), "411111", Function(form) form.lblStatus.Text.Contains("Invalid Card #"), shown)
