@@ -349,7 +349,7 @@ Partial Class clsPaymentEngine
 						data.AdditionalParameters("xCardNumEncrypted") = cardNumEncrypted
 						data.AdditionalParameters("xMaskedCardNumber") = Nz(solvodexParse.solvodexParse.ParseCardNumber(mc), mc)
 						data.AdditionalParameters("xTransactionMode") = xTransactionMode
-						data.xCardType = CreditCards.CreditCardType(mc).ToString
+						data.xCardType = CreditCards.CreditCardType(Nz(solvodexParse.solvodexParse.ParseCardNumber(mc), mc)).ToString
 					Else
 						If RequiresRSAv2Encryption(data) Then
 							data.xMagstripe = cardNumEncrypted

@@ -197,6 +197,24 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub SwipedCardIsEncryptedUnderTheMerchantsKeyWithItsBrand()
+        Dim request = NewRequest("cc:encrypt", 0D)
+        request.ExitFormIfApproved = True
+        request.Settings.Merchant_Key = request.xKey
+        request.Settings.Internal.GetMerchantLoad4()
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() request.ProcessOutOfScope(),
+            Sub(form)
+                WaitForEntry(form)
+                form.txtCardNumber.Text = "%B4111111111111111^DOE/PAT^30121010000000000000?;4111111111111111=30121010000000000?"
+                form.cmdSubmit.PerformClick()
+            End Sub)
+        Assert.True(response.Approved, response.FormattedResponse)
+        Assert.Equal("Visa", response.xCardType)
+        Assert.Contains("RSAv2:", response.xEncryptedPayload)
+    End Sub
+
+    <Fact>
     Public Sub ShortCardNumberIsCaughtBeforeTheGateway()
         Dim shown = ""
         Dim response = KeyedInWindow(NewRequest("cc:sale", 5D), "411111", Function(form) form.lblStatus.Text.Contains("Invalid Card #"), shown)
