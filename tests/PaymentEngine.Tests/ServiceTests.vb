@@ -53,6 +53,20 @@ Public Class ServiceTests
     End Function
 
     <Fact>
+    Public Sub SecondStartSaysAnInstanceIsRunning()
+        Using held As New PaymentEngine.FileLock(PaymentEngine.PaymentEngineExt.GetLockFileName())
+            held.GetLock()
+            Dim exe = GetType(PaymentEngine.FileLock).Assembly.Location
+            Using program = Process.Start(New ProcessStartInfo("mono", $"""{exe}""") With {.UseShellExecute = False, .RedirectStandardError = True})
+                Dim said = program.StandardError.ReadToEndAsync()
+                If Not program.WaitForExit(30000) Then program.Kill()
+                Assert.True(program.HasExited AndAlso program.ExitCode = 1, "the second start exits with code 1")
+                Assert.Contains("Instance already running", said.Result)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MissingKeyComesBackAsThatErrorInTheRequestedFormat()
         Dim answer = Send("xCommand=cc:sale&xAmount=1.00&xEnableSilentMode=True&xResponseFormat=JSON")
         Assert.StartsWith("HTTP/1.0 200 OK", answer)
