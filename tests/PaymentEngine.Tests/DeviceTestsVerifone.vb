@@ -75,6 +75,7 @@ Public Class DeviceTestsVerifone
                 Select Case xml.Element("Command")?.Value
                     Case "CANCEL" : Return PvmReply(New XElement("Result", "OK"), New XElement("ResultText", "CANCELLED"))
                     Case "SERIALNUMBER" : Return PvmReply(New XElement("Result", "OK"), New XElement("ResultText", serial))
+                    Case "INITHOST" : Return PvmReply(New XElement("Result", "OK"), New XElement("ResultText", "HOST INITIALIZED"))
                     Case "CCSALE"
                         Return PvmReply(New XElement("Result", "APPROVED"), New XElement("ResultText", "APPROVAL"),
                                         New XElement("ErrorCode", "000"), New XElement("Authorization", "A12345"),
@@ -100,6 +101,12 @@ Public Class DeviceTestsVerifone
         Assert.Equal("xxxxxxxxxxxx1111", reply("xMaskedCardNumber"))
         Assert.Equal("Visa", reply("xCardType"))
         Assert.Equal("17", reply("xRefNum"))
+
+        ' The device menu's maintenance commands go out by name, and the terminal's text is shown.
+        Using device As New BaseRequest(sale.Settings, False)
+            Assert.Equal("HOST INITIALIZED", PaymentEngine.modDevice.SendCommand(device, "INITHOST"))
+        End Using
+        Assert.Equal("INITHOST", requests.Last.Element("Command").Value)
     End Sub
 
     ''' <summary>
