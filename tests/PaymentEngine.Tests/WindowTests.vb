@@ -117,4 +117,33 @@ Public Class WindowTests
         Assert.False(response.Approved)
         Assert.Contains("Transaction timed out", response.xError)
     End Sub
+    ''' <summary>The host's store of saved cards, holding the cards it is given.</summary>
+    Private Class SavedCards
+        Implements ITokenHelper
+        Public ReadOnly Cards As New List(Of Token)
+        Public Property SelectedToken As Token Implements ITokenHelper.SelectedToken
+        Public ReadOnly Property CustomerId As Integer Implements ITokenHelper.CustomerId
+        Public Function HasTokens() As Boolean Implements ITokenHelper.HasTokens
+            Return Cards.Count > 0
+        End Function
+        Public Function GetTokens() As IEnumerable(Of Token) Implements ITokenHelper.GetTokens
+            Return Cards
+        End Function
+        Public Sub DeleteCard(maskedCardNumber As String) Implements ITokenHelper.DeleteCard
+            Cards.RemoveAll(Function(card) card.MaskedCardNumber = maskedCardNumber)
+        End Sub
+        Public Sub SaveCard(token As Token) Implements ITokenHelper.SaveCard
+            Cards.Add(token)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ChargingASavedCardGivesThePrimaryCardsToken()
+        Dim store As New SavedCards
+        store.Cards.Add(New Token With {.Token = "t-visa", .Description = "Visa", .MaskedCardNumber = "411111xxxxxx1111", .CardType = "Visa", .Exp = "1230"})
+        store.Cards.Add(New Token With {.Token = "t-mc", .Description = "Work card", .MaskedCardNumber = "555555xxxxxx4444", .CardType = "MasterCard", .Exp = "1230", .IsPrimary = True})
+        Dim token = WithOpenForm(Of frmTokenSelector, String)(
+            Function() New TokenProcessor(store).OpenDialogToApplyToken(), Sub(form) form.BtnChargeCard1.PerformClick())
+        Assert.Equal("t-mc", token)
+    End Sub
 End Class
