@@ -323,7 +323,10 @@ Partial Class clsPaymentEngine
                 Throw
             End If
         Finally
-            ' This always runs, including the early Exit Sub paths.
+            ' This always runs, including the early Exit Sub paths. A payment that ended without a
+            ' final status (an exception) is no longer Processing, so it can be cancelled.
+            IsSendingToGateway = False
+            PeStatus.SubStatusCompareExchange(Function(status) status = PeSubStatus.Processing, PeSubStatus.None)
             OnEndedProcessing(EventArgs.Empty)
             Logger.Log("Exit", NameOf(Process))
         End Try

@@ -361,6 +361,7 @@ Partial Class clsPaymentEngine
 				End If
 			End If
 
+			IsSendingToGateway = True
 			SetStatus_InProgress("Processing..." & vbCrLf & vbCrLf & vbCrLf & vbCrLf, "Processing...")
 
 			Dim maxCashbackAmt As Decimal = GetMaxCashbackAmount(MyRequest.xAmount)

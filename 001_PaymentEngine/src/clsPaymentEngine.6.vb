@@ -211,7 +211,7 @@ Partial Friend Class clsPaymentEngine
 
 #Region " Status Procedures "
     Friend Sub SetStatus_InProgress(Message As String, Optional SubmitButtonText As String = Nothing)
-        SetStatus(Message, PeMainStatus.InProgress, PeSubStatus.None, False, Nothing, False, SubmitButtonText)
+        SetStatus(Message, PeMainStatus.InProgress, If(IsSendingToGateway, PeSubStatus.Processing, PeSubStatus.None), False, Nothing, False, SubmitButtonText)
     End Sub
     Private Sub SetStatus_Error(Message As String, InitializeEntry As Boolean, OverwriteError As Boolean, FocusTextBox As Control,
                                 Optional Data As Transaction.Request = Nothing, Optional IsEMV As Boolean = False, Optional SubmitButtonText As String = Nothing)
@@ -285,6 +285,7 @@ Partial Friend Class clsPaymentEngine
 
             ' PeStatus is updated last, after receipts and reinitialization. If an earlier step
             ' throws, the previous status stays in place.
+            If Status <> PeMainStatus.InProgress Then IsSendingToGateway = False
             PeStatus.Status = Status
             PeStatus.SubStatus = SubStatus
         Catch ex As Exception

@@ -160,6 +160,12 @@ Partial Friend Class clsPaymentEngine
 
     Friend IsProcessingOffline As Boolean
 
+    ''' <summary>
+    ''' Set once the card data is collected and the payment goes to the gateway, until its final
+    ''' status: the progress shown meanwhile keeps the payment Processing, so a cancel is refused.
+    ''' </summary>
+    Private IsSendingToGateway As Boolean
+
     Private MyConvenienceFee As Decimal = 0
 
     Private Form As frmPaymentEngine
