@@ -279,13 +279,19 @@ Partial Friend Class clsPaymentEngine
                 MyRequest.xTag9F71 = Data?.xTag9F71
             End If
 
+            ' A final status ends the gateway step before entry restarts, so the next card's prompts
+            ' can be cancelled.
+            If Status <> PeMainStatus.InProgress AndAlso IsSendingToGateway Then
+                IsSendingToGateway = False
+                PeStatus.SubStatus = SubStatus
+            End If
+
             ' A retry response reinitializes entry even when the caller passed InitializeEntry =
             ' False.
             If InitializeEntry OrElse ShouldRetryTransaction Then PEInitializeEntry()
 
             ' PeStatus is updated last, after receipts and reinitialization. If an earlier step
             ' throws, the previous status stays in place.
-            If Status <> PeMainStatus.InProgress Then IsSendingToGateway = False
             PeStatus.Status = Status
             PeStatus.SubStatus = SubStatus
         Catch ex As Exception

@@ -301,6 +301,7 @@ Namespace PaymentEngine
 
                 ' The sub-status changes to Canceling only when no transaction is processing.
                 ' Otherwise the cancel is refused with a CancelationException.
+                Dim subStatusBeforeCancel = PeStatus.SubStatus
                 If Not PeStatus.SubStatusCompareExchange(Function(status) Not IsTransactionInProgress(), PeSubStatus.Canceling) Then
                     Logger.Log("Transaction In Progress, Cancel Aborted", "CustomClose")
                     Throw New CancelationException("Transaction In Progress, Cancel Aborted")
@@ -308,9 +309,9 @@ Namespace PaymentEngine
 
                 If CloseReason = CloseReason.UserClosing Then
                     If Not TryCancelTransaction(MyDevice) Then
-                        ' Processing is restored only if the sub-status is still Canceling, so a
-                        ' change made meanwhile is not overwritten.
-                        PeStatus.SubStatusCompareExchange(Function(status) status = PeSubStatus.Canceling, PeSubStatus.Processing)
+                        ' The sub-status from before the cancel is restored only if it is still
+                        ' Canceling, so a change made meanwhile is not overwritten.
+                        PeStatus.SubStatusCompareExchange(Function(status) status = PeSubStatus.Canceling, subStatusBeforeCancel)
                         Return True
                     Else
                         If MyEngine.EnableWelcomeScreen AndAlso
