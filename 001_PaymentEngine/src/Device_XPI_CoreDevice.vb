@@ -60,7 +60,7 @@ Partial Class Device_XPI_Core
     Public Function VerifySerialNumber(serialNumber As String, ipAddress As String) As Boolean Implements IDeviceIpVerifySerialNumber.VerifySerialNumber
         Dim comm = GetPinPadConnectionDetails(Settings.ForIpAddress(ipAddress), MyIsMx)
         Try
-            Return GetS95(comm).SerialNumber.xRight(serialNumber.Length) = serialNumber
+            Return GetS95(comm).SerialNumber.Trim.xRight(serialNumber.Length) = serialNumber
         Finally
             TryCast(comm, xComm_Core)?.Close()
         End Try
@@ -76,7 +76,7 @@ Partial Class Device_XPI_Core
             Dim internal = Settings.Internal
             Dim s95 = GetS95(PinPad(Settings))
             internal.xTag9F1E = SerialNumberTag(s95.SerialNumber)
-            internal.Device_SerialNumber = s95.SerialNumber
+            internal.Device_SerialNumber = s95.SerialNumber.Trim
             internal.Device_V_Name = Settings.Device_Name
             internal.Device_V_Key = Settings.Merchant_Key
             internal.Device_XpiAppVersionAtLeast5300 = MyIsMx AndAlso New XpiVersion(s95.AppVersion.Trim) >= New XpiVersion(53, 0, "a"c)
