@@ -142,7 +142,9 @@ Namespace PaymentEngine
                 Try
                     Logger.Log("Enter",)
                     Dim Fields As New ralroRex.solvodexList From {"transactiontype", GetCommand(Request.xCommandType), "amount", Request.xAmount.ToString("0.00"), "invoicenumber", Request.xInvoice}
-                    If Request.xRefNum <> 0 Then Fields.AddRange({"referencenumber", Request.xRefNum.ToString})
+                    ' The caller holds the gateway's reference number (the engine gives it in place of
+                    ' the terminal's), so the terminal's own is read from the gateway's record.
+                    If Request.xRefNum <> 0 Then Fields.AddRange({"referencenumber", Nz(modOOS.GetOriginalTransaction(Settings, Request.xRefNum)(0)("xOOSRefnum"), "")})
 
                     Dim Reply = ResponseToDictionary(GetData(BuildRequest(Fields)))
                     Dim Approved = Reply.TryGetValue("responsecode") = "00"

@@ -90,6 +90,13 @@ Public Class EngineTests
             Assert.True(response.Approved, response.FormattedResponse)
             Assert.Equal("A77", response.xAuthCode)
             Assert.Contains("transactiontype^sale^amount^12.50^", sent.Last)
+
+            ' A void names the sale by the gateway's reference number; the terminal is sent its own (88).
+            Dim void = NewRequest("cc:void", 12.5D)
+            void.xRefNum = CLng(response.xRefNum)
+            Assert.True(SilentDeviceSale(void, "Ingenico_iCT250.10", peer).Approved)
+            Assert.Contains("transactiontype^void^", sent.Last)
+            Assert.Contains("referencenumber^88^", sent.Last)
         End Using
     End Sub
 
