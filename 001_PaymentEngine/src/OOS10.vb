@@ -152,7 +152,7 @@ Namespace PaymentEngine
                         .xCommandType = Request.xCommandType,
                         .xResult = If(Approved, "A", "D"),
                         .xStatus = If(Approved, xGateway.xStatus_Approved, xGateway.xStatus_Declined),
-                        .xError = If(Approved, "", Reply.TryGetValue("responsemessage")),
+                        .xError = If(Approved, "", Nz(Reply.TryGetValue("responsemessage"), xGateway.xStatus_Declined)),
                         .xAmount = Request.xAmount.ToString("0.00"),
                         .xAuthAmount = If(Approved, Request.xAmount.ToString("0.00"), "0.00"),
                         .xInvoice = Request.xInvoice,
