@@ -156,14 +156,17 @@ Public Class EngineTests
     End Sub
 
     <Fact>
-    Public Sub KeyedSaleInTheWindowIsApprovedAndClosesIt()
-        Dim request = NewRequest("cc:sale", 12D)
-        request.ExitFormIfApproved = True
-        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
-            Function() request.ProcessOutOfScope(), Sub(form) KeyCard(form, "4111111111111111"))
-        Assert.True(response.Approved, response.FormattedResponse)
-        Assert.True(response.xRefNum > 0)
-        Assert.Equal("", Nz(response.xRemainingBalanceEBTW, ""))
+    Public Sub KeyedCardsInTheWindowAreApprovedAndCloseIt()
+        ' A credit card sale, and a gift card shorter than a credit card.
+        For Each keyed In {(Command:="cc:sale", Card:="4111111111111111"), (Command:="gift:issue", Card:="601234567890")}
+            Dim request = NewRequest(keyed.Command, 12D)
+            request.ExitFormIfApproved = True
+            Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+                Function() request.ProcessOutOfScope(), Sub(form) KeyCard(form, keyed.Card))
+            Assert.True(response.Approved, response.FormattedResponse)
+            Assert.True(response.xRefNum > 0)
+            Assert.Equal("", Nz(response.xRemainingBalanceEBTW, ""))
+        Next
     End Sub
 
     <Fact>
@@ -192,15 +195,6 @@ Public Class EngineTests
         Dim dated As New PaymentEngine.Ewic.Apl("TX") With {.Products = apl.Products}
         balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100}]")
         Assert.Equal(1D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Single.EligibleQuantity)
-    End Sub
-
-    <Fact>
-    Public Sub KeyedGiftCardShorterThanACreditCardIsIssued()
-        Dim request = NewRequest("gift:issue", 10D)
-        request.ExitFormIfApproved = True
-        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
-            Function() request.ProcessOutOfScope(), Sub(form) KeyCard(form, "601234567890"))
-        Assert.True(response.Approved, response.FormattedResponse)
     End Sub
 
     <Fact>
