@@ -143,8 +143,12 @@ Namespace PaymentEngine
                     Logger.Log("Enter",)
                     Dim Fields As New ralroRex.solvodexList From {"transactiontype", GetCommand(Request.xCommandType), "amount", Request.xAmount.ToString("0.00"), "invoicenumber", Request.xInvoice}
                     ' The caller holds the gateway's reference number (the engine gives it in place of
-                    ' the terminal's), so the terminal's own is read from the gateway's record.
-                    If Request.xRefNum <> 0 Then Fields.AddRange({"referencenumber", Nz(modOOS.GetOriginalTransaction(Settings, Request.xRefNum)(0)("xOOSRefnum"), "")})
+                    ' the terminal's), so the terminal's own is read from the gateway's record; a
+                    ' number the gateway has no record of is taken as the terminal's own.
+                    If Request.xRefNum <> 0 Then
+                        Dim original = modOOS.GetOriginalTransaction(Settings, Request.xRefNum)
+                        Fields.AddRange({"referencenumber", Nz(If(original.Count > 0, Nz(original(0)("xOOSRefnum"), ""), ""), Request.xRefNum.ToString)})
+                    End If
 
                     Dim Reply = ResponseToDictionary(GetData(BuildRequest(Fields)))
                     Dim Approved = Reply.TryGetValue("responsecode") = "00"

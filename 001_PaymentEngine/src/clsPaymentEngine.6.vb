@@ -290,8 +290,9 @@ Partial Friend Class clsPaymentEngine
             ' False.
             If InitializeEntry OrElse ShouldRetryTransaction Then PEInitializeEntry()
 
-            ' PeStatus is updated last, after receipts and reinitialization. If an earlier step
-            ' throws, the previous status stays in place.
+            ' PeStatus is updated last, after receipts and reinitialization (the sub-status earlier
+            ' when the gateway step ends). If an earlier step throws, the previous status stays in
+            ' place.
             PeStatus.Status = Status
             PeStatus.SubStatus = SubStatus
         Catch ex As Exception
