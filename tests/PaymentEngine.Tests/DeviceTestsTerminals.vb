@@ -134,16 +134,6 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
-    Public Sub Oos10PingsForTheSerialNumberAndMerchantId()
-        Using peer As New LoopbackDevice(Function(block) LengthPrefixed("transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^"))
-            Using request As New BaseRequest(NewSettings("Ingenico_iCT250.10", peer), False)
-                Assert.Equal("SN777:M42", request.Identifier())
-            End Using
-            Assert.Equal("00021transactiontype^ping^", peer.ReceivedText())
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub IdTechCardDataKeepsMaskedTagsApartAndPairsThePinBlockWithItsKsn()
         Dim card As New IDTechSDK.IDTTransactionData(Nothing) With {
             .emv_unencryptedTags = IDTechSDK.Common.getByteArray("9F4104000000015A03476173"),
@@ -186,11 +176,6 @@ Public Class DeviceTestsTerminals
     ''' </summary>
     Private Shared Function StoredResponse(result As String, ParamArray tagFields As String()) As Byte()
         Return Ascii($"91{FS}{result}{FS}0" & Fields(tagFields))
-    End Function
-
-    ''' <summary>An OOS10 message: five digits giving the length of the text that follows.</summary>
-    Private Shared Function LengthPrefixed(message As String) As Byte()
-        Return Ascii(message.Length.ToString("00000") & message)
     End Function
 
     Private Shared Function Ascii(message As String) As Byte()

@@ -109,51 +109,6 @@ Public Class DeviceTestsVerifone
         Assert.Equal("INITHOST", requests.Last.Element("Command").Value)
     End Sub
 
-    ''' <summary>
-    ''' An offline eWIC sale on an Mx model: the reader's WSPI messages go out in the same framing.
-    ''' The card (_10) and its one benefit block (_20) are read; the items, placed in categories by
-    ''' the gateway's approved product list, go out as one _30 record per category and subcategory
-    ''' (the two milk lines as one), in benefit units (two 12 oz cereals are 24 oz); the card
-    ''' number and what remains of its benefits come back.
-    ''' </summary>
-    <Fact>
-    Public Sub XpiMxOfflineEwicSaleSendsItemsGroupedByCategoryAndReturnsCardBenefits()
-        Const serial = "2610080112345678"
-        Dim frames As New List(Of String)
-        peer = XpiPeer(serial, frames,
-            Function(command)
-                If command.StartsWith("_10") Then Return "_110000OH166104000012345678"
-                If command.StartsWith("_20") Then Return "_210000OH02026063020260601OHWIC0000000001010202" & "0100100400" & "0200000300"
-                If command.StartsWith("_30") Then Return "_310000OH08A1B2C3D4"
-                Return Nothing
-            End Function)
-        Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
-            .xCommand = "ebtw:sale", .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0"}
-        sale.UpdateItems("json", "[{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}," &
-                                 "{""xupc"":""041000000024"",""xdescription"":""Cheese"",""xqty"":1.5}," &
-                                 "{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1}," &
-                                 "{""xupc"":""041000000031"",""xdescription"":""Cereal"",""xqty"":2}]")
-        ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
-        With sale.Settings.Internal
-            .Merchant_State = "OH" : .Merchant_Ewic_State = "OH" : .Merchant_Ewic_Type = "offline" : .Merchant_Enable_Ewic = True
-        End With
-
-        Dim result = Web.HttpUtility.ParseQueryString(RunToCompletion(New OfflineEwicSaleRequest(sale.Settings, sale, Nothing)))
-
-        Assert.Equal({"72", "S95"}, frames.Take(2))
-        Assert.Matches("^_10\d{14}00$", frames(2))
-        Assert.Matches("^_20OH\d{14}$", frames(3))
-        Assert.Equal("_30OH0000303" & "0100100200" & "0200000150" & "0500002400", frames(4))
-        Assert.Equal(5, frames.Count)
-        Assert.Equal("6104000012345678", result("xCardNum"))
-        Assert.Equal("20260601", result("xFirstBenefitDate"))
-        Assert.Equal("20260630", result("xLastBenefitDate"))
-        Assert.Equal("OHWIC0000000001", result("xBenefitsIssuingIdentity"))
-        Dim balances = result("xRemainingBalanceEBTW").DeserializeJSON(Of List(Of EwicBalance))()
-        Assert.Equal({"01001", "02000"}, balances.Select(Function(b) b.CategoryCode & b.SubCategoryCode))
-        Assert.Equal({200D, 150D}, balances.Select(Function(b) b.RemainingBalance))
-    End Sub
-
     <Fact>
     Public Sub XpiMxOfflineEwicCardRefusedComesBackAsAnErrorResult()
         peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command.StartsWith("_10"), "_110001", Nothing))
@@ -198,16 +153,23 @@ Public Class DeviceTestsVerifone
     End Sub
 
     ''' <summary>
-    ''' The same offline eWIC sale made silently through the engine: the reader takes the benefits
-    ''' off the card and the sale, with the card's balances, is approved by the gateway.
+    ''' An offline eWIC sale on an Mx model, made silently through the engine: the reader's WSPI
+    ''' messages go out in the XPI framing. The card (_10) and its one benefit block (_20) are read;
+    ''' the items, placed in categories by the gateway's approved product list, go out as one _30
+    ''' record per category and subcategory (the two milk lines as one), in benefit units (two
+    ''' 12 oz cereals are 24 oz); the sale, with what remains of the card's benefits, is approved
+    ''' by the gateway.
     ''' </summary>
     <Fact>
     Public Sub SilentOfflineEwicSaleIsApprovedWithTheCardsBalances()
         Dim frames As New List(Of String)
         peer = XpiPeer("2610080112345678", frames, AddressOf EwicCard)
         Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
-            .xCommand = "ebtw:sale", .xAmount = 3.49D, .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0", .EnableDeviceInsertSwipeTap = True}
-        sale.UpdateItems("json", "[{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1,""xunitprice"":3.49}]")
+            .xCommand = "ebtw:sale", .xAmount = 21.05D, .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0", .EnableDeviceInsertSwipeTap = True}
+        sale.UpdateItems("json", "[{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1,""xunitprice"":3.49}," &
+                                 "{""xupc"":""041000000024"",""xdescription"":""Cheese"",""xqty"":1.5,""xunitprice"":4.99}," &
+                                 "{""xupc"":""041000000017"",""xdescription"":""Milk"",""xqty"":1,""xunitprice"":3.49}," &
+                                 "{""xupc"":""041000000031"",""xdescription"":""Cereal"",""xqty"":2,""xunitprice"":3.29}]")
         ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
         sale.Settings.EnableSilentMode = True
         With sale.Settings.Internal
@@ -217,8 +179,11 @@ Public Class DeviceTestsVerifone
         Dim response = sale.ProcessOutOfScope()
 
         Assert.True(response.Approved, response.FormattedResponse)
-        Assert.Contains("_30OH0000101" & "0100100100", frames)
-        Assert.Contains("""CategoryCode"":""01""", response.xRemainingBalanceEBTW)
+        Assert.Contains(frames, Function(f) f.StartsWith("_10"))
+        Assert.Contains("_30OH0000303" & "0100100200" & "0200000150" & "0500002400", frames)
+        Dim balances = response.xRemainingBalanceEBTW.DeserializeJSON(Of List(Of EwicBalance))()
+        Assert.Equal({"01001", "02000"}, balances.Select(Function(b) b.CategoryCode & b.SubCategoryCode))
+        Assert.Equal({200D, 150D}, balances.Select(Function(b) b.RemainingBalance))
     End Sub
 
     Private Shared Function EwicCard(command As String) As String

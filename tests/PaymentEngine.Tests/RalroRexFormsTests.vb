@@ -45,25 +45,16 @@ Public Class DialogTests
         Assert.Throws(Of InvalidValueException)(Function() New FrmWait("Wait", "a" & vbCrLf & "b" & vbCrLf & "c"))
     End Sub
 
-    <Fact>
-    Public Sub AboutBoxShowsTheVersionAndClosesWithOk()
-        Dim result = WithOpenForm(Of FrmAbout, DialogResult)(
-            Function() New FrmAbout().ShowDialog(),
-            Sub(f)
-                Assert.Equal("2.40.2207.2824", Find(Of Label)(f, "lblVersion").Text)
-                Find(Of Button)(f, "OkButton").PerformClick()
-            End Sub)
-        Assert.Equal(DialogResult.OK, result)
-    End Sub
 End Class
 
 Public Class ClickToCopyLabelTests
     <Fact>
-    Public Sub ClickCopiesTheTextAndConfirmsForAMoment()
+    Public Sub AboutBoxVersionIsCopiedOnClickAndTheBoxClosesWithOk()
+        Dim shown = DialogResult.None
         Dim copied = WithOpenForm(Of FrmAbout, String)(
             Function()
                 Dim about As New FrmAbout
-                about.ShowDialog()
+                shown = about.ShowDialog()
                 Return Clipboard.GetText()
             End Function,
             Sub(f)
@@ -77,8 +68,9 @@ Public Class ClickToCopyLabelTests
                     Threading.Thread.Sleep(20)
                 End While
                 Assert.Equal("2.40.2207.2824", label.Text)
-                f.Close()
+                Find(Of Button)(f, "OkButton").PerformClick()
             End Sub)
         Assert.Equal("2.40.2207.2824", copied)
+        Assert.Equal(DialogResult.OK, shown)
     End Sub
 End Class

@@ -134,14 +134,12 @@ Public Class GatewayRequestTests
         Assert.Equal("Amount must be greater than 0", response.xError)
         Assert.False(response.Approved)
         Assert.Same(response, completed)
-    End Sub
 
-    <Fact>
-    Public Sub CredentialsAreCheckedBeforeTheCommand()
-        Dim request = New Transaction.Request()
-        Assert.Equal("Required: xKey", request.Process().xError)
-        request.xKey = "key" : request.xVersion = "5.0.0" : request.xSoftwareName = "Tests" : request.xSoftwareVersion = "1"
-        Assert.Equal("xCommand required", request.Process().xError)
+        ' The credentials are checked before the command, and the command before its fields.
+        Dim bare = New Transaction.Request()
+        Assert.Equal("Required: xKey", bare.Process().xError)
+        bare.xKey = "key" : bare.xVersion = "5.0.0" : bare.xSoftwareName = "Tests" : bare.xSoftwareVersion = "1"
+        Assert.Equal("xCommand required", bare.Process().xError)
     End Sub
 
     <Fact>

@@ -68,7 +68,8 @@ Public Class WindowTests
                 EngineTests.WaitForEntry(form)
                 form.mnuInstallments_03.PerformClick()
                 form.mnuInstallments_06.PerformClick()
-                installments = form.GetInstallments()
+                EngineTests.KeyCard(form, "4111111111111111")
+                installments = form.PE.MyRequest.xInstallments
                 form.Close()
             End Sub)
         Assert.Equal(6, installments)
