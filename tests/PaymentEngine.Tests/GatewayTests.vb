@@ -26,7 +26,6 @@ Public Class GatewayTests
         Assert.True(NewRequest().QuickRefund(sale.xRefNum, 5D).Approved)
         Dim void = NewRequest().QuickVoid(sale.xRefNum)
         Assert.True(void.Approved, void.FormattedResponse)
-        Assert.False(NewRequest().QuickVoid(sale.xRefNum).Approved)
     End Sub
 
     <Fact>

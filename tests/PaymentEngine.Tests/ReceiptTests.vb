@@ -29,11 +29,9 @@ Public Class ReceiptTests
         Assert.Contains("Mode: Issuer", text)
         Assert.Contains("AID: A0000000031010", text)
         Assert.EndsWith("MERCHANT COPY", text)
-    End Sub
 
-    <Fact>
-    Public Sub CustomerCopyHasNoSignatureBlock()
-        Dim text = PrintedReceipt(ApprovedEmvSale, False)
+        ' The customer's copy has no signature block.
+        text = PrintedReceipt(ApprovedEmvSale, False)
         Assert.DoesNotContain("x____", text)
         Assert.EndsWith("CUSTOMER COPY", text)
     End Sub
