@@ -169,6 +169,9 @@ Namespace PaymentEngine.IDTech
                 If data.TryGetValue("xTag57") <> "" AndAlso data.TryGetValue("xTag57_") = "" Then data("xMagstripe") = solvodexParse.solvodexParse.xTag57ToMagstripe(data.TryGetValue("xTag57"))
                 ' A PIN the reader took in this read is the PIN block and KSN, as PinCvm joins them.
                 If data.TryGetValue("xTag99") <> "" Then data("xDUKPT") = data.TryGetValue("xTag99") & data.TryGetValue("xTagDFEE51")
+                ' A swipe after the chip failed (the reader's IDTechFallback mark) goes with entry
+                ' mode 80, as the XPI fallback swipe does.
+                If data.TryGetValue("xTagIDTechFallback") = "1" Then data("xPOSEntryMode") = "80"
                 callbackRequest = data.ToClass(New xTransaction.Request)
             Catch ex As Exception
                 Logger.LogException_LogOnly(ex, MethodName_Caller)
