@@ -134,6 +134,17 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub Oos10PingsForTheSerialNumberAndMerchantId()
+        Const ping = "transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^"
+        Using peer As New LoopbackDevice(Function(block) Ascii(ping.Length.ToString("00000") & ping))
+            Using request As New BaseRequest(NewSettings("Ingenico_iCT250.10", peer), False)
+                Assert.Equal("SN777:M42", request.Identifier())
+            End Using
+            Assert.Equal("00021transactiontype^ping^", peer.ReceivedText())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IdTechCardDataKeepsMaskedTagsApartAndPairsThePinBlockWithItsKsn()
         Dim card As New IDTechSDK.IDTTransactionData(Nothing) With {
             .emv_unencryptedTags = IDTechSDK.Common.getByteArray("9F4104000000015A03476173"),

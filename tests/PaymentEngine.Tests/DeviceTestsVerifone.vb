@@ -110,11 +110,26 @@ Public Class DeviceTestsVerifone
     End Sub
 
     <Fact>
-    Public Sub XpiMxOfflineEwicCardRefusedComesBackAsAnErrorResult()
+    Public Sub XpiMxOfflineEwicCardIsReadForItsBenefitsAndARefusedCardIsAnError()
+        Dim frames As New List(Of String)
+        peer = XpiPeer("2610080112345678", frames, AddressOf EwicCard)
+        Dim balance As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCommand = "ebtw:balance"}
+        ConfigureDevice(balance.Settings, "Verifone_Mx915.4", XpiSerialTag)
+        balance.Settings.Internal.Merchant_Ewic_State = "OH"
+        Dim result = Web.HttpUtility.ParseQueryString(RunToCompletion(New OfflineEwicBalanceRequest(balance.Settings, balance)))
+        Assert.Contains(frames, Function(f) Text.RegularExpressions.Regex.IsMatch(f, "^_10\d{14}00$"))
+        Assert.Contains(frames, Function(f) Text.RegularExpressions.Regex.IsMatch(f, "^_20OH\d{14}$"))
+        Assert.Equal("6104000012345678", result("xCardNum"))
+        Assert.Equal("20260601", result("xFirstBenefitDate"))
+        Assert.Equal("20260630", result("xLastBenefitDate"))
+        Assert.Equal("OHWIC0000000001", result("xBenefitsIssuingIdentity"))
+
+        peer.Dispose()
+        LoopbackDevice.ForgetDeviceLinks()
         peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command.StartsWith("_10"), "_110001", Nothing))
         Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCommand = "ebtw:sale"}
         ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
-        Dim result = Web.HttpUtility.ParseQueryString(RunToCompletion(New OfflineEwicSaleRequest(sale.Settings, sale, Nothing)))
+        result = Web.HttpUtility.ParseQueryString(RunToCompletion(New OfflineEwicSaleRequest(sale.Settings, sale, Nothing)))
         Assert.Equal("E", result("xResult"))
         Assert.NotEmpty(result("xError"))
     End Sub
