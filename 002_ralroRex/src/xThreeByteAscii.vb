@@ -156,44 +156,9 @@ Public NotInheritable Class xThreeByteAscii
     End Sub
 
     Public Shared Sub Draw(ByVal fileName As String, ByVal imageType As Drawing.Imaging.ImageFormat)
-
-        'We want to draw the image on an image whose width and height are multiples of 16 pixels
-        Dim width As Integer = (_sigPtData.bounds.width() \ 16) * 16
-        Dim height As Integer = (_sigPtData.bounds.height() \ 16) * 16
-
-        'If width and height are not evenly divisible, add another 16 pixels
-        width += If(_sigPtData.bounds.width() Mod 16 > 0, 16, 0)
-        height += If(_sigPtData.bounds.height() Mod 16 > 0, 16, 0)
-
-        Dim Bmp = New Bitmap(width, height)
-
-        Dim gDest As Drawing.Graphics
-        gDest = Drawing.Graphics.FromImage(Bmp)
-        Dim pn As New Pen(Color.Black)
-
-        gDest.Clear(Color.White)
-
-        ' Pendown is True right after a marker, so the next point starts a new stroke with no line
-        ' to the previous one.
-        Dim pendown As Boolean = False
-        Dim prevPoint As New Point(0, 0)
-        Dim i As Int32
-        For i = 0 To _sigPtData.numPoints - 1
-            If _sigPtData.points(i).X = -1 AndAlso _sigPtData.points(i).Y = -1 Then
-                pendown = True
-            Else
-                If Not pendown Then
-                    gDest.DrawLine(pn, prevPoint, _sigPtData.points(i))
-                End If
-
-                prevPoint = _sigPtData.points(i)
-                pendown = False
-            End If
-        Next i
-
-        gDest.Save()
-        Bmp.Save(fileName, imageType)
-
+        Using Bmp = Draw()
+            Bmp.Save(fileName, imageType)
+        End Using
     End Sub
 
     Public Shared Function Draw() As Bitmap
@@ -212,6 +177,8 @@ Public NotInheritable Class xThreeByteAscii
 
         gDest.Clear(Color.White)
 
+        ' Pendown is True right after a marker, so the next point starts a new stroke with no line
+        ' to the previous one.
         Dim pendown As Boolean = False
         Dim prevPoint As New Point(0, 0)
         Dim i As Int32
