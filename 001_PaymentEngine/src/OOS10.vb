@@ -147,7 +147,8 @@ Namespace PaymentEngine
                     ' number the gateway has no record of is taken as the terminal's own.
                     If Request.xRefNum <> 0 Then
                         Dim original = modOOS.GetOriginalTransaction(Settings, Request.xRefNum)
-                        Fields.AddRange({"referencenumber", Nz(If(original.Count > 0, Nz(original(0)("xOOSRefnum"), ""), ""), Request.xRefNum.ToString)})
+                        Dim terminalRefNum = If(original.Count > 0, Nz(original(0)("xOOSRefnum"), ""), "")
+                        Fields.AddRange({"referencenumber", Nz(terminalRefNum, Request.xRefNum.ToString)})
                     End If
 
                     Dim Reply = ResponseToDictionary(GetData(BuildRequest(Fields)))
