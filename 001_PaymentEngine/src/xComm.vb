@@ -189,7 +189,8 @@ Friend MustInherit Class xComm
     Protected Friend Overloads Overrides Function GetData(Message() As Byte, OverrideTimeout As Integer) As Byte()
         Try
             Logger.Log("Enter", NameOf(GetData))
-            If Message?.Length > 0 Then Send(Message) Else Open()
+            ' A read with no message is an exchange of its own too, so it claims the link for this thread.
+            If Message?.Length > 0 Then Send(Message) Else SetCurrentThread(False) : Open()
             Return ReadReply(OverrideTimeout)
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, NameOf(GetData))
@@ -411,7 +412,8 @@ Friend MustInherit Class xComm_v2
     Protected Friend Overloads Overrides Function GetData(Message() As Byte, OverrideTimeout As Integer) As Byte()
         Try
             Logger.Log("Enter", NameOf(GetData))
-            If Message?.Length > 0 Then Send(Message) Else Open()
+            ' A read with no message is an exchange of its own too, so it claims the link for this thread.
+            If Message?.Length > 0 Then Send(Message) Else SetCurrentThread(False) : Open()
             Return ReadReply(OverrideTimeout)
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, NameOf(GetData))
