@@ -229,7 +229,7 @@ Public Module PaymentEngineExt
                 result.xDeviceData = DeviceBytesToDataType(bytes, request.xDeviceDataType)
                 result.xStatus_Set("Success")
 
-            Case EnumCommandType.DeviceGetNoWait
+            Case EnumCommandType.Device_GetNoWait
                 Dim bytes = request.Device_GetData(New Byte() {})
                 result.xDeviceData = DeviceBytesToDataType(bytes, request.xDeviceDataType)
                 result.xStatus_Set("Success")

@@ -198,7 +198,7 @@ Public Enum EnumCommandType
     ''' <summary>
     ''' Commands of the payment engine and of the programs and devices it works with.
     ''' </summary>
-    DeviceGetNoWait
+    Device_GetNoWait
     UpdateItems
     getEBTWbalance
     setEBTWbalance

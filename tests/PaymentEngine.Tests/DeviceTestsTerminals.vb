@@ -87,13 +87,11 @@ Public Class DeviceTestsTerminals
 
     <Fact>
     Public Sub DeviceCommandSendsOnlyItsOwnMessage()
-        Using peer = LoopbackDevice.Framed(Function(message) If(message = "A26", "A27", Nothing))
+        Using peer As New LoopbackDevice(Function(block) {ACK})
             Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xKey = "key"}
             request.Settings = NewSettings("Pax_A920.3", peer)
             request.Device_Send("A26")
             Assert.Equal(Text(LoopbackDevice.Frame("A26")), peer.ReceivedText())
-            ' A later request, on its own thread, reads the terminal's reply with no message of its own.
-            Assert.Contains("A27", Text(Task.Run(Function() request.Device_GetData(New Byte() {})).Result))
         End Using
     End Sub
 

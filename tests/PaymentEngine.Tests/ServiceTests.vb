@@ -92,6 +92,18 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub DeviceReplyToASentMessageIsReadByALaterRequest()
+        Using peer = LoopbackDevice.Framed(Function(message) If(message = "A26", "A27", Nothing))
+            LoopbackDevice.ForgetDeviceLinks()
+            Dim device = $"xKey=key&xDeviceName=Pax_A920.3&xDeviceIPAddress=127.0.0.1&xDeviceIPPort={peer.Port}&xDeviceDataType=string&xResponseFormat=JSON"
+            Assert.Contains("""xStatus"":""Success""", Send($"xCommand=device:senddata&xDeviceData=A26&{device}"))
+            Dim answer = Send($"xCommand=device:getnowait&{device}")
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.Contains("A27", answer)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CardSaleWithRedirectIsAnsweredByTheRedirect()
         Dim answer = Send($"xCommand=cc:sale&xAmount=3.00&{Card}&xRedirectURL=http://127.0.0.1:9/done%3Forder%3D5")
         Assert.True(answer.StartsWith("HTTP/1.0 307 Temporary Redirect"), answer)
