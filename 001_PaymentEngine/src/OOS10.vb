@@ -106,7 +106,8 @@ Namespace PaymentEngine
             End Function
 
             ''' <summary>
-            ''' The unframed link, kept in the device cache for these settings.
+            ''' The unframed link Send uses, kept in the device cache for these settings (GetData opens
+            ''' one of its own for each exchange).
             ''' </summary>
             Public Sub InstantiateIP() Implements IDevice_IP.InstantiateIP
                 TryAddOrUpdatePinPad(Settings, New xIP.IP(Settings, False, False, False, Nothing))
@@ -118,10 +119,17 @@ Namespace PaymentEngine
 
             ''' <summary>
             ''' Sends Data and waits up to the device timeout for the whole reply: five digits giving
-            ''' the length of what follows, then that many characters.
+            ''' the length of what follows, then that many characters. Each exchange has a link of its
+            ''' own, closed after it as OOS2 does, so a reply that comes after its request gave up is
+            ''' not read by the next one.
             ''' </summary>
             Public Function GetData(ByVal Data As Byte()) As Byte()
-                Return PinPad(Settings).SendV2(Data, Function(Comm, Reply) Reply.Length >= 5 AndAlso Reply.Length >= 5 + NzInt(Reply.GetString(Nothing).Substring(0, 5), 0), Settings.Device_Timeout)
+                Dim Link As New xIP.IP(Settings, False, False, False, Nothing)
+                Try
+                    Return Link.SendV2(Data, Function(Comm, Reply) Reply.Length >= 5 AndAlso Reply.Length >= 5 + NzInt(Reply.GetString(Nothing).Substring(0, 5), 0), Settings.Device_Timeout)
+                Finally
+                    Link.Close()
+                End Try
             End Function
 
             ''' <summary>

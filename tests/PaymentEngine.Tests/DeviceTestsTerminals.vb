@@ -136,11 +136,23 @@ Public Class DeviceTestsTerminals
     <Fact>
     Public Sub Oos10PingsForTheSerialNumberAndMerchantId()
         Const ping = "transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^"
-        Using peer As New LoopbackDevice(Function(block) Ascii(ping.Length.ToString("00000") & ping))
+        ' The terminal answers the first request only after it gave up (the device timeout is 3 s),
+        ' and with a sale's reply; the next request still reads its own answer.
+        Const late = "transactiontype^sale^responsecode^00^"
+        Dim answers = 0
+        Using peer As New LoopbackDevice(
+            Function(block)
+                Dim first = Threading.Interlocked.Increment(answers) = 1
+                Threading.Thread.Sleep(If(first, 3500, 300))
+                Return Ascii(If(first, late.Length.ToString("00000") & late, ping.Length.ToString("00000") & ping))
+            End Function)
+            Using request As New BaseRequest(NewSettings("Ingenico_iCT250.10", peer), False)
+                Assert.Throws(Of TimeoutException)(Function() request.Identifier())
+            End Using
             Using request As New BaseRequest(NewSettings("Ingenico_iCT250.10", peer), False)
                 Assert.Equal("SN777:M42", request.Identifier())
             End Using
-            Assert.Equal("00021transactiontype^ping^", peer.ReceivedText())
+            Assert.Equal("00021transactiontype^ping^00021transactiontype^ping^", peer.ReceivedText())
         End Using
     End Sub
 
