@@ -212,7 +212,8 @@ Namespace PaymentEngine
                 Send(Reset_10())
                 Return ParseCardRead(PinPad(MySettings).GetData(CardRead_23_87(False, "Please Swipe Card", ""), MySettings.Device_Timeout)).ToString
             Catch ex As Exception
-                Throw Logger.LogException_LogOnly(ex, "Swipe")
+                Logger.LogException_LogOnly(ex, "Swipe")
+                Return xGateway.modGateway.ExceptionResponse(ex).ToString
             Finally
                 Logger.Log("Exit", "Swipe")
             End Try
@@ -297,7 +298,9 @@ Namespace PaymentEngine
                     End Select
                 Loop
             Catch ex As Exception
-                Throw Logger.LogException_LogOnly(ex, "Insert")
+                ' A failure comes back as an error result with its reason, as a terminal's transaction does.
+                Logger.LogException_LogOnly(ex, "Insert")
+                Return xGateway.modGateway.ExceptionResponse(ex)
             Finally
                 Logger.Log("Exit", "Insert")
             End Try

@@ -133,12 +133,13 @@ Public Class EngineTests
     ''' </summary>
     <Fact>
     Public Sub ChipSaleTheCardDeclinesAfterApprovalIsVoided()
-        Dim FS = ChrW(28)
+        Dim FS = ChrW(28), refused = False
         Dim sent As New List(Of String)
         Using peer = LoopbackDevice.Framed(
             Function(message)
                 Dim reply As String = Nothing
                 If message = "07." Then reply = $"07.Maker{FS}Model{FS}12345678"
+                If message.StartsWith("23.") AndAlso refused Then Return "23.1"
                 If message.StartsWith("23.") Then reply = String.Join(FS, "33.03.0000", "T9F1E:0008:h3132333435363738", "T57:0011:h4111111111111111D30121010000000000",
                                                                       "T5A:0008:h4111111111111111", "T9F39:0001:h05", "T9F34:0003:h1E0300", "T9F27:0001:h80")
                 If message.StartsWith("33.04") Then reply = $"33.05.0000{FS}T9F27:0001:h00"
@@ -152,6 +153,11 @@ Public Class EngineTests
             Assert.False(response.Approved)
             Assert.Equal("Terminal Decline (RA 2GAC)", response.xError)
             Assert.Contains(sent, Function(m) m.StartsWith("33.04"))
+
+            ' A card read the terminal refuses reaches the caller with the terminal's status.
+            refused = True
+            request.xAmount = 12.5D
+            Assert.Contains("Card Read Failed (1)", SilentDeviceSale(request, "Ingenico_iSC250.6", peer).xError)
         End Using
     End Sub
 
