@@ -133,7 +133,7 @@ Public Class EngineTests
     ''' </summary>
     <Fact>
     Public Sub ChipSaleTheCardDeclinesAfterApprovalIsVoided()
-        Dim FS = ChrW(28), refused = False
+        Dim FS = ChrW(28), refused = False, cardRemoved = False
         Dim sent As New List(Of String)
         Using peer = LoopbackDevice.Framed(
             Function(message)
@@ -142,7 +142,7 @@ Public Class EngineTests
                 If message.StartsWith("23.") AndAlso refused Then Return "23.1"
                 If message.StartsWith("23.") Then reply = String.Join(FS, "33.03.0000", "T9F1E:0008:h3132333435363738", "T57:0011:h4111111111111111D30121010000000000",
                                                                       "T5A:0008:h4111111111111111", "T9F39:0001:h05", "T9F34:0003:h1E0300", "T9F27:0001:h80")
-                If message.StartsWith("33.04") Then reply = $"33.05.0000{FS}T9F27:0001:h00"
+                If message.StartsWith("33.04") Then reply = If(cardRemoved, "33.05.0000", $"33.05.0000{FS}T9F27:0001:h00")
                 Return reply
             End Function, sent)
             Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
@@ -153,6 +153,11 @@ Public Class EngineTests
             Assert.False(response.Approved)
             Assert.Equal("Terminal Decline (RA 2GAC)", response.xError)
             Assert.Contains(sent, Function(m) m.StartsWith("33.04"))
+
+            ' A card that gives no second cryptogram (removed) is taken as declining: the sale is voided.
+            cardRemoved = True
+            request.xAmount = 12.5D
+            Assert.Equal("Terminal Decline (RA 2GAC)", SilentDeviceSale(request, "Ingenico_iSC250.6", peer).xError)
 
             ' A card read the terminal refuses reaches the caller with the terminal's status.
             refused = True
