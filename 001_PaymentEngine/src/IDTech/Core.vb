@@ -268,10 +268,11 @@ Namespace PaymentEngine.IDTech
         End Sub
 
         ''' <summary>
-        ''' Releases a caller waiting on the reader with a UserCanceledException.
+        ''' Releases a caller waiting on the reader with the links' abort message, so the engine drops
+        ''' the cancelled read as it drops a read another exchange took over, and not as a device error.
         ''' </summary>
         Public Function TryCancelRequest() As Boolean Implements IDevice_Cancel.TryCancelRequest
-            callbackException = New UserCanceledException("Cancelled")
+            callbackException = New Exception_Info(MSG_Aborting_due_to_thread_ID)
             waitHandle.Set()
             Return True
         End Function
