@@ -134,13 +134,12 @@ Partial Friend Class frmPaymentEngine
     End Sub
 
     ''' <summary>
-    ''' Copies the keyed entries onto the request. Only boxes that hold a value are copied, so what
-    ''' the caller sent stays when a box is left empty. The expiration box reads "0000" when empty
-    ''' (its prompt character is "0"). Allow Duplicate, when checked, allows a duplicate.
+    ''' Copies the cardholder entries onto the request. Only boxes that hold a value are copied, so
+    ''' what the caller sent stays when a box is left empty. The expiry and CVV go with the keyed
+    ''' card's own data, so they are not kept for a later card. Allow Duplicate, when checked,
+    ''' allows a duplicate.
     ''' </summary>
     Friend Sub PopulateRequest(myRequest As xTransaction.Request)
-        If NzInt(txtExpiration.Text.Trim, 0) > 0 Then myRequest.xExp = txtExpiration.Text.Trim
-        If txtCVV.Text.Trim <> "" Then myRequest.xCVV = txtCVV.Text.Trim
         If txtName.Text.Trim <> "" Then myRequest.xName = txtName.Text.Trim
         If txtStreet.Text.Trim <> "" Then myRequest.xStreet = txtStreet.Text.Trim
         If txtZip.Text.Trim <> "" Then myRequest.xZip = txtZip.Text.Trim
