@@ -265,8 +265,9 @@ Public Class DeviceTipMultiOption
                                 If tipResponse.Trim.Contains("$"c) Then
                                     tipResponse = tipResponse.Replace("$", "")
                                 Else
-                                    ' A raw "15" with Amount 40 gives "6".
-                                    tipResponse = (Amount * solvodexCore.NzDec(tipResponse.Replace("%", ""), 0D) / 100D).ToString
+                                    ' A raw "15" with Amount 40 gives "6"; the tip is rounded to the cent its
+                                    ' button shows, so 15% of 40.05 is 6.01.
+                                    tipResponse = Math.Round(Amount * solvodexCore.NzDec(tipResponse.Replace("%", ""), 0D) / 100D, 2, MidpointRounding.AwayFromZero).ToString
                                 End If
                             End If
                             fResp = False

@@ -275,7 +275,7 @@ Namespace PaymentEngine
                 Send(Reset_10())
                 Send(CommandType_14(If(IsNegativeAmount, ".03", ".01")))
                 Send(PaymentType_04(If(IsDebit, "A", "B"), Amount))
-                Send(Amount_13(Amount))
+                Send(Amount_13(Amount, Request.xCashbackAmount))
                 Send(CardRead_23_87(False, "Insert, Swipe or Tap Card", ""))
 
                 Dim Data As New solvodexDictionary

@@ -35,8 +35,19 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
-    Public Sub IngenicoRbaGivesTheCardTheHostsEmvDataAndAPartialApprovalsAmount()
-        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("33.04"), $"33.05.0000{FS}T9F27:0001:h40", Nothing))
+    Public Sub IngenicoRbaGivesTheCardItsCashbackTheHostsEmvDataAndAPartialApprovalsAmount()
+        Using peer = LoopbackDevice.Framed(
+            Function(message)
+                If message = "07." Then Return $"07.Maker{FS}Model{FS}12345678"
+                If message.StartsWith("23.") Then Return "23.1"
+                Return If(message.StartsWith("33.04"), $"33.05.0000{FS}T9F27:0001:h40", Nothing)
+            End Function)
+            ' The card read gives the terminal the sale's cashback after its amount.
+            Dim withCashback As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xAmount = 30D, .xCashbackAmount = 10D}
+            Dim settings = NewSettings("Ingenico_iSC250.6", peer)
+            settings.SetDevice_Initialization_Required("Test")
+            DeviceTestsVerifone.RunToCompletion(New InsertSwipeTapRequest(settings, withCashback, 30D, False, True, Nothing))
+            Assert.Contains("13.3000" & ChrW(&H1D) & "1000", peer.ReceivedText())
             Dim response As New ralroRex.xGateway.Transaction.Response With {.xEMVResponseData = "8A023030", .xAuthAmount = "12.50"}
             Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xAmount = 20D}
             Using request As New BaseRequest(NewSettings("Ingenico_iSC250.6", peer), False)
