@@ -39,7 +39,8 @@ Friend Class InsertSwipeTapRequest
                 e.Cancel = True
             End If
         Catch ex As Exception
-            ' An unsupported device or a device failure leaves the result Nothing, never "".
+            ' An unsupported device or a failure the driver throws leaves the result Nothing, never "".
+            ' A driver that reports its failure returns it as an error result instead.
             Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
         Finally
             Logger.Log("Exit", "WorkerBee_DoWork")

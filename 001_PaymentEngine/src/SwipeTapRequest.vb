@@ -33,8 +33,9 @@ Namespace PaymentEngine
                     e.Cancel = True
                 End If
             Catch ex As Exception
-                ' Every failure, including an unsupported device, is only logged. e.Result stays
-                ' Nothing and RunWorkerCompleted sees no Error.
+                ' Every failure thrown here, including an unsupported device, is only logged. e.Result
+                ' stays Nothing and RunWorkerCompleted sees no Error. A driver that reports its
+                ' failure returns it as an error result instead.
                 Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
             Finally
                 Logger.Log("Exit", "WorkerBee_DoWork")

@@ -239,9 +239,9 @@ Module modDevice
     ''' its 8A and 91 ("Z3", unable to go online, when the host gave no decision). The host's tags
     ''' come in the reply's EMV data (xEMVResponseData), or as reply fields of their own. A
     ''' partial approval first gives the card the approved amount. The card's second cryptogram
-    ''' tags go onto Response and its 9F27 gives the result. A card that cannot take the answer
-    ''' (removed, or a reply without its cryptogram) counts as declining it (AAC), so an approval is
-    ''' reversed and the payment still reaches its final status.
+    ''' tags go onto Response and its 9F27 gives the result. Any failure to give the card the answer
+    ''' (a removed card, a reply without its cryptogram, a lost link) counts as the card declining it
+    ''' (AAC), so an approval is reversed and the payment still reaches its final status.
     ''' </summary>
     Friend Function HostResponse_EMV(device As IDevice_EMV, Request As xTransaction.Request, ByRef Response As xGateway.Transaction.Response, HostDecision As xEMV.EnumHostDecision) As xEMV.EnumCryptogram
         Try
