@@ -212,8 +212,7 @@ Namespace PaymentEngine
                 Send(Reset_10())
                 Return ParseCardRead(PinPad(MySettings).GetData(CardRead_23_87(False, "Please Swipe Card", ""), MySettings.Device_Timeout)).ToString
             Catch ex As Exception
-                Logger.LogException_LogOnly(ex, "Swipe")
-                Return xGateway.modGateway.ExceptionResponse(ex).ToString
+                Throw Logger.LogException_LogOnly(ex, "Swipe")
             Finally
                 Logger.Log("Exit", "Swipe")
             End Try
@@ -298,9 +297,7 @@ Namespace PaymentEngine
                     End Select
                 Loop
             Catch ex As Exception
-                ' A failure comes back as an error result with its reason, as a terminal's transaction does.
-                Logger.LogException_LogOnly(ex, "Insert")
-                Return xGateway.modGateway.ExceptionResponse(ex)
+                Throw Logger.LogException_LogOnly(ex, "Insert")
             Finally
                 Logger.Log("Exit", "Insert")
             End Try

@@ -188,13 +188,7 @@ Partial Class Device_XPI_Core
     ''' Waits for a swipe and returns the card data as a dictionary string.
     ''' </summary>
     Public Function Swipe(WorkerBee As BackgroundWorker, Amount As Decimal) As String Implements IDevice_Swipe.Swipe
-        ' A failure comes back as an error result with its reason, as the chip read's does.
-        Try
-            Return Swipe(WorkerBee, Nothing, Amount, True).ToDictionary(solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToString
-        Catch ex As Exception
-            Logger.LogException_LogOnly(ex, "Swipe")
-            Return xGateway.modGateway.ExceptionResponse(ex).ToString
-        End Try
+        Return Swipe(WorkerBee, Nothing, Amount, True).ToDictionary(solvodexDictionary.EnumListTypes.Fields).ToCopy(True).ToString
     End Function
 
     ''' <summary>

@@ -35,9 +35,7 @@ Partial Class Device_XPI_Core
             If reply.xTag9FA005 <> "" Then ReturnValue("xDUKPT") = reply.DUKPT
             Return ReturnValue
         Catch ex As Exception
-            ' A failure comes back as an error result with its reason, as a terminal's transaction does.
-            Logger.LogException_LogOnly(ex)
-            Return xGateway.modGateway.ExceptionResponse(ex)
+            Throw Logger.LogException_LogOnly(ex)
         Finally
             Logger.Log("Exit")
         End Try

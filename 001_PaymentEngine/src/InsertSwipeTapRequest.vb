@@ -34,13 +34,19 @@ Friend Class InsertSwipeTapRequest
 
             ' The worker goes to the device call. A cancel is reported only after the call
             ' returns, and then RunWorkerCompleted cannot read Result.
-            e.Result = Nz(mDevice.Insert(DirectCast(sender, System.ComponentModel.BackgroundWorker), Me.transactionRequest, Me.amount, Me.isNegativeAmount, Me.isDebit), "")
+            ' A failure of the read comes back as an error result with its reason, as a terminal's
+            ' transaction does.
+            Try
+                e.Result = Nz(mDevice.Insert(DirectCast(sender, System.ComponentModel.BackgroundWorker), Me.transactionRequest, Me.amount, Me.isNegativeAmount, Me.isDebit), "")
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
+                e.Result = xGateway.modGateway.ExceptionResponse(ex)
+            End Try
             If DirectCast(sender, System.ComponentModel.BackgroundWorker).CancellationPending Then
                 e.Cancel = True
             End If
         Catch ex As Exception
-            ' An unsupported device or a failure the driver throws leaves the result Nothing, never "".
-            ' A driver that reports its failure returns it as an error result instead.
+            ' An unsupported device leaves the result Nothing, never "".
             Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
         Finally
             Logger.Log("Exit", "WorkerBee_DoWork")

@@ -28,14 +28,20 @@ Namespace PaymentEngine
 
                 ' The worker is handed to the device call so the call can reach
                 ' CancellationPending. Nz turns a Nothing answer into "".
-                e.Result = Nz(mDevice.Swipe(DirectCast(sender, System.ComponentModel.BackgroundWorker), amount), "")
+                ' A failure of the read comes back as an error result with its reason, as a terminal's
+                ' transaction does.
+                Try
+                    e.Result = Nz(mDevice.Swipe(DirectCast(sender, System.ComponentModel.BackgroundWorker), amount), "")
+                Catch ex As Exception
+                    Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
+                    e.Result = xGateway.modGateway.ExceptionResponse(ex).ToString
+                End Try
                 If DirectCast(sender, System.ComponentModel.BackgroundWorker).CancellationPending Then
                     e.Cancel = True
                 End If
             Catch ex As Exception
-                ' Every failure thrown here, including an unsupported device, is only logged. e.Result
-                ' stays Nothing and RunWorkerCompleted sees no Error. A driver that reports its
-                ' failure returns it as an error result instead.
+                ' An unsupported device is only logged. e.Result stays Nothing and RunWorkerCompleted
+                ' sees no Error.
                 Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
             Finally
                 Logger.Log("Exit", "WorkerBee_DoWork")

@@ -231,15 +231,9 @@ Namespace PaymentEngine.IDTech
                                Amount As Decimal,
                                IsNegativeAmount As Boolean,
                                IsDebit As Boolean) As solvodexDictionary Implements IDevice_EMV.Insert
-            ' A failure comes back as an error result with its reason, as a terminal's transaction does.
-            Try
-                Dim card = StartTransaction(Amount, NzLng(Math.Abs(Amount) * 100, 0).ToString("000000000000"))
-                If card Is Nothing Then Throw New MissingRequiredValueException("No response received")
-                Return card.ToDictionary.ToCopy(True)
-            Catch ex As Exception
-                Logger.LogException_LogOnly(ex, "Insert")
-                Return xGateway.modGateway.ExceptionResponse(ex)
-            End Try
+            Dim card = StartTransaction(Amount, NzLng(Math.Abs(Amount) * 100, 0).ToString("000000000000"))
+            If card Is Nothing Then Throw New MissingRequiredValueException("No response received")
+            Return card.ToDictionary.ToCopy(True)
         End Function
 
         ''' <summary>
