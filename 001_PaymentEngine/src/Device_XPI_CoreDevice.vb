@@ -25,10 +25,10 @@ Partial Class Device_XPI_Core
     End Function
 
     ''' <summary>
-    ''' The device's serial number (S95).
+    ''' The device's serial number (S95), without its field padding.
     ''' </summary>
     Public Function Identifier() As String Implements IDevice_Validate.Identifier
-        Return GetS95(PinPad(Settings)).SerialNumber
+        Return GetS95(PinPad(Settings)).SerialNumber.Trim
     End Function
 
     ''' <summary>
@@ -84,7 +84,7 @@ Partial Class Device_XPI_Core
 
             If IsFormAgentDevice Then
                 SetDeviceVariables()
-                DownloadWelcomeImages(s95.SerialNumber)
+                DownloadWelcomeImages(s95.SerialNumber.Trim)
             End If
             If MyEnableEMV Then LoadEmvTables(deviceType)
 

@@ -33,11 +33,11 @@ Public Class DeviceTestsVerifone
     ''' <summary>
     ''' An Mx model over TCP: every message goes out as a two-byte length, STX, the command, ETX and
     ''' LRC and is acknowledged. Building the request cancels ("72") and checks the serial number
-    ''' (S95); the PIN request then asks for online PIN with S23 and returns PIN block and KSN.
+    ''' (S95, a short one padded in its field, which comes back without the padding); the PIN request then asks for online PIN with S23 and returns PIN block and KSN.
     ''' </summary>
     <Fact>
     Public Sub XpiMxPinRequestSendsFramedS23AndReturnsPinBlockAndKsn()
-        Const serial = "2610080112345678"
+        Const serial = "12345678"
         Dim frames As New List(Of String)
         peer = XpiPeer(serial, frames,
             Function(command) If(command.StartsWith("S23"), $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF", Nothing))
@@ -286,7 +286,7 @@ Public Class DeviceTestsVerifone
     ''' and contactless firmware (72, 20), with one-space gaps at 18, 27 and 62.
     ''' </summary>
     Private Shared Function XpiS95Reply(serial As String) As String
-        Return $"00{"MX915",-16} XPI53.0a CORE1.00 KRNL7.01 {serial} RFS30251 {"CTLS4.011609",-20}"
+        Return $"00{"MX915",-16} XPI53.0a CORE1.00 KRNL7.01 {serial,-16} RFS30251 {"CTLS4.011609",-20}"
     End Function
 
     Private Shared Function PvmReply(ParamArray fields As XElement()) As Byte()
