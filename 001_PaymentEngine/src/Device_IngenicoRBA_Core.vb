@@ -284,13 +284,13 @@ Namespace PaymentEngine
                     Dim Reply As String = ReadReply()
                     Select Case Reply.xLeft(5)
                         Case "33.02"
-                            Data.AddOrUpdateRange(ParseTags(Reply))
+                            Data.AddOrUpdateRange(New Response(Reply).TLVs)
                         Case "33.03"
-                            Data.AddOrUpdateRange(ParseTags(Reply))
+                            Data.AddOrUpdateRange(New Response(Reply).TLVs)
                             Dim serialNumber = Data.TryGetValue("xTag9F1E")
                             SetSerialNum(MySettings, serialNumber)
                             Data("xTag9F1E") = serialNumber
-                            Data("xMagstripe") = solvodexParse.solvodexParse.xTag57ToMagstripe(Data.TryGetValue("xTag57"))
+                            Data("xMagstripe") = solvodexParse.solvodexParse.xTag57ToMagstripe(Data.TryGetValue("xTag57").ToUpper)
                             Return Data
                         Case Else
                             If Reply.StartsWith("23.") OrElse Reply.StartsWith("87.") Then Return ParseCardRead(Reply)
@@ -334,7 +334,7 @@ Namespace PaymentEngine
                 Do
                     Reply = ReadReply()
                 Loop Until Reply.StartsWith("33.05")
-                Return ParseTags(Reply).ToClass(New modPaymentEngine.HostResponse_2GAC, Nothing, solvodexDictionary.EnumListTypes.Fields)
+                Return New Response(Reply).TLVs.ToClass(New modPaymentEngine.HostResponse_2GAC, Nothing, solvodexDictionary.EnumListTypes.Fields)
             Catch ex As Exception
                 Throw Logger.LogException_LogOnly(ex, "HostResponse_2GAC")
             Finally

@@ -200,24 +200,6 @@ Tag & FS              'FS Terminating
         End Function
 
         ''' <summary>
-        ''' Reads the tags of an EMV reply (33.02, 33.03, 33.05), written field by field as aTag,
-        ''' hTag and dTag write them, e.g. "T9F02:0006:h000000001000". Each tag comes back as
-        ''' "xTag" + name ("xTagD" + name for the proprietary D tags) with its value as upper-case
-        ''' hex; an ASCII value ("a") is turned into hex.
-        ''' </summary>
-        Friend Function ParseTags(Reply As String) As solvodexDictionary
-            Dim Tags As New solvodexDictionary
-            For Each Field In Reply.Split(CharFS)
-                Dim Parts = Field.Split({":"c}, 3)
-                If Parts.Length < 3 OrElse Parts(2) = "" OrElse Not (Field.StartsWith("T") OrElse Field.StartsWith("D")) Then Continue For
-                Dim Value As String = Parts(2).Substring(1)
-                If Parts(2).StartsWith("a") Then Value = Value.ToHex.RemoveHexWhitespace
-                Tags(If(Field.StartsWith("D"), "xTagD", "xTag") & Parts(0).Substring(1)) = Value.ToUpper
-            Next
-            Return Tags
-        End Function
-
-        ''' <summary>
         ''' Reads a card read reply: "23." ("87." when encrypted), the status, then tracks 1, 2 and
         ''' 3 separated by FS. Tracks 1 and 2 come back as xMagstripe, each with its sentinels.
         ''' </summary>

@@ -40,7 +40,7 @@ Public Class DeviceTestsTerminals
             Function(message)
                 If message = "07." Then Return $"07.Maker{FS}Model{FS}12345678"
                 If message.StartsWith("23.") Then Return "23.1"
-                Return If(message.StartsWith("33.04"), $"33.05.0000{FS}T9F27:0001:h40", Nothing)
+                Return If(message.StartsWith("33.04"), $"33.05.0000{FS}T9F27:0001:h40{FS}T9F26:0008:h0102030405060708", Nothing)
             End Function)
             ' The card read gives the terminal the sale's cashback after its amount.
             Dim withCashback As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xAmount = 30D, .xCashbackAmount = 10D}

@@ -140,9 +140,9 @@ Public Class EngineTests
                 Dim reply As String = Nothing
                 If message = "07." Then reply = $"07.Maker{FS}Model{FS}12345678"
                 If message.StartsWith("23.") AndAlso refused Then Return "23.1"
-                If message.StartsWith("23.") Then reply = String.Join(FS, "33.03.0000", "T9F1E:0008:h3132333435363738", "T57:0011:h4111111111111111D30121010000000000",
+                If message.StartsWith("23.") Then reply = String.Join(FS, "33.03.0000", "T9F1E:0008:h3132333435363738", "T57:0011:h4111111111111111d30121010000000000",
                                                                       "T5A:0008:h4111111111111111", "T9F39:0001:h05", "T9F34:0003:h1E0300", "T9F27:0001:h80")
-                If message.StartsWith("33.04") Then reply = If(cardRemoved, "33.05.0000", $"33.05.0000{FS}T9F27:0001:h00")
+                If message.StartsWith("33.04") Then reply = If(cardRemoved, "33.05.0000", $"33.05.0000{FS}T9F27:0001:h00{FS}T9F26:0008:h0102030405060708")
                 Return reply
             End Function, sent)
             Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
