@@ -167,7 +167,7 @@ Public Class EngineTests
     End Sub
 
     <Fact>
-    Public Sub KeyedCardsInTheWindowAreApprovedAndCloseIt()
+    Public Sub KeyedAndStoredCardsInTheWindowAreApprovedAndCloseIt()
         ' A credit card sale, and a gift card shorter than a credit card.
         For Each keyed In {(Command:="cc:sale", Card:="4111111111111111"), (Command:="gift:issue", Card:="601234567890")}
             Dim request = NewRequest(keyed.Command, 12D)
@@ -178,6 +178,22 @@ Public Class EngineTests
             Assert.True(response.xRefNum > 0)
             Assert.Equal("", Nz(response.xRemainingBalanceEBTW, ""))
         Next
+        ' A stored card is offered by its number and charged from its button.
+        Dim stored = NewRequest("cc:sale", 9D)
+        stored.ExitFormIfApproved = True
+        stored.EnableStoredAccount = True
+        stored.xCardNum = "4111111111111111"
+        stored.xExp = "1230"
+        Dim offered = ""
+        Dim storedResponse = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() stored.ProcessOutOfScope(),
+            Sub(form)
+                WaitForEntry(form)
+                offered = form.cmdStoredAccount.Text
+                form.cmdStoredAccount.PerformClick()
+            End Sub)
+        Assert.True(storedResponse.Approved, storedResponse.FormattedResponse)
+        Assert.Equal("Use 4xxxxxxxxxxx1111 (ALT + &S)", offered)
     End Sub
 
     <Fact>

@@ -76,7 +76,7 @@ Public Class Request
     <xNonSerialized()> Public Property EnableWelcomeScreen As Boolean
     <xNonSerialized()> Public Property EnableStoredAccount As Boolean
     ''' <summary>The warning shown with a stored card: {0} masked number, {1} last four, {2} card type.</summary>
-    <xNonSerialized()> Public Property StoredAccount_Message As String = ""
+    <xNonSerialized()> Public Property StoredAccount_Message As String = "Use {0} (ALT + &S)"
     <xNonSerialized()> Public Property EnableAmountConfirmationPrompt As Boolean
     <xNonSerialized()> Public Property EnableServiceFee As Boolean
     <xNonSerialized()> Public Property EnableConvenienceFee As Boolean
