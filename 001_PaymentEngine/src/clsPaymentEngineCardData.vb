@@ -45,7 +45,8 @@ Partial Friend Class clsPaymentEngine
 
     ''' <summary>
     ''' Asks the cardholder on the device whether the card is to be used as credit or debit; True
-    ''' for debit. A device that can't ask, or an answer that is neither, gives isDebitOtherwise.
+    ''' for debit. A device that can't ask, or an answer that is neither, gives isDebitOtherwise;
+    ''' a prompt that failed ("Error", as for the EBT type) or was cancelled throws.
     ''' </summary>
     Private Function IsDebit_Prompt(device As IDevice, settings As PaymentEngineSettings, isDebitOtherwise As Boolean) As Boolean
         Dim prompt = TryCast(device, IDevice_Prompt)
@@ -54,6 +55,7 @@ Partial Friend Class clsPaymentEngine
             Case "DEBIT" : Return True
             Case "CREDIT" : Return False
             Case "CANCEL" : Throw New Exception_Info("User canceled Credit/Debit selection")
+            Case "ERROR" : Throw New Exception_Info("Error getting Credit/Debit selection")
             Case Else : Return isDebitOtherwise
         End Select
     End Function
