@@ -26,8 +26,14 @@ Friend Class KeyedEntryRequest
             End If
 
             ' This call is not wrapped in Nz and gets no worker. The result is whatever KeyedEntry
-            ' returns, and a cancel is noticed only after entry ends.
-            e.Result = mDevice.KeyedEntry(Me.transactionRequest)
+            ' returns, and a cancel is noticed only after entry ends. A failure of the entry comes
+            ' back as an error result with its reason, as a failed card read does.
+            Try
+                e.Result = mDevice.KeyedEntry(Me.transactionRequest)
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
+                e.Result = xGateway.modGateway.ExceptionResponse(ex).ToString
+            End Try
             If DirectCast(sender, System.ComponentModel.BackgroundWorker).CancellationPending Then
                 e.Cancel = True
             End If

@@ -33,14 +33,16 @@ Public Class DeviceTestsVerifone
     ''' <summary>
     ''' An Mx model over TCP: every message goes out as a two-byte length, STX, the command, ETX and
     ''' LRC and is acknowledged. Building the request cancels ("72") and checks the serial number
-    ''' (S95, a short one padded in its field, which comes back without the padding); the PIN request then asks for online PIN with S23 and returns PIN block and KSN.
+    ''' (S95, a short one padded in its field, which comes back without the padding); the PIN
+    ''' request then asks for online PIN with S23 and returns PIN block and KSN; keyed entry that
+    ''' the customer cancels is an error result.
     ''' </summary>
     <Fact>
     Public Sub XpiMxPinRequestSendsFramedS23AndReturnsPinBlockAndKsn()
         Const serial = "12345678"
         Dim frames As New List(Of String)
         peer = XpiPeer(serial, frames,
-            Function(command) If(command.StartsWith("S23"), $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF", Nothing))
+            Function(command) If(command.StartsWith("S23"), $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF", If(command.StartsWith("S16"), "03", Nothing)))
         Dim settings = DeviceSettings("Verifone_Mx915.4", XpiSerialTag)
 
         Dim request As New PinRequest(settings, 12.50D, "4111111111111111", Nothing, True, "cc:sale", False)
@@ -50,6 +52,10 @@ Public Class DeviceTestsVerifone
         Assert.Equal({"72", "S95", $"S230{FS}1{FS}03{FS}12.50{FS}4111111111111111{FS}0{FS}0{FS}1{FS}0"}, frames)
         Assert.Equal("1234567890ABCDEF" & "FFFF9876543210E00001", pin)
         Assert.Equal(serial, request.Identifier())
+        ' Keyed entry on the reader that the customer cancels (S16 status 03) comes back as an
+        ' error result with the reader's status.
+        Dim keyed = RunToCompletion(New KeyedEntryRequest(settings, New PaymentEngine.xTransaction.Request))
+        Assert.Equal("Command: S16, Error Code: 03", New ralroRex.solvodexDictionary(keyed).TryGetValue("xError"))
     End Sub
 
     ''' <summary>

@@ -266,10 +266,11 @@ Public Class Request
 
     ''' <summary>
     ''' Asks the cardholder to confirm on the device; returns the answer ("Yes", "No"), or "" when
-    ''' there is none.
+    ''' there is none (the device request's "-2").
     ''' </summary>
     Public Function Device_PromptForConfirmation(messageLine1 As String, Optional messageLine2 As String = "") As String
-        Return GetDeviceData(EnumRequestTypes.Confirmation, MerchantKey, Settings, False, 0D, Nothing, messageLine1, Me, messageLine2)
+        Dim answer = GetDeviceData(EnumRequestTypes.Confirmation, MerchantKey, Settings, False, 0D, Nothing, messageLine1, Me, messageLine2)
+        Return If(answer = "-2", "", answer)
     End Function
 
     ''' <summary>Asks the cardholder for an entry (such as a PIN) on the device.</summary>
@@ -294,9 +295,13 @@ Public Class Request
         End Using
     End Sub
 
-    ''' <summary>Captures the cardholder's signature on the device, in base64.</summary>
+    ''' <summary>
+    ''' Captures the cardholder's signature on the device, in base64; "" when none came back (the
+    ''' device request's "-2"), as the engine's own signature step reads it.
+    ''' </summary>
     Public Function GetSignature(Optional message As String = "") As String
-        Return GetDeviceData(EnumRequestTypes.Signature, MerchantKey, Settings, False, 0D, Nothing, message, Me)
+        Dim signature = GetDeviceData(EnumRequestTypes.Signature, MerchantKey, Settings, False, 0D, Nothing, message, Me)
+        Return If(signature = "-2", "", signature)
     End Function
 
     ''' <summary>
