@@ -25,8 +25,14 @@ Module Program
                     Return
                 End Try
 
-                Dim settings As New PaymentEngineExtSettingsBase
-                settings.Load(PaymentEnginePath("PaymentEngineExt.xml"))
+                ' Without a settings file the service signs nothing itself: requests go with the
+                ' caller's own key and software name, as when the status socket starts it.
+                Dim settingsPath = PaymentEnginePath("PaymentEngineExt.xml")
+                Dim settings As PaymentEngineExtSettingsBase = Nothing
+                If File.Exists(settingsPath) Then
+                    settings = New PaymentEngineExtSettingsBase
+                    settings.Load(settingsPath)
+                End If
 
                 ' The listener is made with the settings first: a status client that connects starts
                 ' the same listener by its Instance, which keeps the first call's settings.
