@@ -211,7 +211,7 @@ Partial Public Module modPaymentEngine
 
 #Region "Offline"
         Public Property EnableOfflineTransactions As Boolean
-        Public Property OfflineTransactionMaxAmount As Decimal
+        Public Property OfflineTransactionMaxAmount As Decimal = 50
         Public Property OfflineTransactionRequireConfirmation As Boolean
         Public Property OfflineTransactionRequireCustomer As Boolean
         ''' <summary>The commands that may run offline, separated by ";", such as "cc:sale;cc:credit".</summary>
