@@ -359,7 +359,8 @@ Partial Public Module modPaymentEngine
 
         ''' <summary>
         ''' The merchant's public key, asked of the gateway (report "merchantload4") with the
-        ''' settings' merchant key the first time and kept in Merchant_Load4.
+        ''' settings' merchant key the first time and kept in Merchant_Load4. A refused report is only
+        ''' logged and the key stays empty; the steps that need it refuse an empty one.
         ''' </summary>
         Public Function GetMerchantLoad4() As String
             If Merchant_Load4.IsNullOrWhiteSpace Then
@@ -367,7 +368,10 @@ Partial Public Module modPaymentEngine
                     .xCommand = "report:merchantload4"
                 }
                 Dim response = report.Process(MySettings.GatewayURL)
-                If Not response.Approved Then Throw New Exception_Info(response.FormattedResponse)
+                If Not response.Approved Then
+                    Logger.Log(response.FormattedResponse, NameOf(GetMerchantLoad4))
+                    Return Merchant_Load4
+                End If
                 Merchant_Load4 = response.AdditionalParameters.TryGetValue("xMerchantLoad4")
                 Save()
             End If

@@ -160,9 +160,10 @@ Public Class Response
 
     ''' <summary>
     ''' Writes the signature image (xSignature, base64) to fileName, as a PNG when its extension is
-    ''' .png and as a JPEG otherwise.
+    ''' .png and as a JPEG otherwise. Its folder is made when missing.
     ''' </summary>
     Public Sub xSignature_Save(fileName As String)
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(fileName)))
         Dim format = If(IO.Path.GetExtension(fileName).Equals(".png", StringComparison.OrdinalIgnoreCase), Imaging.ImageFormat.Png, Imaging.ImageFormat.Jpeg)
         Using stream As New IO.MemoryStream(xSignature.Base64ToBytes)
             Using image As Image = Image.FromStream(stream)
