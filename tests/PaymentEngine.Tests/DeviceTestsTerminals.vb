@@ -30,7 +30,10 @@ Public Class DeviceTestsTerminals
                 Assert.Equal(5D, request.PromptForCashback(10D, ""))
             End Using
             Assert.Equal("3132333435363738", settings.Internal.xTag9F1E)
-            Assert.Equal(Text(LoopbackDevice.Frame("10.1"), LoopbackDevice.Frame("07."), {ACK}, LoopbackDevice.Frame("21.Cashback Amount"), {ACK}), peer.ReceivedText())
+            ' The acknowledgement of the last reply may reach the terminal after the request ends.
+            Dim expected = Text(LoopbackDevice.Frame("10.1"), LoopbackDevice.Frame("07."), {ACK}, LoopbackDevice.Frame("21.Cashback Amount"), {ACK})
+            EngineTests.WaitWhile(Function() peer.ReceivedText() <> expected)
+            Assert.Equal(expected, peer.ReceivedText())
         End Using
     End Sub
 
@@ -65,7 +68,9 @@ Public Class DeviceTestsTerminals
             Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)
                 Assert.Equal("53012345", request.Identifier())
             End Using
-            Assert.Equal(Text(LoopbackDevice.Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", "")), {ACK}), peer.ReceivedText())
+            Dim expected = Text(LoopbackDevice.Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", "")), {ACK})
+            EngineTests.WaitWhile(Function() peer.ReceivedText() <> expected)
+            Assert.Equal(expected, peer.ReceivedText())
         End Using
     End Sub
 
@@ -130,9 +135,11 @@ Public Class DeviceTestsTerminals
                 Assert.True(image.GetPixel(35, 25).R < 128, "second stroke")
                 Assert.True(image.GetPixel(25, 15).R > 128, "no line while the pen is lifted")
             End Using
-            Assert.Equal(Text(LoopbackDevice.Frame(Fields("A20", "1.26", "0", "", "", "30")), {ACK},
-                              LoopbackDevice.Frame(Fields("A08", "1.26", "0", "4000")), {ACK},
-                              LoopbackDevice.Frame(Fields("A08", "1.26", "20", "4000")), {ACK}), peer.ReceivedText())
+            Dim expected = Text(LoopbackDevice.Frame(Fields("A20", "1.26", "0", "", "", "30")), {ACK},
+                                LoopbackDevice.Frame(Fields("A08", "1.26", "0", "4000")), {ACK},
+                                LoopbackDevice.Frame(Fields("A08", "1.26", "20", "4000")), {ACK})
+            EngineTests.WaitWhile(Function() peer.ReceivedText() <> expected)
+            Assert.Equal(expected, peer.ReceivedText())
         End Using
     End Sub
 
