@@ -40,7 +40,7 @@ Friend Class InsertSwipeTapRequest
                 e.Result = Nz(mDevice.Insert(DirectCast(sender, System.ComponentModel.BackgroundWorker), Me.transactionRequest, Me.amount, Me.isNegativeAmount, Me.isDebit), "")
             Catch ex As Exception
                 Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
-                e.Result = xGateway.modGateway.ExceptionResponse(ex)
+                e.Result = xGateway.modGateway.ExceptionResponse(ex).ToString
             End Try
             If DirectCast(sender, System.ComponentModel.BackgroundWorker).CancellationPending Then
                 e.Cancel = True
