@@ -30,10 +30,7 @@ Public Class DeviceTestsTerminals
                 Assert.Equal(5D, request.PromptForCashback(10D, ""))
             End Using
             Assert.Equal("3132333435363738", settings.Internal.xTag9F1E)
-            ' The acknowledgement of the last reply may reach the terminal after the request ends.
-            Dim expected = Text(LoopbackDevice.Frame("10.1"), LoopbackDevice.Frame("07."), {ACK}, LoopbackDevice.Frame("21.Cashback Amount"), {ACK})
-            EngineTests.WaitWhile(Function() peer.ReceivedText() <> expected)
-            Assert.Equal(expected, peer.ReceivedText())
+            AssertReceived(peer, Text(LoopbackDevice.Frame("10.1"), LoopbackDevice.Frame("07."), {ACK}, LoopbackDevice.Frame("21.Cashback Amount"), {ACK}))
         End Using
     End Sub
 
@@ -68,9 +65,7 @@ Public Class DeviceTestsTerminals
             Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)
                 Assert.Equal("53012345", request.Identifier())
             End Using
-            Dim expected = Text(LoopbackDevice.Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", "")), {ACK})
-            EngineTests.WaitWhile(Function() peer.ReceivedText() <> expected)
-            Assert.Equal(expected, peer.ReceivedText())
+            AssertReceived(peer, Text(LoopbackDevice.Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", "")), {ACK}))
         End Using
     End Sub
 
@@ -135,11 +130,9 @@ Public Class DeviceTestsTerminals
                 Assert.True(image.GetPixel(35, 25).R < 128, "second stroke")
                 Assert.True(image.GetPixel(25, 15).R > 128, "no line while the pen is lifted")
             End Using
-            Dim expected = Text(LoopbackDevice.Frame(Fields("A20", "1.26", "0", "", "", "30")), {ACK},
-                                LoopbackDevice.Frame(Fields("A08", "1.26", "0", "4000")), {ACK},
-                                LoopbackDevice.Frame(Fields("A08", "1.26", "20", "4000")), {ACK})
-            EngineTests.WaitWhile(Function() peer.ReceivedText() <> expected)
-            Assert.Equal(expected, peer.ReceivedText())
+            AssertReceived(peer, Text(LoopbackDevice.Frame(Fields("A20", "1.26", "0", "", "", "30")), {ACK},
+                                      LoopbackDevice.Frame(Fields("A08", "1.26", "0", "4000")), {ACK},
+                                      LoopbackDevice.Frame(Fields("A08", "1.26", "20", "4000")), {ACK}))
         End Using
     End Sub
 
@@ -228,6 +221,15 @@ Public Class DeviceTestsTerminals
     Private Shared Function Text(ParamArray blocks As Byte()()) As String
         Return String.Concat(blocks.Select(Function(b) System.Text.Encoding.ASCII.GetString(b)))
     End Function
+
+    ''' <summary>
+    ''' Checks every byte the terminal received, once the acknowledgement of the last reply (which
+    ''' may reach the terminal after the request has ended) has come.
+    ''' </summary>
+    Private Shared Sub AssertReceived(peer As LoopbackDevice, expected As String)
+        EngineTests.WaitWhile(Function() peer.ReceivedText() <> expected)
+        Assert.Equal(expected, peer.ReceivedText())
+    End Sub
 
 #End Region
 
