@@ -97,18 +97,6 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
-    Public Sub DeviceCommandSendsOnlyItsOwnMessage()
-        Using peer = LoopbackDevice.Framed(Function(message) If(message = "A26", "A27", Nothing))
-            Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xKey = "key"}
-            request.Settings = NewSettings("Pax_A920.3", peer)
-            request.Device_Send("A26")
-            Assert.Equal(Text(LoopbackDevice.Frame("A26")), peer.ReceivedText())
-            ' A read with no message of its own, on another thread, takes the link over for the reply.
-            Assert.Contains("A27", Text(Task.Run(Function() request.Device_GetData(New Byte() {})).Result))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub PaxFoodStampSaleIsAnEbtSaleOfFoodBenefits()
         Dim payload = PaymentEngine.PAX.xPAX.Payload(New PaymentEngine.PAX.xPAX.Request With {.CommandType = ralroRex.xGateway.EnumCommandType.Ebtfs_Sale, .Amount = 5D, .Invoice = "123"}, False, "", 0)
         Assert.Equal({"T04", "1.26", "01", "500" & ChrW(31), "F"}, payload.Take(5))

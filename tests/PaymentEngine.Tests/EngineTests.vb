@@ -243,6 +243,29 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub SettingsFromTheServiceAreCachedAndTheCacheServesWhenItIsDown()
+        Dim cache = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        Dim options As New PaymentEngine.modCloudSettings.LoadSettingsOptions With {.CacheDirectory = cache, .ReloadCache = True}
+        Dim request = NewRequest("cc:sale", 1D)
+        request.Settings_Load(options)
+        Dim cached = Assert.Single(IO.Directory.GetFiles(cache))
+        IO.File.WriteAllText(cached, "{""Device_Name"":""Pax_A920.3"",""EnableSilentMode"":true}")
+
+        Dim service = modGateway.BaseUrlOverride
+        modGateway.BaseUrlOverride = "http://127.0.0.1:1"
+        Try
+            request.Settings_Load(options)
+            Assert.Equal("Pax_A920.3", request.Settings.Device_Name)
+            Assert.True(request.EnableSilentMode)
+            request.xSoftwareName = "Other"
+            Assert.StartsWith("Settings not loaded: ", Assert.ThrowsAny(Of Exception)(Sub() request.Settings_Load(options)).Message)
+        Finally
+            modGateway.BaseUrlOverride = service
+            IO.Directory.Delete(cache, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ShortCardNumberIsCaughtBeforeTheGateway()
         Dim shown = ""
         Dim response = KeyedInWindow(NewRequest("cc:sale", 5D), "411111", Function(form) form.lblStatus.Text.Contains("Invalid Card #"), shown)

@@ -12,9 +12,12 @@ Public Class LoopbackDevice
     Public ReadOnly Received As New List(Of Byte())
     Private ReadOnly listener As TcpListener
     Private ReadOnly responder As Func(Of Byte(), Byte())
+    Private ReadOnly greeting As String
 
-    Public Sub New(responder As Func(Of Byte(), Byte()))
+    ''' <param name="greeting">What the peer says first on each link, as a mail server does.</param>
+    Public Sub New(responder As Func(Of Byte(), Byte()), Optional greeting As String = Nothing)
         Me.responder = responder
+        Me.greeting = greeting
         listener = New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Port = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -39,6 +42,7 @@ Public Class LoopbackDevice
             Dim stream = client.GetStream()
             Dim buffer(8191) As Byte
             Try
+                If greeting IsNot Nothing Then stream.Write(Text.Encoding.ASCII.GetBytes(greeting), 0, greeting.Length)
                 Do
                     Dim count = stream.Read(buffer, 0, buffer.Length)
                     If count <= 0 Then Exit Do

@@ -153,3 +153,97 @@ Public Class GatewayRequestTests
     End Sub
 
 End Class
+
+Public Class NotificationAndDownloadTests
+    ''' <summary>
+    ''' Answers one HTTP request on a loopback port with reply, keeping its method, path, user agent,
+    ''' cache control and body in received; returns the base address.
+    ''' </summary>
+    Private Shared Function ServeOnce(reply As String, received As List(Of String)) As String
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim url = $"http://127.0.0.1:{CType(probe.LocalEndpoint, Net.IPEndPoint).Port}/"
+        probe.Stop()
+        Dim listener As New Net.HttpListener
+        listener.Prefixes.Add(url)
+        listener.Start()
+        listener.BeginGetContext(
+            Sub(result)
+                Dim context = listener.EndGetContext(result)
+                Using reader As New IO.StreamReader(context.Request.InputStream)
+                    received.Add($"{context.Request.HttpMethod} {context.Request.Url.AbsolutePath} {context.Request.UserAgent} {context.Request.Headers("Cache-Control")} {reader.ReadToEnd()}")
+                End Using
+                Dim bytes = Text.Encoding.UTF8.GetBytes(reply)
+                context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                context.Response.Close()
+                listener.Stop()
+            End Sub, Nothing)
+        Return url
+    End Function
+
+    <Fact>
+    Public Sub CdnFileIsDownloadedFromTheCdnHostWithItsOptions()
+        Dim received As New List(Of String)
+        modGateway.BaseUrlOverride = ServeOnce("welcome", received)
+        Try
+            Dim options As New xCDN.CdnOptions With {.UserAgent = "Tests", .CacheControl = "no-cache"}
+            Dim bytes = New xCDN.CdnClient(eHost.CDN, options).DownloadBytes("pe/images/welcome.png")
+            Assert.Equal("welcome", Text.Encoding.ASCII.GetString(bytes))
+            Assert.Equal({"GET /pe/images/welcome.png Tests no-cache "}, received)
+        Finally
+            modGateway.BaseUrlOverride = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SlackMessageReachesItsHookMaskedWithItsColourAndUsers()
+        Dim received As New List(Of String)
+        Dim hook As New xSlack.SlackHook(ServeOnce("ok", received) & "hook")
+        Assert.True(xSlack.TrySendMessage(hook, "Alert", "Card 4111111111111111 <refnum>42</refnum>", Drawing.Color.Red, {New xSlack.SlackUser("U1")}))
+        Dim posted = Assert.Single(received)
+        Assert.StartsWith("POST /hook", posted)
+        Assert.Contains("""username"":""Alert""", posted)
+        Assert.Contains("""color"":""#FF0000""", posted)
+        Assert.Contains("<@U1> Card", posted)
+        Assert.Contains("|42>", posted)
+        Assert.DoesNotContain("4111111111111111", posted)
+        Assert.False(xSlack.TrySendMessage(Nothing, "Alert", "no hook"))
+    End Sub
+
+    <Fact>
+    Public Sub EmailGoesToThePrimaryHostAndToTheFailoverWhenThePrimaryIsDown()
+        Dim data As New Text.StringBuilder, inData = False
+        Dim mail As New LoopbackDevice(
+            Function(block)
+                Dim line = Text.Encoding.ASCII.GetString(block)
+                If inData Then
+                    data.Append(line)
+                    If Not data.ToString.EndsWith(vbCrLf & "." & vbCrLf) Then Return Nothing
+                    inData = False
+                    Return Text.Encoding.ASCII.GetBytes("250 queued" & vbCrLf)
+                End If
+                If line.StartsWith("DATA") Then inData = True
+                Return Text.Encoding.ASCII.GetBytes(If(inData, "354 go on", If(line.StartsWith("QUIT"), "221 bye", "250 ok")) & vbCrLf)
+            End Function, "220 mail" & vbCrLf)
+        Using mail
+            solvodexEmail.solvodexEmailSettings("127.0.0.1", mail.Port.ToString, "user", "secret", "shop@mail.example", "Shop", "errors@mail.example", "", "")
+            xEmail.SendEmail("owner@mail.example", "Daily total", "All well")
+            Dim sent = mail.ReceivedText()
+            Assert.Contains("MAIL FROM:<shop@mail.example>", sent)
+            Assert.Contains("RCPT TO:<owner@mail.example>", sent)
+            Assert.Contains("Subject: Daily total", sent)
+
+            Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            closed.Start()
+            Dim closedPort = CType(closed.LocalEndpoint, Net.IPEndPoint).Port
+            closed.Stop()
+            solvodexEmail.solvodexEmailSettings("127.0.0.1", closedPort.ToString, "user", "secret", "shop@mail.example", "Shop", "errors@mail.example", "", "",
+                                                New solvodexEmail.Email_Provider("127.0.0.1", mail.Port.ToString, "user", "secret"))
+            xEmail.SendEmail("owner@mail.example", "Second total", "All well")
+            sent = mail.ReceivedText()
+            Assert.Contains("Subject: Second total", sent)
+            Assert.Contains("RCPT TO:<errors@mail.example>", sent)
+            Assert.Contains("Subject: Primary Email Server - Connection Failed", sent)
+        End Using
+    End Sub
+End Class

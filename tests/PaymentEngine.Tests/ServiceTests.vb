@@ -97,6 +97,7 @@ Public Class ServiceTests
             LoopbackDevice.ForgetDeviceLinks()
             Dim device = $"xKey=key&xDeviceName=Pax_A920.3&xDeviceIPAddress=127.0.0.1&xDeviceIPPort={peer.Port}&xDeviceDataType=string&xResponseFormat=JSON"
             Assert.Contains("""xStatus"":""Success""", Send($"xCommand=device:senddata&xDeviceData=A26&{device}"))
+            Assert.Equal(Text.Encoding.ASCII.GetString(LoopbackDevice.Frame("A26")), peer.ReceivedText())
             Dim answer = Send($"xCommand=device:getnowait&{device}")
             LoopbackDevice.ForgetDeviceLinks()
             Assert.Contains("A27", answer)
