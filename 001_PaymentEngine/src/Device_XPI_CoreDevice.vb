@@ -218,15 +218,15 @@ Partial Class Device_XPI_Core
 
 #Region "Post-transaction prompts (S23)"
     ''' <summary>
-    ''' Shows one S23 prompt and returns what the customer entered (field 8), or "" on cancel.
-    ''' Timeouts and errors throw.
+    ''' Shows one S23 prompt and returns what the customer entered (field 8), or "" on cancel or
+    ''' skip (04, as the tip prompt reads it). Timeouts and errors throw.
     ''' </summary>
     Private Function PromptS23(amount As Decimal, promptOption As PromptIndexArray, accountNumber As String) As String
         Dim fields = GetReply(S23(amount, promptOption, accountNumber).ToBytes_UTF8, Settings.Device_Timeout).ToChrW.Split(xControlCodes.FS)
         Select Case fields(0).xMid(4, 2)
             Case "00" : Return fields.ElementAtOrDefault(8)
             Case "02" : Throw New TimeoutException("Timed out")
-            Case "03" : Return ""
+            Case "03", "04" : Return ""
             Case Else : Throw New Exception($"Command: S23, Error Code: {fields(0).xMid(4, 2)}")
         End Select
     End Function

@@ -35,14 +35,14 @@ Public Class DeviceTestsVerifone
     ''' LRC and is acknowledged. Building the request cancels ("72") and checks the serial number
     ''' (S95, a short one padded in its field, which comes back without the padding); the PIN
     ''' request then asks for online PIN with S23 and returns PIN block and KSN; keyed entry that
-    ''' the customer cancels is an error result.
+    ''' the customer cancels is an error result, and a cashback prompt the customer skips is none.
     ''' </summary>
     <Fact>
     Public Sub XpiMxPinRequestSendsFramedS23AndReturnsPinBlockAndKsn()
         Const serial = "12345678"
         Dim frames As New List(Of String)
         peer = XpiPeer(serial, frames,
-            Function(command) If(command.StartsWith("S23"), $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF", If(command.StartsWith("S16"), "03", Nothing)))
+            Function(command) If(command.StartsWith($"S230{FS}1{FS}04"), "S2304", If(command.StartsWith("S23"), $"S2300{FS}1{FS}03{FS}12.50{FS}{FS}{FS}{FS}{FS}FFFF9876543210E000011234567890ABCDEF", If(command.StartsWith("S16"), "03", Nothing))))
         Dim settings = DeviceSettings("Verifone_Mx915.4", XpiSerialTag)
 
         Dim request As New PinRequest(settings, 12.50D, "4111111111111111", Nothing, True, "cc:sale", False)
@@ -56,6 +56,7 @@ Public Class DeviceTestsVerifone
         ' error result with the reader's status.
         Dim keyed = RunToCompletion(New KeyedEntryRequest(settings, New PaymentEngine.xTransaction.Request))
         Assert.Equal("Command: S16, Error Code: 03", New ralroRex.solvodexDictionary(keyed).TryGetValue("xError"))
+        Assert.Equal("0", RunToCompletion(New CashBackRequest(settings, 20D)))
     End Sub
 
     ''' <summary>
