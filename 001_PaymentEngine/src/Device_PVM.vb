@@ -52,7 +52,8 @@ Module PVM
                 Dim ReturnValue As New solvodexDictionary
                 ReturnValue("xStatus") = If(result.Result.ToUpper = "APPROVED", "Approved", If(result.Result.ToUpper = "DECLINED", "Declined", "Error"))
                 ReturnValue("xResult") = ReturnValue("xStatus").Substring(0, 1)
-                ReturnValue("xError") = result.ResultText
+                ' The terminal's text names the outcome; only a refusal carries it as the error.
+                ReturnValue("xError") = If(ReturnValue("xResult") = "A", "", result.ResultText)
                 ReturnValue("xErrorCode") = result.ErrorCode
                 ReturnValue("xAuthCode") = result.Authorization
                 ReturnValue("xAuthAmount") = result.AuthAmt

@@ -102,7 +102,7 @@ Public Class DeviceTestsVerifone
         Assert.Equal("12.34", requests(2).Element("Amount")?.Value)
         Assert.Equal("Approved", reply("xStatus"))
         Assert.Equal("A", reply("xResult"))
-        Assert.Equal("APPROVAL", reply("xError"))
+        Assert.Equal("", reply("xError"))
         Assert.Equal("A12345", reply("xAuthCode"))
         Assert.Equal("12.34", reply("xAuthAmount"))
         Assert.Equal("xxxxxxxxxxxx1111", reply("xMaskedCardNumber"))
