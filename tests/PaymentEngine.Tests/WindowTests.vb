@@ -43,6 +43,32 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub SupportEmailFromTheHelpMenuAsksForTheNameFirst()
+        Dim status = ""
+        WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
+            Sub(form)
+                EngineTests.WaitForEntry(form)
+                Dim timer As New Windows.Forms.Timer With {.Interval = 100}
+                AddHandler timer.Tick,
+                    Sub()
+                        Dim support = Windows.Forms.Application.OpenForms.OfType(Of frmEmailSupport).FirstOrDefault
+                        If support Is Nothing OrElse Not support.Visible Then Exit Sub
+                        timer.Stop()
+                        Find(Of Windows.Forms.Button)(support, "btnSubmit").PerformClick()
+                        Dim label = Find(Of Windows.Forms.Label)(support, "lblStatus")
+                        status = If(label.Visible, label.Text, "")
+                        support.Close()
+                    End Sub
+                timer.Start()
+                form.EmailSupportToolStripMenuItem.PerformClick()
+                timer.Dispose()
+                form.Close()
+            End Sub)
+        Assert.Equal("Name Required", status)
+    End Sub
+
+    <Fact>
     Public Sub WithoutKeyedEntryTheCardBoxesAreHidden()
         Dim entryShown = True, submitShown = False
         Dim request = EngineTests.NewRequest("cc:sale", 12D)
