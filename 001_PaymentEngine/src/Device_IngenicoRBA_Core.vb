@@ -235,7 +235,8 @@ Namespace PaymentEngine
                 End Try
                 ' A cancel or timeout gives no PIN block, which the engine takes as a failed PIN entry.
                 If ReplyStatus(Reply) <> "0" Then Return ""
-                Return xSerial.ParsePin(Reply.xMid(5))
+                ' The PIN reader takes a 73. reply whole (it drops its zero padding itself).
+                Return xSerial.ParsePin(If(Reply.StartsWith("73."), Reply, Reply.xMid(5)))
             Catch ex As Exception
                 Throw Logger.LogException_LogOnly(ex, "Pin")
             Finally

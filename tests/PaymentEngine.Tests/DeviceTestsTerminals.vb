@@ -70,14 +70,16 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
-    Public Sub IngenicoRbaCancelledPinGivesNoPinBlock()
-        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("31."), "31.1", Nothing))
+    Public Sub IngenicoRbaPinBlockComesFromThePinReplyAndACancelGivesNone()
+        Using peer = LoopbackDevice.Framed(Function(message) If(message = "31.5454545454545454", "73.00000FFFF9876543210E00001" & "1234567890ABCDEF", If(message.StartsWith("31."), "31.1", Nothing)))
+            Dim pin = DeviceTestsVerifone.RunToCompletion(New PinRequest(NewSettings("Ingenico_iSC250.6", peer), 12.5D, "5454545454545454", Nothing, False, "cc:sale", False))
+            Assert.Equal("1234567890ABCDEF" & "FFFF9876543210E00001", pin)
             ' The engine's PIN request carries the card data; with no PIN block it comes back without
             ' xDUKPT, which the engine reads as a failed PIN entry (a thrown prompt came back empty).
             Dim data As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCardNum = "4111111111111111"}
             Dim result = DeviceTestsVerifone.RunToCompletion(New PinRequest(NewSettings("Ingenico_iSC250.6", peer), 12.5D, "4111111111111111", data, False, "cc:sale", False))
             Assert.Contains("=", result)
-            Assert.Single(peer.Received, Function(block) Unframe(block).StartsWith("31."))
+            Assert.Single(peer.Received, Function(block) Unframe(block) = "31.4111111111111111")
         End Using
     End Sub
 
