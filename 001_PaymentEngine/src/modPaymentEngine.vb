@@ -224,14 +224,12 @@ Partial Public Module modPaymentEngine
         ''' <summary>Receives each device status line and its colour.</summary>
         <xNonSerialized()> Public Property Listener_DeviceStatus As Action(Of String, Color)
 
-        Private MyForm As frmPaymentEngine
         Private MyEngine As clsPaymentEngine
 
         ''' <summary>
         ''' The running payment (and its window, when there is one) that device status goes to.
         ''' </summary>
         Friend Sub SetPaymentEngineFormOrClass(form As frmPaymentEngine, engine As clsPaymentEngine)
-            MyForm = form
             MyEngine = engine
         End Sub
 

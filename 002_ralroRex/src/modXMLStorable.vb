@@ -9,16 +9,12 @@ Imports System.Reflection
 Public Module modXMLStorable
 
     ''' <summary>
-    ''' Settings that load themselves from, and save themselves to, such a file.
+    ''' Settings that load themselves from such a file.
     ''' </summary>
     Public MustInherit Class SettingsBaseV2
         ''' <summary>A missing file leaves the defaults.</summary>
         Public Sub Load(fileName As String)
             LoadXml(Me, fileName)
-        End Sub
-
-        Public Sub Save(fileName As String)
-            SaveXml(Me, fileName)
         End Sub
     End Class
 

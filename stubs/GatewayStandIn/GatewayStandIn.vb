@@ -36,7 +36,6 @@ Module GatewayStandIn
         Public Number As String = ""
         Public Exp As String = ""
         Public Name As String = ""
-        Public Routing As String = ""
         Public EntryMethod As String = ""
     End Class
 
@@ -290,7 +289,7 @@ Module GatewayStandIn
                 problem = "Invalid Routing Number" : Return Nothing
             End If
             If Not Regex.IsMatch(accountNumber, "^\d{4,17}$") Then problem = "Invalid Account Number" : Return Nothing
-            Return New Account With {.Kind = family, .Routing = routing, .Number = accountNumber, .Name = V(f, "xName"), .EntryMethod = "Keyed"}
+            Return New Account With {.Kind = family, .Number = accountNumber, .Name = V(f, "xName"), .EntryMethod = "Keyed"}
         End If
 
         Dim card As New Account With {.Kind = family, .Number = V(f, "xCardNum"), .Exp = V(f, "xExp").Replace("/", ""), .Name = V(f, "xName"), .EntryMethod = "Keyed"}

@@ -8,7 +8,6 @@ Namespace IDTechSDK
     ''' Result of a device command. Zero is success (the callers always allow it).
     ''' </summary>
     Public Enum RETURN_CODE As Integer
-        RETURN_CODE_SUCCESS = 0
         ''' <summary>No device is attached, so the command was not run.</summary>
         RETURN_CODE_NO_DEVICE = 1
     End Enum
@@ -18,7 +17,6 @@ Namespace IDTechSDK
     ''' Zero means no result, so a fresh transaction record claims nothing.
     ''' </summary>
     Public Enum EMV_RESULT_CODE As Integer
-        EMV_RESULT_CODE_NONE = 0
         EMV_RESULT_CODE_GO_ONLINE = 1
         EMV_RESULT_CODE_MAGSTRIPE_FALLBACK_SUCCESS = 2
         EMV_RESULT_CODE_MAGSTRIPE_FALLBACK_ERROR = 3

@@ -216,10 +216,6 @@ Public Class Request
         End Using
     End Sub
 
-    Public Sub Device_Send(data As String)
-        Device_Send(data.ToBytes_UTF8)
-    End Sub
-
     Public Function Device_GetData(data As Byte()) As Byte()
         Using device = NewDevice()
             Return device.GetData(data)
