@@ -74,9 +74,19 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub DeviceDownloadReachesTheFileItNames()
-        Dim answer = Send("xCommand=device:download&xKey=key&xFormPath=missing-form.K3Z&xFormName=FORM.K3Z&xResponseFormat=JSON")
-        Assert.Contains("File not found: missing-form.K3Z", answer)
+    Public Sub DeviceDownloadWritesTheFileToTheTerminal()
+        Dim form = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(form, "FORM" & vbLf)
+        Dim sent As New List(Of String)
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("62."), "62.0", Nothing), sent)
+            LoopbackDevice.ForgetDeviceLinks()
+            Dim answer = Send($"xCommand=device:download&xKey=key&xFormPath={Uri.EscapeDataString(form)}&xFormName=FORM.K3Z&xDeviceName=Ingenico_iSC250.6&xDeviceIPAddress=127.0.0.1&xDeviceIPPort={peer.Port}&xResponseFormat=JSON")
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.Contains("""xStatus"":""Success""", answer)
+            ' The line feed goes 8-bit encoded, as FF 2A (FF reads as "?" here).
+            Assert.Contains($"62.OFORM.K3Z{ChrW(28)}FORM?*", sent)
+        End Using
+        IO.File.Delete(form)
     End Sub
 
     <Fact>
