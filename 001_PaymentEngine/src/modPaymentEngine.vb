@@ -414,10 +414,11 @@ Partial Public Module modPaymentEngine
     End Function
 
     ''' <summary>
-    ''' Logs one step of device traffic with the bytes shown as text and hex.
+    ''' Logs one step of device traffic with the number of bytes; what the device and the program
+    ''' send each other (card data, PIN blocks) stays out of the log, as with the other device logs.
     ''' </summary>
     Public Sub CommLog(message As String, Optional data As Byte() = Nothing)
-        Logger.Log(If(data Is Nothing, message, $"{message}: {data.ToChrW_HexBlend}"), "Comm")
+        Logger.Log(If(data Is Nothing, message, $"{message}: {data.Length} bytes"), "Comm")
     End Sub
 
     ''' <summary>
