@@ -103,14 +103,18 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub DeviceReplyToASentMessageIsReadByALaterRequest()
-        Using peer = LoopbackDevice.Framed(Function(message) If(message = "A26", "A27", Nothing))
+        Using peer = LoopbackDevice.Framed(Function(message) If(message = "A26", $"A27{ChrW(28)}OK", Nothing))
             LoopbackDevice.ForgetDeviceLinks()
             Dim device = $"xKey=key&xDeviceName=Pax_A920.3&xDeviceIPAddress=127.0.0.1&xDeviceIPPort={peer.Port}&xDeviceDataType=string&xResponseFormat=JSON"
             Assert.Contains("""xStatus"":""Success""", Send($"xCommand=device:senddata&xDeviceData=A26&{device}"))
             Assert.Equal(Text.Encoding.ASCII.GetString(LoopbackDevice.Frame("A26")), peer.ReceivedText())
             Dim answer = Send($"xCommand=device:getnowait&{device}")
-            LoopbackDevice.ForgetDeviceLinks()
             Assert.Contains("A27", answer)
+            ' The reply's field separator can't go in XML: that error comes back in KVP.
+            Send($"xCommand=device:senddata&xDeviceData=A26&{device}")
+            answer = Send($"xCommand=device:getnowait&{device.Replace("JSON", "XML")}")
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.Contains("xStatus=Error", answer)
         End Using
     End Sub
 

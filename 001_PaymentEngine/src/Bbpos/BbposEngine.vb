@@ -118,16 +118,15 @@ Friend Module BbposEngine
 
     ''' <summary>
     ''' The HTTP answer in the request's xResponseFormat (KVP when none is given). A format that
-    ''' can't be used is answered as that error, in KVP.
+    ''' can't be used, or can't hold the answer (XML and a control character in device data), is
+    ''' answered as that error, in KVP.
     ''' </summary>
     Friend Function GetHttpResponse(request As Request, response As xTransaction.Response) As StringBuilder
-        Dim responseFormat As PaymentEngineExt.EnumResponseFormats
         Try
-            responseFormat = PaymentEngineExt.ResponseFormat(request, PaymentEngineExt.EnumResponseFormats.KVP.ToString)
+            Return PrepareHttpResponseBuilder(response, PaymentEngineExt.ResponseFormat(request, PaymentEngineExt.EnumResponseFormats.KVP.ToString))
         Catch ex As Exception
             Return PrepareHttpResponseBuilder(New xTransaction.Response(ex), PaymentEngineExt.EnumResponseFormats.KVP)
         End Try
-        Return PrepareHttpResponseBuilder(response, responseFormat)
     End Function
 
     ''' <summary>The response's values as a URL query, without the redirect addresses themselves.</summary>
