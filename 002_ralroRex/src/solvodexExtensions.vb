@@ -659,11 +659,12 @@ Public Module solvodexExtensions
     End Function
 
     ''' <summary>
-    ''' Each character's low byte, the reverse of ToChrW: device messages are single-byte text.
+    ''' Each character as one byte, the reverse of ToChrW: device messages are single-byte text. A
+    ''' character beyond one byte (a curly quote) becomes "?", as in any single-byte encoding.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToBytes(text As String) As Byte()
-        Return Nz(text, "").Select(Function(c) CByte(AscW(c) And &HFF)).ToArray
+        Return Nz(text, "").Select(Function(c) If(AscW(c) > &HFF, CByte(AscW("?"c)), CByte(AscW(c)))).ToArray
     End Function
 
     <System.Runtime.CompilerServices.Extension()>

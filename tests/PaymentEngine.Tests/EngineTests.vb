@@ -112,11 +112,15 @@ Public Class EngineTests
             Function(message) String.Join(FS, If(message.StartsWith("A02"),
                 {"0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7")},
                 {"0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1250", String.Join(US, "1111", "4", "", "", "", "", "01")})), sent)
-            Dim response = SilentDeviceSale(NewRequest("cc:sale", 12.5D), "Pax_A920.3", peer)
+            Dim sale = NewRequest("cc:sale", 12.5D)
+            sale.xStreet = "1 O’Brien St"
+            Dim response = SilentDeviceSale(sale, "Pax_A920.3", peer)
             Assert.True(response.Approved, response.FormattedResponse)
             Assert.Equal("A12345", response.xAuthCode)
             Assert.Equal("Visa", response.xCardType)
             Assert.StartsWith(String.Join(FS, "T00", "1.26", "01", "1250" & US), sent.First(Function(m) m.StartsWith("T00")))
+            ' The terminal takes single-byte text: the curly apostrophe goes as "?", not as a control byte.
+            Assert.Contains("1 O?Brien St", sent.First(Function(m) m.StartsWith("T00")))
 
             ' A post-auth names the sale by the gateway's reference number; the terminal is sent its own (99).
             Dim postAuth = NewRequest("cc:postauth", 12.5D)
