@@ -115,7 +115,7 @@ Partial Class Device_XPI_Core
         ThrowEwicErrors(card.ErrorCode, "_10", {})
         Dim benefits As New Ewic.modOfflineEwic.OfflineResponse_21
         While benefits.HasNext
-            benefits.Add(New Ewic.modOfflineEwic.OfflineResponse_21Block(EwicExchange(Ewic.modOfflineEwic.OfflineRequest_20(Settings.Internal.Merchant_Ewic_State))))
+            benefits.Add(New Ewic.modOfflineEwic.OfflineResponse_21Block(EwicExchange(Ewic.modOfflineEwic.OfflineRequest_20(Settings.Internal.Merchant_State))))
             ThrowEwicErrors(benefits.ErrorCode, "_20", {})
         End While
 
@@ -151,7 +151,7 @@ Partial Class Device_XPI_Core
                 Return New Ewic.WicItem(product.CategoryCode, product.SubCategoryCode, units)
             End Function).ToList
         Dim bought = Ewic.WicItem.GroupByCategory(items)
-        Dim purchase As New Ewic.modOfflineEwic.OfflineResponse_31(EwicExchange(New Ewic.modOfflineEwic.OfflineRequest_30(Settings.Internal.Merchant_Ewic_State, bought).Request))
+        Dim purchase As New Ewic.modOfflineEwic.OfflineResponse_31(EwicExchange(New Ewic.modOfflineEwic.OfflineRequest_30(Settings.Internal.Merchant_State, bought).Request))
         ThrowEwicErrors(purchase.ErrorCode, "_30", {})
 
         ' What remains on the card: each category and subcategory bought goes down by what was taken.

@@ -327,7 +327,6 @@ Partial Public Module modPaymentEngine
         Public Merchant_Debit_NoCVM As Boolean
         Public Merchant_Enable_Ewic As Boolean
         Public Merchant_Ewic_Type As String = ""
-        Public Merchant_Ewic_State As String = ""
         Public ForceDebitOnBinType As Boolean
         ''' <summary>The merchant's public key for card data kept offline (see GetMerchantLoad4).</summary>
         Public Merchant_Load4 As String = ""

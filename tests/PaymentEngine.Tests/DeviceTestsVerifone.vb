@@ -122,7 +122,7 @@ Public Class DeviceTestsVerifone
         peer = XpiPeer("2610080112345678", frames, AddressOf EwicCard)
         Dim balance As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCommand = "ebtw:balance"}
         ConfigureDevice(balance.Settings, "Verifone_Mx915.4", XpiSerialTag)
-        balance.Settings.Internal.Merchant_Ewic_State = "OH"
+        balance.Settings.Internal.Merchant_State = "OH"
         Dim result = Web.HttpUtility.ParseQueryString(RunToCompletion(New OfflineEwicBalanceRequest(balance.Settings, balance)))
         Assert.Contains(frames, Function(f) Text.RegularExpressions.Regex.IsMatch(f, "^_10\d{14}00$"))
         Assert.Contains(frames, Function(f) Text.RegularExpressions.Regex.IsMatch(f, "^_20OH\d{14}$"))
@@ -195,7 +195,7 @@ Public Class DeviceTestsVerifone
         ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
         sale.Settings.EnableSilentMode = True
         With sale.Settings.Internal
-            .Merchant_State = "OH" : .Merchant_Ewic_State = "OH" : .Merchant_Ewic_Type = "offline" : .Merchant_Enable_Ewic = True
+            .Merchant_State = "OH" : .Merchant_Ewic_Type = "offline" : .Merchant_Enable_Ewic = True
         End With
 
         Dim response = sale.ProcessOutOfScope()
