@@ -178,7 +178,9 @@ Friend Module DeviceScreenProperties
                     Logger.Log("Local Image 1", "GetWelcomeImage")
                     Dim ret = IO.File.ReadAllBytes(deviceImage)
                     ' The file is renamed right after reading, so a local image is served once.
-                    ' Later calls go to the content server.
+                    ' Later calls go to the content server. The name of an image served before
+                    ' is freed first, as Move does not overwrite.
+                    IO.File.Delete(deviceImageD)
                     IO.File.Move(deviceImage, deviceImageD)
                     Logger.Log("Image renamed", "GetWelcomeImage")
                     Return ret
@@ -186,6 +188,7 @@ Friend Module DeviceScreenProperties
                 If xIO.FileExists(oldImage) Then
                     Logger.Log("Local Image 2", "GetWelcomeImage")
                     Dim ret = IO.File.ReadAllBytes(oldImage)
+                    IO.File.Delete(oldImageD)
                     IO.File.Move(oldImage, oldImageD)
                     Logger.Log("Image renamed", "GetWelcomeImage")
                     Return ret

@@ -90,6 +90,22 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub DeviceSignatureIsSavedWhereTheCallerNamesIt()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        Dim file = IO.Path.Combine(folder, "signature.png")
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("20."), "20.0" & "`   `9,$", Nothing))
+            LoopbackDevice.ForgetDeviceLinks()
+            Dim answer = Send($"xCommand=device:getsignature&xKey=key&xSignaturePath={Uri.EscapeDataString(file)}&xDeviceName=Ingenico_iSC250.6&xDeviceIPAddress=127.0.0.1&xDeviceIPPort={peer.Port}&xResponseFormat=JSON")
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.Contains("""xStatus"":""Success""", answer)
+        End Using
+        Using image As New Drawing.Bitmap(file)
+            Assert.True(image.Width > 0)
+        End Using
+        IO.Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
     Public Sub DeviceInitializeConnectsToTheTerminal()
         Const ping = "transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^"
         Using peer As New LoopbackDevice(Function(block) Text.Encoding.ASCII.GetBytes(ping.Length.ToString("00000") & ping))

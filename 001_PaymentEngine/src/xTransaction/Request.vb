@@ -301,13 +301,15 @@ Public Class Request
     End Function
 
     ''' <summary>
-    ''' Captures the signature and writes its image to fileName; an existing file is kept when
-    ''' overwrite is False. Returns the signature, in base64.
+    ''' Captures the signature and writes its image to fileName (its folder is made when missing);
+    ''' an existing file is kept when overwrite is False. Returns the signature, in base64.
     ''' </summary>
     Public Function GetSignatureAndSaveToFile(fileName As String, Optional overwrite As Boolean = True, Optional message As String = "") As String
         If File.Exists(fileName) AndAlso Not overwrite Then Throw New IOException($"File exists: {fileName}")
         Dim signature = GetSignature(message)
-        If signature.Length > 3 Then File.WriteAllBytes(fileName, signature.Base64ToBytes)
+        If signature.Length <= 3 Then Return signature
+        Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(fileName)))
+        File.WriteAllBytes(fileName, signature.Base64ToBytes)
         Return signature
     End Function
 #End Region
