@@ -14,20 +14,15 @@ Friend Module FormDriver
         Dim failure As Exception = Nothing
         Dim thread As New Threading.Thread(
             Sub()
-                Dim timer As New Timer With {.Interval = 100}
-                AddHandler timer.Tick,
-                    Sub()
-                        Dim form = Application.OpenForms.OfType(Of T).FirstOrDefault
-                        If form Is Nothing OrElse Not form.Visible Then Exit Sub
-                        timer.Stop()
+                Dim timer = WhenShown(Of T)(
+                    Sub(form)
                         Try
                             act(form)
                         Catch ex As Exception
                             failure = ex
                             form.Close()
                         End Try
-                    End Sub
-                timer.Start()
+                    End Sub)
                 Try
                     result = show()
                 Catch ex As Exception
@@ -40,6 +35,23 @@ Friend Module FormDriver
         If Not thread.Join(30000) Then Throw New TimeoutException("The window did not close")
         If failure IsNot Nothing Then Throw failure
         Return result
+    End Function
+
+    ''' <summary>
+    ''' Acts once on the window of type T when it is showing, from a timer on the calling thread
+    ''' (which must run the window's message loop, as a modal window does).
+    ''' </summary>
+    Public Function WhenShown(Of T As Form)(act As Action(Of T)) As Timer
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                Dim form = Application.OpenForms.OfType(Of T).FirstOrDefault
+                If form Is Nothing OrElse Not form.Visible Then Exit Sub
+                timer.Stop()
+                act(form)
+            End Sub
+        timer.Start()
+        Return timer
     End Function
 
     ''' <summary>

@@ -13,10 +13,7 @@ Public Class GatewayStandInFixture
     Public ReadOnly BaseUrl As String
 
     Public Sub New()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = LoopbackDevice.FreePort()
 
         Dim exe = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GatewayStandIn.exe")
         standIn = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port}") With {.UseShellExecute = False, .RedirectStandardOutput = True})

@@ -59,6 +59,14 @@ Public Class LoopbackDevice
         End Using
     End Sub
 
+    ''' <summary>A loopback port that nothing listens on (free when asked).</summary>
+    Public Shared Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+    End Function
+
     ''' <summary>Everything received so far, as text.</summary>
     Public Function ReceivedText() As String
         SyncLock Received

@@ -160,10 +160,7 @@ Public Class NotificationAndDownloadTests
     ''' cache control and body in received; returns the base address.
     ''' </summary>
     Private Shared Function ServeOnce(reply As String, received As List(Of String)) As String
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim url = $"http://127.0.0.1:{CType(probe.LocalEndpoint, Net.IPEndPoint).Port}/"
-        probe.Stop()
+        Dim url = $"http://127.0.0.1:{LoopbackDevice.FreePort()}/"
         Dim listener As New Net.HttpListener
         listener.Prefixes.Add(url)
         listener.Start()
@@ -233,11 +230,7 @@ Public Class NotificationAndDownloadTests
             Assert.Contains("RCPT TO:<owner@mail.example>", sent)
             Assert.Contains("Subject: Daily total", sent)
 
-            Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            closed.Start()
-            Dim closedPort = CType(closed.LocalEndpoint, Net.IPEndPoint).Port
-            closed.Stop()
-            solvodexEmail.solvodexEmailSettings("127.0.0.1", closedPort.ToString, "user", "secret", "shop@mail.example", "Shop", "errors@mail.example", "", "",
+            solvodexEmail.solvodexEmailSettings("127.0.0.1", LoopbackDevice.FreePort().ToString, "user", "secret", "shop@mail.example", "Shop", "errors@mail.example", "", "",
                                                 New solvodexEmail.Email_Provider("127.0.0.1", mail.Port.ToString, "user", "secret"))
             xEmail.SendEmail("owner@mail.example", "Second total", "All well")
             sent = mail.ReceivedText()

@@ -20,10 +20,7 @@ Public Class ServiceTests
         Implements IDisposable
 
         Public Sub New()
-            Dim probe As New TcpListener(IPAddress.Loopback, 0)
-            probe.Start()
-            Port = CType(probe.LocalEndpoint, IPEndPoint).Port
-            probe.Stop()
+            Port = LoopbackDevice.FreePort()
             Dim listener = PaymentEngine.Bbpos.HttpListener.Instance(Port, True, True, Nothing)
             Dim thread As New Threading.Thread(AddressOf listener.StartMonitoring) With {.IsBackground = True}
             thread.Start()

@@ -49,18 +49,13 @@ Public Class WindowTests
             Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
             Sub(form)
                 EngineTests.WaitForEntry(form)
-                Dim timer As New Windows.Forms.Timer With {.Interval = 100}
-                AddHandler timer.Tick,
-                    Sub()
-                        Dim support = Windows.Forms.Application.OpenForms.OfType(Of frmEmailSupport).FirstOrDefault
-                        If support Is Nothing OrElse Not support.Visible Then Exit Sub
-                        timer.Stop()
+                Dim timer = WhenShown(Of frmEmailSupport)(
+                    Sub(support)
                         Find(Of Windows.Forms.Button)(support, "btnSubmit").PerformClick()
                         Dim label = Find(Of Windows.Forms.Label)(support, "lblStatus")
                         status = If(label.Visible, label.Text, "")
                         support.Close()
-                    End Sub
-                timer.Start()
+                    End Sub)
                 form.EmailSupportToolStripMenuItem.PerformClick()
                 timer.Dispose()
                 form.Close()
