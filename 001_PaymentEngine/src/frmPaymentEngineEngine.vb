@@ -179,7 +179,8 @@ Partial Friend Class frmPaymentEngine
 
     ''' <summary>
     ''' Shows the engine's state on the window. A completed payment takes no more input, even when
-    ''' a later event reports the window idle (EndedProcessing follows the approval). When the
+    ''' a later event reports the window idle (EndedProcessing follows the approval), and nothing
+    ''' that starts entry again (Edit Amount, the Options menu, Initialize Device). When the
     ''' window is idle again, the input that StartedProcessing held is given back. Every change of
     ''' state counts as activity for the idle timeout.
     ''' </summary>
@@ -189,6 +190,10 @@ Partial Friend Class frmPaymentEngine
             IgnoreKeyboardInput = isComplete
             cmdSubmit.Enabled = Not isComplete
             cmdStoredAccount.Enabled = Not isComplete
+            cmdAmountEdit.Enabled = Not isComplete
+            cmdKeyedEntry.Enabled = Not isComplete
+            OptionsToolStripMenuItem.Enabled = Not isComplete
+            mnuInitializeDevice.Enabled = Not isComplete
         End If
         RestartTimeout()
     End Sub

@@ -6,8 +6,12 @@ Imports ralroRex.xGateway
 Public Class WindowTests
     Implements IClassFixture(Of GatewayStandInFixture)
 
+    ''' <summary>
+    ''' The amount can be edited until the payment is approved; after that, with the window left
+    ''' open, Edit Amount starts no second payment.
+    ''' </summary>
     <Fact>
-    Public Sub EditedAmountGoesToTheEngine()
+    Public Sub EditedAmountGoesToTheEngineUntilThePaymentIsApproved()
         Dim amount As Decimal
         WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
             Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
@@ -22,6 +26,19 @@ Public Class WindowTests
                 form.Close()
             End Sub)
         Assert.Equal(15D, amount)
+
+        Dim editable = True
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
+            Sub(form)
+                EngineTests.KeyCard(form, "4111111111111111")
+                EngineTests.WaitWhile(Function() form.PE.PeStatus.Status <> PeMainStatus.Complete)
+                form.cmdAmountEdit.PerformClick()
+                editable = form.txtAmount.Enabled
+                form.Close()
+            End Sub)
+        Assert.True(response.Approved, response.FormattedResponse)
+        Assert.False(editable)
     End Sub
 
     <Fact>
