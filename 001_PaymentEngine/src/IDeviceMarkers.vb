@@ -20,7 +20,8 @@ Public Interface IDeviceEmvQuickChip
 End Interface
 
 ''' <summary>
-''' The device's own reference number becomes the transaction's reference number.
+''' The reference number the gateway gives the report of the device's transaction becomes the
+''' transaction's reference number.
 ''' </summary>
 Public Interface IDevice_OOS_Refnum
 End Interface
