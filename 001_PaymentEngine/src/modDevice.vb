@@ -235,7 +235,8 @@ Module modDevice
     End Function
 
     ''' <summary>
-    ''' Gives the card the host's answer through device: the reply's issuer scripts (71, 72), then
+    ''' Gives the card the host's answer through device: the reply's issuer scripts (71, 72, each
+    ''' repeat in the order the host sent it, as the tag reader names it: 72, 72_1, ...), then
     ''' its 8A and 91 ("Z3", unable to go online, when the host gave no decision). The host's tags
     ''' come in the reply's EMV data (xEMVResponseData), or as reply fields of their own. A
     ''' partial approval first gives the card the approved amount. The card's second cryptogram
@@ -251,6 +252,9 @@ Module modDevice
             Dim hostTag = Function(name As String) Nz(hostTags.TryGetValue("xTag" & name), reply.TryGetValue("xTag" & name))
             For Each scriptTagName In {"71", "72"}
                 If hostTag(scriptTagName) <> "" Then device.HostResponse_IssuerScript(scriptTagName, hostTag(scriptTagName))
+                For Each repeatKey In hostTags.Keys.Where(Function(key) key.StartsWith($"xTag{scriptTagName}_")).ToList
+                    device.HostResponse_IssuerScript(scriptTagName, hostTags(repeatKey))
+                Next
             Next
 
             Dim authAmount = NzDec(Response.xAuthAmount, 0D)

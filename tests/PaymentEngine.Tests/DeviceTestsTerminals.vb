@@ -48,7 +48,8 @@ Public Class DeviceTestsTerminals
             settings.SetDevice_Initialization_Required("Test")
             DeviceTestsVerifone.RunToCompletion(New InsertSwipeTapRequest(settings, withCashback, 30D, False, True, Nothing))
             Assert.Contains("13.3000" & ChrW(&H1D) & "1000", peer.ReceivedText())
-            Dim response As New ralroRex.xGateway.Transaction.Response With {.xEMVResponseData = "8A023030", .xAuthAmount = "12.50"}
+            ' The host's answer carries two issuer scripts under the same tag.
+            Dim response As New ralroRex.xGateway.Transaction.Response With {.xEMVResponseData = "8A023030" & "720786050102030405" & "720786050A0B0C0D0E", .xAuthAmount = "12.50"}
             Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xAmount = 20D}
             Using request As New BaseRequest(NewSettings("Ingenico_iSC250.6", peer), False)
                 Assert.Equal(ralroRex.xEMV.EnumCryptogram.TC, request.HostResponse(sale, response, ralroRex.xEMV.EnumHostDecision.HostAuthorized))
@@ -56,6 +57,7 @@ Public Class DeviceTestsTerminals
             Dim sent = peer.ReceivedText()
             Assert.InRange(sent.IndexOf("13.1250"), 0, sent.IndexOf("33.04.0000" & FS & "T8A"))
             Assert.Contains(":h3030", sent)
+            Assert.InRange(sent.IndexOf("86050102030405"), 0, sent.IndexOf("86050A0B0C0D0E"))
         End Using
     End Sub
 
