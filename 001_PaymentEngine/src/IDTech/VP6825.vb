@@ -76,7 +76,7 @@ Namespace PaymentEngine.IDTech
 
             Logger.Log("Adding script: " & ScriptTagName, "HostResponse_IssuerScript")
 
-            issuerScripts(ScriptTagName) = ScriptTagData
+            solvodexParse.EMV.AddWithDistinctKey(issuerScripts, New KeyValuePair(Of String, String)(ScriptTagName, ScriptTagData))
 
             Logger.Log("Exit", "HostResponse_IssuerScript")
         End Sub
