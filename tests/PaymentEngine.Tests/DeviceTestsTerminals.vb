@@ -80,7 +80,11 @@ Public Class DeviceTestsTerminals
             ' xDUKPT, which the engine reads as a failed PIN entry (a thrown prompt came back empty).
             Dim data As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCardNum = "4111111111111111"}
             Dim result = DeviceTestsVerifone.RunToCompletion(New PinRequest(NewSettings("Ingenico_iSC250.6", peer), 12.5D, "4111111111111111", data, False, "cc:sale", False))
-            Assert.Contains("=", result)
+            Assert.Contains("xCardNum=4111111111111111", result)
+            Assert.DoesNotContain("xDUKPT", result)
+            data = New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCardNum = "5454545454545454"}
+            result = DeviceTestsVerifone.RunToCompletion(New PinRequest(NewSettings("Ingenico_iSC250.6", peer), 12.5D, "5454545454545454", data, False, "cc:sale", False))
+            Assert.Contains("xDUKPT=1234567890ABCDEFFFFF9876543210E00001", result)
             Assert.Single(peer.Received, Function(block) Unframe(block) = "31.4111111111111111")
         End Using
     End Sub

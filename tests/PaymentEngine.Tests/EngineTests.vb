@@ -233,6 +233,8 @@ Public Class EngineTests
         Dim request = NewRequest("cc:encrypt", 0D)
         request.ExitFormIfApproved = True
         request.Settings.Merchant_Key = request.xKey
+        ' The key is kept in the settings file; this stand-in made its own at start.
+        request.Settings.Internal.Merchant_Load4 = ""
         request.Settings.Internal.GetMerchantLoad4()
         Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
             Function() request.ProcessOutOfScope(),
@@ -244,6 +246,11 @@ Public Class EngineTests
         Assert.True(response.Approved, response.FormattedResponse)
         Assert.Equal("Visa", response.xCardType)
         Assert.Contains("RSAv2:", response.xEncryptedPayload)
+        ' The gateway opens it with the merchant's key, as an offline payment is posted later.
+        Dim sale As New Transaction.Request(New RequestSettings("key", "5.0.0", "Tests", "1.0")) With {.xCommandType = EnumCommandType.CC_Sale, .xAmount = 1D, .xCardNum = response.xEncryptedPayload}
+        Dim posted = sale.Process()
+        Assert.True(posted.Approved, posted.FormattedResponse)
+        Assert.EndsWith("1111", posted.xMaskedCardNumber)
     End Sub
 
     <Fact>

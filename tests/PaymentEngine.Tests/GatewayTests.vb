@@ -23,21 +23,35 @@ Public Class GatewayTests
         Assert.True(sale.Approved, sale.FormattedResponse)
         Assert.True(sale.xRefNum > 0)
 
-        Assert.True(NewRequest().QuickRefund(sale.xRefNum, 5D).Approved)
+        Dim refund = NewRequest().QuickRefund(sale.xRefNum, 5D)
+        Assert.True(refund.Approved, refund.FormattedResponse)
+        Assert.Equal("5.00", refund.xAuthAmount)
+        ' A void takes back the whole sale; a refund would take only the 15.00 left.
         Dim void = NewRequest().QuickVoid(sale.xRefNum)
         Assert.True(void.Approved, void.FormattedResponse)
+        Assert.Equal("20.00", void.xAuthAmount)
     End Sub
 
     <Fact>
     Public Sub RecoveryFindsTheApprovedTransactionByInvoice()
-        Dim request = NewRequest()
-        request.xCommandType = EnumCommandType.CC_Sale
-        request.xAmount = 7.5D
-        request.xCardNum = "4111111111111111"
-        request.xExp = "1230"
-        request.xInvoice = "INV" & Date.Now.Ticks
+        Dim invoice = "INV" & Date.Now.Ticks
+        Dim NewSale = Function()
+                          Dim sell = NewRequest()
+                          sell.xCommandType = EnumCommandType.CC_Sale
+                          sell.xAmount = 7.5D
+                          sell.xCardNum = "4111111111111111"
+                          sell.xExp = "1230"
+                          sell.xInvoice = invoice
+                          Return sell
+                      End Function
+        ' An older sale and a newer voided one under the same invoice are passed over.
+        Assert.True(NewSale().Process().Approved)
+        Threading.Thread.Sleep(1100)
+        Dim request = NewSale()
         Dim sale = request.Process()
         Assert.True(sale.Approved, sale.FormattedResponse)
+        Threading.Thread.Sleep(1100)
+        Assert.True(NewRequest().QuickVoid(NewSale().Process().xRefNum).Approved)
 
         Dim recovered = modGateway.RequestFailedToConnectRecovery(request, Date.Now, eHost.X1, Nothing)
         Assert.True(recovered.Approved, recovered.FormattedResponse)

@@ -43,7 +43,7 @@ Public Class WindowTests
 
     <Fact>
     Public Sub ConnectionMenuChoosesTheGatewayHost()
-        Dim host = "", primaryChecked = True, secondaryChecked = False
+        Dim host = "", primaryChecked = True, secondaryChecked = True
         WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
             Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
             Sub(form)
@@ -51,12 +51,13 @@ Public Class WindowTests
                 form.mnuConnectionSecondary.PerformClick()
                 host = form.PE.MyEngine.Settings.GatewayURL
                 primaryChecked = form.mnuConnectionPrimary.Checked
+                form.mnuConnectionPrimary.PerformClick()
                 secondaryChecked = form.mnuConnectionSecondary.Checked
                 form.Close()
             End Sub)
         Assert.Equal("B1", host)
         Assert.False(primaryChecked)
-        Assert.True(secondaryChecked)
+        Assert.False(secondaryChecked)
     End Sub
 
     <Fact>
