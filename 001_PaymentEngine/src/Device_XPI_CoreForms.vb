@@ -69,7 +69,7 @@ Partial Class Device_XPI_Core
 
     ''' <summary>
     ''' S13: two message lines, then up to four options. Returns the option chosen (replies 10 to
-    ''' 13), or "Cancel".
+    ''' 13), "Cancel", or "Error" when the prompt timed out or failed, as the Engage prompter does.
     ''' </summary>
     Protected Friend Function Prompt_Base(PromptType As String, Options As IEnumerable(Of String), Optional MessageLine1 As String = "", Optional MessageLine2 As String = "") As String
         Logger.Log($"Prompt: {PromptType}")
@@ -78,8 +78,9 @@ Partial Class Device_XPI_Core
         Select Case code
             Case "10", "11", "12", "13" : Return optionList(CInt(code) - 10)
             Case "03" : Return "Cancel"
-            Case "02" : Throw New TimeoutException("Timed out")
-            Case Else : Throw New Exception($"Command: S13, Error Code: {code}")
+            Case Else
+                Logger.Log($"Command: S13, Error Code: {code}")
+                Return "Error"
         End Select
     End Function
 

@@ -142,6 +142,17 @@ Public Class DeviceTestsVerifone
     End Sub
 
     <Fact>
+    Public Sub XpiMxPromptGivesTheChosenOptionOrErrorWhenItTimesOut()
+        Dim answers As New Queue(Of String)({"11", "02"})
+        peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command.StartsWith("S13"), answers.Dequeue(), Nothing))
+        Using request As New BaseRequest(DeviceSettings("Verifone_Mx915.4", XpiSerialTag), True)
+            Assert.Equal("CASH", request.PromptForEbtType())
+            ' The engine reads "Error" as a failed EBT type prompt.
+            Assert.Equal("Error", request.PromptForEbtType())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub XpiReplyWithAnEtxInsideIsReadWhole()
         Dim reply = "T01" & ChrW(3) & ChrW(1) & "Z"
         peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command = "T01", reply, Nothing))
