@@ -69,19 +69,23 @@ Partial Class Device_XPI_Core
 
     ''' <summary>
     ''' S13: two message lines, then up to four options. Returns the option chosen (replies 10 to
-    ''' 13), "Cancel", or "Error" when the prompt timed out or failed, as the Engage prompter does.
+    ''' 13), "Cancel", or "Error" when the prompt timed out or failed, as the Engage prompter does;
+    ''' it never throws.
     ''' </summary>
     Protected Friend Function Prompt_Base(PromptType As String, Options As IEnumerable(Of String), Optional MessageLine1 As String = "", Optional MessageLine2 As String = "") As String
         Logger.Log($"Prompt: {PromptType}")
         Dim optionList = Options.ToArray
-        Dim code = GetReply($"S13{MessageLine1}{xControlCodes.FS}{MessageLine2}{xControlCodes.FS}{optionList.ToJoin(xControlCodes.FS)}".ToBytes_UTF8, Settings.Device_Timeout).ToChrW
-        Select Case code
-            Case "10", "11", "12", "13" : Return optionList(CInt(code) - 10)
-            Case "03" : Return "Cancel"
-            Case Else
-                Logger.Log($"Command: S13, Error Code: {code}")
-                Return "Error"
-        End Select
+        Try
+            Dim code = GetReply($"S13{MessageLine1}{xControlCodes.FS}{MessageLine2}{xControlCodes.FS}{optionList.ToJoin(xControlCodes.FS)}".ToBytes_UTF8, Settings.Device_Timeout).ToChrW
+            Select Case code
+                Case "10", "11", "12", "13" : Return optionList(CInt(code) - 10)
+                Case "03" : Return "Cancel"
+                Case Else : Throw New Exception($"Command: S13, Error Code: {code}")
+            End Select
+        Catch ex As Exception
+            Logger.LogException_LogOnly(ex)
+            Return "Error"
+        End Try
     End Function
 
     ''' <summary>
