@@ -255,7 +255,8 @@ Partial Friend Class frmPaymentEngine
     End Sub
 
     ''' <summary>
-    ''' Checks the Connection item whose host the payment goes to.
+    ''' Checks the Connection item whose host the payment goes to, and starts the cardholder boxes
+    ''' with the name, street and zip the caller sent, which the address check reads.
     ''' </summary>
     Private Sub clsPaymentEngine_FinishedLoad(sender As Object, e As FinishedLoadEventArgs)
         Try
@@ -267,6 +268,9 @@ Partial Friend Class frmPaymentEngine
             End If
             mnuConnectionPrimary.Checked = e.GatewayURL.ToString = CStr(mnuConnectionPrimary.Tag)
             mnuConnectionSecondary.Checked = e.GatewayURL.ToString = CStr(mnuConnectionSecondary.Tag)
+            txtName.Text = e.Request.xName
+            txtStreet.Text = e.Request.xStreet
+            txtZip.Text = e.Request.xZip
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, NameOf(clsPaymentEngine_FinishedLoad))
         Finally

@@ -41,6 +41,30 @@ Public Class WindowTests
         Assert.False(editable)
     End Sub
 
+    ''' <summary>
+    ''' The street and zip the caller sent start in the window, so a payment that requires the
+    ''' address goes through without typing them again.
+    ''' </summary>
+    <Fact>
+    Public Sub CallersAddressIsInTheWindowForTheAddressCheck()
+        Dim request = EngineTests.NewRequest("cc:sale", 12D)
+        request.RequireAVS = True
+        request.ExitFormIfApproved = True
+        request.xStreet = "1 Main St"
+        request.xZip = "10001"
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() request.ProcessOutOfScope(),
+            Sub(form)
+                EngineTests.WaitForEntry(form)
+                form.txtCardNumber.Text = "4111111111111111"
+                form.txtExpiration.Text = "1230"
+                form.cmdSubmit.PerformClick()
+                EngineTests.WaitWhile(Function() form.Visible AndAlso form.PE.PeStatus.Status <> PeMainStatus.Complete)
+                If form.Visible Then form.Close()
+            End Sub)
+        Assert.True(response.Approved, response.FormattedResponse)
+    End Sub
+
     <Fact>
     Public Sub ConnectionMenuChoosesTheGatewayHost()
         Dim host = "", primaryChecked = True, secondaryChecked = True
