@@ -281,9 +281,10 @@ Partial Friend Class frmPaymentEngine
     ''' <summary>
     ''' Shows the status line in its colour. A submit text that comes with the status replaces the
     ''' button's caption; when entry starts over without one, the caption goes back to the request's
-    ''' own. When entry starts over and the card box is empty, the cursor goes there, ready for a
-    ''' keyed or swiped card; a card box that still holds a keyed number keeps the focus where the
-    ''' engine put it, so the entry can be corrected and retried.
+    ''' own. When entry starts over and the card box is empty, or a button holds the focus (as after
+    ''' a decline, where a letter typed or swiped would press "&Retry"), the cursor goes there with
+    ''' its text selected, ready for a keyed or swiped card; otherwise a card box that still holds a
+    ''' keyed number keeps the focus where the engine put it, so the entry can be corrected.
     ''' </summary>
     Private Sub clsPaymentEngine_StatusChanged(sender As Object, e As StatusChangedEventArgs)
         Try
@@ -311,7 +312,7 @@ Partial Friend Class frmPaymentEngine
                     entry.Visible = False
                 Next
             End If
-            If e.Initialize AndAlso txtCardNumber.Text = "" Then SetFocus(txtCardNumber)
+            If e.Initialize AndAlso (txtCardNumber.Text = "" OrElse TypeOf ActiveControl Is ButtonBase) Then SetFocus(txtCardNumber)
 
             UpdateFormState(e.Status, e.SubStatus)
         Catch ex As Exception

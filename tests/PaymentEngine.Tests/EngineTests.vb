@@ -58,6 +58,9 @@ Public Class EngineTests
         Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
             Function() request.ProcessOutOfScope(),
             Sub(form)
+                ' Process Payment is clicked with the mouse, which takes the focus.
+                WaitForEntry(form)
+                form.cmdSubmit.Select()
                 KeyCard(form, cardNumber)
                 WaitWhile(Function() Not showing(form))
                 status = form.lblStatus.Text
@@ -202,9 +205,16 @@ Public Class EngineTests
 
     <Fact>
     Public Sub DeclineShowsInTheWindowAndReachesTheCaller()
-        Dim shown = ""
-        Dim response = KeyedInWindow(NewRequest("cc:sale", 10.13D), "4111111111111111", Function(form) form.lblStatus.Text.Contains("Insufficient Funds"), shown)
+        Dim shown = "", cardBoxFocused = False
+        Dim response = KeyedInWindow(NewRequest("cc:sale", 10.13D), "4111111111111111",
+            Function(form)
+                cardBoxFocused = form.ActiveControl Is form.txtCardNumber
+                Return form.lblStatus.Text.Contains("Insufficient Funds") AndAlso cardBoxFocused
+            End Function, shown)
         Assert.Contains("Insufficient Funds", shown)
+        ' The next card typed or swiped goes to the card box, where a letter of it would otherwise
+        ' press the Retry button and send the declined card again.
+        Assert.True(cardBoxFocused)
         Assert.Equal("D", response.xResult)
     End Sub
 
