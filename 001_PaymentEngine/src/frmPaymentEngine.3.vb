@@ -573,7 +573,7 @@ Partial Friend Class frmPaymentEngine
         Try
             Logger.Log("Enter", NameOf(cmdStoredAccount_Click))
             ' The button is disabled while the stored account is processed and re-enabled in
-            ' Finally, even after an error.
+            ' Finally, even after an error, unless the payment is complete.
             cmdStoredAccount.Enabled = False
             Logger.Log("cmdStoredAccount.Enabled = False", NameOf(cmdStoredAccount_Click))
             ' The transaction is flagged as stored account before any pending device transaction
@@ -584,8 +584,8 @@ Partial Friend Class frmPaymentEngine
         Catch ex As Exception
             Logger.LogException_MsgBox(ex, NameOf(cmdStoredAccount_Click))
         Finally
-            cmdStoredAccount.Enabled = True
-            Logger.Log("cmdStoredAccount.Enabled = True", NameOf(cmdStoredAccount_Click))
+            cmdStoredAccount.Enabled = PE.PeStatus.Status <> PeMainStatus.Complete
+            Logger.Log($"cmdStoredAccount.Enabled = {cmdStoredAccount.Enabled}", NameOf(cmdStoredAccount_Click))
             Logger.Log("Exit", NameOf(cmdStoredAccount_Click))
         End Try
     End Sub

@@ -8,7 +8,7 @@ Public Class WindowTests
 
     ''' <summary>
     ''' The amount can be edited until the payment is approved; after that, with the window left
-    ''' open, Edit Amount starts no second payment.
+    ''' open, neither Edit Amount nor the stored card starts a second payment.
     ''' </summary>
     <Fact>
     Public Sub EditedAmountGoesToTheEngineUntilThePaymentIsApproved()
@@ -27,17 +27,25 @@ Public Class WindowTests
             End Sub)
         Assert.Equal(15D, amount)
 
-        Dim editable = True
+        Dim editable = True, storedAgain = True
+        Dim stored = EngineTests.NewRequest("cc:sale", 12D)
+        stored.EnableStoredAccount = True
+        stored.xCardNum = "4111111111111111"
+        stored.xExp = "1230"
         Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
-            Function() EngineTests.NewRequest("cc:sale", 12D).ProcessOutOfScope(),
+            Function() stored.ProcessOutOfScope(),
             Sub(form)
-                EngineTests.KeyCard(form, "4111111111111111")
+                EngineTests.WaitForEntry(form)
+                form.cmdStoredAccount.PerformClick()
                 EngineTests.WaitWhile(Function() form.PE.PeStatus.Status <> PeMainStatus.Complete)
+                System.Windows.Forms.Application.DoEvents()
+                storedAgain = form.cmdStoredAccount.Enabled
                 form.cmdAmountEdit.PerformClick()
                 editable = form.txtAmount.Enabled
                 form.Close()
             End Sub)
         Assert.True(response.Approved, response.FormattedResponse)
+        Assert.False(storedAgain)
         Assert.False(editable)
     End Sub
 
