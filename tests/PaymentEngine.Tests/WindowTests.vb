@@ -56,10 +56,9 @@ Public Class WindowTests
     <Fact>
     Public Sub CallersAddressIsInTheWindowForTheAddressCheck()
         Dim request = EngineTests.NewRequest("cc:sale", 12D)
-        request.RequireAVS = True
-        request.ExitFormIfApproved = True
-        request.xStreet = "1 Main St"
-        request.xZip = "10001"
+        With request
+            .RequireAVS = True : .ExitFormIfApproved = True : .xStreet = "1 Main St" : .xZip = "10001"
+        End With
         Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
             Function() request.ProcessOutOfScope(),
             Sub(form)
