@@ -188,6 +188,27 @@ Public Class WindowTests
         Assert.False(response.Approved)
         Assert.Contains("Transaction timed out", response.xError)
     End Sub
+
+    ''' <summary>
+    ''' The local service opens each payment window from a thread that is not STA: every window,
+    ''' not only the process's first, hears back from its background work (the gateway's status).
+    ''' </summary>
+    <Fact>
+    Public Sub EveryWindowTheServiceOpensShowsTheGatewayStatus()
+        For Each amount In {1D, 2D}
+            Dim payment = Task.Run(AddressOf EngineTests.NewRequest("cc:sale", amount).ProcessOutOfScope)
+            Dim form As frmPaymentEngine = Nothing, status = ""
+            EngineTests.WaitWhile(
+                Function()
+                    form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).FirstOrDefault
+                    If form IsNot Nothing AndAlso form.IsHandleCreated Then status = CStr(form.Invoke(Function() form.lblGatewayStatus.Text))
+                    Return status = ""
+                End Function)
+            form.Invoke(Sub() form.Close())
+            payment.Wait()
+            Assert.Equal("Status: Online", status)
+        Next
+    End Sub
     ''' <summary>The host's store of saved cards, holding the cards it is given.</summary>
     Private Class SavedCards
         Implements ITokenHelper

@@ -164,13 +164,44 @@ Public Class Request
         If Settings.EnableSilentMode OrElse Thread.CurrentThread.GetApartmentState = ApartmentState.STA Then
             result = engine.EngineProcessOutOfScopeAsync(request).GetAwaiter.GetResult
         Else
-            Dim window As New Thread(Sub() result = engine.EngineProcessOutOfScopeAsync(request).GetAwaiter.GetResult)
+            ' Under Mono every WinForms context hands work back to the thread of the process's first
+            ' control, which ends with the first window; each window thread gets a context of its own.
+            Dim window As New Thread(
+                Sub()
+                    Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
+                    Dim context As New WindowContext
+                    SynchronizationContext.SetSynchronizationContext(context)
+                    result = engine.EngineProcessOutOfScopeAsync(request).GetAwaiter.GetResult
+                    context.MyControl.Dispose()
+                End Sub)
             window.SetApartmentState(ApartmentState.STA)
             window.Start()
             window.Join()
         End If
         Return New Response(result)
     End Function
+
+    ''' <summary>
+    ''' Hands a window thread's work (worker completions, awaits) back to that thread, through a
+    ''' control made on it. What arrives once the window is closed is dropped.
+    ''' </summary>
+    Private Class WindowContext
+        Inherits SynchronizationContext
+
+        Public ReadOnly MyControl As New Windows.Forms.Control
+
+        Public Sub New()
+            MyControl.CreateControl()
+        End Sub
+
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            Try
+                MyControl.BeginInvoke(d, state)
+            Catch ex As Exception
+                Logger.LogIgnoredException(ex, "", NameOf(Post))
+            End Try
+        End Sub
+    End Class
 
     ''' <summary>The engine of the payment ProcessOutOfScope is running, for Cancel and RetryDevicePrompt.</summary>
     Private MyEngine As _Engine
