@@ -63,9 +63,11 @@ Partial Friend Class frmPaymentEngine
     ''' The edited amount goes to the engine, which reformats the box through AmountChanged, and the
     ''' device entry starts over so the device shows the new amount. The box shows currency, such as
     ''' "$12.50", so the number is read out of it first. A rejected amount is reported and the box
-    ''' shows the amount in force again.
+    ''' shows the amount in force again. Under Mono, closing the window validates the box even when
+    ''' it is disabled, which is not an edit.
     ''' </summary>
     Private Sub txtAmount_Validated(sender As Object, e As EventArgs) Handles txtAmount.Validated
+        If Not txtAmount.Enabled Then Return
         Try
             Logger.Log("Enter", NameOf(txtAmount_Validated))
             Dim amount As Decimal

@@ -22,12 +22,12 @@ Public Class EngineTests
         End While
     End Sub
 
-    ''' <summary>Runs the request silently with the card taken by the device at the peer (over TCP).</summary>
-    Friend Shared Function SilentDeviceSale(request As PaymentEngine.xTransaction.Request, deviceName As String, peer As LoopbackDevice) As PaymentEngine.xTransaction.Response
+    ''' <summary>Runs the request silently (or in the payment window) with the card taken by the device at the peer (over TCP).</summary>
+    Friend Shared Function SilentDeviceSale(request As PaymentEngine.xTransaction.Request, deviceName As String, peer As LoopbackDevice, Optional inWindow As Boolean = False) As PaymentEngine.xTransaction.Response
         LoopbackDevice.ForgetDeviceLinks()
         request.EnableDeviceInsertSwipeTap = True
         With request.Settings
-            .EnableSilentMode = True : .Device_Name = deviceName
+            .EnableSilentMode = Not inWindow : .Device_Name = deviceName
             .Device_IP_Address = "127.0.0.1" : .Device_IP_Port = peer.Port.ToString : .Device_Timeout = 10000
         End With
         Dim response = request.ProcessOutOfScope()
@@ -78,17 +78,7 @@ Public Class EngineTests
     <Fact>
     Public Sub SilentSaleOnATerminalIsApprovedByTheTerminal()
         Dim sent As New List(Of String)
-        Using peer As New LoopbackDevice(
-            Function(block)
-                Dim message = Text.Encoding.ASCII.GetString(block).Substring(5)
-                SyncLock sent
-                    sent.Add(message)
-                End SyncLock
-                Dim reply = If(message.StartsWith("transactiontype^ping^"),
-                    "transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^",
-                    "transactiontype^sale^responsecode^00^referencenumber^88^approvalcode^A77^")
-                Return Text.Encoding.ASCII.GetBytes(reply.Length.ToString("00000") & reply)
-            End Function)
+        Using peer = Oos10Terminal(sent)
             Dim response = SilentDeviceSale(NewRequest("cc:sale", 12.5D), "Ingenico_iCT250.10", peer)
             Assert.True(response.Approved, response.FormattedResponse)
             Assert.Equal("A77", response.xAuthCode)
@@ -102,6 +92,38 @@ Public Class EngineTests
             Assert.Contains("referencenumber^88^", sent.Last)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The same sale in the payment window, which closes once the terminal approves: the terminal
+    ''' is sent the sale once, not again as the window closes.
+    ''' </summary>
+    <Fact>
+    Public Sub TerminalSaleInTheWindowIsSentOnce()
+        Dim sent As New List(Of String)
+        Using peer = Oos10Terminal(sent)
+            Dim request = NewRequest("cc:sale", 4.55D)
+            request.ExitFormIfApproved = True
+            Dim response = SilentDeviceSale(request, "Ingenico_iCT250.10", peer, inWindow:=True)
+            Threading.Thread.Sleep(1500)
+            Assert.True(response.Approved, response.FormattedResponse)
+            Assert.Single(sent, Function(m) m.StartsWith("transactiontype^sale^"))
+        End Using
+    End Sub
+
+    ''' <summary>An OOS10 terminal over TCP that approves every sale it is sent.</summary>
+    Private Shared Function Oos10Terminal(sent As List(Of String)) As LoopbackDevice
+        Return New LoopbackDevice(
+            Function(block)
+                Dim message = Text.Encoding.ASCII.GetString(block).Substring(5)
+                SyncLock sent
+                    sent.Add(message)
+                End SyncLock
+                Dim reply = If(message.StartsWith("transactiontype^ping^"),
+                    "transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^",
+                    "transactiontype^sale^responsecode^00^referencenumber^88^approvalcode^A77^")
+                Return Text.Encoding.ASCII.GetBytes(reply.Length.ToString("00000") & reply)
+            End Function)
+    End Function
 
     ''' <summary>
     ''' The same on a PAX terminal: its serial (A02) is checked with the gateway, the sale goes out
