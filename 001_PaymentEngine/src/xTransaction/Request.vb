@@ -165,7 +165,8 @@ Public Class Request
             result = engine.EngineProcessOutOfScopeAsync(request).GetAwaiter.GetResult
         Else
             ' Under Mono every WinForms context hands work back to the thread of the process's first
-            ' control, which ends with the first window; each window thread gets a context of its own.
+            ' control, which ends with the first window; each window thread gets a context of its own,
+            ' which new controls leave in place while the window is open.
             Dim window As New Thread(
                 Sub()
                     Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
@@ -173,6 +174,7 @@ Public Class Request
                     SynchronizationContext.SetSynchronizationContext(context)
                     result = engine.EngineProcessOutOfScopeAsync(request).GetAwaiter.GetResult
                     context.MyControl.Dispose()
+                    Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = True
                 End Sub)
             window.SetApartmentState(ApartmentState.STA)
             window.Start()
