@@ -505,6 +505,8 @@ Partial Friend Class clsPaymentEngine
         Process(CardData.ToSecureString)
     End Sub
     Friend Sub TransactionCompleted(data As String)
+        ' A run that a new one replaced (Edit Amount, Debit) is cut off; only the new run answers.
+        If Web.HttpUtility.UrlDecode(data).Contains(MSG_Aborting_due_to_thread_ID) Then Exit Sub
         MyEngine.Settings.State_CancelTransaction = True
         Process(data.ToSecureString)
     End Sub

@@ -157,6 +157,39 @@ Public Class EngineTests
     End Sub
 
     ''' <summary>
+    ''' Edit Amount while a PAX terminal runs the sale in the window starts the run over at the new
+    ''' amount; the run it replaces, cut off, is not shown or taken as the terminal's answer.
+    ''' </summary>
+    <Fact>
+    Public Sub EditedAmountStartsTheTerminalsRunOverWithoutAnError()
+        Dim FS = ChrW(28), US = ChrW(31)
+        Dim sent As New List(Of String)
+        Using peer = LoopbackDevice.Framed(
+            Function(message)
+                If message.StartsWith("A02") Then Return String.Join(FS, "0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7"))
+                If Not message.StartsWith(String.Join(FS, "T00", "1.26", "01", "1500")) Then Return Nothing
+                Return String.Join(FS, "0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1500", String.Join(US, "1111", "4", "", "", "", "", "01"))
+            End Function, sent)
+            Dim request = NewRequest("cc:sale", 12.5D)
+            request.ExitFormIfApproved = True
+            Dim payment = Task.Run(Function() SilentDeviceSale(request, "Pax_A920.3", peer, inWindow:=True))
+            WaitWhile(Function() Not sent.ToArray.Any(Function(m) m.StartsWith("T00")))
+            Dim form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).Single
+            Dim shown As New List(Of String)
+            form.Invoke(Sub()
+                            AddHandler form.lblStatus.TextChanged, Sub() shown.Add(form.lblStatus.Text)
+                            form.cmdAmountEdit.PerformClick()
+                            form.txtAmount.Text = "15.00"
+                            form.cmdAmountEdit.Focus()
+                        End Sub)
+            If Not payment.Wait(30000) Then form.Invoke(Sub() form.Close())
+            Dim response = payment.Result
+            Assert.True(response.Approved, response.FormattedResponse)
+            Assert.DoesNotContain(shown, Function(text) text.Contains("Aborting"))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A chip sale (Ingenico RBA, quick chip off) that the gateway approves and the card then
     ''' declines (AAC in its second cryptogram) is voided, and the caller gets the card's decline.
     ''' </summary>
