@@ -411,6 +411,8 @@ Partial Friend Class frmPaymentEngine
             ' covers closes that do not come through here.
             TaskCancellationTokenSource?.Cancel()
             MyDefaultMessage = DefaultMessage
+            ' Under Mono, Close validates the amount box; an edit left open is not applied.
+            txtAmount.Enabled = False
             Close()
             MyDefaultMessage = ""
         Catch ex As Exception

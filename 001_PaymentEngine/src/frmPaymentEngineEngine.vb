@@ -14,6 +14,9 @@ Partial Friend Class frmPaymentEngine
     ''' </summary>
     Friend Sub New(engine As _Engine)
         InitializeComponent()
+        ' Cancel (and Escape) closes through its click handler alone: under Mono a dialog result on
+        ' the button closes the window once more before the handler runs.
+        cmdCancel.DialogResult = System.Windows.Forms.DialogResult.None
 
         TaskCancellationTokenSource = New CancellationTokenSource()
         Timeout = New System.Windows.Forms.Timer(components)

@@ -190,6 +190,44 @@ Public Class EngineTests
     End Sub
 
     ''' <summary>
+    ''' A window closed while a PAX terminal runs the sale cancels the run once and starts no new
+    ''' one: closed by the caller with the amount box open for an edit, or asked to close by one
+    ''' click on Cancel, which the terminal first refuses.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosingTheWindowWhileTheTerminalRunsCancelsItOnce()
+        Dim FS = ChrW(28), refuse = False
+        Dim sent As New List(Of String)
+        Using peer = LoopbackDevice.Framed(
+            Function(message)
+                If message.StartsWith("A02") Then Return String.Join(FS, "0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7"))
+                If message.StartsWith("A14") Then Return String.Join(FS, "0", "A15", "1.26", If(refuse, "000000", "100002"), "ABORTED")
+                Return Nothing
+            End Function, sent)
+            For Each byCancelButton In {False, True}
+                Dim request = NewRequest("cc:sale", 12.5D)
+                Dim payment = Task.Run(Function() SilentDeviceSale(request, "Pax_A920.3", peer, inWindow:=True))
+                WaitWhile(Function() Not sent.ToArray.Any(Function(m) m.StartsWith("T00")))
+                Dim form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).Single
+                If byCancelButton Then
+                    refuse = True
+                    form.Invoke(Sub() form.cmdCancel.PerformClick())
+                    Assert.Single(sent, Function(m) m.StartsWith("A14"))
+                    refuse = False
+                    form.Invoke(Sub() form.cmdCancel.PerformClick())
+                Else
+                    form.Invoke(Sub() form.cmdAmountEdit.PerformClick())
+                    request.Cancel("Cancelled at the register")
+                End If
+                Assert.True(payment.Wait(30000))
+                Threading.Thread.Sleep(1000)
+                Assert.Single(sent, Function(m) m.StartsWith("T00"))
+                sent.Clear()
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A chip sale (Ingenico RBA, quick chip off) that the gateway approves and the card then
     ''' declines (AAC in its second cryptogram) is voided, and the caller gets the card's decline.
     ''' </summary>
