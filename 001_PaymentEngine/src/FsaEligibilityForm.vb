@@ -21,9 +21,10 @@ Public Class FsaEligibilityForm
 
     ''' <summary>
     ''' Columns exist only after binding, so styling happens here. Columns not named below are
-    ''' hidden, including any property later added to FsaLineItem.
+    ''' hidden, including any property later added to FsaLineItem. Under Mono the columns are made
+    ''' again when the window is shown, so they are styled again then.
     ''' </summary>
-    Private Sub ItemsDataGridView_DataSourceChanged(sender As Object, e As EventArgs) Handles ItemsDataGridView.DataSourceChanged
+    Private Sub ItemsDataGridView_DataSourceChanged(sender As Object, e As EventArgs) Handles ItemsDataGridView.DataSourceChanged, Me.Load
         ItemsDataGridView.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
 
         For Each c As DataGridViewColumn In ItemsDataGridView.Columns

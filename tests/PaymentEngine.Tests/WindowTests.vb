@@ -153,7 +153,7 @@ Public Class WindowTests
             request.AdditionalParameters($"x{item.Item1}qty") = item.Item3
             request.AdditionalParameters($"x{item.Item1}unitprice") = item.Item4
         Next
-        Dim total = ""
+        Dim total = "", priceHeader = ""
         WithOpenForm(Of FsaEligibilityForm, Boolean)(
             Function()
                 request.ShowFsaEligibility()
@@ -161,9 +161,11 @@ Public Class WindowTests
             End Function,
             Sub(form)
                 total = form.EligibleFsaAmountLabel.Text
+                priceHeader = form.ItemsDataGridView.Columns("UnitPrice").HeaderText
                 form.Close()
             End Sub)
         Assert.Equal(9D.ToString("c"), total)
+        Assert.Equal("Unit Price", priceHeader)
     End Sub
 
     <Fact>
