@@ -134,9 +134,7 @@ Public Class EngineTests
         Dim FS = ChrW(28), US = ChrW(31)
         Dim sent As New List(Of String)
         Using peer = LoopbackDevice.Framed(
-            Function(message) String.Join(FS, If(message.StartsWith("A02"),
-                {"0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7")},
-                {"0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1250", String.Join(US, "1111", "4", "", "", "", "", "01")})), sent)
+            Function(message) If(message.StartsWith("A02"), PaxA02Reply(message), PaxApproval("1250")), sent)
             Dim sale = NewRequest("cc:sale", 12.5D)
             sale.xStreet = "1 O’Brien St"
             Dim response = SilentDeviceSale(sale, "Pax_A920.3", peer)
@@ -162,19 +160,18 @@ Public Class EngineTests
     ''' </summary>
     <Fact>
     Public Sub EditedAmountStartsTheTerminalsRunOverWithoutAnError()
-        Dim FS = ChrW(28), US = ChrW(31)
+        Dim FS = ChrW(28)
         Dim sent As New List(Of String)
         Using peer = LoopbackDevice.Framed(
             Function(message)
-                If message.StartsWith("A02") Then Return String.Join(FS, "0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7"))
+                If message.StartsWith("A02") Then Return PaxA02Reply(message)
                 If Not message.StartsWith(String.Join(FS, "T00", "1.26", "01", "1500")) Then Return Nothing
-                Return String.Join(FS, "0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", "1500", String.Join(US, "1111", "4", "", "", "", "", "01"))
+                Return PaxApproval("1500")
             End Function, sent)
             Dim request = NewRequest("cc:sale", 12.5D)
             request.ExitFormIfApproved = True
-            Dim payment = Task.Run(Function() SilentDeviceSale(request, "Pax_A920.3", peer, inWindow:=True))
-            WaitWhile(Function() Not sent.ToArray.Any(Function(m) m.StartsWith("T00")))
-            Dim form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).Single
+            Dim payment As Task(Of PaymentEngine.xTransaction.Response) = Nothing
+            Dim form = PaxSaleInWindow(request, peer, sent, payment)
             Dim shown As New List(Of String)
             form.Invoke(Sub()
                             AddHandler form.lblStatus.TextChanged, Sub() shown.Add(form.lblStatus.Text)
@@ -200,15 +197,14 @@ Public Class EngineTests
         Dim sent As New List(Of String)
         Using peer = LoopbackDevice.Framed(
             Function(message)
-                If message.StartsWith("A02") Then Return String.Join(FS, "0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7"))
+                If message.StartsWith("A02") Then Return PaxA02Reply(message)
                 If message.StartsWith("A14") Then Return String.Join(FS, "0", "A15", "1.26", If(refuse, "000000", "100002"), "ABORTED")
                 Return Nothing
             End Function, sent)
             For Each byCancelButton In {False, True}
                 Dim request = NewRequest("cc:sale", 12.5D)
-                Dim payment = Task.Run(Function() SilentDeviceSale(request, "Pax_A920.3", peer, inWindow:=True))
-                WaitWhile(Function() Not sent.ToArray.Any(Function(m) m.StartsWith("T00")))
-                Dim form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).Single
+                Dim payment As Task(Of PaymentEngine.xTransaction.Response) = Nothing
+                Dim form = PaxSaleInWindow(request, peer, sent, payment)
                 If byCancelButton Then
                     refuse = True
                     form.Invoke(Sub() form.cmdCancel.PerformClick())
@@ -226,6 +222,28 @@ Public Class EngineTests
             Next
         End Using
     End Sub
+
+    ''' <summary>A PAX terminal's answer to A02: its serial number, or else its batch number.</summary>
+    Private Shared Function PaxA02Reply(message As String) As String
+        Return String.Join(ChrW(28), "0", "A03", "1.26", "000000", "OK", If(message.Contains("SerialNumber"), "53012345", "7"))
+    End Function
+
+    ''' <summary>A PAX terminal's approval (T01) of a Visa card for the amount in cents.</summary>
+    Private Shared Function PaxApproval(cents As String) As String
+        Dim US = ChrW(31)
+        Return String.Join(ChrW(28), "0", "T01", "1.26", "000000", "OK", String.Join(US, "0", "APPROVED", "A12345", "99"), "01", cents, String.Join(US, "1111", "4", "", "", "", "", "01"))
+    End Function
+
+    ''' <summary>
+    ''' Starts the request's sale in the payment window, opened as the local service opens it (off
+    ''' an STA thread), on the PAX terminal at the peer; returns the window once the terminal has
+    ''' been sent the sale.
+    ''' </summary>
+    Private Shared Function PaxSaleInWindow(request As PaymentEngine.xTransaction.Request, peer As LoopbackDevice, sent As List(Of String), ByRef payment As Task(Of PaymentEngine.xTransaction.Response)) As frmPaymentEngine
+        payment = Task.Run(Function() SilentDeviceSale(request, "Pax_A920.3", peer, inWindow:=True))
+        WaitWhile(Function() Not sent.ToArray.Any(Function(m) m.StartsWith("T00")))
+        Return System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).Single
+    End Function
 
     ''' <summary>
     ''' A chip sale (Ingenico RBA, quick chip off) that the gateway approves and the card then
