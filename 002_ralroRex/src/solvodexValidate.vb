@@ -129,8 +129,8 @@ Public Class solvodexValidate
             Return expiration
         End Function
         Public Shared Function Exp_EBT(ByVal expiration As String) As String
-            ' 1227 becomes 12/01/27, which TryParse reads in the current culture's field order.
-            expiration = F("{0}/{1}/{2}", Left(expiration.Trim, 2), "01", Right(expiration.Trim, 2))
+            ' 1227 becomes 12/01/2027, which TryParse reads in the current culture's field order.
+            expiration = F("{0}/{1}/20{2}", Left(expiration.Trim, 2), "01", Right(expiration.Trim, 2))
 
             Dim dt As Date = Nothing, s As Date = Nothing
 

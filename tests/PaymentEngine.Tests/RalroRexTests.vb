@@ -74,6 +74,8 @@ Public Class ValidationTests
         Assert.True(solvodexValidate.CreditCard.Exp_Expired("0120"))
         Assert.False(solvodexValidate.CreditCard.Exp_Expired("1299"))
         Assert.Equal("1299", solvodexValidate.CreditCard.Exp("12/99"))
+        Assert.Equal("Expired Card", solvodexValidate.CreditCard.Exp_EBT("0120"))
+        Assert.Equal("", solvodexValidate.CreditCard.Exp_EBT("1230"))
     End Sub
 End Class
 
