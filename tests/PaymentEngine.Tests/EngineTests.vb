@@ -347,6 +347,12 @@ Public Class EngineTests
         Dim dated As New PaymentEngine.Ewic.Apl("TX") With {.Products = apl.Products}
         balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100}]")
         Assert.Equal(1D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Single.EligibleQuantity)
+
+        ' A product of the generic subcategory itself (000) draws on that one balance once.
+        product.SubCategoryCode = "000" : product.PurchaseIndicator = "1"
+        balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""000"",""UnitOfMeasure"":""EA"",""RemainingBalance"":100}]")
+        Assert.Equal(1D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Single.EligibleQuantity)
+        Assert.Equal(0D, balance("05000").RemainingBalance)
     End Sub
 
     <Fact>

@@ -92,7 +92,7 @@ Module EwicPos
       Dim GenericCodeSubCategory As String = $"{Product.CategoryCode}000"
       Dim GenericCodeSubCategoryBalance As EwicBalance = Nothing
 
-      ' A purchase-indicator item draws on both balances only when the specific and generic
+      ' A purchase-indicator item of a specific subcategory draws on both balances only when the specific and generic
       ' balances are positive and the units match. Any other case falls through to the ordinary
       ' lookup below.
       If apl.IsEwicCDPState Then
@@ -101,7 +101,7 @@ Module EwicPos
           If Not SubCategoryHasBalance Then
             'specific has no balance
           Else
-            Dim GenericHasBalance As Boolean? = balance.TryGetValue(GenericCodeSubCategory, GenericCodeSubCategoryBalance) AndAlso GenericCodeSubCategoryBalance?.RemainingBalance > 0
+            Dim GenericHasBalance As Boolean? = GenericCodeSubCategory <> SubCategory AndAlso balance.TryGetValue(GenericCodeSubCategory, GenericCodeSubCategoryBalance) AndAlso GenericCodeSubCategoryBalance?.RemainingBalance > 0
             If Not GenericHasBalance Then
               'Generic has no balance
             ElseIf Not IsEqualUOM(Product.UnitOfMeasure, GenericCodeSubCategoryBalance?.UnitOfMeasure) Then
