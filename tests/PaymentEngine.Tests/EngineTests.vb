@@ -353,6 +353,14 @@ Public Class EngineTests
         balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""000"",""UnitOfMeasure"":""EA"",""RemainingBalance"":100}]")
         Assert.Equal(1D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Single.EligibleQuantity)
         Assert.Equal(0D, balance("05000").RemainingBalance)
+
+        ' A weighed line that both balances cover spends the specific one, then the rest of the
+        ' generic one.
+        product.SubCategoryCode = "001"
+        request.AdditionalParameters("x001qty") = "1.5"
+        balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100},{""CategoryCode"":""05"",""SubCategoryCode"":""000"",""UnitOfMeasure"":""EA"",""RemainingBalance"":100}]")
+        Assert.Equal(1.5D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Single.EligibleQuantity)
+        Assert.Equal(50D, balance("05000").RemainingBalance)
     End Sub
 
     <Fact>

@@ -155,9 +155,9 @@ Module EwicPos
       End If
       EligibleBalance = If(RoundedEligibleUomQuantityStraddle = item.RoundedPrice, item.Qty, roundedProducts)
     Else
-      ' Example: a balance of 40 against 48 needed for qty 3 gives 2.5, rounded down to 2, which
-      ' debits 32.
-      Dim products As Decimal = ((RoundedEligibleUomQuantityStraddle / uomQuantity) * item.Qty).NzDec_RoundDown
+      ' A line the balances cover debits its whole quantity. Otherwise, for example, a balance of
+      ' 40 against 48 needed for qty 3 gives 2.5, rounded down to 2, which debits 32.
+      Dim products As Decimal = If(RoundedEligibleUomQuantityStraddle = uomQuantity, item.Qty, ((RoundedEligibleUomQuantityStraddle / uomQuantity) * item.Qty).NzDec_RoundDown)
       If specificSubCategoryBalance < (products * product.BenefitQuantity.NzDec / 100) Then
         balance(specificSubCategory).RemainingBalanceDecimal = 0
         balance(genericSubCategory).RemainingBalanceDecimal -= (products * product.BenefitQuantity.NzDec / 100) - specificSubCategoryBalance
