@@ -166,6 +166,8 @@ Public Class TransactionStatusSocketServer
 
     Public Sub SendStatus(bbposStatusWithTxResponse As BbposStatus)
         If Not EnableStatusUpdate Then
+            ' The dropped status already holds its id, and the next status waits on that id.
+            GetWaitObjectFor(bbposStatusWithTxResponse.StatusId)?.Set()
             Return
         End If
         SendStatusToClient(bbposStatusWithTxResponse)
@@ -288,8 +290,9 @@ Public Class TransactionStatusSocketServer
 
         Else
             Logger.Log("Active server is null", "SendMessageToClient")
-            ' With no connected client, nothing can acknowledge, so all waiters are released to
-            ' keep later senders from blocking.
+            ' With no connected client, nothing can acknowledge, so this status and all waiters are
+            ' released to keep later senders from blocking.
+            GetWaitObjectFor(statusResponse.StatusId)?.Set()
             ResetAllWaitObjects()
         End If
 
