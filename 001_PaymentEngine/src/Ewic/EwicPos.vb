@@ -92,9 +92,9 @@ Module EwicPos
       Dim GenericCodeSubCategory As String = $"{Product.CategoryCode}000"
       Dim GenericCodeSubCategoryBalance As EwicBalance = Nothing
 
-      ' A purchase-indicator item of a specific subcategory draws on both balances only when the specific and generic
-      ' balances are positive and the units match. Any other case falls through to the ordinary
-      ' lookup below.
+      ' A purchase-indicator item of a specific subcategory draws on both balances only when the
+      ' specific and generic balances are positive and the units match. Any other case falls
+      ' through to the ordinary lookup below.
       If apl.IsEwicCDPState Then
         If Product.PurchaseIndicator = "1" Then
           Dim SubCategoryHasBalance As Boolean? = balance.TryGetValue(SubCategory, SubCategoryBalance) AndAlso SubCategoryBalance?.RemainingBalance > 0
