@@ -37,10 +37,10 @@ Public Class ServiceTests
     End Class
 
     ''' <summary>Sends a GET with this query and reads the whole answer.</summary>
-    Private Shared Function Send(query As String) As String
+    Private Shared Function Send(query As String, Optional method As String = "GET") As String
         Using client As New TcpClient("127.0.0.1", Port)
             Dim stream = client.GetStream()
-            Dim request = Text.Encoding.ASCII.GetBytes($"GET /?{query} HTTP/1.1{vbCrLf}Host: 127.0.0.1{vbCrLf}{vbCrLf}")
+            Dim request = Text.Encoding.ASCII.GetBytes($"{method} /?{query} HTTP/1.1{vbCrLf}Host: 127.0.0.1{vbCrLf}{vbCrLf}")
             stream.Write(request, 0, request.Length)
             stream.ReadTimeout = 30000
             Using reader As New IO.StreamReader(stream)
@@ -147,6 +147,17 @@ Public Class ServiceTests
         Assert.StartsWith("Location: http://127.0.0.1:9/done?order=5&", location)
         Assert.Contains("xStatus=Approved", location)
         Assert.DoesNotContain("xRedirectURL", location)
+    End Sub
+
+    ''' <summary>
+    ''' A browser asks first whether its request's headers are allowed (a preflight, OPTIONS, to the
+    ''' same address); that is answered with the access headers and charges nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub BrowserPreflightIsAnsweredWithTheAccessHeadersAndRunsNothing()
+        Dim answer = Send($"xCommand=cc:sale&xAmount=3.00&{Card}", "OPTIONS")
+        Assert.Contains("Access-Control-Allow-Methods: POST, GET", answer)
+        Assert.DoesNotContain("Approved", answer)
     End Sub
 
     <Fact>

@@ -62,7 +62,8 @@ Friend Module BbposEngine
 
     ''' <summary>
     ''' The request's values: the query of the request line and a form body, both URL-encoded.
-    ''' A request for the browser's icon gives only the key "favicon.ico".
+    ''' A request for the browser's icon gives only the key "favicon.ico", and a browser's preflight
+    ''' (OPTIONS), which asks whether the access headers allow the request, only "OPTIONS".
     ''' </summary>
     Friend Function ParseHttpRequest(rawRequest As String) As solvodexDictionary
         Logger.Log(solvodexCore.MaskSensitiveData(PaymentEngineExt.MaskBelvilixKey(rawRequest)), "ParseHttpRequest")
@@ -71,6 +72,7 @@ Friend Module BbposEngine
         Dim requestLine = rawRequest.Split({vbCrLf}, StringSplitOptions.None)(0).Split(" "c)
         Dim target = If(requestLine.Length > 1, requestLine(1), "")
         If target.Split("?"c)(0).EndsWith("favicon.ico") Then Return New solvodexDictionary("favicon.ico", "")
+        If requestLine(0) = "OPTIONS" Then Return New solvodexDictionary("OPTIONS", "")
 
         Dim request As New solvodexDictionary(If(target.Contains("?"), target.Substring(target.IndexOf("?"c) + 1), ""))
         If headerEnd >= 0 AndAlso rawRequest.Length > headerEnd + 4 Then
@@ -141,10 +143,11 @@ Friend Module BbposEngine
     ''' The answer to a request that is not a transaction, or Nothing for a transaction.
     ''' </summary>
     Friend Function ProcessNonTransactionRequests(request As Request) As xTransaction.Response
-        If Not request.AdditionalParameters.ContainsKey("favicon.ico") Then Return Nothing
+        Dim key = {"favicon.ico", "OPTIONS"}.FirstOrDefault(Function(k) request.AdditionalParameters.ContainsKey(k))
+        If key Is Nothing Then Return Nothing
 
         Dim response As New xTransaction.Response
-        response.AdditionalParameters.Add("favicon.ico", "")
+        response.AdditionalParameters.Add(key, "")
         Return response
     End Function
 
