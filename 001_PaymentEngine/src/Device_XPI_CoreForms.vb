@@ -100,16 +100,16 @@ Partial Class Device_XPI_Core
 
     ''' <summary>
     ''' Lists the request's items (quantity, description, price) and the total in a scrolling text
-    ''' area.
+    ''' area. A list past the text's 1024 bytes is cut, and the total still ends it.
     ''' </summary>
     Protected Friend Sub ShowItems_Mx(Request As xTransaction.Request)
         Dim lines = xTransaction.GetLineItems(Request).Select(Function(x) $"{x.Quantity:0.##} {x.Description} {x.Quantity * x.UnitPrice:C}").ToList
-        lines.Add($"Total {Request.xAmount:C}")
+        Dim total = $"Total {Request.xAmount:C}"
         Dim options As New FormAgentClient.DisplayTextOptions With {.OptionFlags = FormAgentClient.DisplayTextOptionFlags.Visible Or FormAgentClient.DisplayTextOptionFlags.ShowVerticalScrollbar Or FormAgentClient.DisplayTextOptionFlags.StripLeadingBlanks Or FormAgentClient.DisplayTextOptionFlags.WrapText}
         DeviceSize(options, False)
         Dim FormAgent As New FormAgentClient(Me)
         FormAgent.ClearScreen()
-        FormAgent.DisplayText(lines.ToJoin(vbLf).xLeftBytes(1024), options)
+        FormAgent.DisplayText(String.Join(vbLf, lines.ToJoin(vbLf).xLeftBytes(1023 - Text.Encoding.UTF8.GetByteCount(total)), total).TrimStart(ControlChars.Lf), options)
         FormAgent.EnableForm()
     End Sub
 

@@ -179,6 +179,35 @@ Public Class DeviceTestsVerifone
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Items shown on an Mx reader: a list longer than the text area's 1024 bytes is cut there and
+    ''' still ends with the total.
+    ''' </summary>
+    <Fact>
+    Public Sub XpiMxItemListEndsWithItsTotal()
+        Dim frames As New List(Of String)
+        peer = XpiPeer("2610080112345678", frames, Function(command) If(command.StartsWith("XCLS"), "XCLS" & ChrW(28) & "1", Nothing))
+        Dim items As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xAmount = 40.4D}
+        For i = 1 To 40
+            items.AdditionalParameters($"x{i}qty") = "1"
+            items.AdditionalParameters($"x{i}description") = $"Item {i} Cream brulee"
+            items.AdditionalParameters($"x{i}unitprice") = "1.01"
+        Next
+        ' The reader in the test takes ASCII alone, so the total is written with a dollar sign.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Using request As New BaseRequest(DeviceSettings("Verifone_Mx915.4", XpiSerialTag), True)
+                request.ShowItems(items)
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Dim text = frames.Single(Function(f) f.StartsWith("XDTX"))
+        Assert.Contains("Item 1 Cream brulee", text)
+        Assert.Contains("Total $40.40" & ChrW(28), text)
+    End Sub
+
     <Fact>
     Public Sub XpiFileUploadGivesTheFileNameLengthInHex()
         Dim command = PaymentEngine.XPI_D.D50_UploadINICommand(0, "ContactAIDs.INI", 1, 1, {&H41}, "")
