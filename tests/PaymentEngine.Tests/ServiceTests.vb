@@ -163,29 +163,29 @@ Public Class ServiceTests
     End Sub
 
     ''' <summary>
-    ''' A status that no client takes, sent while the next one already waits for it, and a status
-    ''' dropped while updates are off, each let the next status go: a held status would hold the
-    ''' listener, which sends one before each request.
+    ''' A status dropped while updates are off, and a status that no client takes sent while the
+    ''' next one already waits for it, each let the next status go: a held status would hold the
+    ''' listener, which sends one before each request. The ids start past any that earlier tests
+    ''' left released.
     ''' </summary>
     <Fact>
     Public Sub StatusesNoClientTakesDoNotHoldBackTheNext()
         Dim server = TransactionStatusSocketServer.Instance()
-        Dim first As New BbposStatus With {.StatusType = "Transaction", .Status = "Successful"}
-        Dim waiting As New Threading.Thread(Sub() server.SendStatus(StatusType.BBPOS, Status.Successful)) With {.IsBackground = True}
-        waiting.Start()
-        Threading.Thread.Sleep(300)
-        server.SendStatus(first)
-        Assert.True(waiting.Join(3000), "the next status still waits for one no client took")
-
+        BbposStatus.LastKnownStatusId = 1000000
         server.EnableStatusUpdate = False
         Try
             server.SendStatus(New BbposStatus With {.StatusType = "Transaction", .Status = "Successful"})
         Finally
             server.EnableStatusUpdate = True
         End Try
-        waiting = New Threading.Thread(Sub() server.SendStatus(StatusType.BBPOS, Status.Successful)) With {.IsBackground = True}
+        Dim first As New BbposStatus With {.StatusType = "Transaction", .Status = "Successful"}
+        Dim waiting As New Threading.Thread(Sub() server.SendStatus(StatusType.BBPOS, Status.Successful)) With {.IsBackground = True}
         waiting.Start()
-        Assert.True(waiting.Join(3000), "the next status waits for one dropped while updates were off")
+        Threading.Thread.Sleep(300)
+        Dim sending As New Threading.Thread(Sub() server.SendStatus(first)) With {.IsBackground = True}
+        sending.Start()
+        Assert.True(sending.Join(3000), "the next status waits for one dropped while updates were off")
+        Assert.True(waiting.Join(3000), "the next status still waits for one no client took")
     End Sub
 
     Private Shared Sub StatusClientReceives()
