@@ -181,12 +181,14 @@ Namespace PaymentEngine
         ''' <summary>
         ''' Captures the signature (three-byte ASCII points after the status) and returns it in
         ''' Base64: the points themselves when three-byte ASCII is asked for, else drawn as a PNG.
+        ''' An answer with no point (pen lifts, "p", at most) is no signature: "".
         ''' </summary>
         Protected Friend Function Signature_Core(WorkerBee As System.ComponentModel.BackgroundWorker, Message As String, Optional SignatureFormat As SignatureRequest.SignatureFormat = SignatureRequest.SignatureFormat.PNG) As String
             Try
                 Logger.Log("Enter", "Signature_Core")
 
                 Dim Points As Byte() = Run(Signature_20(Message)).xMid(5).ToBytes_UTF8
+                If Points.All(Function(b) b = &H70) Then Return ""
                 If SignatureFormat = SignatureRequest.SignatureFormat.THREEBA Then Return Convert.ToBase64String(Points)
                 xThreeByteAscii.Load(Points, Points.Length, True)
                 xThreeByteAscii.Resize(140, 210)

@@ -163,7 +163,8 @@ Partial Module OOS3
         ''' Has the terminal take a signature on its own screen (A20), reads its points back in
         ''' pieces (A08) and returns them drawn as a Base64 PNG. The points come as "x,y^x,y^...~",
         ''' with "0,65535" lifting the pen, the form solvodexCoreF.PointsToBitmap draws. The
-        ''' terminal shows its own prompt, so Message is not sent.
+        ''' terminal shows its own prompt, so Message is not sent. Points with no point but pen lifts
+        ''' are no signature: "".
         ''' </summary>
         Protected Function Signature_Core(WorkerBee As BackgroundWorker, Message As String) As String
             Try
@@ -176,6 +177,7 @@ Partial Module OOS3
                     Points &= Reply.ElementAtOrDefault(7)
                     If Nz(Reply.ElementAtOrDefault(7), "") = "" OrElse Points.Length >= NzInt(Reply.ElementAtOrDefault(5), 0) Then Exit Do
                 Loop
+                If Points.Replace("0,65535", "").Trim("^"c, "~"c) = "" Then Return ""
                 Return ralroRex.Forms.solvodexCoreF.ImageToBase64(ralroRex.Forms.solvodexCoreF.PointsToBitmap(Points), System.Drawing.Imaging.ImageFormat.Png)
             Catch ex As Exception
                 Throw Logger.LogException_LogOnly(ex, "Signature_Core")

@@ -130,6 +130,13 @@ Public Class DeviceTestsTerminals
                                       LoopbackDevice.Frame(Fields("A08", "1.26", "0", "4000")), {ACK},
                                       LoopbackDevice.Frame(Fields("A08", "1.26", "20", "4000")), {ACK}))
         End Using
+
+        ' Points with the pen lifted alone are no signature.
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("A20"), Fields("0", "A21", "1.26", "000000", "OK"),
+                                                                Fields("0", "A09", "1.26", "000000", "OK", "9", "9", "0,65535^~")))
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.Equal("", DeviceTestsVerifone.RunToCompletion(New SignatureRequest(NewSettings("Pax_A920.3", peer), "Sign", False, SignatureRequest.SignatureFormat.PNG)))
+        End Using
     End Sub
 
     <Fact>

@@ -100,6 +100,14 @@ Public Class ServiceTests
             Assert.True(image.Width > 0)
         End Using
         IO.Directory.Delete(folder, True)
+
+        ' A terminal answer with no point is no signature, whatever the format asked for.
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("20."), "20.0", Nothing))
+            LoopbackDevice.ForgetDeviceLinks()
+            Dim answer = Send($"xCommand=device:getsignature&xKey=key&xDeviceName=Ingenico_iSC250.6&xDeviceIPAddress=127.0.0.1&xDeviceIPPort={peer.Port}&xResponseFormat=JSON")
+            LoopbackDevice.ForgetDeviceLinks()
+            Assert.Contains("Empty or Invalid Signature", answer)
+        End Using
     End Sub
 
     <Fact>
