@@ -592,7 +592,7 @@ Namespace PaymentEngine
                     Case 10 To 13
                         ' Codes 10 to 13 map to the options in the order they were sent, which is
                         ' why at most four are accepted.
-                        Return Options(SelectedOption - 10)
+                        Return Options.ElementAt(SelectedOption - 10)
                     Case Else
                         Throw New Exception($"Unexpected option selected: {SelectedOption}")
                 End Select

@@ -152,6 +152,20 @@ Public Class DeviceTestsVerifone
         End Using
     End Sub
 
+    ''' <summary>
+    ''' An Engage reader (STX/ETX frames, no length prefix, S95 in numbered fields): an S13 answer past
+    ''' the options sent is a failed prompt, tried again, and then "Error", as the engine reads it.
+    ''' </summary>
+    <Fact>
+    Public Sub XpiEngagePromptGivesTheChosenOptionOrErrorForAnAnswerPastItsOptions()
+        Dim answers As New Queue(Of String)({"11", "13", "13", "13"})
+        peer = LoopbackDevice.Framed(Function(command) If(command = "S95", $"S9500{FS}11P400{FS}15SN0012345678", If(command.StartsWith("S13"), answers.Dequeue(), Nothing)))
+        Using request As New BaseRequest(DeviceSettings("Verifone_P400.4", XpiSerialTag), True)
+            Assert.Equal("CASH", request.PromptForEbtType())
+            Assert.Equal("Error", request.PromptForEbtType())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub XpiReplyWithAnEtxInsideIsReadWhole()
         Dim reply = "T01" & ChrW(3) & ChrW(1) & "Z"
