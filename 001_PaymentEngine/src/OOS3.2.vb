@@ -145,7 +145,7 @@ Partial Module OOS3
         Private Function GetOriginalRefNum(Request As xTransaction.Request) As Long
             GetOriginalRefNum = If(Request.xRefNum <> 0, Request.xRefNum, 0)
 
-            If Request.xCommandType.In(xGateway.EnumCommandType.CC_PostAuth) Then
+            If Request.xCommandType.In(xGateway.EnumCommandType.CC_PostAuth, xGateway.EnumCommandType.CC_Void) Then
                 Dim BatchNumber As Integer = GetCurrentBatch()
                 Dim v As DataView = GetOriginalTransaction(Request.xRefNum)
                 If v.Count = 0 Then Throw New Exception("Unable to void (V001)")

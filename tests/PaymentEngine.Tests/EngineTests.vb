@@ -145,12 +145,15 @@ Public Class EngineTests
             ' The terminal takes single-byte text: the curly apostrophe goes as "?", not as a control byte.
             Assert.Contains("1 O?Brien St", sent.First(Function(m) m.StartsWith("T00")))
 
-            ' A post-auth names the sale by the gateway's reference number; the terminal is sent its own (99).
-            Dim postAuth = NewRequest("cc:postauth", 12.5D)
-            postAuth.xRefNum = CLng(response.xRefNum)
-            Dim captured = SilentDeviceSale(postAuth, "Pax_A920.3", peer)
-            Assert.True(captured.Approved, captured.FormattedResponse)
-            Assert.Equal("99", sent.Last(Function(m) m.StartsWith("T00")).Split(FS)(5).Split(US)(3))
+            ' A post-auth or a void names the sale by the gateway's reference number; the terminal is
+            ' sent its own (99).
+            For Each commandName In {"cc:postauth", "cc:void"}
+                Dim followUp = NewRequest(commandName, 12.5D)
+                followUp.xRefNum = CLng(response.xRefNum)
+                Dim answer = SilentDeviceSale(followUp, "Pax_A920.3", peer)
+                Assert.True(answer.Approved, answer.FormattedResponse)
+                Assert.Equal("99", sent.Last(Function(m) m.StartsWith("T00")).Split(FS)(5).Split(US)(3))
+            Next
         End Using
     End Sub
 
