@@ -52,6 +52,16 @@ Public Class MaskingTests
         Assert.DoesNotContain("4111111111111111", masked)
         Assert.Contains("2512", masked)
     End Sub
+
+    ''' <summary>
+    ''' The local service logs each request as read: a merchant key that ends the query is followed
+    ''' by the rest of the request line and the headers.
+    ''' </summary>
+    <Fact>
+    Public Sub MerchantKeyEndingARequestsQueryIsMasked()
+        Dim logged = PaymentEngine.PaymentEngineExt.MaskBelvilixKey($"GET /?xCommand=cc:sale&xKey=abcdefghijklmnop1234 HTTP/1.1{vbCrLf}Host: 127.0.0.1{vbCrLf}{vbCrLf}")
+        Assert.StartsWith("GET /?xCommand=cc:sale&xKey=abcd********1234 HTTP/1.1", logged)
+    End Sub
 End Class
 
 Public Class ValidationTests
