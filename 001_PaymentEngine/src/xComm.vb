@@ -638,6 +638,9 @@ Friend MustInherit Class xComm_v2
                             Logger.LogException_LogOnly(ex, NameOf(Writer))
                             cd.Exception = ex
                         End Try
+                        ' A failed write (a link the device dropped) makes the link inactive, so the
+                        ' reader closes it and the next write opens it again.
+                        If cd.Exception IsNot Nothing Then MyActive = False
                         ' Done is set even when the write failed, so the caller spinning in Write
                         ' always leaves its loop and then rethrows cd.Exception.
                         cd.Done = True
