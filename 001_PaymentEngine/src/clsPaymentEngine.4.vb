@@ -103,13 +103,13 @@ Partial Friend Class clsPaymentEngine
             End If
         End If
         'Check if FFEE14 is present and if so use it for track 2
-        Dim tags = solvodexParse.EMV.ParseTags(GenerateRequestForIDTechKB.xMagstripe.HexToBytes(), 0, "")
+        Dim tags = If(solvodexParse.solvodexParse.IsEMVTLVData(DataFromDevice.Trim), solvodexParse.EMV.ParseTags(DataFromDevice.Trim.HexToBytes(), 0, ""), New solvodexDictionary)
         If ShouldReplaceTag57(tags) Then
             ' FFEE14 holds track 2 as ASCII with "=" as separator, while tag 57 uses "D" and is
-            ' padded with "F", so "4111=2512" becomes "4111D2512F".
+            ' padded with "F" to whole bytes, so "4111=2512" becomes "4111D2512F".
             Dim temp = tags(MyAlternativeTrack2DataTagName).HexToBytes.GetString(Nothing).Replace("=", "D")
-            tags.Item("57") = temp & "F"
-            GenerateRequestForIDTechKB.xMagstripe = tags.ToTlv
+            tags.Item("57") = temp & If(temp.Length Mod 2 = 1, "F", "")
+            DataFromDevice = tags.ToTlv
         End If
 
         ' This runs after the service-code check, which has to read the plain data.

@@ -392,6 +392,26 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub KeyboardReadersTapTakesItsTrackFromFfee14WhenTag57IsZeroFilled()
+        Dim track2 = "4761739001010010=3012201"
+        Dim request = NewRequest("cc:sale", 1D)
+        request.ExitFormIfApproved = True
+        request.Settings.Merchant_Key = request.xKey
+        request.Settings.Internal.Merchant_Load4 = ""
+        request.Settings.Internal.GetMerchantLoad4()
+        Dim response = WithOpenForm(Of frmPaymentEngine, Transaction.Response)(
+            Function() request.ProcessOutOfScope(),
+            Sub(form)
+                WaitForEntry(form)
+                form.txtCardNumber.Text = "9F39019157124761739001010010D000000000000000000F" &
+                    "FFEE14" & track2.Length.ToString("X2") & String.Concat(track2.Select(Function(c) AscW(c).ToString("X2"))) & "9F3704A1B2C3D4"
+                form.cmdSubmit.PerformClick()
+            End Sub)
+        Assert.True(response.Approved, response.FormattedResponse)
+        Assert.EndsWith("0010", response.xMaskedCardNumber)
+    End Sub
+
+    <Fact>
     Public Sub SettingsFromTheServiceAreCachedAndTheCacheServesWhenItIsDown()
         Dim cache = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
         Dim options As New PaymentEngine.modCloudSettings.LoadSettingsOptions With {.CacheDirectory = cache, .ReloadCache = True}
