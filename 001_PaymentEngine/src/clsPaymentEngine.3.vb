@@ -224,6 +224,8 @@ Partial Class clsPaymentEngine
                 ' For OOS devices the receipt fields come from the raw card data string, not from
                 ' Data.
                 Call New solvodexDictionary(SecureCardData.ToUnsecureString()).ToClass(FakeReceipt)
+                ' As on a chip receipt, a nonzero authorised amount (a partial approval) is printed.
+                If MyEngine.Response.xAuthAmount.NzDec <> 0 Then FakeReceipt.xAmount = MyEngine.Response.xAuthAmount.NzDec().ToString
 
                 'Set the currency just to get it to behave
                 If FakeReceipt.xCurrency = "" Then FakeReceipt.xCurrency = MyEngine.Settings.Internal.Merchant_Currency_Region

@@ -157,6 +157,19 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PaxPartialApprovalsReceiptPrintsTheApprovedAmount()
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("A02"), PaxA02Reply(message), PaxApproval("1000")))
+            Dim sale = NewRequest("cc:sale", 12.5D)
+            Dim receipt As String = Nothing
+            sale.OnTransactionComplete = Sub(request, response) receipt = String.Join(vbLf, response._ReceiptBody1.Values)
+            Dim result = SilentDeviceSale(sale, "Pax_A920.3", peer)
+            Assert.Equal("10.00", result.xAuthAmount)
+            Assert.Contains("10.00", receipt)
+            Assert.DoesNotContain("12.50", receipt)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Edit Amount while a PAX terminal runs the sale in the window starts the run over at the new
     ''' amount; the run it replaces, cut off, is not shown or taken as the terminal's answer.
