@@ -298,6 +298,8 @@ Partial Class clsPaymentEngine
 								Try
 									SetStatus_InProgress(If(MyEngine.Settings.Internal.Debug_EnableCancelButton, "Waiting for Pin" & vbCrLf & vbCrLf & vbCrLf & vbCrLf & "&Cancel", "Waiting for Pin"))
 									Dim res2 As String = If(ccInfo.Encrypted AndAlso Not data.xTag57.IsNullOrWhiteSpace, data.xTag57, ccInfo.CardNumber)
+									' PinCompleted processes CardData again when no PIN comes back.
+									CardData = secureCardData.ToUnsecureString
 
 									MyDevice = New PinRequest(MyEngine.Settings, MyRequest.xAmount, res2, data, False, MyRequest.xCommand, ccInfo.Encrypted)
 									MyDevice.Request(AddressOf PinCompleted, False, "", True)

@@ -157,6 +157,37 @@ Public Class EngineTests
         End Using
     End Sub
 
+    ''' <summary>A card swiped into the window whose PIN the customer cancels ends as a PIN pad error.</summary>
+    <Fact>
+    Public Sub SwipeTypedInTheWindowWhosePinIsCancelledIsAPinError()
+        Dim FS = ChrW(28)
+        Dim sent As New List(Of String)
+        Using peer = LoopbackDevice.Framed(
+            Function(message)
+                If message = "07." Then Return $"07.Maker{FS}Model{FS}12345678"
+                Return If(message.StartsWith("31."), "31.1", Nothing)
+            End Function, sent)
+            Dim request As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {
+                .xKey = "key", .xVersion = "5.0.0", .xSoftwareName = "Tests", .xSoftwareVersion = "1.0", .xCommand = "cc:sale", .xAmount = 12.5D,
+                .EnableKeyedEntry = True, .EnableDevicePin = True}
+            request.Settings.SetDevice_Initialization_Required("Test")
+            Dim payment = Task.Run(Function() SilentDeviceSale(request, "Ingenico_iSC250.6", peer, inWindow:=True))
+            WaitWhile(Function() Not sent.ToArray.Any(Function(m) m.StartsWith("23.")))
+            Dim form = Application.OpenForms.OfType(Of frmPaymentEngine).Single
+            Dim shown As New List(Of String)
+            form.Invoke(Sub()
+                            AddHandler form.lblStatus.TextChanged, Sub() shown.Add(form.lblStatus.Text)
+                            form.txtCardNumber.Text = "%B4111111111111111^DOE/PAT^30121010000000000000?;4111111111111111=30121010000000000?"
+                            form.cmdSubmit.PerformClick()
+                        End Sub)
+            WaitWhile(Function() Not shown.ToArray.Any(Function(t) t.Contains("Error") OrElse t.Contains("Required")))
+            form.Invoke(Sub() form.Close())
+            payment.Wait(30000)
+            Assert.Contains(sent, Function(m) m = "31.4111111111111111")
+            Assert.Contains("Pinpad Error", String.Join(vbLf, shown))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PaxPartialApprovalsReceiptPrintsTheApprovedAmount()
         Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("A02"), PaxA02Reply(message), PaxApproval("1000")))
