@@ -367,7 +367,7 @@ Public Module PaymentEngineExt
             Logger.Log("Enter", "MaskBelvilixKey")
             If request.IsNullOrEmpty Then Return ""
 
-            Static belvilixKeyRegex As New Regex("(?<=xKey=)([^&\s]*)", RegexOptions.Compiled Or RegexOptions.IgnoreCase)
+            Static belvilixKeyRegex As New Regex("(?<=xKey=)([^&\s]+)", RegexOptions.Compiled Or RegexOptions.IgnoreCase)
             Static removeExcessCharcters As New Regex("^[a-zA-Z0-9_.-]*$", RegexOptions.Compiled Or RegexOptions.IgnoreCase)
 
 

@@ -55,12 +55,14 @@ Public Class MaskingTests
 
     ''' <summary>
     ''' The local service logs each request as read: a merchant key that ends the query is followed
-    ''' by the rest of the request line and the headers.
+    ''' by the rest of the request line and the headers. An empty key (the service's settings file
+    ''' gives it) has nothing to mask, and the request is logged whole.
     ''' </summary>
     <Fact>
     Public Sub MerchantKeyEndingARequestsQueryIsMasked()
         Dim logged = PaymentEngine.PaymentEngineExt.MaskBelvilixKey($"GET /?xCommand=cc:sale&xKey=abcdefghijklmnop1234 HTTP/1.1{vbCrLf}Host: 127.0.0.1{vbCrLf}{vbCrLf}")
         Assert.StartsWith("GET /?xCommand=cc:sale&xKey=abcd********1234 HTTP/1.1", logged)
+        Assert.Equal("GET /?xCommand=cc:sale&xKey=&xAmount=1.00 HTTP/1.1", PaymentEngine.PaymentEngineExt.MaskBelvilixKey("GET /?xCommand=cc:sale&xKey=&xAmount=1.00 HTTP/1.1"))
     End Sub
 End Class
 
