@@ -44,12 +44,11 @@ Public Module CreditCards
                         Return EnumCardTypes.Amex
                     Else
 
-                        Dim dinerPattern As String = "^(300|301|302|303|304|305|309|36|38|39)"
+                        Dim dinerPattern As String = "^(300|301|302|303|304|305|3095|36|38|39)"
                         Dim jcbPattern As String = "(^(35(?:2[89]|[3-8][\d])))|(^(30(?:8[89]|[9][^5])))|(^(31(?:0[012]|(?:[1][^01]|(?:[2][0]|[5][89])))))|(^(33(?:3[7-9]|[4][\d])))"
 
-                        ' Diners is tested first, so 309x numbers that the JCB pattern also
-                        ' matches go to Diners. JCB further needs exactly 16 characters, and every
-                        ' other 3-number ends as Amex.
+                        ' Diners takes 3095, which the JCB pattern leaves out. JCB further needs
+                        ' exactly 16 characters, and every other 3-number ends as Amex.
                         If Regex.IsMatch(cardNumber, dinerPattern) Then
                             Return EnumCardTypes.Diners
                         ElseIf cardNumber.Length = 16 AndAlso Regex.IsMatch(cardNumber, jcbPattern) Then

@@ -27,6 +27,7 @@ Public Class CardParsingTests
     Public Sub BrandsFollowTheBinRules()
         Assert.Equal(CreditCards.EnumCardTypes.Amex, CreditCards.CreditCardType("378282246310005"))
         Assert.Equal(CreditCards.EnumCardTypes.Diners, CreditCards.CreditCardType("30569309025904"))
+        Assert.Equal(CreditCards.EnumCardTypes.JCB, CreditCards.CreditCardType("3096000000000009"))
         Assert.Equal(CreditCards.EnumCardTypes.MasterCard, CreditCards.CreditCardType("6799990000000000"))
         Assert.Equal(CreditCards.EnumCardTypes.EBT, CreditCards.CreditCardType("5076800000000000"))
     End Sub
