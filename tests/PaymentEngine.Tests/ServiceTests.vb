@@ -139,15 +139,29 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' An approval goes to xRedirectURL; a reply that is not approved goes to xRedirectErrorURL
+    ''' when the caller gave one, and to xRedirectURL when not.
+    ''' </summary>
     <Fact>
     Public Sub CardSaleWithRedirectIsAnsweredByTheRedirect()
-        Dim answer = Send($"xCommand=cc:sale&xAmount=3.00&{Card}&xRedirectURL=http://127.0.0.1:9/done%3Forder%3D5")
-        Assert.True(answer.StartsWith("HTTP/1.0 307 Temporary Redirect"), answer)
-        Dim location = answer.Split({vbCrLf, vbLf}, StringSplitOptions.None).Single(Function(line) line.StartsWith("Location: "))
+        Const errorUrl As String = "&xRedirectErrorURL=http://127.0.0.1:9/failed"
+        Dim location = RedirectedTo($"xCommand=cc:sale&xAmount=3.00&{Card}&xRedirectURL=http://127.0.0.1:9/done%3Forder%3D5{errorUrl}")
         Assert.StartsWith("Location: http://127.0.0.1:9/done?order=5&", location)
         Assert.Contains("xStatus=Approved", location)
         Assert.DoesNotContain("xRedirectURL", location)
+        Assert.StartsWith("Location: http://127.0.0.1:9/failed?", RedirectedTo($"xCommand=cc:sale&xAmount=3.13&{Card}&xRedirectURL=http://127.0.0.1:9/done{errorUrl}"))
+        location = RedirectedTo($"xCommand=cc:sale&{Card}&xRedirectURL=http://127.0.0.1:9/done{errorUrl}")
+        Assert.StartsWith("Location: http://127.0.0.1:9/failed?", location)
+        Assert.Contains("xResult=E", location)
+        Assert.StartsWith("Location: http://127.0.0.1:9/done?", RedirectedTo($"xCommand=cc:sale&xAmount=3.13&{Card}&xRedirectURL=http://127.0.0.1:9/done"))
     End Sub
+
+    Private Shared Function RedirectedTo(query As String) As String
+        Dim answer = Send(query)
+        Assert.True(answer.StartsWith("HTTP/1.0 307 Temporary Redirect"), answer)
+        Return answer.Split({vbCrLf, vbLf}, StringSplitOptions.None).Single(Function(line) line.StartsWith("Location: "))
+    End Function
 
     ''' <summary>
     ''' A browser asks first whether its request's headers are allowed (a preflight, OPTIONS, to the
@@ -227,5 +241,8 @@ Public Class ServiceTests
         Dim answer = RequestProcessor.ProcessDeepLinkRequest($"pos://pay/transaction?xCommand=cc:sale&xAmount=2.00&{Card}&xRedirectURL=http://127.0.0.1:9/back")
         Assert.StartsWith("http://127.0.0.1:9/back?", answer)
         Assert.Contains("xStatus=Approved", answer)
+        answer = RequestProcessor.ProcessDeepLinkRequest($"pos://pay/transaction?xCommand=cc:sale&xAmount=2.13&{Card}&xRedirectURL=http://127.0.0.1:9/back&xRedirectErrorURL=http://127.0.0.1:9/failed")
+        Assert.StartsWith("http://127.0.0.1:9/failed?", answer)
+        Assert.Contains("xStatus=Declined", answer)
     End Sub
 End Class

@@ -131,6 +131,15 @@ Friend Module BbposEngine
         End Try
     End Function
 
+    ''' <summary>
+    ''' The address an answer is redirected to: xRedirectErrorURL for a reply that is not approved,
+    ''' when the caller gave one, and xRedirectURL otherwise ("" when neither was given).
+    ''' </summary>
+    Friend Function RedirectAddress(response As xTransaction.Response) As String
+        Dim errorUrl = response.AdditionalParameters.TryGetValue("xRedirectErrorURL")
+        Return If(Not response.Approved() AndAlso errorUrl <> "", errorUrl, response.AdditionalParameters.TryGetValue("xRedirectURL"))
+    End Function
+
     ''' <summary>The response's values as a URL query, without the redirect addresses themselves.</summary>
     Friend Function BuildRedirectResponse(response As xTransaction.Response) As String
         Dim values = response.ToDictionary.ToCopy(True)

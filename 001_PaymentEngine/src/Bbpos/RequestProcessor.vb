@@ -1,4 +1,4 @@
-Option Compare Text
+﻿Option Compare Text
 
 Imports System.IO
 Imports System.Net.Security
@@ -131,8 +131,8 @@ Public Module RequestProcessor
     Friend Function PrepareDeepLinkResponseBuilder(transactionResponse As xTransaction.Response) As String
 
         Dim responseBuilder = New StringBuilder
-        If transactionResponse.AdditionalParameters.ContainsKey("xRedirectURL") Then
-            Dim redirectUrl As String = transactionResponse.AdditionalParameters("xRedirectURL")
+        Dim redirectUrl As String = RedirectAddress(transactionResponse)
+        If redirectUrl <> "" Then
             ' An address with a query of its own gets the reply's values added to it.
             responseBuilder.AppendLine($"{redirectUrl}{If(redirectUrl.Contains("?"), "&", "?")}{BuildRedirectResponse(transactionResponse)}")
         End If
@@ -147,11 +147,9 @@ Public Module RequestProcessor
         Dim responseBuilder = New StringBuilder
 
         Dim redirectUri As Uri = Nothing
-        If transactionResponse.AdditionalParameters.ContainsKey("xRedirectURL") Then
-            Dim redirectUrl As String = Convert.ToString(transactionResponse.AdditionalParameters("xRedirectURL"))
-            If ValidateUrl(redirectUrl) Then
-                redirectUri = New Uri(redirectUrl, UriKind.Absolute)
-            End If
+        Dim redirectUrl As String = RedirectAddress(transactionResponse)
+        If ValidateUrl(redirectUrl) Then
+            redirectUri = New Uri(redirectUrl, UriKind.Absolute)
         End If
 
         If redirectUri Is Nothing Then
