@@ -861,6 +861,7 @@ Partial Class frmPaymentEngine
         tpnlMain.Controls.Add(pnlZipBorder, 2, 7)
         tpnlMain.Controls.Add(lblZip, 2, 6)
         tpnlMain.Location = New System.Drawing.Point(36, 11)
+        tpnlMain.MaximumSize = New System.Drawing.Size(300, 0)
         tpnlMain.Name = "tpnlMain"
         tpnlMain.RowCount = 11
         tpnlMain.RowStyles.Add(New System.Windows.Forms.RowStyle())

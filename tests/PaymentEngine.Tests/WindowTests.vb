@@ -211,6 +211,31 @@ Public Class WindowTests
             Assert.Equal("Status: Online", status)
         Next
     End Sub
+    ''' <summary>
+    ''' A keyed sale's window, opened the service's way, lays out as its designer sets out: the
+    ''' expiry, CVV and ZIP boxes and the Process button lie inside the window.
+    ''' </summary>
+    <Fact>
+    Public Sub KeyedEntryBoxesAndTheProcessButtonLieInsideTheWindow()
+        Dim payment = Task.Run(AddressOf EngineTests.NewRequest("cc:sale", 1D).ProcessOutOfScope)
+        Dim form As frmPaymentEngine = Nothing, outside = "not looked at"
+        EngineTests.WaitWhile(
+            Function()
+                form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).FirstOrDefault
+                Return form Is Nothing OrElse Not form.IsHandleCreated
+            End Function)
+        form.Invoke(
+            Sub()
+                EngineTests.WaitForEntry(form)
+                outside = String.Join(", ", From box In New Windows.Forms.Control() {form.txtExpiration, form.txtCVV, form.txtZip, form.cmdSubmit}
+                                            Where Not form.ClientRectangle.Contains(form.RectangleToClient(box.RectangleToScreen(box.ClientRectangle)))
+                                            Select box.Name)
+                form.Close()
+            End Sub)
+        payment.Wait()
+        Assert.Equal("", outside)
+    End Sub
+
     ''' <summary>The host's store of saved cards, holding the cards it is given.</summary>
     Private Class SavedCards
         Implements ITokenHelper
