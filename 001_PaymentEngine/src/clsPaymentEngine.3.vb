@@ -487,7 +487,9 @@ Partial Class clsPaymentEngine
 
             'Performing a CC:Encrypt in a flow like the signature functions when
             'SelfTest, Offline Settings, Clear Stored Cards, and Incorrect Signatures is selected in SCA Scenario then prevents SCA passthrough
-            If SecureRequest.xCommand.ToLower = "cc:encrypt" Then
+            ' A payment taken offline is answered the same way, with its card encrypted for the
+            ' caller to keep and post later (OfflineProcessor.ProcessOnline).
+            If SecureRequest.xCommand.ToLower = "cc:encrypt" OrElse IsProcessingOffline Then
                 'Get the Enrypted Data for Card Storage and skip the transaction
                 MyEngine.Response = GetCCEncryptResponse(Data)
             Else
@@ -581,7 +583,9 @@ Partial Class clsPaymentEngine
 
             Dim Result As New ralroRex.xGateway.Transaction.Response
             Result.xStatus_Set("Success")
-            ' cc:encrypt is answered locally from Data without posting to the gateway.
+            ' cc:encrypt is answered locally from Data without posting to the gateway, under the
+            ' caller's own command: an offline payment's command is the one posted later.
+            Result.xCommand = MyEngine.Request.TryGetValue("xCommand")
             Result.xEncryptedPayload = Data.TryGetValue("xCardNumEncrypted")
             Result.xMaskedCardNumber = Data.TryGetValue("xMaskedCardNumber")
             Result.xTransactionMode = Data.TryGetValue("xTransactionMode")

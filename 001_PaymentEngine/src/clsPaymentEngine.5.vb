@@ -347,19 +347,12 @@ Partial Class clsPaymentEngine
 					data.xTag9F33 = delimitedData9f33
 					data.xTag9F34 = delimitedData9f34
 
-					If MyRequest.TryGetValue("xCommand").ToLower = "cc:encrypt" Then
-						data.AdditionalParameters("xCardNumEncrypted") = cardNumEncrypted
-						data.AdditionalParameters("xMaskedCardNumber") = Nz(solvodexParse.solvodexParse.ParseCardNumber(mc), mc)
-						data.AdditionalParameters("xTransactionMode") = xTransactionMode
-						data.xCardType = CreditCards.CreditCardType(Nz(solvodexParse.solvodexParse.ParseCardNumber(mc), mc)).ToString
-					Else
-						If RequiresRSAv2Encryption(data) Then
-							data.xMagstripe = cardNumEncrypted
-							MyPin = ""
-						Else
-							Throw New NotSupportedException("Unsupported Type (ENC1)")
-						End If
-					End If
+					' cc:encrypt and a payment taken offline are answered locally with these
+					' (GetCCEncryptResponse); the card is not posted.
+					data.AdditionalParameters("xCardNumEncrypted") = cardNumEncrypted
+					data.AdditionalParameters("xMaskedCardNumber") = Nz(solvodexParse.solvodexParse.ParseCardNumber(mc), mc)
+					data.AdditionalParameters("xTransactionMode") = xTransactionMode
+					data.xCardType = CreditCards.CreditCardType(Nz(solvodexParse.solvodexParse.ParseCardNumber(mc), mc)).ToString
 				End If
 			End If
 

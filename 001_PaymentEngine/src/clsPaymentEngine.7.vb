@@ -117,7 +117,7 @@ Namespace PaymentEngine
                     If Data.xDeviceAuthURL.Contains("apriva.com") AndAlso Not MyEngine.Settings.Internal.Device_OOS_EnableReportingForApriva Then Exit Sub
                     If Data.xStatus = "" Then Exit Sub
                 Else
-                    If MyEngine.Request.TryGetValue("xCommand") = "cc:encrypt" Then Exit Sub
+                    If MyEngine.Request.TryGetValue("xCommand") = "cc:encrypt" OrElse IsProcessingOffline Then Exit Sub
                     ' A declined EMV result with a status but no reference number is not reported.
                     If IsIDevice_EMV(MyDevice) AndAlso
                         MyEngine.Response.xRefNum = "" AndAlso

@@ -13,12 +13,11 @@ Partial Friend Class clsPaymentEngine
 
     ''' <summary>
     ''' A transaction kept to be posted later must not keep the card in the clear: clear card data
-    ''' is encrypted with the merchant's key while processing offline. The caller asks again after
-    ''' it has replaced data with a request emptied of the card, and that gets the same answer.
+    ''' is encrypted with the merchant's key while processing offline.
     ''' </summary>
     Private Function RequiresRSAv2Encryption(data As xTransaction.Request) As Boolean
         Dim card = If(data.xMagstripe <> "", data.xMagstripe, data.xCardNum)
-        Return IsProcessingOffline AndAlso (card = "" OrElse modEncryption.RequiresRSAv2Encryption(card))
+        Return IsProcessingOffline AndAlso modEncryption.RequiresRSAv2Encryption(card)
     End Function
 
     ''' <summary>

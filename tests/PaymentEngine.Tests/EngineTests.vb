@@ -512,4 +512,48 @@ Public Class EngineTests
         Next
         Assert.Equal("Approved Error", String.Join(" ", store.Results.Select(Function(r) r.Status)))
     End Sub
+
+    ''' <summary>
+    ''' With the gateway down and offline allowed, a keyed sale is answered at once with its card
+    ''' encrypted under the merchant's key, its command and amount; kept by the caller, it is posted
+    ''' and approved once the gateway is back.
+    ''' </summary>
+    <Fact>
+    Public Sub KeyedSaleTakenOfflineIsAnsweredForTheCallerToPostLater()
+        Dim request = NewRequest("cc:sale", 12D)
+        request.ExitFormIfApproved = True
+        With request.Settings
+            .EnableOfflineTransactions = True : .OfflineTransactionAllowedCommands = "cc:sale"
+            .Merchant_Key = request.xKey : .Internal.Merchant_Load4 = "" : .Internal.GetMerchantLoad4()
+        End With
+        Dim service = modGateway.BaseUrlOverride
+        modGateway.BaseUrlOverride = "http://127.0.0.1:1"
+        Dim response As Transaction.Response
+        Try
+            ' Opened as the local service opens it: the gateway's status, which takes the payment
+            ' offline, comes back to the window.
+            Dim payment = Task.Run(AddressOf request.ProcessOutOfScope)
+            Dim form As frmPaymentEngine = Nothing
+            WaitWhile(Function()
+                          form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).FirstOrDefault
+                          Return form Is Nothing OrElse Not form.PE.IsProcessingOffline
+                      End Function)
+            form.BeginInvoke(Sub() KeyCard(form, "4111111111111111"))
+            If Not payment.Wait(20000) Then form.Invoke(Sub() form.Close())
+            response = payment.Result
+        Finally
+            modGateway.BaseUrlOverride = service
+        End Try
+        Assert.True(response.Approved, response.FormattedResponse)
+        Assert.Equal("cc:sale", response.xCommand)
+        Assert.Contains("RSAv2:", response.xEncryptedPayload)
+        Assert.DoesNotContain("4111111111111111", response.ToDictionary.ToString)
+
+        Dim store As New StoredPayments
+        Dim stored = <Transaction><xCommand><%= response.xCommand %></xCommand><xAmount><%= response.xAuthAmount %></xAmount>
+                         <xEncryptedPayload><%= response.xEncryptedPayload %></xEncryptedPayload></Transaction>
+        Call New OfflineProcessor(NewRequest("cc:sale", 0D), store).ProcessOnline(
+            New KeyValuePair(Of Integer, (Id As Integer, Xml As String))(1, (1, stored.ToString)), Threading.CancellationToken.None)
+        Assert.Equal(modOfflineTransaction.OnlineStatus.Approved, store.Results.Single.Status)
+    End Sub
 End Class
