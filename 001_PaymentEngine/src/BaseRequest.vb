@@ -242,6 +242,8 @@ Friend Class BaseRequest : Implements IDisposable
             Case "IDTech_VP6800.12" : Return New PaymentEngine.IDTech.VP6800
             Case "IDTech_VP3350.12" : Return New PaymentEngine.IDTech.VP3350
             Case "IDTech_VP6825.12" : Return New PaymentEngine.IDTech.VP6825
+
+            Case "ePad" : Return New Device_ePad
             Case Else : Return Nothing
         End Select
     End Function

@@ -1,6 +1,6 @@
 ' Stand-in for the ePad signature pad's ActiveX wrapper (AxGIIEPADLib.dll), which can't be had
 ' here: a plain Windows Forms control with the members this project uses. No pad is attached, so
-' it shows nothing and captures nothing.
+' it shows nothing and captures nothing: it gives no signature.
 
 Namespace AxGIIEPADLib
 
@@ -29,6 +29,14 @@ Namespace AxGIIEPADLib
 
         Public Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
+
+        ''' <summary>
+        ''' The signature drawn on the pad, or Nothing when nothing was signed. No pad is attached,
+        ''' so no stroke reaches this control.
+        ''' </summary>
+        Public Function GetBitmap() As System.Drawing.Bitmap
+            Return Nothing
+        End Function
 
     End Class
 

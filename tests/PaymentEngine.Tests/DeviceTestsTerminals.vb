@@ -105,6 +105,23 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub EpadSignatureWaitsForDoneAndAnUnsignedPadGivesNone()
+        Dim settings As New PaymentEngineSettings(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.Device_Name = "ePad"}
+        Dim result As String = Nothing
+        Using request As New SignatureRequest(settings, "Sign", False, SignatureRequest.SignatureFormat.PNG)
+            request.Request(Sub(data) result = data, False, "", True)
+            ' The reply comes through this thread's messages, which the wait keeps handling.
+            Dim waited = Date.Now.AddSeconds(1)
+            EngineTests.WaitWhile(Function() Date.Now < waited)
+            Assert.Null(result)
+            ' The device window's Done button; no pad is attached here, so nothing was signed.
+            request.EpadDone = True
+            EngineTests.WaitWhile(Function() result Is Nothing)
+        End Using
+        Assert.Equal("", result)
+    End Sub
+
+    <Fact>
     Public Sub PaxFoodStampSaleIsAnEbtSaleOfFoodBenefits()
         Dim payload = PaymentEngine.PAX.xPAX.Payload(New PaymentEngine.PAX.xPAX.Request With {.CommandType = ralroRex.xGateway.EnumCommandType.Ebtfs_Sale, .Amount = 5D, .Invoice = "123"}, False, "", 0)
         Assert.Equal({"T04", "1.26", "01", "500" & ChrW(31), "F"}, payload.Take(5))
