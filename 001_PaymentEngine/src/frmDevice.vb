@@ -46,6 +46,9 @@ Friend Class frmDevice
 			If MyRequest.GetType Is GetType(SignatureRequest) AndAlso GetType(IDevice_Signature_ePad).IsAssignableFrom(MyRequest.DeviceType) Then
 				Logger.Log("Done.Visible", NameOf(frmDevice_Load))
 				cmdDone.Visible = True
+				' Under Mono a button's Cancel result closes a modal form before its Click handler can
+				' reset it, so Done carries none: the form stays until the request ends.
+				cmdDone.DialogResult = System.Windows.Forms.DialogResult.None
 			End If
 		Catch ex As Exception
 			Throw Logger.LogException(ex, NameOf(frmDevice_Load))
