@@ -82,13 +82,22 @@ Public Class frmTokenSelector
         Next
 
         TokensGridView.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells
+        ' Mono draws a cell's text only when its whole line fits, and sizes the headers, and each
+        ' row without a font of its own, by the 8.25 pt default font, so the designer's 15.75 pt
+        ' cells were blank there. The headers take the height of their font (on Windows they size
+        ' themselves) and each row the cells' font, which Mono sizes it by (Windows draws the rows
+        ' in it already).
+        TokensGridView.ColumnHeadersHeight = TokensGridView.ColumnHeadersDefaultCellStyle.Font.Height + 9
 
         ' MultiSelect is False, so each primary row selected here replaces the last. If several
         ' rows are primary, the last one wins; if none is, SelectedToken is left unchanged.
         For Each row As DataGridViewRow In TokensGridView.Rows
+            row.DefaultCellStyle.Font = TokensGridView.DefaultCellStyle.Font
             If Convert.ToBoolean(row.Cells("IsPrimary").Value) Then
                 row.DefaultCellStyle.BackColor = Color.Yellow
                 row.DefaultCellStyle.Font = New Font("Microsoft Sans Serif", 15, FontStyle.Italic)
+                ' Mono leaves the first row, selected on binding, selected beside it.
+                TokensGridView.ClearSelection()
                 row.Selected = True
                 _tokenHelper.SelectedToken = GetSelectedToken()
 

@@ -261,8 +261,23 @@ Public Class WindowTests
         Dim store As New SavedCards
         store.Cards.Add(New Token With {.Token = "t-visa", .Description = "Visa", .MaskedCardNumber = "411111xxxxxx1111", .CardType = "Visa", .Exp = "1230"})
         store.Cards.Add(New Token With {.Token = "t-mc", .Description = "Work card", .MaskedCardNumber = "555555xxxxxx4444", .CardType = "MasterCard", .Exp = "1230", .IsPrimary = True})
+        Dim blank = "not looked at"
         Dim token = WithOpenForm(Of frmTokenSelector, String)(
-            Function() New TokenProcessor(store).OpenDialogToApplyToken(), Sub(form) form.BtnChargeCard1.PerformClick())
+            Function() New TokenProcessor(store).OpenDialogToApplyToken(),
+            Sub(form)
+                ' The headers and the other card's row, drawn in the window's text colour.
+                Dim grid = form.TokensGridView
+                Using picture As New Drawing.Bitmap(grid.Width, grid.Height)
+                    grid.DrawToBitmap(picture, New Drawing.Rectangle(Drawing.Point.Empty, grid.Size))
+                    Dim drawn = Function(area As Drawing.Rectangle)
+                                    area.Inflate(-2, -2)
+                                    Return Enumerable.Range(area.Left, area.Width).Any(Function(x) Enumerable.Range(area.Top, area.Height).Any(Function(y) picture.GetPixel(x, y).GetBrightness < 0.3))
+                                End Function
+                    blank = If(drawn(New Drawing.Rectangle(0, 0, grid.Width, grid.ColumnHeadersHeight)), "", "headers ") & If(drawn(grid.GetRowDisplayRectangle(0, False)), "", "Visa")
+                End Using
+                form.BtnChargeCard1.PerformClick()
+            End Sub)
         Assert.Equal("t-mc", token)
+        Assert.Equal("", blank)
     End Sub
 End Class
