@@ -35,20 +35,22 @@ Public Class EwicBalanceForm
         Dim apl = Ewic.Apl.GetApl(request)
         Dim bind As New BindingSource()
         ' This is an inner join on category and subcategory, so balances with no APL category and
-        ' APL categories with no balance are both left out.
+        ' APL categories with no balance are both left out. It is bound as a list: Mono's binding
+        ' resets the enumerator, which the query's does not support.
         bind.DataSource = (From c In apl.Categories
                           Join b In balanceList On c.CategoryCode Equals b.CategoryCode And c.SubCategoryCode Equals b.SubCategoryCode
-                          Select CategoryCode = c.CategoryCode, CategoryDescription = c.CategoryDescription, SubcategoryCode = c.SubCategoryCode, SubCategoryDescription = c.SubCategoryDescription, Description = b.Description, RemainingBalance = b.RemainingBalance.ToString(), Unit = c.BenefitUnitDescription, DrillDown = "...")
+                          Select CategoryCode = c.CategoryCode, CategoryDescription = c.CategoryDescription, SubcategoryCode = c.SubCategoryCode, SubCategoryDescription = c.SubCategoryDescription, Description = b.Description, RemainingBalance = b.RemainingBalance.ToString(), Unit = c.BenefitUnitDescription, DrillDown = "...").ToList()
 
         EwicBalanceDataGridView.DataSource = bind
     End Sub
 
-    Private Sub EwicBalanceDataGridView_DataSourceChanged(sender As Object, e As EventArgs) Handles EwicBalanceDataGridView.DataSourceChanged
+    Private Sub EwicBalanceDataGridView_DataSourceChanged(sender As Object, e As EventArgs) Handles EwicBalanceDataGridView.DataSourceChanged, Me.Load
         Try
             Logger.Log("Enter", NameOf(EwicBalanceDataGridView_DataSourceChanged))
 
             ' Columns are only generated here, so names, order and visibility are applied on every
-            ' data source change.
+            ' data source change. Under Mono the columns are made again when the window is shown,
+            ' so they are styled again when it loads.
             EwicBalanceDataGridView.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
 
             For Each column As DataGridViewColumn In EwicBalanceDataGridView.Columns

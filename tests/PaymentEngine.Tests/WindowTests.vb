@@ -168,6 +168,37 @@ Public Class WindowTests
         Assert.Equal("Unit Price", priceHeader)
     End Sub
 
+    ''' <summary>
+    ''' The eWIC balance window, opened by the caller with the gateway's balance answer and the
+    ''' store's eWIC items: each category with a balance is listed under the window's headers, and
+    ''' Print Balance hands the answer to the caller's handler.
+    ''' </summary>
+    <Fact>
+    Public Sub EwicBalanceListsEachCategoryAndPrintsThroughTheCaller()
+        Dim request = EngineTests.NewRequest("ebtw:balance", 0D)
+        request.Settings.Internal.Merchant_State = "OH"
+        Dim balance = "[{""CategoryCode"":""01"",""SubCategoryCode"":""001"",""RemainingBalance"":200},{""CategoryCode"":""02"",""SubCategoryCode"":""000"",""RemainingBalance"":150}]"
+        Dim answer As New xTransaction.Response(New solvodexDictionary("xResult=A&xStatus=Approved&xRemainingBalanceEBTW=" & Web.HttpUtility.UrlEncode(balance)))
+        Dim storeItems = {New Ewic.EwicLineItem With {.Upc = "041000000017", .Description = "Whole Milk 1 Gal", .Qty = 6, .Unit = "GAL", .UnitPrice = 3.49D}}
+        Dim printed As xTransaction.Response = Nothing, shown = ""
+        WithOpenForm(Of EwicBalanceForm, Boolean)(
+            Function()
+                Using form As New EwicBalanceForm(request, storeItems, answer, Sub(response) printed = response)
+                    form.ShowDialog()
+                End Using
+                Return True
+            End Function,
+            Sub(form)
+                Dim grid = form.EwicBalanceDataGridView
+                shown = String.Join(", ", From column In grid.Columns.Cast(Of Windows.Forms.DataGridViewColumn) Where column.Visible Order By column.DisplayIndex Select column.HeaderText) &
+                        " / " & String.Join(", ", From row In grid.Rows.Cast(Of Windows.Forms.DataGridViewRow) Select row.Cells("CategoryDescription").Value)
+                form.PrintBalanceButton.PerformClick()
+                form.Close()
+            End Sub)
+        Assert.Equal("Category Code, Category, Sub Category Code, Sub Category, Description, Remaining Quantity, Unit,  / Milk, Cheese", shown)
+        Assert.Same(answer, printed)
+    End Sub
+
     <Fact>
     Public Sub CancelFromTheCallerClosesTheWindowWithItsMessage()
         Dim request = EngineTests.NewRequest("cc:sale", 12D)
