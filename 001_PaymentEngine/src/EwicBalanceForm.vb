@@ -121,14 +121,15 @@ Public Class EwicBalanceForm
 
         ' A balance row with subcategory "000" matches every product in its category, and Option
         ' Compare Text makes these codes compare case-insensitively.
-        Dim products = From a In apl.Products Where wicItem.CategoryCode = a.CategoryCode AndAlso wicItem.SubcategoryCode.In({"000", a.SubCategoryCode}) Select a.UPC_PLU
+        Dim products = From a In apl.Products Where wicItem.CategoryCode = a.CategoryCode AndAlso wicItem.SubcategoryCode.In({"000", a.SubCategoryCode}) Select a.UPC_PLU.PadLeft(16, "0"c)
         Dim productsArray = products.ToArray()
 
         ' InfoException reaches CellClick, which shows it to the clerk.
         If Not productsArray.Any() Then Throw New InfoException("No matching items found in APL.")
 
         ' Each store UPC is tried as stored and without its last character, both zero-padded to
-        ' 16, e.g. "0123456789012" gives "0000123456789012" and "0000012345678901".
+        ' 16, e.g. "0123456789012" gives "0000123456789012" and "0000012345678901", against the
+        ' approved codes padded the same way (as the eligibility step's look-up pads both).
         Dim clerkEligibleItems = (From a In storeEbtEligibleItems Where productsArray.In({a.Upc.PadLeft(16, "0"c), a.Upc.xLeft(a.Upc.Length - 1).PadLeft(16, "0"c)})).ToArray
 
         If Not clerkEligibleItems.Any() Then Throw New InfoException("Items not found in database.")

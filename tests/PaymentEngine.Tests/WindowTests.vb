@@ -170,8 +170,9 @@ Public Class WindowTests
 
     ''' <summary>
     ''' The eWIC balance window, opened by the caller with the gateway's balance answer and the
-    ''' store's eWIC items: each category with a balance is listed under the window's headers, and
-    ''' Print Balance hands the answer to the caller's handler.
+    ''' store's eWIC items: each category with a balance is listed under the window's headers, its
+    ''' drill-down lists the store's items of that category, and Print Balance hands the answer to
+    ''' the caller's handler.
     ''' </summary>
     <Fact>
     Public Sub EwicBalanceListsEachCategoryAndPrintsThroughTheCaller()
@@ -180,7 +181,7 @@ Public Class WindowTests
         Dim balance = "[{""CategoryCode"":""01"",""SubCategoryCode"":""001"",""RemainingBalance"":200},{""CategoryCode"":""02"",""SubCategoryCode"":""000"",""RemainingBalance"":150}]"
         Dim answer As New xTransaction.Response(New solvodexDictionary("xResult=A&xStatus=Approved&xRemainingBalanceEBTW=" & Web.HttpUtility.UrlEncode(balance)))
         Dim storeItems = {New Ewic.EwicLineItem With {.Upc = "041000000017", .Description = "Whole Milk 1 Gal", .Qty = 6, .Unit = "GAL", .UnitPrice = 3.49D}}
-        Dim printed As xTransaction.Response = Nothing, shown = ""
+        Dim printed As xTransaction.Response = Nothing, shown = "", drilled = ""
         WithOpenForm(Of EwicBalanceForm, Boolean)(
             Function()
                 Using form As New EwicBalanceForm(request, storeItems, answer, Sub(response) printed = response)
@@ -192,10 +193,19 @@ Public Class WindowTests
                 Dim grid = form.EwicBalanceDataGridView
                 shown = String.Join(", ", From column In grid.Columns.Cast(Of Windows.Forms.DataGridViewColumn) Where column.Visible Order By column.DisplayIndex Select column.HeaderText) &
                         " / " & String.Join(", ", From row In grid.Rows.Cast(Of Windows.Forms.DataGridViewRow) Select row.Cells("CategoryDescription").Value)
+                Dim drill = WhenShown(Of EwicItemsForm)(
+                    Sub(items)
+                        drilled = items.CategoryLabel.Text & ": " & String.Join(", ", From row In items.ItemsDataGridView.Rows.Cast(Of Windows.Forms.DataGridViewRow) Select row.Cells("Description").Value)
+                        items.Close()
+                    End Sub)
+                ' A click on the Milk row's "..." cell.
+                GetType(Windows.Forms.DataGridView).GetMethod("OnCellClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {New Windows.Forms.DataGridViewCellEventArgs(grid.Columns("DrillDown").Index, 0)})
+                drill.Dispose()
                 form.PrintBalanceButton.PerformClick()
                 form.Close()
             End Sub)
         Assert.Equal("Category Code, Category, Sub Category Code, Sub Category, Description, Remaining Quantity, Unit,  / Milk, Cheese", shown)
+        Assert.Equal("Milk: Whole Milk 1 Gal", drilled)
         Assert.Same(answer, printed)
     End Sub
 
