@@ -16,7 +16,11 @@ Public Class EwicItemsForm
         Me.ItemsDataGridView.DataSource = storeEbtEligibleItems
     End Sub
 
-    Private Sub ItemsDataGridView_DataSourceChanged(sender As Object, e As EventArgs) Handles ItemsDataGridView.DataSourceChanged
+    ''' <summary>
+    ''' Under Mono the generated columns are made again when the window is shown, so this also runs
+    ''' when it loads; the Select and Quantity columns, which stay, are added once.
+    ''' </summary>
+    Private Sub ItemsDataGridView_DataSourceChanged(sender As Object, e As EventArgs) Handles ItemsDataGridView.DataSourceChanged, Me.Load
         Dim checkCol As DataGridViewCheckBoxColumn
         Dim textBoxQuantity As DataGridViewTextBoxColumn
 
@@ -25,11 +29,11 @@ Public Class EwicItemsForm
 
             checkCol = New DataGridViewCheckBoxColumn() With {.Name = "Select"}
             ' CellValueChanged treats column index 0 as this check box, so it must stay first.
-            Me.ItemsDataGridView.Columns.Insert(0, checkCol)
+            If Not Me.ItemsDataGridView.Columns.Contains(checkCol.Name) Then Me.ItemsDataGridView.Columns.Insert(0, checkCol)
             Me.ItemsDataGridView.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells
 
             textBoxQuantity = New DataGridViewTextBoxColumn() With {.Name = "Quantity"}
-            Me.ItemsDataGridView.Columns.Insert(Me.ItemsDataGridView.Columns.Count, textBoxQuantity)
+            If Not Me.ItemsDataGridView.Columns.Contains(textBoxQuantity.Name) Then Me.ItemsDataGridView.Columns.Insert(Me.ItemsDataGridView.Columns.Count, textBoxQuantity)
 
             For Each col As DataGridViewColumn In Me.ItemsDataGridView.Columns
                 col.ReadOnly = True

@@ -171,8 +171,8 @@ Public Class WindowTests
     ''' <summary>
     ''' The eWIC balance window, opened by the caller with the gateway's balance answer and the
     ''' store's eWIC items: each category with a balance is listed under the window's headers, its
-    ''' drill-down lists the store's items of that category, and Print Balance hands the answer to
-    ''' the caller's handler.
+    ''' drill-down lists the store's items of that category under the items window's headers, and
+    ''' Print Balance hands the answer to the caller's handler.
     ''' </summary>
     <Fact>
     Public Sub EwicBalanceListsEachCategoryAndPrintsThroughTheCaller()
@@ -195,7 +195,8 @@ Public Class WindowTests
                         " / " & String.Join(", ", From row In grid.Rows.Cast(Of Windows.Forms.DataGridViewRow) Select row.Cells("CategoryDescription").Value)
                 Dim drill = WhenShown(Of EwicItemsForm)(
                     Sub(items)
-                        drilled = items.CategoryLabel.Text & ": " & String.Join(", ", From row In items.ItemsDataGridView.Rows.Cast(Of Windows.Forms.DataGridViewRow) Select row.Cells("Description").Value)
+                        drilled = String.Join(", ", From column In items.ItemsDataGridView.Columns.Cast(Of Windows.Forms.DataGridViewColumn) Where column.Visible Order By column.DisplayIndex Select column.HeaderText) &
+                                  " / " & items.CategoryLabel.Text & ": " & String.Join(", ", From row In items.ItemsDataGridView.Rows.Cast(Of Windows.Forms.DataGridViewRow) Select row.Cells("Description").Value)
                         items.Close()
                     End Sub)
                 ' A click on the Milk row's "..." cell.
@@ -205,7 +206,7 @@ Public Class WindowTests
                 form.Close()
             End Sub)
         Assert.Equal("Category Code, Category, Sub Category Code, Sub Category, Description, Remaining Quantity, Unit,  / Milk, Cheese", shown)
-        Assert.Equal("Milk: Whole Milk 1 Gal", drilled)
+        Assert.Equal("Item Lookup Code, Description, Qty. On Hand, Unit of Measure, Price / Milk: Whole Milk 1 Gal", drilled)
         Assert.Same(answer, printed)
     End Sub
 
