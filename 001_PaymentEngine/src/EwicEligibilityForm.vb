@@ -35,9 +35,10 @@ Public Class EwicEligibilityForm
     ''' <summary>
     ''' Fires when the constructor assigns DataSource. Only the six named properties stay visible;
     ''' any other property of the line item is hidden, so a renamed property disappears from view.
-    ''' Option Compare Text makes these name matches case-insensitive.
+    ''' Option Compare Text makes these name matches case-insensitive. Under Mono the columns are
+    ''' made again when the window is shown, so they are styled again then.
     ''' </summary>
-    Private Sub ItemsDataGridView_DataSourceChanged(sender As Object, e As EventArgs) Handles ItemsDataGridView.DataSourceChanged
+    Private Sub ItemsDataGridView_DataSourceChanged(sender As Object, e As EventArgs) Handles ItemsDataGridView.DataSourceChanged, Me.Load
         ItemsDataGridView.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         For Each column As DataGridViewColumn In ItemsDataGridView.Columns
             column.ReadOnly = True

@@ -168,6 +168,24 @@ Public Class WindowTests
         Assert.Equal("Unit Price", priceHeader)
     End Sub
 
+    <Fact>
+    Public Sub EwicEligibilityShowsOnlyTheColumnsItNames()
+        Dim items = {New Ewic.EwicLineItem With {.Upc = "041000000017", .Description = "Whole Milk 1 Gal", .Qty = 2, .Unit = "GAL", .UnitPrice = 3.49D, .EligibleQuantity = 1}}
+        Dim headers = ""
+        WithOpenForm(Of EwicEligibilityForm, Boolean)(
+            Function()
+                Using form As New EwicEligibilityForm(items, 3.49D)
+                    form.ShowDialog()
+                End Using
+                Return True
+            End Function,
+            Sub(form)
+                headers = String.Join(", ", From column In form.ItemsDataGridView.Columns.Cast(Of Windows.Forms.DataGridViewColumn) Where column.Visible Select column.HeaderText)
+                form.Close()
+            End Sub)
+        Assert.Equal("Description, UPC, Qty, Unit, Unit Price, Eligible Quantity", headers)
+    End Sub
+
     ''' <summary>
     ''' The eWIC balance window, opened by the caller with the gateway's balance answer and the
     ''' store's eWIC items: each category with a balance is listed under the window's headers, its
