@@ -29,8 +29,15 @@ Friend Class Device_ePad
         End Set
     End Property
 
+    ''' <summary>
+    ''' Makes the pad's form on the caller's thread, keeping the caller's context: under Mono the
+    ''' WinForms context a first control installs hands work back to the thread of the process's
+    ''' first control, which may have ended, and the request's completion would never arrive.
+    ''' </summary>
     Friend Sub InstantiateOtherComm() Implements IDevice_OtherComm.InstantiateOtherComm
+        Dim context = Threading.SynchronizationContext.Current
         PadForm = New frmePad
+        Threading.SynchronizationContext.SetSynchronizationContext(context)
     End Sub
 
     ''' <summary>

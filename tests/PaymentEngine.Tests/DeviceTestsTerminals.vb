@@ -104,15 +104,21 @@ Public Class DeviceTestsTerminals
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The signature waits for the device window's Done; the reply arrives also after a window on
+    ''' a thread that has ended (a payment window) made the process's first control.
+    ''' </summary>
     <Fact>
     Public Sub EpadSignatureWaitsForDoneAndAnUnsignedPadGivesNone()
+        Dim window As New Threading.Thread(Sub() Call New Windows.Forms.Control().CreateControl())
+        window.Start()
+        window.Join()
         Dim settings As New PaymentEngineSettings(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.Device_Name = "ePad"}
         Dim result As String = Nothing
         Using request As New SignatureRequest(settings, "Sign", False, SignatureRequest.SignatureFormat.PNG)
             request.Request(Sub(data) result = data, False, "", True)
-            ' The reply comes through this thread's messages, which the wait keeps handling.
-            Dim waited = Date.Now.AddSeconds(1)
-            EngineTests.WaitWhile(Function() Date.Now < waited)
+            ' Nothing comes back before Done.
+            Threading.Thread.Sleep(1000)
             Assert.Null(result)
             ' The device window's Done button; no pad is attached here, so nothing was signed.
             request.EpadDone = True
