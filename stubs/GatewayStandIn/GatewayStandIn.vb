@@ -15,7 +15,9 @@
 ' (ebtw) card carries its own benefits here (offline eWIC): the balance posted with it is answered.
 ' xErrorCode is 00000 approved, 00001 declined, 00002 error.
 '
-' Everything it answered is kept in memory only, and is gone when it stops.
+' Everything it answered is kept in memory only, and is gone when it stops. The merchant's key
+' (report:merchantload4) is kept in a file beside it, so that card data a payment taken offline
+' was encrypted under opens after a restart, as at the gateway.
 
 Option Compare Text
 
@@ -59,10 +61,18 @@ Module GatewayStandIn
     Private ReadOnly Tokens As New Dictionary(Of String, Account)
     Private ReadOnly GiftBalances As New Dictionary(Of String, Decimal)
     Private ReadOnly Rnd As New Random
-    Private ReadOnly MerchantKey As New RSACryptoServiceProvider(2048)
+    Private ReadOnly MerchantKey As RSACryptoServiceProvider = LoadMerchantKey()
     Private NextRefNum As Long = CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds) * 10
     Private ReadOnly CurrentBatch As Integer = 1
     Private BaseUrl As String = ""
+
+    ''' <summary>The merchant's key pair from the file beside the stand-in, made there the first time.</summary>
+    Private Function LoadMerchantKey() As RSACryptoServiceProvider
+        Dim key As New RSACryptoServiceProvider(2048)
+        Dim keyFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "merchant-key.xml")
+        If File.Exists(keyFile) Then key.FromXmlString(File.ReadAllText(keyFile)) Else File.WriteAllText(keyFile, key.ToXmlString(True))
+        Return key
+    End Function
 
     ''' <summary>The commands each family answers; the rest are "Invalid Command".</summary>
     Private ReadOnly Commands As New Dictionary(Of String, String())(StringComparer.OrdinalIgnoreCase) From {
