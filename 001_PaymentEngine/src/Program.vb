@@ -5,7 +5,9 @@ Imports PaymentEngine.Bbpos
 Namespace PaymentEngine
 ''' <summary>
 ''' The program's start: one instance takes requests over local HTTP and pushes status to a
-''' client on the status socket, with a message loop for the payment window.
+''' client on the status socket. Each payment window runs its own modal loop on its request's
+''' thread, so the main thread only waits on the listener: under Mono all threads share one X
+''' connection, and a loop here could take the X replies a window's thread waits for.
 ''' </summary>
 Module Program
 
@@ -42,7 +44,7 @@ Module Program
                 listenerThread.Start()
                 Console.WriteLine($"Listening on port {HttpPort}")
 
-                Application.Run()
+                listenerThread.Join()
             End Using
         Catch ex As Exception
             Logger.LogException_LogOnly(ex, NameOf(Main))
