@@ -1,4 +1,4 @@
-﻿Option Compare Text
+Option Compare Text
 
 Imports System.IO
 Imports System.Net.Security
