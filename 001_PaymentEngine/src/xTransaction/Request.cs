@@ -522,11 +522,11 @@ namespace PaymentEngine.xTransaction
 					regularExpBenefitType = GetBenefitType(beg);
 				}
 
-				// Sorts each balance into a bucket. On or before the expiry date it counts as
-				// same-day. On or after the dashed form of the date it counts as non-future.
+				// Sorts each balance into a bucket. On or before the dashed form of the expiry date
+				// it counts as same-day. On or after it counts as non-future.
 				// Anything else counts as future. Insert(4).Insert(7) turns an eight-character
 				// yyyyMMdd into yyyy-MM-dd.
-				if (string.Compare(beg.BalanceExpirationDate, benefitExpEbtw) <= 0)
+				if (string.Compare(beg.BalanceExpirationDate, benefitExpEbtw.Insert(4, "-").Insert(7, "-")) <= 0)
 				{
 					regularExpBenefitSameDay = Localization.AmountAdd(
 						regularExpBenefitSameDay,
@@ -589,14 +589,14 @@ namespace PaymentEngine.xTransaction
 				regularBenefitExpSameDayLineKey["PASSURL_EXISTS"] = "False";
 			}
 
-			// Note: The following length checks prevent redundant balance lines that would otherwise play/print (e.g. the "Total Available Beyond Today" displayed
+			// Note: The following checks prevent redundant balance lines that would otherwise play/print (e.g. the "Total Available Beyond Today" displayed
 			// even though no balance was used from other accounts.
 
 			if (
 				regularExpBenefitFuture != "0"
 				&& regularExpBenefitFuture != "0.00"
-				&& regularExpBenefitFuture.Length != regularExpBenefitSameDay.Length
-				&& regularExpBenefitFuture.Length != regularExpBenefitNonFuture.Length
+				&& regularExpBenefitFuture != regularExpBenefitSameDay
+				&& regularExpBenefitFuture != regularExpBenefitNonFuture
 			)
 			{
 				const string regularBenefitExpNextMinLine = "NextMinimumExpiration";
@@ -611,7 +611,7 @@ namespace PaymentEngine.xTransaction
 			if (
 				regularExpBenefitNonFuture != "0"
 				&& regularExpBenefitNonFuture != "0.00"
-				&& regularExpBenefitNonFuture.Length != regularExpBenefitSameDay.Length
+				&& regularExpBenefitNonFuture != regularExpBenefitSameDay
 			)
 			{
 				const string regularBenefitNonExpTodayLine = "BenefitsNotExpiringToday";
@@ -873,13 +873,12 @@ namespace PaymentEngine.xTransaction
 
 			var CacheCount = 0;
 			// The name prefix is "cbb" only when Business_Id is "2". Example: Device_Id 7 gives
-			// mst_7_settings.xml. This name has no AppID, unlike the name used in Settings_Load.
-			var filePath = SettingsCacheDirectory
-						 + (GatewayClient.Business_Id == "2" ? "cbb" : "mst")
+			// mst_7_settings.xml and mst_7_<AppID>_settings.xml, the name used in Settings_Load.
+			var filePattern = (GatewayClient.Business_Id == "2" ? "cbb" : "mst")
 						 + "_"
 						 + GatewayClient.Device_Id
-						 + "_settings.xml";
-			while (File.Exists(filePath))
+						 + "_*settings.xml";
+			foreach (var filePath in Directory.GetFiles(SettingsCacheDirectory, filePattern))
 			{
 				File.Delete(filePath);
 				CacheCount = CacheCount + 1;
@@ -1262,8 +1261,8 @@ namespace PaymentEngine.xTransaction
 					try
 					{
 						// Load from Cache
-						GatewayClient.Business_Id = Settings.Value("Gateway_BusinessID");
-						GatewayClient.Device_Id = Settings.Value("Device_ID");
+						GatewayClient.Business_Id = string.IsNullOrEmpty(Settings.Value("Gateway_BusinessID")) ? GatewayClient.Business_Id : Settings.Value("Gateway_BusinessID");
+						GatewayClient.Device_Id = string.IsNullOrEmpty(Settings.Value("Device_ID")) ? GatewayClient.Device_Id : Settings.Value("Device_ID");
 
 						var legacySettingsFilepath = GatewayClient.Cons.FileNamePrefix
 												   + GatewayClient.Cons.Settings_FileName;
