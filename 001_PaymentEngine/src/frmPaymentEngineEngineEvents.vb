@@ -302,7 +302,7 @@ Partial Friend Class frmPaymentEngine
         End Try
     End Sub
     ' FormCardData, the raw text of the card number box (cleared after approval and on retry),
-    ' is declared in frmPaymentEngine.2.vb, where it is kept in protected form.
+    ' is declared in frmPaymentEngineCardData.vb, where it is kept in protected form.
 
     Private Sub txtCardNumber_TextChanged(sender As Object, e As EventArgs) Handles txtCardNumber.TextChanged
         Try
