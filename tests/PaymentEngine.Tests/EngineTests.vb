@@ -22,6 +22,16 @@ Public Class EngineTests
         End While
     End Sub
 
+    ''' <summary>The payment window the local service's way of opening it made, once it is ready (at most 20 s).</summary>
+    Friend Shared Function OpenedWindow(ready As Func(Of frmPaymentEngine, Boolean)) As frmPaymentEngine
+        Dim form As frmPaymentEngine = Nothing
+        WaitWhile(Function()
+                      form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).FirstOrDefault
+                      Return form Is Nothing OrElse Not ready(form)
+                  End Function)
+        Return form
+    End Function
+
     ''' <summary>Runs the request silently (or in the payment window) with the card taken by the device at the peer (over TCP).</summary>
     Friend Shared Function SilentDeviceSale(request As PaymentEngine.xTransaction.Request, deviceName As String, peer As LoopbackDevice, Optional inWindow As Boolean = False) As PaymentEngine.xTransaction.Response
         LoopbackDevice.ForgetDeviceLinks()
@@ -533,11 +543,7 @@ Public Class EngineTests
             ' Opened as the local service opens it: the gateway's status, which takes the payment
             ' offline, comes back to the window.
             Dim payment = Task.Run(AddressOf request.ProcessOutOfScope)
-            Dim form As frmPaymentEngine = Nothing
-            WaitWhile(Function()
-                          form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).FirstOrDefault
-                          Return form Is Nothing OrElse Not form.PE.IsProcessingOffline
-                      End Function)
+            Dim form = OpenedWindow(Function(window) window.PE.IsProcessingOffline)
             form.BeginInvoke(Sub() KeyCard(form, "4111111111111111"))
             If Not payment.Wait(20000) Then form.Invoke(Sub() form.Close())
             response = payment.Result

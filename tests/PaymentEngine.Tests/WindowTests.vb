@@ -259,12 +259,11 @@ Public Class WindowTests
     Public Sub EveryWindowTheServiceOpensShowsTheGatewayStatus()
         For Each amount In {1D, 2D}
             Dim payment = Task.Run(AddressOf EngineTests.NewRequest("cc:sale", amount).ProcessOutOfScope)
-            Dim form As frmPaymentEngine = Nothing, status = ""
-            EngineTests.WaitWhile(
-                Function()
-                    form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).FirstOrDefault
-                    If form IsNot Nothing AndAlso form.IsHandleCreated Then status = CStr(form.Invoke(Function() form.lblGatewayStatus.Text))
-                    Return status = ""
+            Dim status = ""
+            Dim form = EngineTests.OpenedWindow(
+                Function(window)
+                    If window.IsHandleCreated Then status = CStr(window.Invoke(Function() window.lblGatewayStatus.Text))
+                    Return status <> ""
                 End Function)
             form.Invoke(Sub() form.Close())
             payment.Wait()
@@ -278,12 +277,8 @@ Public Class WindowTests
     <Fact>
     Public Sub KeyedEntryBoxesAndTheProcessButtonLieInsideTheWindow()
         Dim payment = Task.Run(AddressOf EngineTests.NewRequest("cc:sale", 1D).ProcessOutOfScope)
-        Dim form As frmPaymentEngine = Nothing, outside = "not looked at"
-        EngineTests.WaitWhile(
-            Function()
-                form = System.Windows.Forms.Application.OpenForms.OfType(Of frmPaymentEngine).FirstOrDefault
-                Return form Is Nothing OrElse Not form.IsHandleCreated
-            End Function)
+        Dim outside = "not looked at"
+        Dim form = EngineTests.OpenedWindow(Function(window) window.IsHandleCreated)
         form.Invoke(
             Sub()
                 EngineTests.WaitForEntry(form)
