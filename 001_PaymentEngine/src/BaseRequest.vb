@@ -299,17 +299,17 @@ Friend Class BaseRequest : Implements IDisposable
 
             CancelFormMessage = setCancelFormMessage
 
-            MyOperationCompleteHandler = operationCompleteHandler
-            WorkerBee = New BackgroundWorker
-            WorkerBee.WorkerSupportsCancellation = True
-
-            ' This runs after WorkerBee was replaced by the new, unstarted worker, so only the
-            ' device-level cancel can happen here. The previous worker is neither cancelled nor
-            ' awaited. It also runs before the state flag is reset below. If the last completion
-            ' already set State_CancelTransaction to True, no cancel is sent to the device.
+            ' This runs before WorkerBee is replaced by the new worker, so a previous worker that
+            ' is still running is cancelled here as well. It also runs before the state flag is
+            ' reset below. If the last completion already set State_CancelTransaction to True, no
+            ' cancel is sent to the device.
             If MySettings.Device_Name.ToLower.contains("pax") = False Then
                 If cancelPreviousTransaction Then TryCancelTransaction()
             End If
+
+            MyOperationCompleteHandler = operationCompleteHandler
+            WorkerBee = New BackgroundWorker
+            WorkerBee.WorkerSupportsCancellation = True
 
             ' The reset comes after the optional cancel above, on purpose. The cancel decision
             ' must see the flag left by the previous transaction. Clearing MyState_RefreshDisplay
@@ -351,6 +351,7 @@ Friend Class BaseRequest : Implements IDisposable
                             Threading.Thread.Sleep(500)
                             i += 1
                             Threading.Thread.Sleep(2)
+                            If TypeOf Threading.SynchronizationContext.Current Is System.Windows.Forms.WindowsFormsSynchronizationContext Then System.Windows.Forms.Application.DoEvents()
 
                             If i Mod 250 = 0 Then Logger.Log("Worker: Waiting...", NameOf(Request))
                         End While
@@ -365,6 +366,8 @@ Friend Class BaseRequest : Implements IDisposable
                         ' built. Then the dialog is skipped.
                         If (WorkerBee.IsBusy = False) Then
                             Logger.Log("IsBusy: False (Exiting 2)", NameOf(Request))
+                            MyForm.Dispose()
+                            MyForm = Nothing
                             Return
                         Else
                             Logger.Log("ShowDialog", NameOf(Request))
