@@ -126,9 +126,10 @@ Friend Class HttpListener
     End Sub
 
     Public Sub ProcessRequest(client As Object)
+        Dim tcpClient As TcpClient = Nothing
         Try
             Logger.Log("Enter", "ProcessRequest")
-            Dim tcpClient = CType(client, TcpClient)
+            tcpClient = CType(client, TcpClient)
             Dim stream = tcpClient.GetStream()
             Try
 
@@ -142,13 +143,14 @@ Friend Class HttpListener
                     End If
                 Catch ex As AuthenticationException
                     ' A plain-HTTP client fails the TLS handshake, and the same stream is then
-                    ' passed to the HTTP handler. This relies on ProcessHttpHandler being set.
+                    ' passed to the HTTP handler. When ProcessHttpHandler is not set, the exception is rethrown.
+                    If ProcessHttpHandler Is Nothing Then Throw
                     Logger.Log("Authentication failed for https now trying for http" & ex.Message, "ProcessRequest")
                     ProcessHttpHandler(stream) 'If authentication failed try http
                 Catch ex As IO.IOException
                     ' The match is on the message text, so this fallback depends on the runtime's
                     ' exact wording.
-                    If ex.Message = "The handshake failed due to an unexpected packet format." Then
+                    If ex.Message = "The handshake failed due to an unexpected packet format." AndAlso ProcessHttpHandler IsNot Nothing Then
                         Logger.Log("HTTP: " & PortToListen, "ProcessRequest")
                         ProcessHttpHandler(stream) 'If authentication failed try http
                     Else
@@ -161,10 +163,10 @@ Friend Class HttpListener
             Catch ex As Exception
                 Throw Logger.LogException_LogOnly(ex, "ProcessRequest")
             End Try
-            tcpClient.Close()
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, "ProcessRequest")
         Finally
+            If tcpClient IsNot Nothing Then tcpClient.Close()
             Logger.Log("Exit", "ProcessRequest")
         End Try
     End Sub
