@@ -287,8 +287,8 @@ Namespace PaymentEngine
         Private Function D16s_CreateEMVTables(DeviceType As XPI_D.EnumXpi) As solvodexList
             Dim cmds As New solvodexList
 
-            cmds.Add(XPI_D.D16_CreateEMVTables(1, MVTRecordNumber.Count))                       'MVT
-            cmds.Add(XPI_D.D16_CreateEMVTables(2, MVTRecordNumber.Count))                       'EST
+            cmds.Add(XPI_D.D16_CreateEMVTables(1, MVTRecordNumber.Count + If(DeviceType = XPI_D.EnumXpi.XPI_Vx_Ctls, 1, 0)))   'MVT
+            cmds.Add(XPI_D.D16_CreateEMVTables(2, MVTRecordNumber.Count + If(DeviceType = XPI_D.EnumXpi.XPI_Vx_Ctls, 1, 0)))   'EST
 
             If DeviceType = XPI_D.EnumXpi.XPI_Mx900_Ctls OrElse DeviceType = XPI_D.EnumXpi.XPI_Vx_Ctls Then
                 cmds.Add(XPI_D.D16_CreateEMVTables(3, EESTRecordNumber.Count))                  'EEST
