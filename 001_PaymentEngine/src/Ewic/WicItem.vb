@@ -31,7 +31,7 @@ Module modEwic
                 If value.ToString.Contains(".") Then
                     ' For example, 12.5 pads to "012" & "50" = "01250". The decimal part is padded
                     ' on the right, so "5" means fifty hundredths.
-                    Units = CInt(Math.Truncate(value)).PadWithZeroesToLength(3) & value.ToString.Split(".")(1).PadRight(2, "0")
+                    Units = CInt(Math.Truncate(value)).PadWithZeroesToLength(3) & value.ToString.Split(".")(1).PadRight(2, "0").Substring(0, 2)
                 Else
                     Units = CInt(value).PadWithZeroesToLength(3) & "00"
                 End If
