@@ -5,6 +5,8 @@ Namespace PaymentEngine.Ewic
 Friend Class Apl
     Private ReadOnly AplState As String, ProductsFileName As String, CategoriesFileName As String
     Private DateUpdated As Date
+    ' Shared because differently cased state strings get separate instances over the same files.
+    Private Shared ReadOnly UpdateLock As New Object
     Public Property Products As List(Of AplProduct)
     Public Property Categories As List(Of AplCategory)
 
@@ -39,56 +41,58 @@ Friend Class Apl
     End Function
 
     Private Sub UpdateApl(request As xTransaction.Request)
-        Try
-            Logger.Log("Enter")
-            ' DateUpdated starts at Date.MinValue, so the first call always goes on. Days counts
-            ' whole days: loaded 23 hours ago gives 0 and returns early.
-            Dim daysOld As Integer = (solvodexCore.NowLambda - Me.DateUpdated).Days
-            If daysOld = 0 Then Exit Sub
-            Dim productsInfo As New IO.FileInfo(Me.ProductsFileName), categoriesInfo As New IO.FileInfo(Me.CategoriesFileName)
-            ' If either file is missing, both are downloaded again.
-            Dim updateRequired As Boolean = Not (productsInfo.Exists AndAlso categoriesInfo.Exists)
-            If Not updateRequired Then
-                ' Categories are checked first, and products only when categories are under a day
-                ' old, so either file reaching a day old refreshes both.
-                daysOld = (solvodexCore.NowLambda - categoriesInfo.LastWriteTime).Days
-                If daysOld = 0 Then
-                    daysOld = (solvodexCore.NowLambda - productsInfo.LastWriteTime).Days
+        SyncLock UpdateLock
+            Try
+                Logger.Log("Enter")
+                ' DateUpdated starts at Date.MinValue, so the first call always goes on. Days counts
+                ' whole days: loaded 23 hours ago gives 0 and returns early.
+                Dim daysOld As Integer = (solvodexCore.NowLambda - Me.DateUpdated).Days
+                If daysOld = 0 Then Exit Sub
+                Dim productsInfo As New IO.FileInfo(Me.ProductsFileName), categoriesInfo As New IO.FileInfo(Me.CategoriesFileName)
+                ' If either file is missing, both are downloaded again.
+                Dim updateRequired As Boolean = Not (productsInfo.Exists AndAlso categoriesInfo.Exists)
+                If Not updateRequired Then
+                    ' Categories are checked first, and products only when categories are under a day
+                    ' old, so either file reaching a day old refreshes both.
+                    daysOld = (solvodexCore.NowLambda - categoriesInfo.LastWriteTime).Days
+                    If daysOld = 0 Then
+                        daysOld = (solvodexCore.NowLambda - productsInfo.LastWriteTime).Days
+                    End If
+                    updateRequired = (daysOld <> 0)
                 End If
-                updateRequired = (daysOld <> 0)
-            End If
-            If updateRequired Then
-                Logger.Log("Updating APL...")
-                Dim r As New Report.Request(New RequestSettings(request.xKey, request.xVersion, request.xSoftwareName, request.xSoftwareVersion)) With {
-                    .xCommandType = EnumCommandType.xGetAplUrls, .xEbtwState = Me.AplState
-                }
-                If Not String.IsNullOrEmpty(request.Settings.EwicAplEnvironment) Then
-                    r.AdditionalParameters.Add("xewicaplenvironment", request.Settings.EwicAplEnvironment)
-                End If
+                If updateRequired Then
+                    Logger.Log("Updating APL...")
+                    Dim r As New Report.Request(New RequestSettings(request.xKey, request.xVersion, request.xSoftwareName, request.xSoftwareVersion)) With {
+                        .xCommandType = EnumCommandType.xGetAplUrls, .xEbtwState = Me.AplState
+                    }
+                    If Not String.IsNullOrEmpty(request.Settings.EwicAplEnvironment) Then
+                        r.AdditionalParameters.Add("xewicaplenvironment", request.Settings.EwicAplEnvironment)
+                    End If
 
-                ' 3 * 15000 gives a 45000 ms timeout for the URL request.
-                Dim resp As Report.Response = r.Process("", 3 * 15000)
-                ' Throwing here leaves the files, lists and DateUpdated as they were, so the next
-                ' call tries again.
-                If Not resp.Approved Then Throw New ResponseException(resp.FormattedResponse())
-                Dim aplUrls As List(Of AplUrl) = resp.xReportData.DeserializeJSON(Of List(Of AplUrl))
-                ' Each entry overwrites the file matching its Type; other types are ignored.
-                For Each urlInfo In aplUrls
-                    Me.UpdateApl(urlInfo)
-                Next
-            End If
-            ' A file that parses to Nothing becomes an empty list, so callers never see Nothing
-            ' after a load.
-            Me.Categories = If(IO.File.ReadAllText(Me.CategoriesFileName).DeserializeJSON(Of List(Of AplCategory))(), New List(Of AplCategory))
-            Me.Products = If(IO.File.ReadAllText(Me.ProductsFileName).DeserializeJSON(Of List(Of AplProduct))(), New List(Of AplProduct))
-            ' Set only after both lists load, so any failure above makes the next call retry.
-            Me.DateUpdated = solvodexCore.NowLambda
-        Catch ex As Exception
-            Logger.LogException_LogOnly(ex)
-            Throw
-        Finally
-            Logger.Log("Exit")
-        End Try
+                    ' 3 * 15000 gives a 45000 ms timeout for the URL request.
+                    Dim resp As Report.Response = r.Process("", 3 * 15000)
+                    ' Throwing here leaves the files, lists and DateUpdated as they were, so the next
+                    ' call tries again.
+                    If Not resp.Approved Then Throw New ResponseException(resp.FormattedResponse())
+                    Dim aplUrls As List(Of AplUrl) = resp.xReportData.DeserializeJSON(Of List(Of AplUrl))
+                    ' Each entry overwrites the file matching its Type; other types are ignored.
+                    For Each urlInfo In aplUrls
+                        Me.UpdateApl(urlInfo)
+                    Next
+                End If
+                ' A file that parses to Nothing becomes an empty list, so callers never see Nothing
+                ' after a load.
+                Me.Categories = If(IO.File.ReadAllText(Me.CategoriesFileName).DeserializeJSON(Of List(Of AplCategory))(), New List(Of AplCategory))
+                Me.Products = If(IO.File.ReadAllText(Me.ProductsFileName).DeserializeJSON(Of List(Of AplProduct))(), New List(Of AplProduct))
+                ' Set only after both lists load, so any failure above makes the next call retry.
+                Me.DateUpdated = solvodexCore.NowLambda
+            Catch ex As Exception
+                Logger.LogException_LogOnly(ex)
+                Throw
+            Finally
+                Logger.Log("Exit")
+            End Try
+        End SyncLock
     End Sub
 
     Private Sub UpdateApl(urlInfo As AplUrl)
