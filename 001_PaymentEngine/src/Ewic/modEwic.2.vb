@@ -37,7 +37,7 @@ Module modEwic
                 If CDbl(value) > 999.99 Then Throw New Exception("Max quantity 999.99; Quantity: " & value)
                 If value.ToString.Contains(".") Then
                     ' 12.5 becomes "012" & "50", giving "01250".
-                    Units = CInt(Fix(value)).PadWithZeroesToLength(3) & value.ToString.Split("."c)(1).PadRight(2, "0"c)
+                    Units = CInt(Fix(value)).PadWithZeroesToLength(3) & value.ToString.Split("."c)(1).PadRight(2, "0"c).Substring(0, 2)
                 Else
                     Units = CInt(value).PadWithZeroesToLength(3) & "00"
                 End If
@@ -178,7 +178,6 @@ Module modEwic
             Dim oAPL As New modApl.clsApl(Settings.Internal.Merchant_Ewic_State)
             ' The product list is refreshed before any UPC is checked against it.
             oAPL.UpdateApl(Request)
-            Settings.Internal.Merchant_Ewic_State = "OH"
             ' Only the first ineligible item is reported.
             Dim NonEligibleItem As xTransaction.modShowItems.clsItem =
                 Items.FirstOrDefault(Function(x) Not oAPL.ProductList.Any(Function(P) P.UPC_PLU = x.UPC))
