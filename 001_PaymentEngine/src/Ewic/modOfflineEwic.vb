@@ -27,8 +27,8 @@ Public Module modOfflineEwic
         ElseIf CompletionCode.Length > 2 Then
             Throw New Exception($"Invalid CompletionCode length: {CompletionCode.Length}")
         End If
-        ' The date and the time come from two separate NowLambda calls.
-        Return $"_50{State}{NowLambda():yyyyMMdd}{NowLambda():HHmmss}{CompletionCode}"
+        ' The date and the time come from a single NowLambda call.
+        Return $"_50{State}{NowLambda():yyyyMMddHHmmss}{CompletionCode}"
     End Function
 
     Friend Function OfflineRequest_60(State As String, Optional MaxPinAttemptsAllowed As Integer = 3) As String
