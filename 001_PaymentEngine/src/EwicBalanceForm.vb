@@ -82,13 +82,15 @@ Public Class EwicBalanceForm
 
     Private Sub EwicBalanceDataGridView_RowsAdded(sender As Object, e As DataGridViewRowsAddedEventArgs) Handles EwicBalanceDataGridView.RowsAdded
 
-        Dim buttonCell As New DataGridViewButtonCell()
-        buttonCell.Value = "..."
+        For rowIndex = e.RowIndex To e.RowIndex + e.RowCount - 1
+            Dim buttonCell As New DataGridViewButtonCell()
+            buttonCell.Value = "..."
 
-        Dim cell As DataGridViewButtonCell = buttonCell
+            Dim cell As DataGridViewButtonCell = buttonCell
 
-        ' Swaps the "..." text cell for a button cell so each row shows a clickable button.
-        EwicBalanceDataGridView.Rows(e.RowIndex).Cells("DrillDown") = cell
+            ' Swaps the "..." text cell for a button cell so each row shows a clickable button.
+            EwicBalanceDataGridView.Rows(rowIndex).Cells("DrillDown") = cell
+        Next
 
     End Sub
 
@@ -130,12 +132,13 @@ Public Class EwicBalanceForm
         ' Each store UPC is tried as stored and without its last character, both zero-padded to
         ' 16, e.g. "0123456789012" gives "0000123456789012" and "0000012345678901", against the
         ' approved codes padded the same way (as the eligibility step's look-up pads both).
-        Dim clerkEligibleItems = (From a In storeEbtEligibleItems Where productsArray.In({a.Upc.PadLeft(16, "0"c), a.Upc.xLeft(a.Upc.Length - 1).PadLeft(16, "0"c)})).ToArray
+        Dim clerkEligibleItems = (From a In storeEbtEligibleItems Where productsArray.Any(Function(p) p.In({a.Upc.PadLeft(16, "0"c), a.Upc.xLeft(a.Upc.Length - 1).PadLeft(16, "0"c)}))).ToArray
 
         If Not clerkEligibleItems.Any() Then Throw New InfoException("Items not found in database.")
 
-        Dim form As New EwicItemsForm(wicItem.CategoryDescription, wicItem.SubCategoryDescription, clerkEligibleItems)
-        form.ShowDialog()
+        Using form As New EwicItemsForm(wicItem.CategoryDescription, wicItem.SubCategoryDescription, clerkEligibleItems)
+            form.ShowDialog()
+        End Using
     End Sub
 
 #Region "KeyEvent"
