@@ -48,7 +48,7 @@ Module FD40
         Private Function RST(ByVal TerminalNumber As String) As String
             Dim Tags As String = ""
             Tags += EMV_9F1C(TerminalNumber)
-            Tags += DF8006()(0)
+            Tags += DF8006()
             Return Command("RST", Tags)
         End Function
 
