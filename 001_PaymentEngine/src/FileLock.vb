@@ -16,7 +16,7 @@ Public Class FileLock
             Logger.Log(lockFileName, ".ctor")
 
             Dim name = System.IO.Path.GetDirectoryName(lockFileName)
-            If Not System.IO.Directory.Exists(name) Then
+            If Not String.IsNullOrEmpty(name) AndAlso Not System.IO.Directory.Exists(name) Then
                 System.IO.Directory.CreateDirectory(name)
             End If
             'We will open in such a way that other processes (running read only operations) can read it while we write
