@@ -176,7 +176,7 @@ Namespace PaymentEngine.IDTech
 
         ''' <summary>
         ''' Order matters because Add throws on a duplicate key. Any exception, including the
-        ''' general-error one below, is caught at the end and the caller gets Nothing. Masked tags
+        ''' general-error one below, is caught at the end and logged, and the caller gets Nothing. Masked tags
         ''' get a "_" suffix so they don't collide with clear tags of the same name.
         ''' </summary>
         Friend Function ProcessCardData(card As IDTTransactionData) As Dictionary(Of String, String)
@@ -257,7 +257,7 @@ Namespace PaymentEngine.IDTech
 
                 Return emvData
             Catch ex As Exception
-                Logger.Log("Item already exist in the dict", MethodName_Caller)
+                Logger.LogException_LogOnly(ex, MethodName_Caller)
                 Return Nothing
             End Try
         End Function
