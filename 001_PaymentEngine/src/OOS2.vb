@@ -249,6 +249,7 @@ Partial Friend Module OOS2
                     r.xResult = "E"
                     r.xStatus = "Error"
                     r.xError = "Previous transaction response could not be retrieved. Contact support."
+                    Throw New InvalidValueException("Previous transaction response could not be retrieved")
                 End If
                 ' A reply of two characters or fewer carries no fields and ends in the exception
                 ' response below.
