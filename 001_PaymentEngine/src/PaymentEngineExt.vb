@@ -80,7 +80,8 @@ Public Module PaymentEngineExt
                 If String.IsNullOrEmpty(deviceSerialNumber) = False Then
                     waitForm = New FrmWait("Payment Engine", "Searching For Device" & vbNewLine &
                                        " This may take a while")
-                    Task.Run(AddressOf waitForm.ShowDialog)
+                    Dim showTask = Task.Run(AddressOf waitForm.ShowDialog)
+                    Threading.SpinWait.SpinUntil(Function() waitForm.IsHandleCreated OrElse showTask.IsCompleted)
 
                     Dim deviceName As String = request.TryGetValue("xDeviceName")
                     deviceName = Nz(deviceName, request.Settings.Device_Name)
@@ -104,7 +105,7 @@ Public Module PaymentEngineExt
             Logger.LogException(ex, "ConnectionId")
             Throw
         Finally
-            If waitForm IsNot Nothing Then waitForm.Invoke(Sub() waitForm.Dispose())
+            If waitForm IsNot Nothing AndAlso waitForm.IsHandleCreated Then waitForm.Invoke(Sub() waitForm.Dispose())
             Logger.Log("Exit", "ConnectionId")
         End Try
     End Function
