@@ -13,7 +13,9 @@ Namespace PaymentEngine
             Me._tokenHelper = tokenHelper
         End Sub
         Sub OpenSaveCardDialog()
-            Call New frmTokenSelector(_tokenHelper, frmTokenSelector.TokenSelectorMode.ManageCards).ShowDialog()
+            Using fTokenSelector As New frmTokenSelector(_tokenHelper, frmTokenSelector.TokenSelectorMode.ManageCards)
+                fTokenSelector.ShowDialog()
+            End Using
         End Sub
 
 
@@ -29,8 +31,9 @@ Namespace PaymentEngine
                 _tokenHelper.SelectedToken = Nothing
                 If Not _tokenHelper.HasTokens Then Return String.Empty
 
-                Dim fTokenSelector As New frmTokenSelector(_tokenHelper, frmTokenSelector.TokenSelectorMode.ChargeCards)
-                If fTokenSelector.ShowDialog <> System.Windows.Forms.DialogResult.OK Then Return String.Empty
+                Using fTokenSelector As New frmTokenSelector(_tokenHelper, frmTokenSelector.TokenSelectorMode.ChargeCards)
+                    If fTokenSelector.ShowDialog <> System.Windows.Forms.DialogResult.OK Then Return String.Empty
+                End Using
                 ' Yields Nothing rather than empty if OK was returned without a selection, so
                 ' callers must handle both.
                 Return _tokenHelper.SelectedToken?.Token
