@@ -41,9 +41,10 @@ Namespace PaymentEngine
                     e.Cancel = True
                 End If
             Catch ex As Exception
-                ' The exception is swallowed, so callers get Nothing as the result rather than an
-                ' Error.
+                ' The failure is logged and handed on as an error result, so callers can tell it
+                ' from an empty one.
                 Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
+                e.Result = xGateway.modGateway.ExceptionResponse(ex).ToString
             Finally
                 Logger.Log("Exit", "WorkerBee_DoWork")
             End Try
