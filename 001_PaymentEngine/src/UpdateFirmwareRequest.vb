@@ -10,7 +10,7 @@ Imports xLogger = ralroRex.modLogger
 
 Namespace PaymentEngine
 ''' <summary>
-''' Runs a firmware update on the terminal in the background; the worker produces no result value.
+''' Runs a firmware update on the terminal in the background; a failure comes back as an error result.
 ''' </summary>
 Friend Class UpdateFirmwareRequest
     Inherits BaseRequest
@@ -37,9 +37,10 @@ Friend Class UpdateFirmwareRequest
                 e.Cancel = True
             End If
         Catch ex As Exception
-            ' Any failure, including an unsupported device, is logged and swallowed, so the worker
-            ' still completes normally.
+            ' Any failure, including an unsupported device, is logged and handed on as an error
+            ' result, so the caller can tell it from a completed update.
             xLogger.LogException_LogOnly(ex, NameOf(WorkerBee_DoWork))
+            e.Result = xGateway.modGateway.ExceptionResponse(ex).ToString
         Finally
             xLogger.Log("Exit")
         End Try
