@@ -2,7 +2,7 @@ Imports ralroRex
 
 Namespace PaymentEngine
 ''' <summary>
-''' Updates the reader's OS. The job never sets e.Result, so RunWorkerCompleted always sees Nothing.
+''' Updates the reader's OS. A failure comes back as an error result; a completed update leaves e.Result Nothing.
 ''' </summary>
 Friend Class UpdateOsRequest
     Inherits BaseRequest
@@ -30,6 +30,7 @@ Friend Class UpdateOsRequest
             End If
         Catch ex As Exception
             Logger.LogException_LogOnly(ex, "WorkerBee_DoWork")
+            e.Result = xGateway.modGateway.ExceptionResponse(ex).ToString
         Finally
             Logger.Log("Exit", "WorkerBee_DoWork")
         End Try
