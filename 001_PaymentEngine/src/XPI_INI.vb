@@ -256,28 +256,30 @@ Partial Public Module XPI_INI
     ''' <summary>
     ''' The five comma lists are read in parallel by position. Each of the other four needs at least
     ''' as many entries as DRL or indexing throws, and extra entries are ignored. Every AID with DRL
-    ''' data gets a section headed with the first AID's RecommendedName, and record numbers restart
-    ''' at 1 in each.
+    ''' data in the group goes into one section headed with the first AID's RecommendedName, and
+    ''' record numbers run on across those AIDs.
     ''' </summary>
     Private Function GetDrlSection(aidGroup As IEnumerable(Of xEMV.clsAID)) As String
         Dim builder As New System.Text.StringBuilder
+        Dim recordNo = 0
         For i = 1 To aidGroup.Count
             Dim aid = aidGroup.ElementAt(i - 1)
 
             If Not aid.DRL.IsNullOrEmpty Then
-                builder.AppendLine($"[{aidGroup(0).RecommendedName}.DRL]")
+                If recordNo = 0 Then builder.AppendLine($"[{aidGroup(0).RecommendedName}.DRL]")
                 Dim drlIndex = aid.DRL.Split(","c)
                 Dim ctlsCVMLimit = aid.DRLCtlsCVMLimit.Split(","c)
                 Dim ctlsFloorLimit = aid.DRLCtlsFloorLimit.Split(","c)
                 Dim ctlsTRNLimit = aid.DRLCtlsTRNLimit.Split(","c)
                 Dim ctlsFeatures = aid.Features.Split(","c)
                 For drlRecord = 1 To drlIndex.Count
-                    builder.AppendLine($"Index{drlRecord}={drlIndex(drlRecord - 1)}")
-                    builder.AppendLine($"FloorLimit{drlRecord}={ctlsFloorLimit(drlRecord - 1)}")
-                    builder.AppendLine($"TxnLimit{drlRecord}={ctlsTRNLimit(drlRecord - 1)}")
-                    builder.AppendLine($"CVMLimit{drlRecord}={ctlsCVMLimit(drlRecord - 1)}")
-                    builder.AppendLine($"Features{drlRecord}={ctlsFeatures(drlRecord - 1)}")
+                    builder.AppendLine($"Index{recordNo + drlRecord}={drlIndex(drlRecord - 1)}")
+                    builder.AppendLine($"FloorLimit{recordNo + drlRecord}={ctlsFloorLimit(drlRecord - 1)}")
+                    builder.AppendLine($"TxnLimit{recordNo + drlRecord}={ctlsTRNLimit(drlRecord - 1)}")
+                    builder.AppendLine($"CVMLimit{recordNo + drlRecord}={ctlsCVMLimit(drlRecord - 1)}")
+                    builder.AppendLine($"Features{recordNo + drlRecord}={ctlsFeatures(drlRecord - 1)}")
                 Next
+                recordNo += drlIndex.Count
             End If
         Next
         ' The blank line is written even when no AID has DRL data.
