@@ -15,7 +15,7 @@ Public Structure XpiVersion
 	Private BuildLetterUppercase As Boolean
 	Private BuildDate As String
 
-	Private Shared ValidFormat As String = "[0-9]{2,4}.[0-9]{2}[a-zA-Z]{1}(-[0-9]{8})?"
+	Private Shared ValidFormat As String = "^[0-9]{2,4}.[0-9]{2}[a-zA-Z]{1}(-[0-9]{0,8})?$"
 	Public Sub New(ByVal Version As String)
 		Try
 			If Not Regex.IsMatch(Version, ValidFormat) Then Throw New Exception
