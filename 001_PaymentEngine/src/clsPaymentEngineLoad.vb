@@ -124,7 +124,7 @@ Partial Friend Class clsPaymentEngine
             If MyEngine.Settings.Internal.Merchant_FeeType.NotIn("", "none") Then
                 ' Any configured fee type rules out partial authorization, whichever fee applies.
                 If NzBool(MyRequest.xAllowPartialAuth) Then
-                    Throw New InvalidValueException($"Partial Auth not allowed on {wType} Fee transaction.")
+                    Throw New InvalidValueException($"Partial Auth not allowed on {If(MyEngine.Settings.Internal.Merchant_FeeType = "conveniencefee", "Convenience", If(MyEngine.Settings.Internal.Merchant_FeeType = "servicefee", "Service", MyEngine.Settings.Internal.Merchant_FeeType))} Fee transaction.")
                 End If
 
 
