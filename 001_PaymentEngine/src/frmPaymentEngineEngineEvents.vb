@@ -218,6 +218,7 @@ Partial Friend Class frmPaymentEngine
                 Return
             End If
             lblAmountNote.Visible = False
+            Static DefaultAmountForeColor As Color = txtAmount.ForeColor
 
             If Not e.IsBalanceInquiry Then
                 If Not e.ShowAmountAsNegative Then
@@ -234,6 +235,7 @@ Partial Friend Class frmPaymentEngine
                         AmountLbl.Text = e.AmountMessage.Trim()
                     End If
                     txtAmount.Text = FormatCurrency(e.Amount).Trim()
+                    txtAmount.ForeColor = DefaultAmountForeColor
                 Else
                     ' Negative amounts are shown as their absolute value in red. For example,
                     ' -12.50 is shown as the currency form of 12.50.
