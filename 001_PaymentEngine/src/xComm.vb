@@ -356,9 +356,8 @@ Friend MustInherit Class xComm
             solvodexCore.xThrowIfCancellationRequested(Token)
             WriteData(Data, Token)
         Catch ex As Exception
-            ' Errors here are logged and not rethrown, so the caller gets no exception from a
-            ' failed write.
-            Logger.LogException_LogOnly(ex, NameOf(Write))
+            ' Errors here are logged and rethrown, so the caller sees a failed write.
+            Throw Logger.LogException_LogOnly(ex, NameOf(Write))
         Finally
             Logger.Log("Exit", NameOf(Write))
         End Try
