@@ -230,11 +230,11 @@ Namespace PaymentEngine.xIP
 
                         Dim MySegmentBuffer As Byte()
 
-                        ' For a single byte, only 1 plus prefix bytes are taken and any further
-                        ' bytes stay in the socket for the next read. Otherwise everything pending
-                        ' is taken.
+                        ' For a single byte, only the bytes still missing from 1 plus prefix are
+                        ' taken and any further bytes stay in the socket for the next read.
+                        ' Otherwise everything pending is taken.
                         If Size = 1 Then
-                            MySegmentBuffer = New Byte(Size + MyPrefixLength - 1) {}
+                            MySegmentBuffer = New Byte(Size + MyPrefixLength - myBytesRead - 1) {}
                         Else
                             MySegmentBuffer = New Byte(MySocket.Available - 1) {}
                         End If
@@ -245,13 +245,13 @@ Namespace PaymentEngine.xIP
 
                         Logger.Log("Received: " & MySegment & IIfNotZero("-", MyPrefixLength, ""), "Receive")
 
-                        Buffer.BlockCopy(MySegmentBuffer, 0, MyBuffer, myBytesRead, MySegmentBuffer.Count)
+                        Buffer.BlockCopy(MySegmentBuffer, 0, MyBuffer, myBytesRead, MySegment)
 
                         myBytesRead += MySegment
 
-                        ' myBytesRead still counts the prefix bytes, yet it is compared with Size
-                        ' alone.
-                        If myBytesRead >= Size Then 'Done
+                        ' myBytesRead still counts the prefix bytes, so it is compared with Size
+                        ' plus the prefix.
+                        If myBytesRead >= Size + MyPrefixLength Then 'Done
                             Exit Do
                         End If
                     End If
@@ -271,7 +271,7 @@ Namespace PaymentEngine.xIP
 
                     ' Once something has arrived, 100 ms with nothing more pending counts as the
                     ' end of the reply.
-                    If MySocket?.Available = 0 AndAlso myBytesRead > 0 Then
+                    If MySocket?.Available = 0 AndAlso myBytesRead > MyPrefixLength Then
                         Exit Do
                     End If
                 Loop
