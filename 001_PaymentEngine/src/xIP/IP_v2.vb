@@ -17,6 +17,8 @@ Namespace PaymentEngine.xIP
 
         Private MyWriting As Boolean
         Private MySocketDidConnect As Boolean
+        Private MyPendingBytes As Integer
+        Private ReadOnly MySocketLock As New Object
 
         Public Sub New(ByVal Settings As PaymentEngineSettings, STX_ETX As Boolean, ACK_EOT As Boolean, PrefixLength_2Bytes As Boolean, CancelCommand As Byte())
             MyBase.New(Settings, 2000, 2000, STX_ETX, ACK_EOT, 15, CancelCommand)
@@ -134,7 +136,9 @@ Namespace PaymentEngine.xIP
                 ' MyWriting is also cleared in the Catch, so a failed send does not leave Receive
                 ' yielding on every call.
                 MyWriting = True
-                MySocket.Send(Data)
+                SyncLock MySocketLock
+                    MySocket.Send(Data)
+                End SyncLock
                 MyWriting = False
             Catch ex As Exception
                 MyWriting = False
@@ -150,7 +154,7 @@ Namespace PaymentEngine.xIP
             Try
                 Dim MyPrefixLength As Integer
 
-                If MyPrefixLength_2Bytes Then
+                If MyPrefixLength_2Bytes AndAlso MyPendingBytes = 0 Then
                     MyPrefixLength = 2
                 End If
 
@@ -164,7 +168,7 @@ Namespace PaymentEngine.xIP
 
                 ' One read takes at most Size plus prefix bytes; anything beyond stays in the
                 ' socket for the next call.
-                Dim MyBuffer As Byte() = New Byte(Size + MyPrefixLength - 1) {}
+                Dim MyBuffer As Byte() = New Byte(If(MyPendingBytes > 0, Math.Min(Size, MyPendingBytes), Size) + MyPrefixLength - 1) {}
 
                 ' Send runs synchronously inside WriteData, so only another thread can see
                 ' MyWriting True. The read then yields 1 ms.
@@ -174,9 +178,12 @@ Namespace PaymentEngine.xIP
 
                 ' The socket is non-blocking only around this read, so the read cannot wait.
                 ' Blocking is restored for Send.
-                MySocket.Blocking = False
-                Dim MyBytesRead As Integer = MySocket.Receive(MyBuffer)
-                MySocket.Blocking = True
+                Dim MyBytesRead As Integer
+                SyncLock MySocketLock
+                    MySocket.Blocking = False
+                    MyBytesRead = MySocket.Receive(MyBuffer)
+                    MySocket.Blocking = True
+                End SyncLock
 
                 Logger.Log("Received: " & MyBytesRead & IIfNotZero("-", MyPrefixLength, ""), "Receive")
 
@@ -185,10 +192,19 @@ Namespace PaymentEngine.xIP
                     Return New Byte() {}
                 End If
 
-                ' Every read is taken to start with its own prefix, and a read of just the prefix
-                ' throws. Example: 7 bytes read give 5 data bytes.
+                ' A read that starts a reply begins with its prefix. A prefix read on its own
+                ' waits for its data in the next read, and an empty message throws. Example: 7
+                ' bytes read give 5 data bytes. Later reads of the same reply carry no prefix.
                 If MyBytesRead = 0 + MyPrefixLength Then
+                    MyPendingBytes = MyBuffer(0) * 256 + MyBuffer(1)
+                    If MyPendingBytes > 0 Then Return New Byte() {}
                     Throw New Exception("Receive Failed (Prefix)")
+                End If
+
+                If MyPrefixLength > 0 Then
+                    MyPendingBytes = Math.Max(0, MyBuffer(0) * 256 + MyBuffer(1) - (MyBytesRead - MyPrefixLength))
+                ElseIf MyPrefixLength_2Bytes Then
+                    MyPendingBytes -= MyBytesRead
                 End If
 
                 Dim MyData As Byte() = New Byte(MyBytesRead - MyPrefixLength - 1) {}
@@ -234,6 +250,7 @@ Namespace PaymentEngine.xIP
 
                 MySocket = Nothing
                 MySocketDidConnect = False
+                MyPendingBytes = 0
             Catch ex As Exception
                 Throw Logger.LogException_LogOnly(ex, "IClose")
             Finally
