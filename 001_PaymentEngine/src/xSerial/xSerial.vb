@@ -168,9 +168,11 @@ Class xSerialPort
 
             Dim bytes As Integer = BytesToRead()
             ' With 4 bytes in Data and 6 waiting, Data grows to 10 and the read fills indexes 4 to
-            ' 9. The array is not shrunk when fewer bytes arrive, so trust the returned count.
+            ' 9. The array is cut back to the bytes actually read.
             ReDim Preserve Data(0 To Data.Length + bytes - 1)
-            Return SP.Read(Data, Data.Length - bytes, bytes)
+            Dim count As Integer = SP.Read(Data, Data.Length - bytes, bytes)
+            ReDim Preserve Data(0 To Data.Length - bytes + count - 1)
+            Return count
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, "ReadOffset")
         End Try
@@ -235,10 +237,10 @@ Class xSerialPort_v2
                     CommLog("Open")
 
                     Try
-                        SP.Open()
                         ' A 1 ms read timeout keeps ReadByte and Read from blocking. ReadByte
                         ' throws a TimeoutException almost at once when nothing is waiting.
                         SP.ReadTimeout = 1
+                        SP.Open()
                         'Don't DtrEnable, RtsEnable, discardinbuffer, etc! You get in strange errors.
                         'Try these on new Threads.
                     Catch ex As Exception
@@ -309,7 +311,8 @@ Class xSerialPort_v2
 
             ' When nothing is waiting, this is an empty array (0 To -1).
             Dim tmp(0 To BytesToRead() - 1) As Byte
-            SP.Read(tmp, 0, tmp.Length)
+            Dim count As Integer = SP.Read(tmp, 0, tmp.Length)
+            If count < tmp.Length Then ReDim Preserve tmp(0 To count - 1)
             Return tmp
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex, "Read")
