@@ -15,11 +15,13 @@ Module modShowItems
     Friend ReadOnly Property ShowItems_BC As BlockingCollection(Of String)
         Get
             Try
-                If MyShowItems_BC Is Nothing Then
-                    MyShowItems_BC = New BlockingCollection(Of String)
-                    Logger.Log("StartTask", NameOf(ShowItems_BC))
-                    ralroRex.StartTask(AddressOf ShowItems_Loop, Nothing)
-                End If
+                SyncLock MyShowItems_Lock
+                    If MyShowItems_BC Is Nothing Then
+                        MyShowItems_BC = New BlockingCollection(Of String)
+                        Logger.Log("StartTask", NameOf(ShowItems_BC))
+                        ralroRex.StartTask(AddressOf ShowItems_Loop, Nothing)
+                    End If
+                End SyncLock
                 Return MyShowItems_BC
             Catch ex As Exception
                 Throw
@@ -27,6 +29,7 @@ Module modShowItems
         End Get
     End Property
     Friend MyShowItems_BC As BlockingCollection(Of String)
+    Private ReadOnly MyShowItems_Lock As New Object
     Private MyShowItems_InProgress As Boolean
     Private Sub ShowItems_Loop()
         Dim Func As String = NameOf(ShowItems_Loop)
