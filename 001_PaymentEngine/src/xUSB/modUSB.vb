@@ -168,6 +168,8 @@ Public Module modUSB
                 While True
                     Try
                         Dim Response As Byte() = Read()
+                        ' No data yet means the loop keeps polling until the deadline.
+                        If Response.Length = 0 Then Exit Try
                         ' An unframed reply gets a NAK and an exception, with no retry in this
                         ' loop. A lone EOT means the device cancelled.
                         If Not IsSTX_ETX_LRC(Response) Then
