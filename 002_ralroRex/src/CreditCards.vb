@@ -508,7 +508,7 @@ Namespace solvodexParse
             ''' </summary>
             Public Iterator Function ParseTags(Optional tagPrefix As String = "xTag") As IEnumerable(Of KeyValuePair(Of String, String))
 
-                Do While position < data.Length - 1
+                Do While position < data.Length
                     Try
 
                         Dim tag = data(position).ToHex

@@ -608,6 +608,8 @@ Public Module xEMV
         ' nesting. The value of a constructed tag must already hold its encoded children.
         Dim sb As New System.Text.StringBuilder
         For Each tlvTag In tags
+            ' A trailing byte that ParseTags returns as EndByte is no tag and is not written.
+            If tlvTag.Key = "EndByte" Then Continue For
             ' Build and append the full TLV element for this tag to the result
             sb.Append(SanitizeTlvTag(tlvTag.Key))
             ' The length is in bytes, taken as half the hex character count with integer

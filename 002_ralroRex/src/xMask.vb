@@ -153,6 +153,7 @@ Public Module xMask
         Dim responseString As String = ""
 
         For Each kvp As KeyValuePair(Of String, String) In KvpResult
+            If kvp.Key = "EndByte" Then Continue For
 
             ' The prefix is stripped and each tag is rebuilt as tag, length and value. The length
             ' is computed from the masked value, not taken from the input.
