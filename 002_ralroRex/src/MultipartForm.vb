@@ -21,7 +21,7 @@ Public Module MultipartForm
         Dim CreateFileContent = Function(ByVal info As FileInfo, ByVal fieldName As String) As StreamContent
                                     ' FileMode.Open throws if the file does not exist. The stream
                                     ' stays open until the form content that holds it is disposed.
-                                    Dim sourceStream = New FileStream(info.FullName, FileMode.Open)
+                                    Dim sourceStream = New FileStream(info.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
                                     Dim content = New StreamContent(sourceStream)
                                     Dim disposition = New ContentDispositionHeaderValue("form-data") With {
                                         .Name = fieldName,
@@ -33,34 +33,39 @@ Public Module MultipartForm
                                 End Function
         Dim formContent As MultipartFormDataContent = New MultipartFormDataContent()
 
-        For Each propInfo In members.Where(Function(x) x.MemberType.In(Reflection.MemberTypes.Field, Reflection.MemberTypes.Property))
-            Dim propType = propInfo.GetMemberType()
+        Try
+            For Each propInfo In members.Where(Function(x) x.MemberType.In(Reflection.MemberTypes.Field, Reflection.MemberTypes.Property))
+                Dim propType = propInfo.GetMemberType()
 
-            ' Select Case True takes the first case that matches, so the file cases are checked
-            ' before the enum and plain value cases.
-            Select Case True
+                ' Select Case True takes the first case that matches, so the file cases are checked
+                ' before the enum and plain value cases.
+                Select Case True
 
-                Case (propType = FileInfoType)
-                    Dim fileValue = propInfo.GetMemberValueAsType(Of FileInfo)(request)
-                    formContent.Add(CreateFileContent(fileValue, propInfo.GetMemberName()))
+                    Case (propType = FileInfoType)
+                        Dim fileValue = propInfo.GetMemberValueAsType(Of FileInfo)(request)
+                        formContent.Add(CreateFileContent(fileValue, propInfo.GetMemberName()))
 
-                Case (propType.ImplementsInterface(FileInfoListType))
-                    Dim fileInfoList = propInfo.GetMemberValueAsType(Of IList(Of FileInfo))(request)
-                    ' Every file in the list is added under the same field name, so the form
-                    ' carries one part per file, all sharing that name.
-                    fileInfoList.ToList().ForEach(Sub(x) formContent.Add(CreateFileContent(x, propInfo.GetMemberName())))
+                    Case (propType.ImplementsInterface(FileInfoListType))
+                        Dim fileInfoList = propInfo.GetMemberValueAsType(Of IList(Of FileInfo))(request)
+                        ' Every file in the list is added under the same field name, so the form
+                        ' carries one part per file, all sharing that name.
+                        fileInfoList.ToList().ForEach(Sub(x) formContent.Add(CreateFileContent(x, propInfo.GetMemberName())))
 
-                Case (propType.IsEnum)
-                    Dim enumValue = propInfo.GetMemberValueAsType(Of [Enum])(request)
-                    ' Enums are sent by their name from ToString, not by their numeric value.
-                    formContent.Add(New StringContent(enumValue.ToString()), propInfo.GetMemberName())
+                    Case (propType.IsEnum)
+                        Dim enumValue = propInfo.GetMemberValueAsType(Of [Enum])(request)
+                        ' Enums are sent by their name from ToString, not by their numeric value.
+                        formContent.Add(New StringContent(enumValue.ToString()), propInfo.GetMemberName())
 
-                Case (propType.In(StringType, BoolType, DateTimeType) OrElse IsNumericType(propType))
-                    Dim valueString = propInfo.GetMemberValueAsType(Of String)(request)
-                    formContent.Add(New StringContent(valueString), propInfo.GetMemberName())
+                    Case (propType.In(StringType, BoolType, DateTimeType) OrElse IsNumericType(propType))
+                        Dim valueString = propInfo.GetMemberValueAsType(Of String)(request)
+                        formContent.Add(New StringContent(valueString), propInfo.GetMemberName())
 
-            End Select
-        Next
+                End Select
+            Next
+        Catch
+            formContent.Dispose()
+            Throw
+        End Try
 
         Return formContent
     End Function
