@@ -37,7 +37,7 @@ Public Class TimeoutHandler
         Return ts
     End Function
 
-    Protected Overrides Function SendAsync(request As HttpRequestMessage, cancellationToken As CancellationToken) As Task(Of HttpResponseMessage)
+    Protected Overrides Async Function SendAsync(request As HttpRequestMessage, cancellationToken As CancellationToken) As Task(Of HttpResponseMessage)
         Try
 
             Logger.Log("Enter")
@@ -47,7 +47,7 @@ Public Class TimeoutHandler
                     ' With no linked source, the caller's token is passed through unchanged.
                     Dim token = If(cts?.Token, cancellationToken)
 
-                    Return MyBase.SendAsync(request, token)
+                    Return Await MyBase.SendAsync(request, token)
                 Catch e As OperationCanceledException
                     ' When the token we passed in cancelled, it means the caller wanted to cancel the pipeline so let the exception be thrown.
                     If Not cancellationToken.IsCancellationRequested Then
