@@ -27,8 +27,9 @@ Public Class VersionComparer
             End If
         Next
 
-        ' A shorter x that matches the leading parts of y counts as equal, so "1.0" equals
-        ' "1.0.5".
+        ' A shorter x that matches the leading parts of y sorts after it, so "1.0" is greater
+        ' than "1.0.5".
+        If versionY.Length > versionX.Length Then Return 1
         Return 0 'versions are identical
     End Function
 
