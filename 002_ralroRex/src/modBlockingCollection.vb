@@ -113,10 +113,15 @@ Public Class xBlockingCollection
                 ' awaited, so one consumer handles one item at a time.
                 If BC.TryTake(Task, 10000) Then
                     Dim T = System.Threading.Tasks.Task.Run(AddressOf Task.DoTask)
-                    ' The task is kept in Tasks so WaitAll can wait for work already taken from
-                    ' the queue.
+                    ' The task is kept in Tasks while it runs so WaitAll can wait for work already
+                    ' taken from the queue.
                     Tasks.Add(T)
-                    T.Wait()
+                    Try
+                        T.Wait()
+                    Finally
+                        Dim Done As System.Threading.Tasks.Task = Nothing
+                        If Tasks.TryTake(Done) AndAlso Not Done.IsCompleted Then Tasks.Add(Done)
+                    End Try
                 End If
 
             Catch threadabortEx As ThreadAbortException
