@@ -121,10 +121,11 @@ Public Module xEmail
                 If n.Trim <> "" Then message.Bcc.Add(New MailAddress(n.Trim))
             Next
 
+            Dim embeddedImages As New System.Collections.Generic.List(Of LinkedResource)
             For Each n In Split(attachmentsPipeSeparated, "|")
                 If n.ToLower.Trim.StartsWith("cid:") Then
                     'embedded attachment
-                    n = xMid(n, 5)
+                    n = xMid(n.Trim, 5)
                     Dim myImage As New LinkedResource(n, "image/jpeg")
 
                     Dim contentID As String = System.IO.Path.GetFileNameWithoutExtension(n)
@@ -136,11 +137,8 @@ Public Module xEmail
 
                     myImage.ContentId = contentID
 
-                    ' Each embedded image adds its own HTML view of the body as it stands here,
-                    ' without the footer.
-                    Dim myView As AlternateView = AlternateView.CreateAlternateViewFromString(body, Nothing, "text/html")
-                    myView.LinkedResources.Add(myImage)
-                    message.AlternateViews.Add(myView)
+                    ' Embedded images are linked to the HTML view built after the footer is added.
+                    embeddedImages.Add(myImage)
 
                     isBodyHtml = True
                 ElseIf n.Trim <> "" Then
@@ -174,9 +172,15 @@ Public Module xEmail
 
             body = body & footer & GetExceptionFooter(exception, isBodyHtml)
 
-            ' Plain and HTML views are built from the same footer-appended body.
-            message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(body, System.Text.Encoding.UTF8, "text/plain"))
-            message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(body, System.Text.Encoding.UTF8, "text/html"))
+            ' The view matching isBodyHtml is built from the footer-appended body.
+            If Not isBodyHtml Then message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(body, System.Text.Encoding.UTF8, "text/plain"))
+            If isBodyHtml Then
+                Dim htmlView As AlternateView = AlternateView.CreateAlternateViewFromString(body, System.Text.Encoding.UTF8, "text/html")
+                For Each img In embeddedImages
+                    htmlView.LinkedResources.Add(img)
+                Next
+                message.AlternateViews.Add(htmlView)
+            End If
 
             Dim numberOfNetworkErrors As Integer = 0
             ' Created here so DisposeEmail always has a client, even before the first attempt.
@@ -186,6 +190,7 @@ Public Module xEmail
 
                 Try
                     Logger.Log("Email Provider Host: " & Email_Provider_Primary.Host)
+                    client.Dispose()
                     client = New SmtpClient(Email_Provider_Primary.Host, NzInt(Email_Provider_Primary.Port, 0))
                     client.Credentials = New System.Net.NetworkCredential(Email_Provider_Primary.UserName, Email_Provider_Primary.Password)
                     client.Send(message)
@@ -217,27 +222,32 @@ Public Module xEmail
                             Throw New Exception("Error: " & ex.Message & "; Failover Host not provided.")
                         Else
                             Try
+                                client.Dispose()
                                 client = New SmtpClient(Email_Provider_Failover.Host, NzInt(Email_Provider_Failover.Port, 0))
                                 client.Credentials = New System.Net.NetworkCredential(Email_Provider_Failover.UserName, Email_Provider_Failover.Password)
                                 client.Send(message)
+                                Try
 
-                                ' After a successful failover send, a notice goes to
-                                ' Email_Errors_To from the default From address.
-                                Dim failoverMessage As New MailMessage()
-                                failoverMessage.From = New MailAddress(Email_DefaultFromAddress, Email_DefaultFromName)
-                                failoverMessage.To.Add(New MailAddress(Email_Errors_To))
-                                failoverMessage.Subject = "Primary Email Server - Connection Failed"
+                                    ' After a successful failover send, a notice goes to
+                                    ' Email_Errors_To from the default From address.
+                                    Dim failoverMessage As New MailMessage()
+                                    failoverMessage.From = New MailAddress(Email_DefaultFromAddress, Email_DefaultFromName)
+                                    failoverMessage.To.Add(New MailAddress(Email_Errors_To))
+                                    failoverMessage.Subject = "Primary Email Server - Connection Failed"
 
-                                Dim failoverBody As String = F("Primary email server is down." &
-                                    "<br /><br />Host: {0}" &
-                                    "<br />Port: {1}" &
-                                    "<br /><br />--------------------<br /><br />Email generated by failover server." &
-                                    "<br /><br />Host: {3}" &
-                                    "<br />Port: {4}",
-                                    Email_Provider_Primary.Host, Email_Provider_Primary.Port, ex.Message, Email_Provider_Failover.Host, Email_Provider_Failover.Port)
-                                failoverMessage.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(failoverBody, System.Text.Encoding.UTF8, "text/html"))
-                                failoverMessage.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(failoverBody, System.Text.Encoding.UTF8, "text/html"))
-                                client.Send(failoverMessage)
+                                    Dim failoverBody As String = F("Primary email server is down." &
+                                        "<br /><br />Host: {0}" &
+                                        "<br />Port: {1}" &
+                                        "<br /><br />--------------------<br /><br />Email generated by failover server." &
+                                        "<br /><br />Host: {3}" &
+                                        "<br />Port: {4}",
+                                        Email_Provider_Primary.Host, Email_Provider_Primary.Port, ex.Message, Email_Provider_Failover.Host, Email_Provider_Failover.Port)
+                                    failoverMessage.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(failoverBody, System.Text.Encoding.UTF8, "text/html"))
+                                    failoverMessage.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(failoverBody, System.Text.Encoding.UTF8, "text/html"))
+                                    client.Send(failoverMessage)
+                                Catch noticeException As Exception
+                                    Logger.LogException_LogOnly(noticeException, "")
+                                End Try
                             Catch failoverException As Exception
                                 DisposeEmail(client, message)
                                 Throw New Exception("Primary Host Error: " & ex.Message & "; Failover Host Error : " & failoverException.Message)
@@ -259,12 +269,16 @@ Public Module xEmail
     End Sub
 
     ''' <summary>
-    ''' Disposes the client and each attachment, releasing the file handles the attachments hold.
+    ''' Disposes the client, each attachment and each alternate view with its linked resources,
+    ''' releasing the file handles they hold.
     ''' </summary>
     Public Sub DisposeEmail(ByVal client As SmtpClient, ByVal message As MailMessage)
         client.Dispose()
         For Each graph In message.Attachments
             graph.Dispose()
+        Next
+        For Each view In message.AlternateViews
+            view.Dispose()
         Next
     End Sub
 
