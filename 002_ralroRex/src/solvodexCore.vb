@@ -814,9 +814,10 @@ Public Module solvodexCore
             ' The Base64 is decoded before the file is opened, so a bad string throws
             ' FormatException and creates no file. With overwrite False, CreateNew throws
             ' IOException when the file exists.
-            Dim fs As FileStream = New FileStream(fileName, CType(IIf(overwrite = True, System.IO.FileMode.Create, System.IO.FileMode.CreateNew), System.IO.FileMode))
-            fs.Write(bytes, 0, bytes.Length)
-            fs.Close()
+            Using fs As FileStream = New FileStream(fileName, CType(IIf(overwrite = True, System.IO.FileMode.Create, System.IO.FileMode.CreateNew), System.IO.FileMode))
+                fs.Write(bytes, 0, bytes.Length)
+                fs.Close()
+            End Using
 
         Catch ex As Exception
 
@@ -1101,7 +1102,7 @@ Public Module solvodexCore
         If mk.StartLength = 0 Then mk.MaskEnd += 1
 
         If ccOrAccount.Length > mk.MaskEnd - 1 Then
-            Return Mid(ccOrAccount, 1, mk.StartLength) & Regex.Replace(Mid(ccOrAccount, mk.MaskStart, ccOrAccount.Length - mk.MaskEnd), "\w", "x") & Right(ccOrAccount, mk.EndLength)
+            Return Mid(ccOrAccount, 1, mk.StartLength) & Regex.Replace(Mid(ccOrAccount, mk.MaskStart, ccOrAccount.Length - mk.StartLength - mk.EndLength), "\w", "x") & Right(ccOrAccount, mk.EndLength)
         ElseIf ccOrAccount.Length > 4 Then
             Return Regex.Replace(Mid(ccOrAccount, mk.MaskStart, ccOrAccount.Length - mk.MaskEnd), "\w", "x") & Right(ccOrAccount, mk.EndLength)
         Else
@@ -1379,7 +1380,8 @@ Public Module solvodexCore
 
         Dim FileText As String
         If RemoveFirstLine Then
-            FileText = ContentsOfFileRead.Substring(ContentsOfFileRead.IndexOf(vbCrLf) + 2)
+            Dim FirstBreak As Integer = ContentsOfFileRead.IndexOf(vbCrLf)
+            FileText = If(FirstBreak = -1, "", ContentsOfFileRead.Substring(FirstBreak + 2))
         Else
             FileText = ContentsOfFileRead
         End If
@@ -1735,7 +1737,7 @@ Public Module solvodexCore
 
         Dim StyleBlockNoWrap As String = F("style={0}white-space:nowrap;{0}", """"c)
 
-        If TableHeaderText <> "" Then sb.Append(F("<tr align={0}left{0} valign={0}top{0} {1}><th colspan={0}{2}{0}>{3}</th></tr>", """"c, If(TableHeaderColor <> "", F("style={0}background-color:{1}{0}", """"c, TableHeaderColor), ""), DV.Table.Columns.Count, TableHeaderText))
+        If TableHeaderText <> "" Then sb.Append(F("<tr align={0}left{0} valign={0}top{0} {1}><th colspan={0}{2}{0}>{3}</th></tr>", """"c, If(TableHeaderColor <> "", F("style={0}background-color:{1}{0}", """"c, TableHeaderColor), ""), DV.Table.Columns.Count, WebUtility.HtmlEncode(TableHeaderText)))
 
         If IncludeColumnNames Then
             sb.Append(F("<tr align={0}left{0} valign={0}top{0} {1}>", """"c, If(FirstRowColor <> "", F("style={0}background-color:{1}{0}", """"c, FirstRowColor), "")))
@@ -1743,7 +1745,7 @@ Public Module solvodexCore
             For Each DC As DataColumn In DV.Table.Columns
                 ' ColumnList is an allow list when ShowColumnList is True and a block list when it
                 ' is False. Nothing shows every column. Names must match exactly, case included.
-                If ColumnList Is Nothing OrElse ColumnList.Contains(DC.ColumnName) = ShowColumnList Then sb.Append(F("<td {0}><b>{1}</b></td>", If(FirstColumnNoWrap AndAlso DC Is DV.Table.Columns(0), StyleBlockNoWrap, ""), DC.ColumnName))
+                If ColumnList Is Nothing OrElse ColumnList.Contains(DC.ColumnName) = ShowColumnList Then sb.Append(F("<td {0}><b>{1}</b></td>", If(FirstColumnNoWrap AndAlso DC Is DV.Table.Columns(0), StyleBlockNoWrap, ""), WebUtility.HtmlEncode(DC.ColumnName)))
             Next
 
             sb.Append("</tr>")
@@ -1762,10 +1764,10 @@ Public Module solvodexCore
                         Else
                             ' FormatCurrency uses the current culture, and a non-numeric value
                             ' throws InvalidCastException. Empty and DBNull cells stay blank.
-                            ColumnDataAsHtml = FormatCurrency(Nz(Record.Item(DC.ColumnName)))
+                            ColumnDataAsHtml = WebUtility.HtmlEncode(FormatCurrency(Nz(Record.Item(DC.ColumnName))))
                         End If
                     Else
-                        ColumnDataAsHtml = Nz(Record.Item(DC.ColumnName))
+                        ColumnDataAsHtml = WebUtility.HtmlEncode(Nz(Record.Item(DC.ColumnName)))
                     End If
 
                     ' Bold wraps the already formatted value.
