@@ -544,7 +544,7 @@ Public Class solvodexDictionary
                             Case GetType(solvodexDictionary)
                                 ' A nested solvodexDictionary is merged with the same keyPrefix,
                                 ' so its keys do not include the field name.
-                                Me.Add(CType(value, solvodexDictionary), keyPrefix)
+                                If value IsNot Nothing Then Me.Add(CType(value, solvodexDictionary), keyPrefix)
                             Case GetType(List(Of Decimal))
                                 Me.Add(keyPrefix & t_fi.Name, CType(value, List(Of Decimal)).ToJSON)
                             Case Else
@@ -568,7 +568,7 @@ Public Class solvodexDictionary
                                             ' A nested IymwDictionary gets the member name plus
                                             ' "." as its prefix. The outer keyPrefix is not passed
                                             ' down to it.
-                                            Me.Add(d, d.ListType, t_fi.Name & ".")
+                                            If d IsNot Nothing Then Me.Add(d, d.ListType, t_fi.Name & ".")
                                         ElseIf GetType(ISerializable).IsAssignableFrom(t_fi.FieldType) Then
                                             Me.Add(keyPrefix & t_fi.Name, If(value Is Nothing, "", CType(value, ISerializable).Serialize))
                                         Else
@@ -597,7 +597,7 @@ Public Class solvodexDictionary
                                     Case Else
                                         If GetType(IymwDictionary).IsAssignableFrom(t_pi.PropertyType) Then
                                             Dim d = CType(value, IymwDictionary)
-                                            Me.Add(d, d.ListType, t_pi.Name & ".")
+                                            If d IsNot Nothing Then Me.Add(d, d.ListType, t_pi.Name & ".")
                                         Else
                                             Select Case True
                                                 ' Generic collections, DataRelationCollection and
