@@ -9,8 +9,7 @@ Public Class solvodexException
         Me.AdditionalTextToLog = setAdditionalTextToLog
     End Sub
     Public Sub New(ByVal innerException As Exception, Optional ByVal setAdditionalTextToLog As String = "")
-        ' Reuses the inner exception's message; a Nothing innerException throws here and in the
-        ' constructor below.
+        ' Reuses the inner exception's message; a Nothing innerException throws here.
         Me.New(innerException.Message, innerException, setAdditionalTextToLog)
     End Sub
 #End Region
@@ -18,11 +17,11 @@ Public Class solvodexException
 #Region "NEW2"
     Public Sub New(ByVal message As String, ByVal innerException As Exception, Optional ByVal setAdditionalTextToLog As String = "")
         MyBase.New(message, innerException)
-        ' Only an exact solvodexException merges its log text; subclasses fall to the Else branch.
-        ' When merged, setAdditionalTextToLog is ignored.
-        If innerException.GetType().ToString = Me.GetType.ToString Then
+        ' A solvodexException or any subclass merges its log text; other exceptions fall to the Else branch.
+        ' When merged, setAdditionalTextToLog is placed before the inner exception's log text.
+        If TypeOf innerException Is solvodexException Then
             Dim innerException2 As solvodexException = DirectCast(innerException, solvodexException)
-            Me.AdditionalTextToLog = solvodexCore.IIfNotNull("", Me.AdditionalTextToLog, " ") & innerException2.AdditionalTextToLog
+            Me.AdditionalTextToLog = solvodexCore.IIfNotNull("", setAdditionalTextToLog, " ") & innerException2.AdditionalTextToLog
         Else
             Me.AdditionalTextToLog = setAdditionalTextToLog
         End If

@@ -1,6 +1,5 @@
 ''' <summary>
-''' Because the merge requires an exact type match, wrapping this in a solvodexException drops its
-''' log text.
+''' Wrapping this in a solvodexException merges its log text into the outer exception's.
 ''' </summary>
 Public Class solvodexExceptionRowVersionInvalid
     Inherits solvodexException
