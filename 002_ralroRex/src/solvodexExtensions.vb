@@ -141,7 +141,7 @@ Public Module solvodexExtensions
 
     <System.Runtime.CompilerServices.Extension()>
     Public Function Million(value As Integer) As Long
-        Return value * 1000 * 1000
+        Return CLng(value) * 1000 * 1000
     End Function
 
     <System.Runtime.CompilerServices.Extension()>
@@ -937,7 +937,7 @@ Public Module solvodexExtensions
             ' With a one-character stringFrom, the result runs from stringFrom through stringTo:
             ' "x[abc]y" with "[" and "]" gives "[abc]". A missing stringFrom returns value
             ' unchanged.
-            xMid = newValue.Substring(stringFrom.Length - 1, endIndex + 1)
+            xMid = newValue.Substring(stringFrom.Length - 1, endIndex - stringFrom.Length + 2)
 
         Catch ex As Exception
             Throw Logger.LogException(ex, "")
@@ -1264,7 +1264,7 @@ Public Module solvodexExtensions
     <System.Runtime.CompilerServices.Extension()>
     Public Function XmlEscapeDecode(value As String) As String
         Try
-            XMLEscapeChars.ToList.ForEach(Sub(x) value = value.Replace(x.Value, x.Key))
+            XMLEscapeChars.Reverse.ToList.ForEach(Sub(x) value = value.Replace(x.Value, x.Key))
 
             Return value
         Catch Ex As Exception
@@ -2551,7 +2551,7 @@ Public Module solvodexExtensions
         Dim result As String = ""
 
         For Each kvp As KeyValuePair(Of String, String) In data
-            result &= F("<{0}>{1}</{0}>", kvp.Key, kvp.Value)
+            result &= F("<{0}>{1}</{0}>", kvp.Key, XmlEscape(Nz(kvp.Value, "")))
         Next
 
         Return result
@@ -2637,7 +2637,10 @@ Public Module solvodexExtensions
     ''' </summary>
     <Runtime.CompilerServices.Extension()>
     Public Function ResponseMessage(ex As WebException) As String
-        Return If(ex.Response Is Nothing, "", New StreamReader(ex.Response.GetResponseStream)?.ReadToEnd)
+        If ex.Response Is Nothing Then Return ""
+        Using sr As New StreamReader(ex.Response.GetResponseStream)
+            Return sr.ReadToEnd
+        End Using
     End Function
 
 #End Region
