@@ -364,7 +364,7 @@ DidSomething:
                 ' When keepInvalidTrack2 is set, the raw track 2 is kept if only track 1
                 ' validated.
                 If goodTrack2 = "" AndAlso goodTrack1 <> "" AndAlso track2 <> "" Then
-                    goodTrack2 = track2
+                    goodTrack2 = ";" & track2
                 End If
             End If
 
