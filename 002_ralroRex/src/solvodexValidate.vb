@@ -129,15 +129,15 @@ Public Class solvodexValidate
             Return expiration
         End Function
         Public Shared Function Exp_EBT(ByVal expiration As String) As String
-            ' 1227 becomes 12/01/2027, which TryParse reads in the current culture's field order.
+            ' 1227 becomes 12/01/2027, which is read month first in any culture.
             expiration = F("{0}/{1}/20{2}", Left(expiration.Trim, 2), "01", Right(expiration.Trim, 2))
 
             Dim dt As Date = Nothing, s As Date = Nothing
 
-            If Not Date.TryParse(expiration, s) Then
+            If Not Date.TryParseExact(expiration, "M/d/yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, s) Then
                 Return "Invalid Expiration Date"
             End If
-            dt = NzDate(expiration, Nothing)
+            dt = s
 
             ' The card is good through its whole expiry month and counts as expired from the first
             ' day of the next month.
@@ -168,7 +168,7 @@ Public Class solvodexValidate
 
             Dim dt As Date = Nothing
 
-            If Not Date.TryParse(F("{0}/{1}/{2}", mon, "01", yep), dt) Then
+            If Not Date.TryParseExact(F("{0}/{1}/{2}", mon, "01", yep), "M/d/yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt) Then
                 Throw New Exception("Invalid Expiration Date")
             End If
 
