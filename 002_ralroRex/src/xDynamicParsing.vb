@@ -74,8 +74,8 @@ Public Module xDynamicParsing
                     End If
                     ' Characters are consumed in sequence, so each field starts where the previous
                     ' one ended.
-                    streamReader.Read(chunk, 0, chunk.Length)
-                    Dim value As String = New String(chunk).Trim()
+                    Dim readCount As Integer = streamReader.Read(chunk, 0, chunk.Length)
+                    Dim value As String = New String(chunk, 0, readCount).Trim()
                     If item.FieldType IsNot GetType(String) Then
                         ' The trimmed text must convert to the member type. An all-blank numeric
                         ' field gives an empty string, and ChangeType throws on it.
@@ -107,8 +107,8 @@ Public Module xDynamicParsing
                     Else
                         ReDim chunk(parseAttribute.Length - 1)
                     End If
-                    streamReader.Read(chunk, 0, chunk.Length)
-                    Dim value As String = New String(chunk).Trim()
+                    Dim readCount As Integer = streamReader.Read(chunk, 0, chunk.Length)
+                    Dim value As String = New String(chunk, 0, readCount).Trim()
                     If item.PropertyType IsNot GetType(String) Then
                         item.SetValue(result, Convert.ChangeType(value, item.PropertyType), Nothing)
                     Else
