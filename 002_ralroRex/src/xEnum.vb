@@ -108,6 +108,10 @@ Public Module xEnum
                 result = CStr(value)
                 If Not CaseSensitive Then
                     result = result.ToLower
+                Else
+                    For Each optionValue As T In [Enum].GetValues(GetType(T))
+                        If Not String.IsNullOrEmpty(result) AndAlso GetDescription(optionValue) = result Then Return optionValue
+                    Next
                 End If
 
                 ' Empty or unmatched text falls through to EnumConverter, which parses it as a
