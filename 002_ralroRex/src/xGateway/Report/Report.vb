@@ -95,6 +95,7 @@ Namespace xGateway.Report
                 request("xSoftwareVersion") = solvodexCore.F("{0} (IS: {1})", request("xSoftwareVersion"), "2.40.2207.2824")
 
                 Dim response As Response
+                Dim table As DataTable = Nothing
                 Dim ctr As Int32 = 0
                 While True
                     ' Each pass that ends in a TimeoutException loops back here, so the report is
@@ -120,7 +121,11 @@ Namespace xGateway.Report
                             ' Each read of xReportData_DataTable parses a new table, so this table
                             ' is a separate copy. Pages are merged into it and then written back
                             ' through xReportData below.
-                            Dim table As DataTable = response.xReportData_DataTable
+                            If table Is Nothing Then
+                                table = response.xReportData_DataTable
+                            Else
+                                table.Merge(response.xReportData_DataTable)
+                            End If
                             ' Fetch another page only while the last page came back full (records
                             ' returned equal the server's per-request maximum) and the table is
                             ' still under the limit. A short or empty page means there is no more
