@@ -845,7 +845,7 @@ Namespace xGateway.Transaction
                 End Select
 
                 ' Reached for any non-empty code not listed above.
-                Return solvodexCore.F("Unknown Entry Mode ({0})", solvodexCore.Nz(xTag9F39, xPOSEntryMode))
+                Return solvodexCore.F("Unknown Entry Mode ({0})", entryMode)
             Catch ex As Exception
                 modLogger.Logger.LogException_LogOnly(ex, "")
                 Throw
