@@ -429,9 +429,9 @@ Public Module xLinq
             Dim RightColumns = rightDt.Columns.OfType(Of DataColumn).Select(Function(dc) New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList
             ' Only the names of these copies are used, for the duplicate check below.
             Dim LeftColumns = leftDt.Columns.OfType(Of DataColumn).Select(Function(dc) New DataColumn(dc.ColumnName, dc.DataType, dc.Expression, dc.ColumnMapping)).ToList
-            ' Rows below are filled by position: all left values, then all right values in
-            ' right-table order. So the values line up with these columns only when no right
-            ' column name already exists in the left table, including the join key itself. Name
+            ' Rows below are filled by position: all left values, then the right values in
+            ' right-table order, skipping each right column whose name already exists in the
+            ' left table, including the join key itself. Name
             ' matching here follows Option Compare Text, so "Id" and "ID" count as the same name.
             dt_result.Columns.AddRange(RightColumns.Where(Function(x) Not LeftColumns.Any(Function(y) x.ColumnName = y.ColumnName)).ToArray)
 
@@ -442,7 +442,7 @@ Public Module xLinq
                     On a.Field(Of Integer)(leftColumn) Equals tempb.Field(Of Integer)(rightColumn) _
                 Into Group _
                 From b In Group.DefaultIfEmpty _
-                Select If(b Is Nothing, a.ItemArray, a.ItemArray.Concat(b.ItemArray).ToArray)
+                Select If(b Is Nothing, a.ItemArray, a.ItemArray.Concat(b.ItemArray.Where(Function(v, i) Not LeftColumns.Any(Function(y) RightColumns(i).ColumnName = y.ColumnName))).ToArray)
 
             'project into the final DataTable
             For Each RowValues As Object() In JoinQuery
@@ -489,7 +489,7 @@ Public Module xLinq
                     On a.Field(Of String)(leftColumn) Equals tempb.Field(Of String)(rightColumn) _
                 Into Group _
                 From b In Group.DefaultIfEmpty _
-                Select If(b Is Nothing, a.ItemArray, a.ItemArray.Concat(b.ItemArray).ToArray)
+                Select If(b Is Nothing, a.ItemArray, a.ItemArray.Concat(b.ItemArray.Where(Function(v, i) Not LeftColumns.Any(Function(y) RightColumns(i).ColumnName = y.ColumnName))).ToArray)
 
             'project into the final DataTable
             For Each RowValues As Object() In JoinQuery
@@ -531,7 +531,7 @@ Public Module xLinq
                 From a In leftDt.AsEnumerable _
                 Join tempb In rightDt.AsEnumerable _
                     On a.Field(Of String)(leftColumn) Equals tempb.Field(Of String)(rightColumn) _
-                Select a.ItemArray.Concat(tempb.ItemArray).ToArray
+                Select a.ItemArray.Concat(tempb.ItemArray.Where(Function(v, i) Not LeftColumns.Any(Function(y) RightColumns(i).ColumnName = y.ColumnName))).ToArray
 
             'project into the final DataTable
             For Each RowValues As Object() In JoinQuery
