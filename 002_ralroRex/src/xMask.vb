@@ -228,7 +228,7 @@ Public Module xMask
     Private Function DictToXML(ByVal data As solvodexDictionary) As String
         Dim response As String = ""
         For Each kvp As KeyValuePair(Of String, String) In data
-            response &= F("<{0}>{1}</{0}>", kvp.Key, kvp.Value)
+            response &= F("<{0}>{1}</{0}>", kvp.Key, System.Security.SecurityElement.Escape(kvp.Value))
         Next
 
         Return response
@@ -455,7 +455,8 @@ Public Module xMask
                 While reader.Read()
                     Select Case reader.NodeType
                         Case XmlNodeType.Element
-                            writer.WriteStartElement(reader.Name)
+                            writer.WriteStartElement(reader.Prefix, reader.LocalName, reader.NamespaceURI)
+                            writer.WriteAttributes(reader, True)
                             If maskingType = EnumMaskingType.Dynamic Then
                                 If dynamicFields.Contains(reader.Name) Then
                                     maskType = MaskType.Dynamic
@@ -467,7 +468,8 @@ Public Module xMask
                             Else
                                 maskType = MaskType.None
                             End If
-                        Case XmlNodeType.Text
+                            If reader.IsEmptyElement Then writer.WriteEndElement()
+                        Case XmlNodeType.Text, XmlNodeType.CDATA
                             Dim sanitized As String = reader.Value
                             Select Case maskType
                                 Case MaskType.CreditCard
