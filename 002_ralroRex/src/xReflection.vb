@@ -39,7 +39,9 @@ Public Module xReflection
     ''' Other types go to Convert.ChangeType, which throws for Nothing and a value-type target.
     ''' </summary>
     Public Function ConvertValue(ByVal type As Type, ByVal value As Object) As Object
-        ' Only exact types match, so a Nullable(Of Integer) target falls to Case Else.
+        ' A nullable target with a value is matched on its underlying type; enums are converted from their name or number.
+        If value IsNot Nothing AndAlso Nullable.GetUnderlyingType(type) IsNot Nothing Then type = Nullable.GetUnderlyingType(type)
+        If type.IsEnum Then Return If(TypeOf value Is String, [Enum].Parse(type, CStr(value)), [Enum].ToObject(type, Convert.ChangeType(value, [Enum].GetUnderlyingType(type))))
         Select Case type
             Case GetType(Boolean) : Return solvodexCore.NzBool(value, False)
             Case GetType(Integer) : Return solvodexCore.NzInt(value, 0)
