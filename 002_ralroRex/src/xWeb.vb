@@ -141,7 +141,7 @@ Public Module xWeb
 
                 Return (MyDelegate(True))
             End Try
-        Catch ex As WebException When webEx
+        Catch ex As WebException When webEx AndAlso ex.Response IsNot Nothing
             Return GetResponseString(ex)
         Catch ex As Exception
             Logger.LogException_LogOnly( ex, "")
@@ -534,9 +534,9 @@ Public Module xWeb
 
                 Logger.Log( "DNS Error: " & ex.Message)
                 Logger.Log( "DNS Fallback to IP: " & AlternateIP)
-                Return MyDelegate(True).Result
             End Try
-        Catch ex As WebException When WebEx
+            Return Await MyDelegate(True).ConfigureAwait(False)
+        Catch ex As WebException When WebEx AndAlso ex.Response IsNot Nothing
             Return GetResponseString(ex)
         Catch ex As Exception
             Logger.LogException_LogOnly( ex, "")
