@@ -78,9 +78,9 @@ Public Module xWeb2
     End Function
 
     ''' <summary>
-    ''' The body is read synchronously by blocking on the task. A read failure is logged and the
-    ''' reason phrase is kept. On a non-success status that text becomes the HttpException message.
-    ''' On success it is returned.
+    ''' The body is read synchronously by blocking on the task. A read failure is logged. On a
+    ''' non-success status the reason phrase is kept and becomes the HttpException message. On
+    ''' success the read failure is rethrown; otherwise the body is returned.
     ''' </summary>
     Public Function HandleResponse(response As System.Net.Http.HttpResponseMessage) As String
         Dim strRespError As String = response.ReasonPhrase 'default...
@@ -88,6 +88,9 @@ Public Module xWeb2
             strRespError = response.Content.ReadAsStringAsync().Result
         Catch ex As Exception
             Logger.LogException("Error reading content of HttpResponseMessage", ex, "xWeb2.HandleResponse")
+            If response.IsSuccessStatusCode Then
+                Throw
+            End If
         End Try
 
         If Not response.IsSuccessStatusCode Then
@@ -106,8 +109,8 @@ Public Module xWeb2
     ''' <returns></returns>
     Public Async Function HandleBinaryResponseAsync(response As System.Net.Http.HttpResponseMessage) As Task(Of Byte())
         ' The status is checked before reading, so an error body is never read and the message is
-        ' only the reason phrase. Unlike the text variants, read failures are rethrown after
-        ' logging.
+        ' only the reason phrase. Read failures are rethrown after logging, as the text variants
+        ' do on success.
         If Not response.IsSuccessStatusCode Then
             Throw New HttpException(response.StatusCode, response.ReasonPhrase)
         End If
@@ -214,14 +217,15 @@ Public Module xWeb2
 
     <Runtime.CompilerServices.Extension>
     Public Async Function HandleResponseAsync(response As HttpResponseMessage) As Task(Of String)
-        ' If reading the body fails, the reason phrase stays as the result. It is returned on
-        ' success and used as the error message otherwise.
+        ' If reading the body fails, the reason phrase stays as the result and is used as the
+        ' error message on a non-success status; on success the read failure is rethrown.
         Dim result As String = response.ReasonPhrase 'default.
 
         Try
             result = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
         Catch ex As Exception
             Logger.LogException("Error reading content of HttpResponseMessage", ex, "xWeb2.HandleResponseAsync")
+            If response.IsSuccessStatusCode Then Throw
         End Try
 
         If Not response.IsSuccessStatusCode Then
