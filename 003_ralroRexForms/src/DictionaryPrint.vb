@@ -46,14 +46,14 @@ Public Class DictionaryPrint
 
         For Each line In Me
             If line.Key.ToLower.StartsWith("_image_") Then
-                Dim image As Image
-                image = solvodexCoreF.Base64ToImage(line.Value)
+                Using image As Image = solvodexCoreF.Base64ToImage(line.Value)
 
 
-                ' Images are always drawn at x = 0, not LeftMargin.
-                e.Graphics.DrawImage(image, 0, TopMargin)
+                    ' Images are always drawn at x = 0, not LeftMargin.
+                    e.Graphics.DrawImage(image, 0, TopMargin)
 
-                TopMargin += image.Height
+                    TopMargin += image.Height
+                End Using
             Else
 
                 e.Graphics.DrawString(line.Value, MyFont, Brushes.Black, LeftMargin, TopMargin)
