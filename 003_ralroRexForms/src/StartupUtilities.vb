@@ -14,6 +14,7 @@ Friend Module StartupUtilities
 
         Dim data(CInt((manifestStream.Length - 1))) As Byte
         manifestStream.Read(data, 0, data.Length)
+        manifestStream.Dispose()
         Return System.Reflection.Assembly.Load(data)
     End Function
 End Module
