@@ -6,6 +6,7 @@ Option Compare Text
 Public Class frmDropDownBox
 
     Public ReturnValue As String = ""
+    Private MyShowCheckBox As Boolean = False
 
     Public Sub New(Optional ByVal TopMost As Boolean = False, Optional ByVal ShowMaximizeBox As Boolean = True, Optional ByVal ShowInTaskbar As Boolean = False)
         InitializeComponent()
@@ -15,9 +16,10 @@ Public Class frmDropDownBox
     End Sub
     Public Overloads Function ShowDialog(ByVal Prompt As String, ByVal ComboBoxValues() As String, ByVal ShowCheckBox As Boolean, Optional ByVal SelectText As String = "Select", Optional ByVal CheckBoxText As String = "", Optional ByVal Title As String = "", Optional ByVal DefaultSelectedValue As String = "", Optional ByVal FormHeight As Integer = 150, Optional ByVal LabelHeight As Integer = 15, Optional FormWidth As Integer = 310) As DialogResult
         lblPrompt.Text = Prompt
+        MyShowCheckBox = ShowCheckBox
         If ShowCheckBox Then
-            ' Both handlers below also set cmdOK.Enabled (check box and selection), so the last
-            ' event to fire decides it.
+            ' OK waits for the check box: ticking it turns OK on, and choosing an item turns it on
+            ' only while the box is ticked.
             cmdOK.Enabled = False
             chkBox.Text = CheckBoxText
         Else
@@ -67,6 +69,6 @@ Public Class frmDropDownBox
 
     Private Sub cboDropDown_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboDropDown.SelectedIndexChanged
         ' Index 0 is the placeholder, so OK is disabled while it is selected.
-        cmdOK.Enabled = cboDropDown.SelectedIndex <> 0
+        cmdOK.Enabled = cboDropDown.SelectedIndex <> 0 AndAlso (Not MyShowCheckBox OrElse chkBox.Checked)
     End Sub
 End Class
