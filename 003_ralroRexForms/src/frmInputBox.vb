@@ -37,8 +37,8 @@ Public Class frmInputBox
         If Not AcceptButton Then
             Me.AcceptButton = Nothing
         End If
-        ' Without a parent form the dialog gets a taskbar button.
-        If Me.ParentForm Is Nothing Then Me.ShowInTaskbar = True
+        ' Without an owner window the dialog gets a taskbar button.
+        If Me.Owner Is Nothing AndAlso Form.ActiveForm Is Nothing Then Me.ShowInTaskbar = True
         Return MyBase.ShowDialog()
     End Function
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
