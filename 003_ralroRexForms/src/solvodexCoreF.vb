@@ -152,6 +152,8 @@ Public Module solvodexCoreF
                 End If
 
             Next
+            G.Dispose()
+            Pen.Dispose()
             Return B
         Catch ex As Exception
             Throw Logger.LogException_LogOnly(ex)
@@ -598,7 +600,7 @@ tryagain:
                     Return Value
                 ElseIf Value < MinAmount Then
                     Throw New Exception(F("Invalid Amount (Minimum: {0})", MinAmount))
-                ElseIf Value > MaxAmount Then
+                ElseIf MaxAmount <> 0 AndAlso Value > MaxAmount Then
                     Throw New Exception(F("Invalid Amount (Maximum: {0})", MaxAmount))
                 Else
                     Return Value
