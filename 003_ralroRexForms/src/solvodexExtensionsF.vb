@@ -15,6 +15,7 @@ Public Module solvodexExtensionsF
     If source.StartsWith(TextQualifier) AndAlso source.EndsWith(TextQualifier) Then
       'Boom -- we have a string with the first and last characters as the qualifiers
       source = Replace(source, TextQualifier, "", 1, 1)
+      If String.IsNullOrEmpty(source) Then Return ""
       ' Reversing and removing the first match takes away the closing qualifier. A qualifier
       ' inside the text is kept, so "a"b" becomes a"b.
       source = New String(Replace(New String(source.Reverse.ToArray), TextQualifier, "", 1, 1).Reverse.ToArray)
@@ -78,16 +79,18 @@ Public Module solvodexExtensionsF
     value.Dock = DockStyle.Fill
     NewForm.Controls.Add(value)
     NewForm.TopMost = TopMost
-    Return NewForm.ShowDialog
+    Dim Result As DialogResult = NewForm.ShowDialog
+    NewForm.Controls.Remove(value)
+    NewForm.Dispose()
+    Return Result
   End Function
 
   Private Function CreateForm(ByVal Size As Size, FormBorderStyle As FormBorderStyle, ByVal StartPosition As FormStartPosition,
                                 ByVal ShowIcon As Boolean, ByVal RightToLeftLayout As Boolean, ByVal CancelButton As IButtonControl, ByVal FormClosingEventHandler As FormClosingEventHandler) As Form
     Dim NewForm As New Form
-    ' Form.Size includes the border and title bar, so the filled control ends up smaller than its
-    ' original size.
-    NewForm.Size = Size
+    ' ClientSize excludes the border and title bar, so the filled control keeps its original size.
     NewForm.FormBorderStyle = FormBorderStyle
+    NewForm.ClientSize = Size
     NewForm.StartPosition = StartPosition
     NewForm.ShowIcon = ShowIcon
     NewForm.RightToLeftLayout = RightToLeftLayout
@@ -103,9 +106,9 @@ Public Module solvodexExtensionsF
   <System.Runtime.CompilerServices.Extension()>
   Public Sub Close(value As UserControl, Optional DialogResult As System.Windows.Forms.DialogResult = System.Windows.Forms.DialogResult.Cancel)
     If value.Parent IsNot Nothing Then
-      ' Only a parent of type Form, or a direct subclass of Form, is closed. Any other parent,
+      ' Only a parent of type Form, or any subclass of Form, is closed. Any other parent,
       ' including a host panel, leads to Dispose below.
-      If value.Parent.GetType() Is GetType(Form) OrElse value.Parent.GetType().BaseType Is GetType(Form) Then
+      If TypeOf value.Parent Is Form Then
         ' Set before Close so that a waiting ShowDialog returns this value, which is Cancel by
         ' default.
         CType(value.Parent, Form).DialogResult = DialogResult
