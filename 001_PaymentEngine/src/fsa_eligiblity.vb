@@ -20,6 +20,7 @@ Namespace PaymentEngine
             Private ReadOnly ProductsFileName As String = PaymentEnginePath("SIGIS_List_CSV.txt")
             Private ReadOnly CategoriesFileName As String
             Private Shared DateUpdated As Date
+            Private Shared ReadOnly UpdateLock As New Object
             Public Shared Property Products As List(Of EplProduct)
 
             ''' <summary>
@@ -33,52 +34,54 @@ Namespace PaymentEngine
             End Function
 
             Private Sub UpdateApl(request As Request)
-                Try
-                    Logger.Log("Enter", "UpdateApl")
+                SyncLock UpdateLock
+                    Try
+                        Logger.Log("Enter", "UpdateApl")
 
-                    ' TimeSpan.Days truncates, so the refresh is skipped while under 24 hours have
-                    ' passed since the last load, not per calendar day.
-                    If (ralroRex.solvodexCore.NowLambda - DateUpdated).Days = 0 AndAlso Products IsNot Nothing Then
-                        Return
-                    End If
-
-                    Dim aplFile As New FileInfo(ProductsFileName)
-                    If aplFile.Exists Then
-                        ' A file written under 24 hours ago is reused, so a restart within a day
-                        ' reads it instead of downloading again.
-                        If (ralroRex.solvodexCore.NowLambda - aplFile.LastWriteTime).Days = 0 Then
-                            GoTo read
+                        ' TimeSpan.Days truncates, so the refresh is skipped while under 24 hours have
+                        ' passed since the last load, not per calendar day.
+                        If (ralroRex.solvodexCore.NowLambda - DateUpdated).Days = 0 AndAlso Products IsNot Nothing Then
+                            Return
                         End If
-                    End If
 
-                    Logger.Log("Updating EPL...", "UpdateApl")
+                        Dim aplFile As New FileInfo(ProductsFileName)
+                        If aplFile.Exists Then
+                            ' A file written under 24 hours ago is reused, so a restart within a day
+                            ' reads it instead of downloading again.
+                            If (ralroRex.solvodexCore.NowLambda - aplFile.LastWriteTime).Days = 0 Then
+                                GoTo read
+                            End If
+                        End If
 
-                    Dim reportRequest = New ralroRex.xGateway.Report.Request(New ralroRex.xGateway.RequestSettings(request.xKey, request.xVersion, request.xSoftwareName, request.xSoftwareVersion))
-                    reportRequest.xCommandType = ralroRex.xGateway.EnumCommandType.eplclient
-                    Dim report As ralroRex.xGateway.Report.Response = reportRequest.Process("", 45000)
+                        Logger.Log("Updating EPL...", "UpdateApl")
 
-                    ' On failure the shared list and DateUpdated keep their old values, so the
-                    ' next call tries again.
-                    If Not report.Approved Then Throw New ralroRex.ResponseException(report.FormattedResponse)
-                    Dim l = CType(report.xReportData.DeserializeJSON(Of List(Of EplUrl)), List(Of EplUrl))
-                    Dim url = l.FirstOrDefault?.URL
-                    Dim aplData = DownloadString(url, "", 60000, "", "", False, False)
+                        Dim reportRequest = New ralroRex.xGateway.Report.Request(New ralroRex.xGateway.RequestSettings(request.xKey, request.xVersion, request.xSoftwareName, request.xSoftwareVersion))
+                        reportRequest.xCommandType = ralroRex.xGateway.EnumCommandType.eplclient
+                        Dim report As ralroRex.xGateway.Report.Response = reportRequest.Process("", 45000)
 
-                    ' The file is written before it is parsed. If parsing fails, the same file is
-                    ' read again on later calls while it is under a day old.
-                    File.WriteAllText(ProductsFileName, aplData)
+                        ' On failure the shared list and DateUpdated keep their old values, so the
+                        ' next call tries again.
+                        If Not report.Approved Then Throw New ralroRex.ResponseException(report.FormattedResponse)
+                        Dim l = CType(report.xReportData.DeserializeJSON(Of List(Of EplUrl)), List(Of EplUrl))
+                        Dim url = l.FirstOrDefault?.URL
+                        Dim aplData = DownloadString(url, "", 60000, "", "", False, False)
+
+                        ' The file is written before it is parsed. If parsing fails, the same file is
+                        ' read again on later calls while it is under a day old.
+                        File.WriteAllText(ProductsFileName, aplData)
 
 read:
-                    Products = CSVToDataTable(ProductsFileName, False, False).ToJSON.DeserializeJSON(Of List(Of EplProduct))()
-                    ' Set only after a successful load, so a failed load leaves the cache expired.
-                    DateUpdated = ralroRex.solvodexCore.NowLambda
+                        Products = CSVToDataTable(ProductsFileName, False, False).ToJSON.DeserializeJSON(Of List(Of EplProduct))()
+                        ' Set only after a successful load, so a failed load leaves the cache expired.
+                        DateUpdated = ralroRex.solvodexCore.NowLambda
 
-                Catch ex As Exception
-                    Logger.LogException(ex, "UpdateApl")
-                    Throw
-                Finally
-                    Logger.Log("Exit", "UpdateApl")
-                End Try
+                    Catch ex As Exception
+                        Logger.LogException(ex, "UpdateApl")
+                        Throw
+                    Finally
+                        Logger.Log("Exit", "UpdateApl")
+                    End Try
+                End SyncLock
             End Sub
         End Class
 
