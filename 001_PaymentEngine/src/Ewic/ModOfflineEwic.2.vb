@@ -92,7 +92,7 @@ Public Module modOfflineEwic
         If CompletionCode.Length > 2 Then Throw New Exception($"Invalid CompletionCode length: {CompletionCode.Length}")
         ' Layout is "_50", the state, the date as yyyyMMdd, the time as HHmmss, then the
         ' completion code.
-        Return $"_50{State}{CDate(NowLambda()):yyyyMMdd}{CDate(NowLambda()):HHmmss}{CompletionCode}"
+        Return $"_50{State}{CDate(NowLambda()):yyyyMMddHHmmss}{CompletionCode}"
     End Function
 #End Region
 
