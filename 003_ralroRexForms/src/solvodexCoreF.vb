@@ -524,9 +524,10 @@ Public Module solvodexCoreF
         If solvodexCore.IsWebsite Then
             Throw New Exception("Drop Down Box Prompt: " & Prompt)
         Else
-            Dim F As New frmDropDownBox(TopMost, ShowMaximizeBox, ShowInTaskbar)
-            F.ShowDialog(Prompt, ComboBoxValues, ShowCheckBox, SelectText, CheckBoxText, Title, DefaultSelectedValue, FormHeight, LabelHeight, FormWidth)
-            Return F.ReturnValue
+            Using F As New frmDropDownBox(TopMost, ShowMaximizeBox, ShowInTaskbar)
+                F.ShowDialog(Prompt, ComboBoxValues, ShowCheckBox, SelectText, CheckBoxText, Title, DefaultSelectedValue, FormHeight, LabelHeight, FormWidth)
+                Return F.ReturnValue
+            End Using
         End If
     End Function
     Public Function solvodexDropDownBoxEx(Prompt As String, ComboBoxKeyValuePairs As solvodexDictionary, ShowCheckBox As Boolean, Optional SelectText As String = "Select", Optional CheckBoxText As String = "", Optional Title As String = "", Optional DefaultSelectedValue As String = "", Optional FormHeight As Integer = 150, Optional LabelHeight As Integer = 15, Optional TopMost As Boolean = False, Optional FormWidth As Integer = 310) As String
