@@ -196,6 +196,8 @@ Public NotInheritable Class xThreeByteAscii
         Next i
 
         gDest.Save()
+        gDest.Dispose()
+        pn.Dispose()
         ' The caller receives the bitmap and is responsible for disposing of it.
         Draw = Bmp
 
