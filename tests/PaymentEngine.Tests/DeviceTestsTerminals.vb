@@ -172,6 +172,21 @@ Public Class DeviceTestsTerminals
         End Using
     End Sub
 
+    ''' <summary>
+    ''' After a sale the terminal's stored response is read back; a reply that is no stored
+    ''' response is an error, even where it reads as an approval.
+    ''' </summary>
+    <Fact>
+    Public Sub Oos2TakesOnlyAStoredResponseAsTheOutcome()
+        Using peer As New LoopbackDevice(Function(block) Ascii($"00{FS}00{FS}0" & Fields("10000", "1091250", "110INV7")))
+            Using request As New BaseRequest(NewSettings("Ingenico_iCT250.2", peer), False)
+                Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCommand = "cc:sale", .xAmount = 12.5D, .xInvoice = "INV7"}
+                Dim reply = DirectCast(request.MyDevice, IDevice_OOS).Transaction(Nothing, sale, False)
+                Assert.Equal("E", reply("xResult"))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Oos10PingsForTheSerialNumberAndMerchantId()
         Const ping = "transactiontype^ping^responsecode^00^terminalserialnumber^SN777^merchantid^M42^"

@@ -172,7 +172,20 @@ Public Class DeviceTestsVerifone
         peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command = "T01", reply, Nothing))
         Using request As New BaseRequest(DeviceSettings("Verifone_Mx915.4", XpiSerialTag), True)
             Assert.Equal(reply, Encoding.ASCII.GetString(request.GetData(Encoding.ASCII.GetBytes("T01"))))
+            ' A length that arrives ahead of its acknowledgement is waited on.
+            peer.SplitAfter = 2
+            Assert.Equal(reply, Encoding.ASCII.GetString(request.GetData(Encoding.ASCII.GetBytes("T01"))))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TransactionOnAReaderThatRunsNoneIsAnErrorResult()
+        peer = XpiPeer("2610080112345678", New List(Of String), Function(command) Nothing)
+        Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xCommand = "cc:sale", .xAmount = 1D}
+        ConfigureDevice(sale.Settings, "Verifone_Mx915.4", XpiSerialTag)
+        Dim reply = Web.HttpUtility.ParseQueryString(RunToCompletion(New TransactionRequest(sale.Settings, sale, False)))
+        Assert.Equal("E", reply("xResult"))
+        Assert.Equal("Device not supported", reply("xError"))
     End Sub
 
     <Fact>

@@ -418,6 +418,9 @@ Public Class EngineTests
         balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100},{""CategoryCode"":""05"",""SubCategoryCode"":""000"",""UnitOfMeasure"":""EA"",""RemainingBalance"":100}]")
         Assert.Equal(1.5D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Single.EligibleQuantity)
         Assert.Equal(50D, balance("05000").RemainingBalance)
+
+        ' A weighed quantity keeps two decimal places, so the item stays ten characters long.
+        Assert.Equal("0500100112", New PaymentEngine.Ewic.WicItem("05", "001", 1.125D).ToString())
     End Sub
 
     <Fact>

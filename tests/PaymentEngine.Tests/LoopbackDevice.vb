@@ -13,6 +13,8 @@ Public Class LoopbackDevice
     Private ReadOnly listener As TcpListener
     Private ReadOnly responder As Func(Of Byte(), Byte())
     Private ReadOnly greeting As String
+    ''' <summary>When set, each reply goes out as its first this many bytes and, a moment later, the rest.</summary>
+    Public SplitAfter As Integer
 
     ''' <param name="greeting">What the peer says first on each link, as a mail server does.</param>
     Public Sub New(responder As Func(Of Byte(), Byte()), Optional greeting As String = Nothing)
@@ -51,7 +53,13 @@ Public Class LoopbackDevice
                         Received.Add(block)
                     End SyncLock
                     Dim reply = responder(block)
-                    If reply IsNot Nothing Then stream.Write(reply, 0, reply.Length)
+                    If reply IsNot Nothing AndAlso SplitAfter > 0 AndAlso reply.Length > SplitAfter Then
+                        stream.Write(reply, 0, SplitAfter)
+                        Threading.Thread.Sleep(200)
+                        stream.Write(reply, SplitAfter, reply.Length - SplitAfter)
+                    ElseIf reply IsNot Nothing Then
+                        stream.Write(reply, 0, reply.Length)
+                    End If
                 Loop
             Catch ex As IO.IOException
                 ' The program closed the link.

@@ -89,6 +89,16 @@ Public Class ValidationTests
         Assert.Equal("1299", solvodexValidate.CreditCard.Exp("12/99"))
         Assert.Equal("Expired Card", solvodexValidate.CreditCard.Exp_EBT("0120"))
         Assert.Equal("", solvodexValidate.CreditCard.Exp_EBT("1230"))
+
+        ' The month comes first also where the culture puts the day first.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Assert.Equal("Invalid Expiration Date", Assert.Throws(Of Exception)(Function() solvodexValidate.CreditCard.Exp("1330")).Message)
+            Assert.Equal("Invalid Expiration Date", solvodexValidate.CreditCard.Exp_EBT("1330"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 End Class
 
@@ -252,6 +262,12 @@ Public Class NotificationAndDownloadTests
             Assert.Contains("Subject: Second total", sent)
             Assert.Contains("RCPT TO:<errors@mail.example>", sent)
             Assert.Contains("Subject: Primary Email Server - Connection Failed", sent)
+
+            ' With no address for errors, the mail still goes through the failover without a notice.
+            solvodexEmail.solvodexEmailSettings("127.0.0.1", LoopbackDevice.FreePort().ToString, "user", "secret", "shop@mail.example", "Shop", "", "", "",
+                                                New solvodexEmail.Email_Provider("127.0.0.1", mail.Port.ToString, "user", "secret"))
+            xEmail.SendEmail("owner@mail.example", "Third total", "All well")
+            Assert.Contains("Subject: Third total", mail.ReceivedText())
         End Using
     End Sub
 End Class
