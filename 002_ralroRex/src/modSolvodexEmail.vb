@@ -173,13 +173,14 @@ Public Module xEmail
             body = body & footer & GetExceptionFooter(exception, isBodyHtml)
 
             ' The view matching isBodyHtml is built from the footer-appended body.
-            If Not isBodyHtml Then message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(body, System.Text.Encoding.UTF8, "text/plain"))
             If isBodyHtml Then
                 Dim htmlView As AlternateView = AlternateView.CreateAlternateViewFromString(body, System.Text.Encoding.UTF8, "text/html")
                 For Each img In embeddedImages
                     htmlView.LinkedResources.Add(img)
                 Next
                 message.AlternateViews.Add(htmlView)
+            Else
+                message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(body, System.Text.Encoding.UTF8, "text/plain"))
             End If
 
             Dim numberOfNetworkErrors As Integer = 0
