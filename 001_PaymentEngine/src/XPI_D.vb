@@ -123,6 +123,8 @@ Module XPI_D
                     Case Else
                         Throw New NotSupportedException("Device Type not supported")
                 End Select
+            Case False
+                partialSelectionFlag = 0
             Case Else
                 Throw New NotImplementedException("Unknown AllowPartialMatch value")
         End Select
