@@ -30,7 +30,7 @@ Namespace PaymentEngine
 
                 CheckStatusCode()
 
-                If responses.Length = 1 OrElse responses(1).Contains(FS) = False Then Exit Sub
+                If responses.Length = 1 Then Exit Sub
 
                 Dim Value = ""
 
