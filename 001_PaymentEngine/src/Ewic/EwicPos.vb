@@ -201,8 +201,9 @@ Module EwicPos
   End Function
   Private Function GetProductFromApl(apl As Apl, upc As String) As AplProduct
     ' Both sides are padded to 16 so codes with different zero prefixes still match. An approved
-    ' code also matches with its last character dropped. A missing product list yields Nothing.
-    Dim u = upc.PadLeft(16, CChar("0"))
+    ' code also matches with its last character dropped. A missing product list, or a line with
+    ' no code, yields Nothing.
+    Dim u = upc?.PadLeft(16, CChar("0"))
     Return apl.Products?.Find(Function(x) u.In(x.UPC_PLU.PadLeft(16, CChar("0")), x.UPC_PLU.xLeft(x.UPC_PLU.Length - 1).PadLeft(16, CChar("0"))))
   End Function
 End Module
