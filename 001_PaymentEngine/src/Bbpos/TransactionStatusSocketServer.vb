@@ -185,22 +185,24 @@ Public Class TransactionStatusSocketServer
     ''' less never get one, so the first message waits on nothing.
     ''' </summary>
     Private Function GetWaitObjectFor(statusId As Integer) As ManualResetEvent
-        If statusId <= 0 Then
-            Return Nothing
-        End If
-        If waitEventDict.ContainsKey(statusId) Then
-            Dim evt As ManualResetEvent = Nothing
-            If waitEventDict.TryGetValue(statusId, evt) Then
-                Return evt
-            Else
+        SyncLock waitEventDict
+            If statusId <= 0 Then
                 Return Nothing
             End If
-        Else
-            Dim evt = New ManualResetEvent(False)
-            evt.Reset()
-            waitEventDict.Add(statusId, evt)
-            Return evt
-        End If
+            If waitEventDict.ContainsKey(statusId) Then
+                Dim evt As ManualResetEvent = Nothing
+                If waitEventDict.TryGetValue(statusId, evt) Then
+                    Return evt
+                Else
+                    Return Nothing
+                End If
+            Else
+                Dim evt = New ManualResetEvent(False)
+                evt.Reset()
+                waitEventDict.Add(statusId, evt)
+                Return evt
+            End If
+        End SyncLock
 
 
     End Function
@@ -210,20 +212,22 @@ Public Class TransactionStatusSocketServer
     ''' entries 3..5 and statusId 5, it removes 5, 4 and 3, then returns True at 2.
     ''' </summary>
     Private Function RemoveWaitObjectFor(statusId As Integer) As Boolean
-        For i = statusId To 1 Step -1
-            If waitEventDict.ContainsKey(i) Then
-                Dim waitObject = GetWaitObjectFor(i)
-                If Not waitObject Is Nothing Then
-                    waitObject.Set()
+        SyncLock waitEventDict
+            For i = statusId To 1 Step -1
+                If waitEventDict.ContainsKey(i) Then
+                    Dim waitObject = GetWaitObjectFor(i)
+                    If Not waitObject Is Nothing Then
+                        waitObject.Set()
 
+                    End If
+                    waitEventDict.Remove(i)
+                Else
+                    Return True
                 End If
-                waitEventDict.Remove(i)
-            Else
-                Return True
-            End If
-        Next
+            Next
 
-        Return False
+            Return False
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -231,19 +235,21 @@ Public Class TransactionStatusSocketServer
     ''' reaches a gap. Entries stay in the dictionary.
     ''' </summary>
     Private Function ResetAllWaitObjects() As Boolean
-        For i = BbposStatus.LastKnownStatusId To 1 Step -1
-            If waitEventDict.ContainsKey(i) Then
-                Dim waitObject = GetWaitObjectFor(i)
-                If Not waitObject Is Nothing Then
-                    waitObject.Set()
+        SyncLock waitEventDict
+            For i = BbposStatus.LastKnownStatusId To 1 Step -1
+                If waitEventDict.ContainsKey(i) Then
+                    Dim waitObject = GetWaitObjectFor(i)
+                    If Not waitObject Is Nothing Then
+                        waitObject.Set()
+                    End If
+                Else
+                    BbposStatus.LastKnownStatusId = 0
+                    Return True
                 End If
-            Else
-                BbposStatus.LastKnownStatusId = 0
-                Return True
-            End If
-        Next
+            Next
 
-        Return False
+            Return False
+        End SyncLock
     End Function
 
     ''' <summary>
