@@ -130,7 +130,7 @@ Public Module xPAX
         }
 
         If EDCType.In("T00", "T06") Then
-            Result.Add(AVSInformation(Request) & "" &
+            Result.Add(AVSInformation(Request) & Convert.ToChar(&H1C) &
                        If(Request.EnableTipPrompt, "1", "0") &
                        Convert.ToChar(&H1C))
         Else
@@ -172,7 +172,8 @@ Public Module xPAX
 
         Select Case GetCommand(Request.CommandType)
             Case "06", "16", "23", "24"
-                Return ""
+                ' A tip adjust shares its code with the voids, but it carries the new tip.
+                If Request.CommandType <> ralroRex.xGateway.EnumCommandType.CC_Adjust Then Return ""
         End Select
 
         Return $"{Request.Amount.ToString("0.00").Replace(".", "")}{Convert.ToChar(&H1F)}{A}"
