@@ -13,7 +13,7 @@ Public Class InputTextResponse
             Dim responseObjs = responseBytes.GetString(Nothing).Split(Chr(28))
             Status = responseObjs.ElementAtOrDefault(0)
             Command = responseObjs.ElementAtOrDefault(1)
-            ResponseCode = CType(CInt(responseObjs.ElementAtOrDefault(3)), ResponseCode)
+            ResponseCode = CType(CInt(responseObjs(3)), ResponseCode)
             ResponseMessage = responseObjs.ElementAtOrDefault(4)
             Text = responseObjs.ElementAtOrDefault(5)
         Catch ex As Exception
