@@ -2361,7 +2361,7 @@ Public Module solvodexExtensions
             Logger.Log("Enter")
 
             Dim hash As New solvodexDictionary
-            ' prefix is used as a key only when the root itself is a plain value.
+            ' prefix starts every key, and is the key itself when the root is a plain value.
             FillDictionaryFromJToken(hash, JToken.Parse(json), prefix)
             Return hash
 
@@ -2375,10 +2375,9 @@ Public Module solvodexExtensions
         Try
             If token.Type = JTokenType.[Object] Then
                 For Each prop As JProperty In token.Children(Of JProperty)()
-                    ' The key is the property's own name, not its path. For example,
-                    ' {"a":{"b":1},"c":"x"} yields keys "b" and "c", so one name used at two
-                    ' depths is added twice.
-                    FillDictionaryFromJToken(dict, prop.Value, prop.Name)
+                    ' The key is the property's path. For example, {"a":{"b":1},"c":"x"} yields keys
+                    ' "a.b" and "c", so one name used at two depths gives two keys.
+                    FillDictionaryFromJToken(dict, prop.Value, If(prefix = "", prop.Name, prefix & "." & prop.Name))
                 Next
             Else
                 ' Any non-object token must be a JValue. An array reaches this cast and throws
