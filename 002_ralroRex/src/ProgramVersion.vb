@@ -29,11 +29,6 @@ Public Structure ProgramVersion
         ' All stored parts are lower case, so ToString returns the lower-case form.
         version = version.ToLower()
 
-        ' appVer is split before the markers are removed from version, and every field below is
-        ' read from appVer. A marker written after the dash stays part of ReleaseType.
-        Dim appVer = version.Split("-"c)
-        If appVer.Length < 1 Then Throw New FormatException("Not a valid version format: {" & version & "}")
-
         If version.Contains("_linux") Then
             IsLinux = True
             version = version.Replace("_linux", "")
@@ -43,6 +38,11 @@ Public Structure ProgramVersion
             IsOsx = True
             version = version.Replace("_osx", "")
         End If
+
+        ' appVer is split after the markers are removed, so a marker anywhere in the string
+        ' stays out of every field below.
+        Dim appVer = version.Split("-"c)
+        If appVer.Length < 1 Then Throw New FormatException("Not a valid version format: {" & version & "}")
 
         ReleaseType = If(appVer.Length > 1, appVer(1), "")
 
