@@ -8,6 +8,8 @@ Public Class DictionaryPrint
     Inherits solvodexDictionaryLines
 
     Private MyPrinterName As String
+    ' The first line of the next page; a print starts from line 0.
+    Private MyNextLine As Integer
 
     Private WithEvents MyPrintDocument As New PrintDocument
     Private ReadOnly MyFont As Font
@@ -30,6 +32,7 @@ Public Class DictionaryPrint
             MyPrintDocument.PrinterSettings.PrinterName = MyPrinterName
             ' StandardPrintController prints without the progress dialog.
             MyPrintDocument.PrintController = New StandardPrintController()
+            MyNextLine = 0
             MyPrintDocument.Print()
 
         Catch ex As Exception
@@ -44,10 +47,11 @@ Public Class DictionaryPrint
         Dim LeftMargin As Single
         Dim TopMargin As Single
 
-        For Each line In Me
+        ' A line that does not fit below the ones already on the page starts the next page.
+        For Each line In Me.Skip(MyNextLine)
             If line.Key.ToLower.StartsWith("_image_") Then
                 Using image As Image = solvodexCoreF.Base64ToImage(line.Value)
-
+                    If TopMargin > 0 AndAlso TopMargin + image.Height > e.PageSettings.PrintableArea.Height Then e.HasMorePages = True : Exit For
 
                     ' Images are always drawn at x = 0, not LeftMargin.
                     e.Graphics.DrawImage(image, 0, TopMargin)
@@ -55,13 +59,16 @@ Public Class DictionaryPrint
                     TopMargin += image.Height
                 End Using
             Else
+                ' The appended space keeps an empty value one line high.
+                Dim LineHeight = e.Graphics.MeasureString(line.Value & " ", MyFont).Height
+                If TopMargin > 0 AndAlso TopMargin + LineHeight > e.PageSettings.PrintableArea.Height Then e.HasMorePages = True : Exit For
 
                 e.Graphics.DrawString(line.Value, MyFont, Brushes.Black, LeftMargin, TopMargin)
 
-                ' The appended space keeps an empty value one line high.
-                TopMargin += e.Graphics.MeasureString(line.Value & " ", MyFont).Height
+                TopMargin += LineHeight
 
             End If
+            MyNextLine += 1
         Next
     End Sub
 
