@@ -14,7 +14,9 @@ Public Module xIO_F
 
     Public Function GetPorts() As String()
         Try
-            Return GetManagementObjects("SELECT * FROM Win32_PnPEntity WHERE Name LIKE '%(COM[0-9]%'")
+            ' The key of these entries is the device ID, so the port name is read from the
+            ' entry's Name, for example "COM3" from "USB Serial Port (COM3)".
+            Return GetManagementObjects("SELECT * FROM Win32_PnPEntity WHERE Name LIKE '%(COM[0-9]%'", False, "Name").Select(Function(Name) Text.RegularExpressions.Regex.Match(Name, "\((COM[0-9]+)\)").Groups(1).Value).ToArray
         Catch exUnhandled As Exception
             Throw modLogger.Logger.LogException_LogOnly(exUnhandled, "")
         End Try
@@ -31,12 +33,13 @@ Public Module xIO_F
         End Try
     End Function
 
-    Private Function GetManagementObjects(Query As String, Optional Add_None As Boolean = False) As String()
+    Private Function GetManagementObjects(Query As String, Optional Add_None As Boolean = False, Optional PropertyName As String = "") As String()
         Try
             Dim P As New System.Management.ManagementObjectSearcher(Query)
             Dim Q As New Collections.Generic.List(Of String)
             If Add_None Then Q.Add("None")
             For Each R As System.Management.ManagementObject In P.Get
+                If PropertyName <> "" Then Q.Add(CStr(R(PropertyName))) : Continue For
                 ' The path text after the first "=" is the key value, with its quotes removed and
                 ' its doubled backslashes collapsed to single ones. With no "=", IndexOf gives -1,
                 ' so the whole path is kept.
