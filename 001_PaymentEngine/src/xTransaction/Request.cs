@@ -1279,7 +1279,8 @@ namespace PaymentEngine.xTransaction
 						);
 
 						// When no legacy settings exist, the ids reset to "1" and a login is
-						// required. A declined login throws, and the catch below only logs it.
+						// required. A declined login throws out of the migration; the catch below
+						// only logs other failures.
 						if (oldSettings.Count == 0)
 						{
 							cMultipleSettings?.Clear();
@@ -1292,7 +1293,7 @@ namespace PaymentEngine.xTransaction
 							};
 						}
 					}
-					catch (Exception e)
+					catch (Exception e) when (e.Message != "Missing Credentials.")
 					{
 						Debug.Print("Error migrating settings: " + e.ToString());
 					}
