@@ -62,12 +62,30 @@ Public Class DeviceTestsTerminals
     End Sub
 
     <Fact>
+    Public Sub IngenicoRbaReadsACardsAnswerOfOneTag()
+        Using peer = LoopbackDevice.Framed(Function(message) If(message.StartsWith("33.04"), $"33.05.0000{FS}T9F27:0001:h40", Nothing))
+            Dim response As New ralroRex.xGateway.Transaction.Response With {.xEMVResponseData = "8A023030", .xAuthAmount = "20.00"}
+            Dim sale As New PaymentEngine.xTransaction.Request(AddressOf LoopbackDevice.NoSettingsFile.Factory) With {.xAmount = 20D}
+            Using request As New BaseRequest(NewSettings("Ingenico_iSC250.6", peer), False)
+                Assert.Equal(ralroRex.xEMV.EnumCryptogram.TC, request.HostResponse(sale, response, ralroRex.xEMV.EnumHostDecision.HostAuthorized))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PaxV13ReadsTheSerialNumberVariable()
         Using peer = LoopbackDevice.Framed(Function(message) Fields("0", "A03", "1.47", "000000", "OK", "53012345"))
             Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)
                 Assert.Equal("53012345", request.Identifier())
             End Using
             AssertReceived(peer, Text(LoopbackDevice.Frame(Fields("A02", "1.47", "01", "SerialNumber", "", "", "", "")), {ACK}))
+        End Using
+        ' A reply cut short before its response code is a format error, not an empty number.
+        LoopbackDevice.ForgetDeviceLinks()
+        Using peer = LoopbackDevice.Framed(Function(message) Fields("0", "A03", "1.47"))
+            Using request As New BaseRequest(NewSettings("Pax_A920.13", peer), False)
+                Assert.Throws(Of PaymentEngine.PAX.PaxException)(Function() request.Identifier())
+            End Using
         End Using
     End Sub
 
@@ -131,6 +149,11 @@ Public Class DeviceTestsTerminals
     Public Sub PaxFoodStampSaleIsAnEbtSaleOfFoodBenefits()
         Dim payload = PaymentEngine.PAX.xPAX.Payload(New PaymentEngine.PAX.xPAX.Request With {.CommandType = ralroRex.xGateway.EnumCommandType.Ebtfs_Sale, .Amount = 5D, .Invoice = "123"}, False, "", 0)
         Assert.Equal({"T04", "1.26", "01", "500" & ChrW(31), "F"}, payload.Take(5))
+        ' A credit sale keeps its address apart from the tip prompt; a tip adjust sends its tip.
+        payload = PaymentEngine.PAX.xPAX.Payload(New PaymentEngine.PAX.xPAX.Request With {.CommandType = ralroRex.xGateway.EnumCommandType.CC_Sale, .Amount = 5D, .Street = "1 Main St", .Zip = "10001", .EnableTipPrompt = True}, False, "", 0)
+        Assert.Equal("10001" & ChrW(31) & "1 Main St" & FS & "1" & FS, payload(6))
+        payload = PaymentEngine.PAX.xPAX.Payload(New PaymentEngine.PAX.xPAX.Request With {.CommandType = ralroRex.xGateway.EnumCommandType.CC_Adjust, .Amount = 5D, .Tip = 1.5D}, False, "", 0)
+        Assert.Equal("500" & ChrW(31) & "150", payload(3))
     End Sub
 
     <Fact>

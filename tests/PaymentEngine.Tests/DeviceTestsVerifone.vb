@@ -167,6 +167,13 @@ Public Class DeviceTestsVerifone
     End Sub
 
     <Fact>
+    Public Sub XpiEstRecordOfAnAidWithoutPartialMatchingHasAZeroFlag()
+        Dim aid As New ralroRex.xEMV.clsAID("A000000003", "1010", "VISA", "VISA CREDIT", True, True, False)
+        ' The command's name, the record and AID numbers and the AID in 32 characters, all as hex.
+        Assert.Equal("00", XPI_D.D13_UpdateAIDInEST(aid, 1, 1, XPI_D.EnumXpi.XPI_Mx900).Replace("-", "").Substring((3 + 2 + 2 + 32) * 2, 2))
+    End Sub
+
+    <Fact>
     Public Sub XpiReplyWithAnEtxInsideIsReadWhole()
         Dim reply = "T01" & ChrW(3) & ChrW(1) & "Z"
         peer = XpiPeer("2610080112345678", New List(Of String), Function(command) If(command = "T01", reply, Nothing))

@@ -168,6 +168,12 @@ Public Class GatewayRequestTests
     End Sub
 
     <Fact>
+    Public Sub JsonIsFlattenedToOneKeyForEachPath()
+        Dim flat = "{""xId"":""1"",""xCustomer"":{""xId"":""2""}}".DeserializeAndFlatten()
+        Assert.Equal({"1", "2"}, {flat("xId"), flat("xCustomer.xId")})
+    End Sub
+
+    <Fact>
     Public Sub QuickCallsRefuseAPreparedRequest()
         Dim request = NewRequest()
         request.xCommand = "cc:sale"
@@ -202,6 +208,14 @@ Public Class NotificationAndDownloadTests
             End Sub, Nothing)
         Return url
     End Function
+
+    <Fact>
+    Public Sub UpdateVersionsKeepTheirOsMarkerOutOfTheirParts()
+        Dim version As New ProgramVersion("2.40.1_linux_x64_v48")
+        Assert.Equal({"x64", "v48", ""}, {version.OsVersion, version.DotNetVersion, version.ReleaseType})
+        version = New ProgramVersion("2.40.1_x64_v48-rc_osx")
+        Assert.Equal({"rc", "True"}, {version.ReleaseType, version.IsOsx.ToString})
+    End Sub
 
     <Fact>
     Public Sub CdnFileIsDownloadedFromTheCdnHostWithItsOptions()
