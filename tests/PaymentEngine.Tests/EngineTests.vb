@@ -415,13 +415,14 @@ Public Class EngineTests
         ' generic one.
         product.SubCategoryCode = "001"
         request.AdditionalParameters("x001qty") = "1.5"
-        balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100},{""CategoryCode"":""05"",""SubCategoryCode"":""000"",""UnitOfMeasure"":""EA"",""RemainingBalance"":100}]")
+        Dim bothBalances = "[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100},{""CategoryCode"":""05"",""SubCategoryCode"":""000"",""UnitOfMeasure"":""EA"",""RemainingBalance"":100}]"
+        balance = PaymentEngine.Ewic.EwicPos.GetBalance(bothBalances)
         Assert.Equal(1.5D, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Single.EligibleQuantity)
         Assert.Equal(50D, balance("05000").RemainingBalance)
 
         ' A line with no item code, such as a bag, counts for nothing, and the others still count.
         request.AdditionalParameters.Add("x002description", "Bag")
-        balance = PaymentEngine.Ewic.EwicPos.GetBalance("[{""CategoryCode"":""05"",""SubCategoryCode"":""001"",""RemainingBalance"":100},{""CategoryCode"":""05"",""SubCategoryCode"":""000"",""UnitOfMeasure"":""EA"",""RemainingBalance"":100}]")
+        balance = PaymentEngine.Ewic.EwicPos.GetBalance(bothBalances)
         Assert.Equal({1.5D, 0D}, PaymentEngine.Ewic.EwicPos.GetLineItemsWithEwicEligibility(request, dated, balance).Select(Function(item) item.EligibleQuantity))
 
         ' A weighed quantity keeps two decimal places, so the item stays ten characters long.
